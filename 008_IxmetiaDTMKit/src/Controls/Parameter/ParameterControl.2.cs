@@ -1,0 +1,15 @@
+using System.Drawing.Imaging;
+using System.Windows.Forms;
+using Ixmetia.DTMKit.BasicControls;
+using Ixmetia.DTMKit.DeviceDescription;
+using Ixmetia.DTMKit.Engine.Channel;
+using Ixmetia.DTMKit.FDT;
+using Ixmetia.DTMKit.VariableServices;
+
+namespace Ixmetia.DTMKit.Controls.Parameter
+{
+    /// <summary>
+    /// Passes the control itself, so one handler can serve many parameter controls.
+    /// </summary>
+    public delegate void AcceptChangedParamDelegate(ParameterControl pctrl);
+}

@@ -1,0 +1,7 @@
+''' <summary>
+''' This adds no members of its own, and everything comes from IPACTwareNode.
+''' </summary>
+Public Interface IPACTwarePlantNode
+    Inherits IPACTwareNode
+
+End Interface
