@@ -55,8 +55,8 @@ End Interface
 Public Interface IPACTwareGUIThreadInvoker
 
   Function BeginInvoke(ByVal dlgt As System.Delegate) As IAsyncResult
-  Function BeginInvoke(ByVal dlgt As System.Delegate, ByVal args As Object()) As IAsyncResult
+  Function BeginInvoke(ByVal dlgt As System.Delegate, ByVal ParamArray args As Object()) As IAsyncResult
   Function Invoke(ByVal dlgt As System.Delegate) As Object
-  Function Invoke(ByVal dlgt As System.Delegate, ByVal args As Object()) As Object
+  Function Invoke(ByVal dlgt As System.Delegate, ByVal ParamArray args As Object()) As Object
 
 End Interface

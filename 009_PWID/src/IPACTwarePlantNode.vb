@@ -5,3 +5,10 @@ Public Interface IPACTwarePlantNode
     Inherits IPACTwareNode
 
 End Interface
+
+''' <summary>
+''' Base of IPACTwarePlantNode; nothing calls a member through it.
+''' </summary>
+Public Interface IPACTwareNode
+
+End Interface

@@ -5,6 +5,7 @@ Imports System.Drawing
 ''' code walking upward must not assume a single path.
 ''' </summary>
 Public Interface IPACTwareProjectNode
+  Inherits IPACTwareDescriptor
 
   ' Connection to Eventsink
   Function AddEventSink(ByVal sink As IPACTwareProjectNodeEvents) As Boolean

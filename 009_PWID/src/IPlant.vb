@@ -49,6 +49,7 @@ End Interface
 ''' IPACTwarePlantNodeEvents3.
 ''' </summary>
 Public Interface IPACTwarePlantNode3
+  Inherits IPACTwareDescriptor
 
   Function AddEventSink(ByVal sink As IPACTwarePlantNodeEvents3) As Boolean
   Property Caption() As String

@@ -1,4 +1,5 @@
 Public Interface IPACTwareWindow
+    Inherits IPACTwareDescriptor
     ' Methods
     Function AddEventSink(ByVal sink As IPACTwareWindowEvents) As Boolean
 
