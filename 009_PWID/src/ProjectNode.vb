@@ -8,6 +8,7 @@ Public Enum PACTwareEnumProjectNodeTyp
     ''' device channel
     ''' </summary>
     ID_CHANNEL = 1
+    ID_PLANT = 2
 End Enum
 ''' <summary>
 ''' Event arguments are interface types, so handlers depend only on the contract and not on a

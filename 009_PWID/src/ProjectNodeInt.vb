@@ -69,5 +69,6 @@ Public Enum PACTwareEnumDeviceUseCase
     ID_CONNECT
     ID_DELETE
     ID_VISIBLE
+    ID_SERIALNUMBER
 
 End Enum
