@@ -340,7 +340,7 @@ namespace PACTwareDTM
         public void Dispose()
         {
             // Call finalize and suppress any successive finalize calls
-            Finalize();
+            Unadvise();
             System.GC.SuppressFinalize(this);
         }
     }
@@ -351,7 +351,7 @@ namespace PACTwareDTM
     /// <summary>Exposes the public members of PACTwareConfigDTM</summary> 
     /// <guid>{CF550129-985C-11D4-9515-0050DA5F994D}</guid>
     [System.Runtime.InteropServices.ComImport, System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FCanCreate), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None), System.Runtime.InteropServices.ComSourceInterfaces("PACTwareDTM.__PACTwareConfigDTM\0\0"), System.Runtime.InteropServices.Guid("CF550129-985C-11D4-9515-0050DA5F994D")]
-    public class PACTwareConfigDTMClass : _PACTwareConfigDTM, PACTwareConfigDTM, __PACTwareConfigDTM_Event
+    public partial class PACTwareConfigDTMClass : _PACTwareConfigDTM, PACTwareConfigDTM, __PACTwareConfigDTM_Event
     {
         #region _PACTwareConfigDTM Members
 
@@ -544,7 +544,7 @@ namespace PACTwareDTM
     /// <summary>Exposes the public members of PACTwareConfigDTMs</summary> 
     /// <guid>{CF55012C-985C-11D4-9515-0050DA5F994D}</guid>
     [System.Runtime.InteropServices.ComImport, System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FAppObject | System.Runtime.InteropServices.TypeLibTypeFlags.FCanCreate | System.Runtime.InteropServices.TypeLibTypeFlags.FPreDeclId), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None), System.Reflection.DefaultMemberAttribute("Item"), System.Runtime.InteropServices.Guid("CF55012C-985C-11D4-9515-0050DA5F994D")]
-    public class PACTwareConfigDTMsClass : _PACTwareConfigDTMs, PACTwareConfigDTMs, System.Collections.IEnumerable
+    public partial class PACTwareConfigDTMsClass : _PACTwareConfigDTMs, PACTwareConfigDTMs, System.Collections.IEnumerable
     {
         /// <summary>No documentation available from the type library.</summary> 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
