@@ -1,6 +1,15 @@
-Public Class clsMenuItem
+Partial Public Class clsMenuItem
     Inherits clsPWBase
     Implements PWID.IPACTwareMenuItem
+
+    Private m_Caption As String
+    Private m_Checked As Boolean
+    Private m_Enabled As Boolean
+    Private m_Icon As Icon
+    Private m_Parent As PWID.IPACTwareMenuItem
+    Private m_UiTyp As PWID.PACTwareEnumUserinterfaceType
+    Private m_UiTypInfo As String
+    Private m_delCallback As [Delegate]
 
     Public ReadOnly Property Caption() As String Implements PWID.IPACTwareMenuItem.Caption
         Get
@@ -63,9 +72,12 @@ Public Class clsProtocol
     Inherits clsPWBase
     Implements PWID.IPACTwareProtocol
 
+    Private m_Id As String
+    Private m_Name As String
+
 #Region "IPACTwareProtocol Implementation"
 
-    Public Overrides ReadOnly Property id() As String
+    Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
             Return Me.m_Id
         End Get

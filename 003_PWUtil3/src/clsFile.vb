@@ -1,13 +1,13 @@
 Imports System.IO
 
 
-Module modFile
+Public Module clsFile
 
 
     ''' <summary>
     ''' An empty or malformed path returns False rather than throwing.
     ''' </summary>
-    Public Function FileExist(ByRef srcfile As String) As Boolean
+    Public Function FileExist(ByVal srcfile As String) As Boolean
 
         Dim fi As FileInfo
         Try

@@ -2,13 +2,13 @@ Option Strict Off
 Option Explicit On
 
 Imports VB = Microsoft.VisualBasic
-Module modStringUtil
+Public Module clsStringUtil
   ''' <summary>
   ''' Splits off the text before the first lsign (comma when empty) and leaves the rest in a.
   ''' Example: a="ab,cd" gives "ab" and a="cd". endsign gets the separator used, or "" when none was
   ''' found.
   ''' </summary>
-  Public Function NextString(ByRef a As String, Optional ByRef lsign As String = "", Optional ByRef endsign As String = "", Optional ByRef trimflag As Boolean = False) As String
+  Public Function NextString(ByRef a As String, Optional ByVal lsign As String = "", Optional ByRef endsign As String = "", Optional ByVal trimflag As Boolean = False) As String
     Dim pos As Integer
     Dim s As String
     Dim lsigni As String
@@ -39,7 +39,7 @@ Module modStringUtil
   ''' Each "%s" takes the next "|"-separated piece of fuelltext, or "" once the pieces run out.
   ''' Example: "%s of %s" with "3|7" gives "3 of 7".
   ''' </summary>
-  Public Function FillString(ByRef text As String, ByRef fuelltext As String) As String
+  Public Function FillString(ByVal text As String, ByVal fuelltext As String) As String
     Dim i, j As Short
     Dim s As String
     Dim fuell As String
@@ -72,7 +72,7 @@ Module modStringUtil
   ''' The length of formatstr sets the minimum width, and its leading characters are the padding.
   ''' Example: 255 with "0000" gives "00FF". Longer hex is never cut.
   ''' </summary>
-  Public Function FormatHexString(ByRef number As Long, ByRef formatstr As String) As String
+  Public Function FormatHexString(ByVal number As Long, ByVal formatstr As String) As String
     Dim laenge As Short
     Dim s As String
 
@@ -87,7 +87,7 @@ Module modStringUtil
   ''' <summary>
   ''' Turns the two characters "\n" into a lone carriage return.
   ''' </summary>
-  Public Function FormatString(ByRef str_Renamed As String) As String
+  Public Function FormatString(ByVal str_Renamed As String) As String
     Dim pos As Short
     Dim s As String
     Dim i As Short

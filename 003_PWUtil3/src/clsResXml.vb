@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On 
-Module modResXml
+Public Module clsResXml
   ''' <summary>
   ''' Enumerates the whole reader on every call and returns the first matching key, or defval.
   ''' </summary>

@@ -6,10 +6,11 @@ Imports System.Windows.Forms
 Imports System.IO
 Imports VB = Microsoft.VisualBasic
 
-Module modLanguage
+Public Class clsLanguage
 	Private Const MAINSECTION As String = "Main"
-	Private Const LANGDESFILE As String = "PWLNG"
-	Private Const STDHELPFILE As String = "PWGER.HLP"
+	Private m_PACTware As clsPACTware
+	Private m_StdHelpFile As String
+	Private m_DefLCID As Integer
 	Public Language As String
 	Public LanguageDatabase As String
 	Public LanguageLCID As Integer
@@ -28,6 +29,47 @@ Module modLanguage
 	Public LangAnz As Short
   Public LangExts() As String
 
+	''' <summary>
+	''' Reads the part's language files (langdesfile.* with a [Main] section naming Language, File,
+	''' Help, DatabaseLang and LCID in hex) from the PACTware folder's LANGUAGE folder, the PACTware
+	''' folder or the startup folder. defext/deftype/deflcid describe the built-in default language,
+	''' which needs no file: its texts are the defaults the callers pass to GetString.
+	''' </summary>
+	Public Sub New(ByVal pactware As clsPACTware, ByVal langdesfile As String, ByVal helpfile As String, ByVal defext As String, ByVal deftype As String, ByVal deflcid As Integer)
+		m_PACTware = pactware
+		m_StdHelpFile = helpfile
+		m_DefLCID = deflcid
+		LangAktFile = langdesfile
+		LangInit(defext, deftype)
+	End Sub
+
+	Public Function GetString(ByVal section As String, ByVal key As String, ByVal defvalue As String) As String
+		Return LangGetString(section, key, defvalue)
+	End Function
+
+	Public ReadOnly Property SelectedLCID() As Integer
+		Get
+			Return LanguageLCID
+		End Get
+	End Property
+
+	''' <summary>
+	''' Selects the language with that LCID; with exact False the primary language (low byte) is
+	''' enough, so 2055 (German, Switzerland) selects a 1031 file. An LCID without a language
+	''' selects the default language.
+	''' </summary>
+	Public Sub SetLanguageLcid(ByVal lcid As Integer, ByVal exact As Boolean)
+		Dim i As Short
+		Dim j As Short = 0
+		For i = 1 To LangAnz
+			If LangLCIDs(i) = lcid OrElse (Not exact AndAlso LangBaseID(LangLCIDs(i)) = LangBaseID(lcid)) Then
+				j = CShort(i - 1)
+				Exit For
+			End If
+		Next i
+		LangSet(j)
+	End Sub
+
 
   Public Function LangGetString(ByRef section As String, ByRef name As String, ByRef defvalue As String) As String
     ' This is the built-in default language, with no file, so callers get their own default text.
@@ -42,7 +84,7 @@ Module modLanguage
   ''' Returns the text after the 3-digit id up to the next "|". Example: id 5 in "001Yes|005No|"
   ''' gives "No". Without a match, the first piece is returned, skipping a leading 3-digit id.
   ''' </summary>
-  Public Function LangGetStringById(ByRef id As Integer, ByVal lngstr As String) As String
+  Public Function LangGetStringById(ByVal id As Integer, ByVal lngstr As String) As String
     Dim i As Integer
     Dim restext As String
     Dim siggi As String
@@ -88,7 +130,7 @@ Module modLanguage
     End If
   End Function
 
-  Public Function LangBaseID(ByRef id As Integer) As Integer
+  Public Function LangBaseID(ByVal id As Integer) As Integer
     ' Keeps only the low byte. Example: 1031 (&H407) gives 7.
     LangBaseID = id And &HFF
   End Function
@@ -111,11 +153,11 @@ Module modLanguage
 		LangSetFile = LangAktFile
 		LangAktFile = newfile
 		If langfile <> "" Then
-			langfile = Application.StartupPath & "\" & newfile & "." & GetExtension(langfile)
+			langfile = Path.Combine(GetPath(langfile), newfile & "." & GetExtension(langfile))
 		End If
 	End Function
 
-	Public Sub LangInit(Optional ByRef defext As String = "GER", Optional ByRef deftype As String = "Deutsch")
+	Private Sub LangInit(Optional ByVal defext As String = "GER", Optional ByVal deftype As String = "Deutsch")
 		Dim keys As String
 		Dim fname As String
 		Dim i As Short
@@ -128,32 +170,18 @@ Module modLanguage
 
     ' Runs once. Later calls keep the first result.
     If LangAnz > 0 Then Return
-    LangAktFile = LANGDESFILE
+    Dim files As String() = New String() {}
     LangAnz = 0
-    ' Looks for PWLNG.* under PATH\LANGUAGE, then PATH, then the startup folder. The first folder
-    ' with a match is used.
-    regpath = modRegistry.GetRegValue(Registry.LocalMachine, REG_QUANEVEL, "", "PATH", Application.StartupPath)
-    dir_Renamed = regpath & "\LANGUAGE"
-		On Error Resume Next
-		s = ""
-    s = VB.FileSystem.Dir(dir_Renamed & "\PWLNG.*")
-		On Error GoTo 0
-		If s = "" Then
-			dir_Renamed = regpath
-			On Error Resume Next
-			s = ""
-      s = VB.FileSystem.Dir(dir_Renamed & "\PWLNG.*")
-			On Error GoTo 0
-			If s = "" Then
-				dir_Renamed = Application.StartupPath
-        s = VB.FileSystem.Dir(dir_Renamed & "\PWLNG.*")
-			End If
-		End If
+    ' Looks for langdesfile.* under PATH\LANGUAGE, then PATH, then the startup folder. The first
+    ' folder with a match is used.
+    regpath = m_PACTware.Path.Replace("\"c, Path.DirectorySeparatorChar)
+    If regpath = Path.DirectorySeparatorChar Then regpath = Application.StartupPath
+    For Each dir_Renamed In New String() {Path.Combine(regpath, "LANGUAGE"), regpath, Application.StartupPath}
+      If Directory.Exists(dir_Renamed) Then files = Directory.GetFiles(dir_Renamed, LangAktFile & ".*")
+      If files.Length > 0 Then Exit For
+    Next
 		' The first pass only counts files so the arrays can be sized.
-		Do While s <> ""
-			LangAnz = CShort(LangAnz + 1)
-      s = VB.FileSystem.Dir()
-    Loop
+		LangAnz = CShort(files.Length)
     If LangAnz > 0 Then
       ReDim LangTypes(LangAnz)
       ReDim LangFiles(LangAnz)
@@ -164,26 +192,25 @@ Module modLanguage
       ' Counts again, because files without a Language entry, or whose File entry differs from
       ' their name (ignoring case), are skipped.
       LangAnz = 0
-      s = VB.FileSystem.Dir(dir_Renamed & "\PWLNG.*")
-			Do While s <> ""
-        keys = GetSettingIni(dir_Renamed & "\" & s, "Main", "Language", "")
+			For Each s In files
+        s = Path.GetFileName(s)
+        keys = GetSettingIni(Path.Combine(dir_Renamed, s), "Main", "Language", "")
 				If keys <> "" Then
           extstr = UCase(s)
-          If extstr = UCase(GetSettingIni(dir_Renamed & "\" & s, "Main", "File", "")) Then
+          If extstr = UCase(GetSettingIni(Path.Combine(dir_Renamed, s), "Main", "File", "")) Then
             LangAnz = CShort(LangAnz + 1)
-            LangFiles(LangAnz) = dir_Renamed & "\" & s
+            LangFiles(LangAnz) = Path.Combine(dir_Renamed, s)
             LangTypes(LangAnz) = keys
             LangExts(LangAnz) = GetExtension(s)
             ' Falls back to the first entry's help file, which is still empty while the first
             ' entry is being read.
-            LangHelpFile(LangAnz) = GetSettingIni(dir_Renamed & "\" & s, "Main", "Help", LangHelpFile(1))
-            LangDatabase(LangAnz) = GetSettingIni(dir_Renamed & "\" & s, "Main", "DatabaseLang", LangExts(LangAnz))
+            LangHelpFile(LangAnz) = GetSettingIni(Path.Combine(dir_Renamed, s), "Main", "Help", LangHelpFile(1))
+            LangDatabase(LangAnz) = GetSettingIni(Path.Combine(dir_Renamed, s), "Main", "DatabaseLang", LangExts(LangAnz))
 				    ' LCID is stored as hex in the file.
-				    LangLCIDs(LangAnz) = Val("&H" & GetSettingIni(dir_Renamed & "\" & s, "Main", "LCID", "0"))
+				    LangLCIDs(LangAnz) = Val("&H" & GetSettingIni(Path.Combine(dir_Renamed, s), "Main", "LCID", "0"))
           End If
         End If
-        s = VB.FileSystem.Dir()
-      Loop
+      Next
     End If
 
     fname = defext
@@ -207,9 +234,9 @@ Module modLanguage
       LangExts(LangAnz) = fname
 			LangTypes(LangAnz) = deftype
 			LangFiles(LangAnz) = ""
-      LangHelpFile(LangAnz) = STDHELPFILE
+      LangHelpFile(LangAnz) = m_StdHelpFile
       LangDatabase(LangAnz) = fname
-			LangLCIDs(LangAnz) = 1031
+			LangLCIDs(LangAnz) = m_DefLCID
       j = LangAnz
 		End If
     ' Moves the default into slot 1 so that LangSet(0) below selects it.
@@ -297,4 +324,4 @@ Module modLanguage
       Next i
     End If
   End Sub
-End Module
+End Class

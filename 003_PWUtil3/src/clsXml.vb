@@ -3,7 +3,7 @@ Imports System.Xml
 ''' XmlDocument with lookups that map the root's default namespace to prefix "x", so paths must
 ''' write x:Name for such elements.
 ''' </summary>
-Class clsXml
+Public Class clsXml
     Inherits XmlDocument
 
     '-----------------------------------------------------------------------------
@@ -13,15 +13,20 @@ Class clsXml
     '
     ' PURPOSE:      retrieves element by given path
     '-----------------------------------------------------------------------------
-    Public Function GetFirstElement(ByRef Path As String, _
-                                    Optional ByRef rootnode As System.Xml.XmlElement = Nothing) As XmlElement
-        ' rootnode is ByRef: when it is Nothing, the caller's variable is set to the root element.
-        ' An empty path returns rootnode itself; any error returns Nothing.
+    Public Function GetFirstElement(ByVal Path As String, _
+                                    Optional ByVal rootnode As System.Xml.XmlElement = Nothing) As XmlElement
+        ' An empty path returns rootnode itself (the root element when Nothing); any error returns
+        ' Nothing. Without a rootnode the path may start with the root element's name, as the
+        ' parts write it, or below the root element.
         Try
 
-            If rootnode Is Nothing Then rootnode = DocumentElement
             Dim ns As XmlNamespaceManager
             ns = GetNameSpace()
+            If rootnode Is Nothing AndAlso Path <> "" Then
+                GetFirstElement = SelectSingleNode(Path, ns)
+                If Not GetFirstElement Is Nothing Then Exit Function
+            End If
+            If rootnode Is Nothing Then rootnode = DocumentElement
             If Path = "" Then
                 GetFirstElement = rootnode
             Else
@@ -105,8 +110,8 @@ Class clsXml
     End Function
     ' Liefert den vorgegebenen Wert eines Elements
     Public Function GetInformation(ByVal Item As String, _
-                                   Optional ByRef rootnode As System.Xml.XmlElement = Nothing, _
-                                   Optional ByRef defval As String = "") As String
+                                   Optional ByVal rootnode As System.Xml.XmlElement = Nothing, _
+                                   Optional ByVal defval As String = "") As String
         ' Item is an element path followed by an attribute name. With neither a path nor a
         ' rootnode nothing is read and "" is returned; errors also give "".
         Dim nd As XmlElement
@@ -122,7 +127,9 @@ Class clsXml
         Try
             nd = Nothing
             If rootnode Is Nothing Then
-                If path <> "" Then nd = Me.DocumentElement.SelectSingleNode(path, ns)
+                ' The path may start with the root element's name or below the root element.
+                If path <> "" Then nd = Me.SelectSingleNode(path, ns)
+                If path <> "" AndAlso nd Is Nothing Then nd = Me.DocumentElement.SelectSingleNode(path, ns)
             Else
                 If path <> "" Then
                     nd = rootnode.SelectSingleNode(path, ns)
@@ -142,7 +149,7 @@ Class clsXml
     ''' </summary>
     Public Function GetInformationByElement(ByVal element As XmlElement, _
                                             ByVal Item As String, _
-                                            Optional ByRef defval As String = "") As String
+                                            Optional ByVal defval As String = "") As String
         Dim attr As XmlAttribute
         GetInformationByElement = ""
         If element Is Nothing Then Exit Function
@@ -154,4 +161,35 @@ Class clsXml
 ErrHandler:
         GetInformationByElement = defval
     End Function
+
+    ''' <summary>
+    ''' The document as text: setting it parses the string and replaces the document, reading it
+    ''' gives the document's markup.
+    ''' </summary>
+    Public Property XmlStream() As String
+        Get
+            Return OuterXml
+        End Get
+        Set(ByVal Value As String)
+            LoadXml(Value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Appends a new element of that name, in the parent's namespace, as the parent's last child
+    ''' and returns it.
+    ''' </summary>
+    Public Function AddElement(ByVal parent As XmlElement, ByVal name As String) As XmlElement
+        Dim element As XmlElement
+        element = CreateElement(name, parent.NamespaceURI)
+        parent.AppendChild(element)
+        Return element
+    End Function
+
+    ''' <summary>
+    ''' Sets the attribute, adding it when the element has none of that name.
+    ''' </summary>
+    Public Sub AddAttribute(ByVal element As XmlElement, ByVal name As String, ByVal value As String)
+        element.SetAttribute(name, value)
+    End Sub
 End Class

@@ -4,7 +4,7 @@ Option Explicit On
 Imports microsoft.Win32
 Imports VB = Microsoft.VisualBasic
 
-Module modRegistry
+Public Module clsRegistry
 
   Public Const REG_READ_ALLOWED As Short = 0
   Public Const REG_WRITE_ALLOWED As Short = 1
@@ -13,7 +13,7 @@ Module modRegistry
   ''' A missing key ends up as an empty collection. If the open itself throws, the result is
   ''' Nothing.
   ''' </summary>
-  Public Function EnumerateSections(ByVal hKey As RegistryKey, ByRef Section As String) As Collection
+  Public Function EnumerateSections(ByVal hKey As RegistryKey, ByVal Section As String) As Collection
     Dim i As Integer
     Dim cnt As Collection
     Dim sections As String()
@@ -31,11 +31,11 @@ Module modRegistry
     EnumerateSections = cnt
   End Function
 
-  Public Function GetSettingExt(ByRef regpath As String, ByRef Section As String, ByRef Key As String, ByRef defval As String) As String
+  Public Function GetSettingExt(ByVal regpath As String, ByVal Section As String, ByVal Key As String, ByVal defval As String) As String
     GetSettingExt = GetRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key, defval)
   End Function
 
-  Public Function SaveSettingExt(ByRef regpath As String, ByRef Section As String, ByRef Key As String, ByRef setting As String) As Boolean
+  Public Function SaveSettingExt(ByVal regpath As String, ByVal Section As String, ByVal Key As String, ByVal setting As String) As Boolean
     SaveSettingExt = SetRegValue(Microsoft.Win32.Registry.CurrentUser, regpath, Section, Key, setting)
   End Function
 

@@ -35,7 +35,7 @@ Public Class ctrlPWBase
 
 #Region "IPACTwareDescriptor interface definition"
 
-    Public Overridable ReadOnly Property id() As String Implements PWID.IPACTwareDescriptor.id
+    Public Overridable ReadOnly Property IPACTwareDescriptor_id() As String Implements PWID.IPACTwareDescriptor.id
         Get
             ' Overridable; a derived window that does not override it reports this same id to the
             ' frame.
@@ -43,13 +43,13 @@ Public Class ctrlPWBase
         End Get
     End Property
 
-    Public Overridable ReadOnly Property typ() As PWID.PACTwareEnumObjectTyp Implements PWID.IPACTwareDescriptor.typ
+    Public Overridable ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp Implements PWID.IPACTwareDescriptor.typ
         Get
-            Return PWID.PACTwareEnumObjectTyp.objAssetManagement
+            Return PWID.PACTwareEnumObjectTyp.ID_PWUSERINTERFACE
         End Get
     End Property
 
-    Public Overridable ReadOnly Property version() As String Implements PWID.IPACTwareDescriptor.version
+    Public Overridable ReadOnly Property IPACTwareDescriptor_version() As String Implements PWID.IPACTwareDescriptor.version
         Get
             Return m_PWBaseDesc.version
         End Get
@@ -59,31 +59,31 @@ Public Class ctrlPWBase
 
 #Region "IPACTwareInfomation interface definition"
 
-    Public Overridable ReadOnly Property Company() As String Implements PWID.IPACTwareInfomation.Company
+    Public Overridable ReadOnly Property IPACTwareInfomation_Company() As String Implements PWID.IPACTwareInfomation.Company
         Get
             Return m_PWBaseInfo.Company
         End Get
     End Property
 
-    Public Overridable ReadOnly Property CompanyIcon() As Icon Implements PWID.IPACTwareInfomation.CompanyIcon
+    Public Overridable ReadOnly Property IPACTwareInfomation_CompanyIcon() As Icon Implements PWID.IPACTwareInfomation.CompanyIcon
         Get
             Return m_PWBaseInfo.CompanyIcon
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Description() As String Implements PWID.IPACTwareInfomation.Description
+    Public Overridable ReadOnly Property IPACTwareInfomation_Description() As String Implements PWID.IPACTwareInfomation.Description
         Get
             Return "PACtware 3.0 Window"
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Icon() As Icon Implements PWID.IPACTwareInfomation.Icon
+    Public Overridable ReadOnly Property IPACTwareInfomation_Icon() As Icon Implements PWID.IPACTwareInfomation.Icon
         Get
             Return m_PWBaseInfo.Icon
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Name() As String Implements PWID.IPACTwareInfomation.Name
+    Public Overridable ReadOnly Property IPACTwareInfomation_Name() As String Implements PWID.IPACTwareInfomation.Name
         Get
             Return m_PWBaseInfo.Name
         End Get
@@ -94,14 +94,14 @@ Public Class ctrlPWBase
 #Region "IPACTwareControl interface definition"
 
 
-    Public Overridable Function Initialise(ByVal eventsink As PWID.IPACTwareControlEvents, ByVal srcobj As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean Implements PWID.IPACTwareControl.Initialise
+    Public Overridable Function IPACTwareControl_Initialise(ByVal eventsink As PWID.IPACTwareControlEvents, ByVal srcobj As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean Implements PWID.IPACTwareControl.Initialise
         m_PWEvent = eventsink
         ' The event sink also serves as the window interface; the call always reports success.
         m_PWWindow = eventsink
         Return True
     End Function
 
-    Public Overridable Property Language() As Integer Implements PWID.IPACTwareControl.Language
+    Public Overridable Property IPACTwareControl_Language() As Integer Implements PWID.IPACTwareControl.Language
         Get
             Return m_Language
         End Get
@@ -110,7 +110,7 @@ Public Class ctrlPWBase
         End Set
     End Property
 
-    Public Overridable Function Unload() As Boolean Implements PWID.IPACTwareControl.Unload
+    Public Overridable Function IPACTwareControl_Unload() As Boolean Implements PWID.IPACTwareControl.Unload
         ' Unload before Initialise skips the notification, since no sink has been supplied.
         If Not m_PWEvent Is Nothing Then
             m_PWEvent.OnUnload()

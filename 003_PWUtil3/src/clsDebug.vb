@@ -18,7 +18,7 @@ Public Class clsDebug
 
     Public ReadOnly Property typ() As PACTwareEnumObjectTyp Implements PWID.IPACTwareDescriptor.typ
         Get
-            typ = PACTwareEnumObjectTyp.Debug
+            typ = PACTwareEnumObjectTyp.ID_OTHERS
         End Get
     End Property
 

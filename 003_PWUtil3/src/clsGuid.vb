@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.Runtime.InteropServices
 Imports VB = Microsoft.VisualBasic
 
-Module modGuid
+Public Module clsGuid
 
   Public Function GetGuid() As String
     ' Braced and uppercase, 38 characters, the same form as the class IDs in modGlobalConsts.
