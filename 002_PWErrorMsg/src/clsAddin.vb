@@ -77,7 +77,7 @@ Public Class clsAddin
             If IsDisposed = False Then
                 ' The prefix before the pipe must match the case in GetUserInterfaceProgId, or the
                 ' kernel gets no control for the dialog.
-                m_PWUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.Errordialog, _
+                m_PWUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, _
                                              "####ERRORMESSAGE####|" & id)
             End If
             TraceOut(Nothing)
@@ -120,8 +120,7 @@ Public Class clsAddin
         Catch : End Try
     End Sub
 #Region "IPACTwareControlInformation Member"
-    Public Overrides ReadOnly Property IPACTwareInfomation_Name() As String _
-            Implements IPACTwareControlInformation.Name
+    Public Overrides ReadOnly Property IPACTwareInfomation_Name() As String
         Get
             Return Me.m_NameStr
         End Get
@@ -134,7 +133,7 @@ Public Class clsAddin
         Try
             TraceIn()
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.Errordialog
+                Case PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                     Dim tmpTypinfo As String = typinfo
                     ' Only the part before the first pipe is compared, e.g.
                     ' "####ERRORMESSAGE####|42" selects ctrlErrorMsg whatever id follows.
@@ -142,7 +141,7 @@ Public Class clsAddin
                         Case "####ERRORMESSAGE####"
                             rtnVal = "ctrlErrorMsg"
                     End Select
-                Case PACTwareEnumUserinterfaceType.About
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
                     rtnVal = "ctrlAbout"
             End Select
             TraceOut(Nothing)
@@ -160,7 +159,7 @@ Public Class clsAddin
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PACTwareEnumObjectTyp.Addin
+            Return PACTwareEnumObjectTyp.ID_PWADDIN
         End Get
     End Property
 
@@ -269,7 +268,7 @@ Public Class clsAddin
 
     Public ReadOnly Property Typ() As PACTwareEnumAddinTyp Implements IPACTwareAddinKernel.Typ
         Get
-            Return PACTwareEnumAddinTyp.InfrastructureAddin
+            Return PACTwareEnumAddinTyp.ID_ADDIN_GENERAL
         End Get
     End Property
 #Region "IPACTwareErrorhandlerEvents Member"

@@ -79,7 +79,7 @@ Partial Class ctrlErrorMsg
     'imgSource
     '
     Me.imgSource.Cursor = System.Windows.Forms.Cursors.Default
-    Me.imgSource.Image = CType(resources.GetObject("imgSource.Image"), System.Drawing.Image)
+    Me.imgSource.Image = New System.Drawing.Bitmap(32, 32)
     Me.imgSource.Location = New System.Drawing.Point(20, 20)
     Me.imgSource.Name = "imgSource"
     Me.imgSource.Size = New System.Drawing.Size(32, 32)
@@ -97,7 +97,7 @@ Partial Class ctrlErrorMsg
     'Image1
     '
     Me.Image1.Cursor = System.Windows.Forms.Cursors.Default
-    Me.Image1.Image = CType(resources.GetObject("Image1.Image"), System.Drawing.Image)
+    Me.Image1.Image = New System.Drawing.Bitmap(32, 32)
     Me.Image1.Location = New System.Drawing.Point(20, 64)
     Me.Image1.Name = "Image1"
     Me.Image1.Size = New System.Drawing.Size(32, 32)

@@ -67,7 +67,8 @@ Public Class ctrlErrorMsg
       'Test Error over Handler
       If Not errobj Is Nothing Then
         Me.txtMsg.Text = errobj.Description
-        m_ErrorSrcId = errobj.Source.id
+        ' An error without a source has no id to ignore, so the box is disabled as below.
+        If errobj.Source Is Nothing Then chkError.Enabled = False Else m_ErrorSrcId = errobj.Source.id
       Else
         m_ErrorSrcId = ""
         ' With no error item the source id is empty, and disabling the box stops the user ignoring

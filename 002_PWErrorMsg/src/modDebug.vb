@@ -99,11 +99,11 @@ Module modDebug
       ' to DEBUG. The log text carries no indentation.
       Select Case typ
         Case PROT_ERROR
-          logtyp = PACTwareEnumLogTyp.ERROR
+          logtyp = PACTwareEnumLogTyp.ID_LOG_ERROR
         Case PROT_TRACE
-          logtyp = PACTwareEnumLogTyp.INFO
+          logtyp = PACTwareEnumLogTyp.ID_LOG_TRACE
         Case Else
-          logtyp = PACTwareEnumLogTyp.DEBUG
+          logtyp = PACTwareEnumLogTyp.ID_LOG_DEBUG
       End Select
       PWBOLog.Add(m_DebugClass, logtyp, datastr)
     End If

@@ -51,7 +51,7 @@ Public Class clsAddin
             ' Asking the host to rebuild the Window menu keeps the check mark and toggle in step
             ' with the new id. If the kernel lacks this interface, the menu keeps its old state.
             If TypeOf m_PWUiKernel Is PWID.IPACTwareAddinKernelEvents Then
-                CType(m_PWUiKernel, PWID.IPACTwareAddinKernelEvents).OnMenuChanged(Me, PWID.PACTwareEnumMenuTyp.PACTwareEnumMenuTyp_Window)
+                CType(m_PWUiKernel, PWID.IPACTwareAddinKernelEvents).OnMenuChanged(Me, PWID.PACTwareEnumMenuTyp.ID_MENU_VIEW)
             End If
         End Set
     End Property
@@ -74,7 +74,7 @@ Public Class clsAddin
             TraceIn()
 
             Select Case typ
-                Case PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Normal
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
                     Select Case typinfo
                         ' Only the load string maps to a control. The unload string returns ""
                         ' here and is handled in StartApplication.
@@ -82,7 +82,7 @@ Public Class clsAddin
                             RetVal = "ctrlErrorMonitor"
                     End Select
                 ' The about control is returned for any typinfo.
-                Case PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_DeviceInfo
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
                     RetVal = "ctrlAbout"
             End Select
 
@@ -101,7 +101,7 @@ Public Class clsAddin
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.PACTwareEnumObjectTyp_Addin
+            IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.ID_PWADDIN
         End Get
     End Property
 
@@ -118,14 +118,14 @@ Public Class clsAddin
             Menu = Nothing
 
             Select Case typ
-                Case PWID.PACTwareEnumMenuTyp.PACTwareEnumMenuTyp_Window
+                Case PWID.PACTwareEnumMenuTyp.ID_MENU_VIEW
                     'view menu
                     Menu = New PWUtil3.clsMenu
 
                     ' The item is checked while a monitor id is held. Its typinfo flips to the
                     ' unload string, so the same entry toggles the window: it opens the monitor
                     ' when closed and closes it when open.
-                    Item = New PWUtil3.clsMenuItem(m_MenuViewMonitorStr, (Not (m_MonitorWndId = "")), True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Normal, IIf(m_MonitorWndId <> "", CUIERRORMONITORUNLOAD, CUIERRORMONITORLOAD))
+                    Item = New PWUtil3.clsMenuItem(m_MenuViewMonitorStr, (Not (m_MonitorWndId = "")), True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, IIf(m_MonitorWndId <> "", CUIERRORMONITORUNLOAD, CUIERRORMONITORLOAD))
                     Menu.Add(Item)
             End Select
 
@@ -249,7 +249,7 @@ Public Class clsAddin
             TraceIn()
 
             Select Case typ
-                Case PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Normal
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
                     Select Case typinfo
                         Case CUIERRORMONITORUNLOAD
                             ' Closing with no id held, or with an id the host no longer knows,
@@ -294,7 +294,7 @@ Public Class clsAddin
 
     Public ReadOnly Property Typ() As PWID.PACTwareEnumAddinTyp Implements PWID.IPACTwareAddinKernel.Typ
         Get
-            Typ = PWID.PACTwareEnumAddinTyp.PACTwareEnumAddinTyp_Auto
+            Typ = PWID.PACTwareEnumAddinTyp.ID_ADDIN_GENERAL
         End Get
     End Property
 
@@ -306,7 +306,7 @@ Public Class clsAddin
                 ' A missing key yields "0". Val turns non-numeric text into 0, so only a stored
                 ' number other than zero reopens the monitor.
                 If Val(PWUtil3.clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings", "frmErrorMonitor", "0")) <> 0 Then
-                    .ShowWindow(Me, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Normal, CUIERRORMONITORLOAD)
+                    .ShowWindow(Me, PWID.PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, CUIERRORMONITORLOAD)
                 End If
             End With
 

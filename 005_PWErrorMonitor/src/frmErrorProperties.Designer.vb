@@ -219,7 +219,7 @@ Partial Class frmErrorProperties
         'ImageListButtons
         '
         Me.ImageListButtons.ImageSize = New System.Drawing.Size(16, 16)
-        Me.ImageListButtons.ImageStream = CType(resources.GetObject("ImageListButtons.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ImageListButtons.Images.AddStrip(New System.Drawing.Bitmap(32, 16))
         Me.ImageListButtons.TransparentColor = System.Drawing.Color.Silver
         '
         'frmErrorProperties
@@ -233,7 +233,7 @@ Partial Class frmErrorProperties
         Me.Controls.Add(Me.btClose)
         Me.Cursor = System.Windows.Forms.Cursors.Default
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.Icon = System.Drawing.Icon.FromHandle(New System.Drawing.Bitmap(16, 16).GetHicon())
         Me.Location = New System.Drawing.Point(3, 22)
         Me.MaximizeBox = False
         Me.MinimizeBox = False

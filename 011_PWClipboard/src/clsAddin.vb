@@ -61,7 +61,7 @@ Public Class clsAddin
             If Not TypeOf m_PWPOUiKernel Is IPACTwareAddinKernelEvents Then Exit Property
             Dim events As IPACTwareAddinKernelEvents
             events = CType(m_PWPOUiKernel, IPACTwareAddinKernelEvents)
-            events.OnMenuChanged(Me, PACTwareEnumMenuTyp.EnumMenuTyp_WindowSelection)
+            events.OnMenuChanged(Me, PACTwareEnumMenuTyp.ID_MENU_VIEW)
         End Set
     End Property
 
@@ -74,20 +74,20 @@ Public Class clsAddin
     ''' <summary>
     ''' Returns "" for any type or token not listed, and also after an exception.
     ''' </summary>
-    Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareUIKernelEvents.GetUserInterfaceProgId
+    Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareControlInformation.GetUserInterfaceProgId
         Dim strRes As String = ""
         Try
             Call modDebug.TraceIn()
 
             Dim strKey As String
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.EnumUserinterfaceType_Application
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
                     strKey = typinfo
                     Select Case strKey
                         Case CUICLIPBOARDLOAD : strRes = "ctrlClipboard"
                         Case "Test" : strRes = "ctrlAbout"
                     End Select
-                Case PACTwareEnumUserinterfaceType.EnumUserinterfaceType_Registerdevice : strRes = "ctrlAbout"
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT : strRes = "ctrlAbout"
             End Select
 
             Call modDebug.TraceOut()
@@ -105,7 +105,7 @@ Public Class clsAddin
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            Return PACTwareEnumObjectTyp.EnumObjectTyp_Addin
+            Return PACTwareEnumObjectTyp.ID_PWADDIN
         End Get
     End Property
 
@@ -120,7 +120,7 @@ Public Class clsAddin
             menuForm = Nothing
             Select Case typ
 
-                Case PACTwareEnumMenuTyp.EnumMenuTyp_WindowSelection
+                Case PACTwareEnumMenuTyp.ID_MENU_VIEW
                     menuForm = New PWUtil3.clsMenu()
                     ' An empty id means the window is closed; a Nothing id also compares equal to
                     ' "" in Visual Basic, so it counts as closed too. When closed, the entry is
@@ -129,7 +129,7 @@ Public Class clsAddin
                     oMenuEntry = New PWUtil3.clsMenuItem(m_MenuClipboardStr, _
                                                          m_ClipboardWndId <> "", True, CType(Nothing, Icon), _
                                                          Nothing, _
-                                                         PACTwareEnumUserinterfaceType.EnumUserinterfaceType_Application, _
+                                                         PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, _
                                                          CType(IIf(m_ClipboardWndId <> "", CUICLIPBOARDUNLOAD, CUICLIPBOARDLOAD), String))
                     menuForm.Add(oMenuEntry)
             End Select
@@ -229,7 +229,7 @@ Public Class clsAddin
 
             Dim wnd As IPACTwareWindow
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.EnumUserinterfaceType_Application
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
                     ' Only the unload token is handled here. Opening the window goes through
                     ' GetUserInterfaceProgId instead.
                     Select Case typinfo
@@ -268,7 +268,7 @@ Public Class clsAddin
 
     Public ReadOnly Property Typ() As PWID.PACTwareEnumAddinTyp Implements PWID.IPACTwareAddinKernel.Typ
         Get
-            Return PACTwareEnumAddinTyp.EnumAddonTyp_undef
+            Return PACTwareEnumAddinTyp.ID_ADDIN_GENERAL
         End Get
     End Property
 
@@ -279,7 +279,7 @@ Public Class clsAddin
             ' Val gives 0 for a missing or non-numeric value, so anything other than a number is
             ' treated as closed.
             If Val(PWUtil3.clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings", "frmClipboard", "0")) <> 0 Then
-                PWPOUiKernel.ShowWindow(Me, PACTwareEnumUserinterfaceType.EnumUserinterfaceType_Application, CUICLIPBOARDLOAD)
+                PWPOUiKernel.ShowWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, CUICLIPBOARDLOAD)
             End If
 
             Call modDebug.TraceOut()

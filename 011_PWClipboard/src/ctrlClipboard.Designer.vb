@@ -37,7 +37,7 @@ Partial Class ctrlClipboard
         'imgTree
         '
         Me.imgTree.ImageSize = New System.Drawing.Size(16, 16)
-        Me.imgTree.ImageStream = CType(resources.GetObject("imgTree.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgTree.Images.AddStrip(New System.Drawing.Bitmap(96, 16))
         Me.imgTree.TransparentColor = System.Drawing.Color.Transparent
         '
         'btPaste

@@ -48,7 +48,7 @@ Partial Public Class ctrlClipboard
             modDebug.TraceIn()
 
             ' Below Configure level, pasting returns silently. The role is read on every call.
-            If m_PWBO.UserRole < PWID.PACTwareEnumUserRole.ConfigureUserroleLevel Then
+            If m_PWBO.UserRole < PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE Then
                 Exit Sub
             End If
 
@@ -253,7 +253,7 @@ Partial Public Class ctrlClipboard
 
             ' The designer starts the button disabled. It is enabled once a node exists and the
             ' role allows pasting.
-            btPaste.Enabled = m_PWBO.UserRole >= PWID.PACTwareEnumUserRole.ConfigureUserroleLevel
+            btPaste.Enabled = m_PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE
             modDebug.TraceOut(Nothing)
         Catch E As Exception
             modDebug.ShowExeption(E)
@@ -607,11 +607,11 @@ Partial Public Class ctrlClipboard
         m_PWBO.Clipboard.AddEventSink(Me)
         ' The flags are fixed at Initialise. Later role changes affect the paste paths, which read
         ' UserRole directly, but not drag and drop.
-        m_UserFlags(0) = m_PWBO.UserRole >= PACTwareEnumUserRole.AccessUserroleLevel
-        m_UserFlags(1) = m_PWBO.UserRole >= PACTwareEnumUserRole.ViewUserroleLevel
-        m_UserFlags(2) = m_PWBO.UserRole >= PACTwareEnumUserRole.ConfigureUserroleLevel
-        m_UserFlags(3) = m_PWBO.UserRole >= PACTwareEnumUserRole.ConfigureEngineeringUserroleLevel
-        m_UserFlags(4) = m_PWBO.UserRole >= PACTwareEnumUserRole.AdministratorUserroleLevel
+        m_UserFlags(0) = m_PWBO.UserRole >= PACTwareEnumUserRole.ID_USER_OBSERVER
+        m_UserFlags(1) = m_PWBO.UserRole >= PACTwareEnumUserRole.ID_USER_OPERATOR
+        m_UserFlags(2) = m_PWBO.UserRole >= PACTwareEnumUserRole.ID_USER_MAINTENANCE
+        m_UserFlags(3) = m_PWBO.UserRole >= PACTwareEnumUserRole.ID_USER_PLANNINGENGINEER
+        m_UserFlags(4) = m_PWBO.UserRole >= PACTwareEnumUserRole.ID_USER_ADMINISTRATOR
         ' SetLanguage needs m_PWWindow and m_Language, so it must come after both are assigned.
         SetLanguage()
 
@@ -684,7 +684,7 @@ Partial Public Class ctrlClipboard
             If ctrl Then
                 Select Case e.KeyCode
                 Case Keys.V
-                    If m_PWBO.UserRole >= PACTwareEnumUserRole.ConfigureUserroleLevel Then
+                    If m_PWBO.UserRole >= PACTwareEnumUserRole.ID_USER_MAINTENANCE Then
                         AddNode()
                         e.Handled = True
                     End If
@@ -784,7 +784,7 @@ Partial Public Class ctrlClipboard
                     prjnod = m_PWBO.Project().GetProjectNode(prjid)
                 Catch ex As Exception
                 End Try
-                If Not prjnod Is Nothing AndAlso prjnod.Typ <> PWID.PACTwareEnumProjectNodeTyp.Plant Then
+                If Not prjnod Is Nothing AndAlso prjnod.Typ <> PWID.PACTwareEnumProjectNodeTyp.ID_PLANT Then
                     e.Effect = DragDropEffects.Move
                 End If
             End If
@@ -822,7 +822,7 @@ Partial Public Class ctrlClipboard
 
                     ' Only devices supporting the serial number use case are copied to the
                     ' clipboard. Others are dropped silently.
-                    If prjnod.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.SerialNumberUseCase) Then
+                    If prjnod.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_SERIALNUMBER) Then
                         Windows.Forms.Cursor.Current = Cursors.WaitCursor
 
                         ' The clipboard must implement IPACTwareProjectInt. A failed cast lands in

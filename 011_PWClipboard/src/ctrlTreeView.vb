@@ -128,7 +128,7 @@ Public Class ctrlTreeView
     End Function
 
     ''' <summary>
-    ''' Overwrites every child's lParam with its position, even when no sort follows. A child text
+    ''' Numbers every child by its position, even when no sort follows. A child text
     ''' containing "##|##" adds a chunk and shifts the texts of the later positions.
     ''' </summary>
     Friend Sub SortChildNodes(ByVal node As System.Windows.Forms.TreeNode)
@@ -139,12 +139,11 @@ Public Class ctrlTreeView
         ' same function.
         Dim x As Integer = 0
         Dim orderstr As String = ""
-        Dim tvi As New TVITEM
-        tvi.mask = TVIF_PARAM Or TVIF_HANDLE
+        ' Managed stand-in for the TVITEM lParam: position x is the index into this list plus 1.
+        Dim tvi As New List(Of TreeNode)
         For Each tn As TreeNode In node.Nodes
             x += 1
-            tvi.lParam = New IntPtr(x)
-            tvi.hItem = tn.Handle
+            tvi.Add(tn)
 
             Dim szChunk As String = tn.Text
 
@@ -159,8 +158,6 @@ Public Class ctrlTreeView
             End If
 
             orderstr = orderstr & szChunk & CSEP
-
-            Dim ret As Integer = SendMessageTVITEM(MyBase.Handle, TVM_SETITEM, 0, tvi)
         Next
 
         ' Zero or one child needs no ordering.
@@ -169,23 +166,15 @@ Public Class ctrlTreeView
 
         ' Example: texts "B" and "A" give "B##|##A##|##" with positions 1 and 2, so the callback
         ' sorts A first.
-        Dim tvsort As TVSORTCB
-        tvsort.hParent = node.Handle
-        tvsort.lpfnCompare = AddressOf CompareNodes
-        tvsort.lParam = strPointer
+        ' Managed sort in place of TVM_SORTCHILDRENCB: the positions are ordered through CompareNodes
+        ' and the children are put back in that order. The text must stay allocated until then.
+        Dim order As New List(Of Integer)(Enumerable.Range(1, x))
+        order.Sort(Function(a, b) CompareNodes(New IntPtr(a), New IntPtr(b), strPointer))
+        node.Nodes.Clear()
+        For Each pos As Integer In order
+            node.Nodes.Add(tvi(pos - 1))
+        Next
 
-        Dim ptr As IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal( _
-          System.Runtime.InteropServices.Marshal.SizeOf(tvsort))
-        System.Runtime.InteropServices.Marshal.StructureToPtr(tvsort, ptr, False)
-
-        Dim m As System.Windows.Forms.Message
-        m = System.Windows.Forms.Message.Create(MyBase.Handle, TVM_SORTCHILDRENCB, IntPtr.Zero, ptr)
-
-        ' The sort and every callback run inside this call, so the buffer and the text must stay
-        ' allocated until it returns.
-        MyBase.WndProc(m)
-
-        System.Runtime.InteropServices.Marshal.FreeHGlobal(ptr)
         System.Runtime.InteropServices.Marshal.FreeBSTR(strPointer)
     End Sub
 

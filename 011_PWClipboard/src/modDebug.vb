@@ -26,10 +26,11 @@ Friend Module modDebug
         ' "Name".
         m_Name = PWUtil3.clsStringUtil.NextString(m_Name, ",", "", False)
         m_DebugClass = New PWUtil3.clsDebug
+        m_Initialized = True
 
         ' prüfen ob das Logwindow vorhanden ist
-        ' sonst kein Tracing einschalten
-        If FindWindow(Nothing, "SELBERO Debug Tracer") = Nothing Then
+        ' sonst kein Tracing einschalten (managed lookup of the window title instead of user32 FindWindow)
+        If Not Array.Exists(Process.GetProcesses(), Function(p) p.MainWindowTitle = "SELBERO Debug Tracer") Then
             Exit Sub
         End If
         Try
@@ -98,11 +99,11 @@ Friend Module modDebug
         ' no indent.
         Select Case typ
             Case PROT_ERROR
-                newtyp = PWID.PACTwareEnumLogTyp.Error_
+                newtyp = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
             Case PROT_TRACE
-                newtyp = PWID.PACTwareEnumLogTyp.Info_
+                newtyp = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE
             Case Else
-                newtyp = PWID.PACTwareEnumLogTyp.Internal
+                newtyp = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
         End Select
 
         PWBOLog.Add(m_DebugClass, newtyp, datastr)

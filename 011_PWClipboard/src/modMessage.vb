@@ -29,7 +29,7 @@ Module modMessage
     End Function
 
 
-    Public Function ShowMessage(ByVal mlanguage As PWUtil3.clsLanguage, ByVal kernel As PWID.IPACTwareUIKernel, ByRef id As Short, Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.MsgBoxOK Or PWID.PACTwareEnumMessageTypes.MsgBoxInformation, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.PACTwareEnumMessageReturn
+    Public Function ShowMessage(ByVal mlanguage As PWUtil3.clsLanguage, ByVal kernel As PWID.IPACTwareUIKernel, ByRef id As Short, Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.ID_MSG_OKONLY Or PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, Optional ByRef helpid As Long = 0, Optional ByRef fstr As String = "") As PWID.PACTwareEnumMessageReturn
 
         Dim caption As String
         Dim msg As String
