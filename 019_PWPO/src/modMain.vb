@@ -1,0 +1,61 @@
+Imports Microsoft.Win32
+
+''' <summary>
+''' The start: applies the settings file, makes the main window and the UI kernel, initialises the
+''' kernel with it (login, database, device objects, catalogue), loads the add-ins and runs.
+''' </summary>
+Public Module modMain
+
+    ''' <summary>The settings file in the program folder holding the registry entries of the parts.</summary>
+    Public Const CSETTINGSFILE As String = "PWPO.settings"
+
+    <STAThread()> _
+    Public Sub Main()
+        Dim main As frmMain
+        Dim ui As clsUIKernel
+
+        Application.EnableVisualStyles()
+        ApplySettings(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, CSETTINGSFILE), AppDomain.CurrentDomain.BaseDirectory)
+        main = New frmMain
+        ui = New clsUIKernel(main)
+        main.UIKernel = ui
+        If Not ui.Start(CType(Activator.CreateInstanceFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PWBO.dll"), "PWBO.clsPWBO").Unwrap(), IPACTwareKernelInt)) Then
+            MessageBox.Show("The kernel could not be initialised; the program ends.", "PWPO", MessageBoxButtons.OK, MessageBoxIcon.Stop)
+            Exit Sub
+        End If
+        Application.Run(main)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the file's entries below HKLM\Software\PACTware\PACTware 3.5\: "[key]" opens a key
+    ''' ("[]" the root), "name=value" sets a value at every start, "name?=value" only where the value
+    ''' is missing (so what the program changes stays). $(ProgramPath) is the program folder; lines
+    ''' starting with ";" are comments.
+    ''' </summary>
+    Public Sub ApplySettings(ByVal filename As String, ByVal programpath As String)
+        Dim key As RegistryKey = Nothing
+        Dim line, name, value As String
+        Dim p As Integer
+
+        If Not programpath.EndsWith(IO.Path.DirectorySeparatorChar) Then programpath &= IO.Path.DirectorySeparatorChar
+        For Each line In IO.File.ReadAllLines(filename)
+            line = line.Trim()
+            If line = "" OrElse line.StartsWith(";") Then Continue For
+            If line.StartsWith("[") AndAlso line.EndsWith("]") Then
+                If key IsNot Nothing Then key.Close()
+                key = Registry.LocalMachine.CreateSubKey((clsUIKernel.CREGPATH & line.Substring(1, line.Length - 2)).TrimEnd("\"c))
+            Else
+                p = line.IndexOf("="c)
+                name = line.Substring(0, p).Trim()
+                value = line.Substring(p + 1).Trim().Replace("$(ProgramPath)", programpath)
+                If name.EndsWith("?") Then
+                    name = name.TrimEnd("?"c).Trim()
+                    If key.GetValue(name) IsNot Nothing Then Continue For
+                End If
+                key.SetValue(name, value)
+            End If
+        Next
+        If key IsNot Nothing Then key.Close()
+    End Sub
+
+End Module

@@ -1,0 +1,193 @@
+Imports PWID
+Imports PWPO
+
+''' <summary>A control the frame hosts; it logs the calls and can refuse to unload.</summary>
+Public Class ctrlFrameTest
+    Inherits UserControl
+    Implements IPACTwareControl
+
+    Public Shared Log As New List(Of String)
+    Public Shared RefuseUnload As Boolean
+    Private m_Events As IPACTwareControlEvents
+
+    Public Function Initialise(ByVal eventsink As IPACTwareControlEvents, ByVal srcobj As IPACTwareDescriptor, ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean Implements IPACTwareControl.Initialise
+        Log.Add("Initialise " & typinfo)
+        m_Events = eventsink
+        Return True
+    End Function
+
+    Public Function Unload() As Boolean Implements IPACTwareControl.Unload
+        Log.Add("Unload")
+        If RefuseUnload Then Return False
+        m_Events.OnUnload()
+        Return True
+    End Function
+
+    Public Property Language() As Integer Implements IPACTwareControl.Language
+End Class
+
+''' <summary>An add-in asking for windows: typinfo "APP" has no ProgId, any other gives ProgId.</summary>
+Public Class FrameTestSource
+    Implements IPACTwareDescriptor, IPACTwareControlInformation, IPACTwareWindowEvents, IPACTwareAddinKernel, IPACTwareUIKernelEvents3
+
+    Public ProgId As String = "ctrlFrameTest"
+    Public UnloadOnLoad As Boolean
+    Public Log As New List(Of String)
+
+    Public Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareControlInformation.GetUserInterfaceProgId
+        Return If(typinfo = "APP", "", ProgId)
+    End Function
+    Public Sub OnLoad(ByVal wnd As IPACTwareWindow) Implements IPACTwareWindowEvents.OnLoad
+        Log.Add("OnLoad")
+        If UnloadOnLoad Then wnd.Unload()
+    End Sub
+    Public Function UnloadValid(ByVal wnd As IPACTwareWindow) As Boolean Implements IPACTwareWindowEvents.UnloadValid
+        Log.Add("UnloadValid")
+        Return True
+    End Function
+    Public Sub OnUnload(ByVal wnd As IPACTwareWindow) Implements IPACTwareWindowEvents.OnUnload
+        Log.Add("OnUnload")
+    End Sub
+    Public Function StartApplication(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements IPACTwareAddinKernel.StartApplication
+        Log.Add("StartApplication " & typinfo)
+        Return "started"
+    End Function
+    Public Function Initialise(ByVal kernel As IPACTwareUIKernel) As Boolean Implements IPACTwareAddinKernel.Initialise
+        Return True
+    End Function
+    Public Function Unload() As Boolean Implements IPACTwareAddinKernel.Unload
+        Log.Add("AddinUnload")
+        Return True
+    End Function
+    Public Function GetMenu(ByVal typ As PACTwareEnumMenuTyp, ByVal node As IPACTwareProjectNode) As IPACTwareMenu Implements IPACTwareAddinKernel.GetMenu
+        Return Nothing
+    End Function
+    Public Function TerminateApplication(ByVal refid As String) As Boolean Implements IPACTwareAddinKernel.TerminateApplication
+        Return True
+    End Function
+    Public ReadOnly Property Typ() As PACTwareEnumAddinTyp Implements IPACTwareAddinKernel.Typ
+    Public Property Language() As Integer Implements IPACTwareAddinKernel.Language
+    Public ReadOnly Property id() As String Implements IPACTwareDescriptor.id
+        Get
+            Return "{F7A5D0C3-1B2E-4D5F-8A9B-0C1D2E3F4A5B}"
+        End Get
+    End Property
+    Public ReadOnly Property version() As String Implements IPACTwareDescriptor.version
+    Public ReadOnly Property DescriptorTyp() As PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+    Public Sub OnShowPlantNodeMenu(ByVal seqid As String, ByVal item As IPACTwareMenuItem) Implements IPACTwareUIKernelEvents3.OnShowPlantNodeMenu
+    End Sub
+    Public Sub OnStartAsyncAction(ByVal refid As String, ByVal success As Boolean) Implements IPACTwareUIKernelEvents3.OnStartAsyncAction
+        Log.Add("OnStartAsyncAction " & refid & " " & success)
+    End Sub
+End Class
+
+''' <summary>Action providers that end at once (as the database's loader does) with the given results.</summary>
+Public Class FrameTestProviders
+    Implements IPACTwareAsyncActionProviderCollection, IPACTwareAsyncActionProvider
+
+    Private m_Results As Boolean()
+    Private m_Next As Integer
+    Public Sub New(ByVal ParamArray results As Boolean())
+        m_Results = results
+    End Sub
+    Public ReadOnly Property Count() As Integer Implements IPACTwareAsyncActionProviderCollection.Count
+        Get
+            Return m_Results.Length
+        End Get
+    End Property
+    Public Function Item(ByVal index As Object) As IPACTwareAsyncActionProvider Implements IPACTwareAsyncActionProviderCollection.Item
+        Return Me
+    End Function
+    Public Function StartAction(ByVal refid As String, ByVal events As IPACTwareAsyncActionEvents) As Boolean Implements IPACTwareAsyncActionProvider.StartAction
+        m_Next += 1
+        events.OnEndAction(refid, m_Results(m_Next - 1))
+        Return False
+    End Function
+    Public Sub CancelAction(ByVal refid As String) Implements IPACTwareAsyncActionProvider.CancelAction
+    End Sub
+    Public ReadOnly Property Caption() As String Implements IPACTwareAsyncActionProvider.Caption
+End Class
+
+''' <summary>A kernel whose Initialise fails.</summary>
+Public Class FrameTestFailingKernel
+    Implements IPACTwareKernelInt
+    Public Function Initialise(ByVal kernel As IPACTwareUIKernel) As Boolean Implements IPACTwareKernelInt.Initialise
+        Return False
+    End Function
+    Public Function DeviceObjects() As IPACTwareDeviceCollection Implements IPACTwareKernelInt.DeviceObjects
+        Return Nothing
+    End Function
+    Public Function SaveDeviceCatalogue() As Boolean Implements IPACTwareKernelInt.SaveDeviceCatalogue
+        Return False
+    End Function
+    Public Sub Terminate() Implements IPACTwareKernelInt.Terminate
+    End Sub
+    Public WriteOnly Property Language() As Integer Implements IPACTwareKernelInt.Language
+        Set(ByVal value As Integer)
+        End Set
+    End Property
+End Class
+
+Public Class FrameTests
+    Private m_UI As New clsUIKernel(New frmMain)
+    Private m_Src As New FrameTestSource
+
+    Public Sub New()
+        ctrlFrameTest.Log.Clear()
+        ctrlFrameTest.RefuseUnload = False
+    End Sub
+
+    <Fact> Public Sub ModalWindowBlocksUntilUnloadedAndReturnsItsId()
+        m_Src.UnloadOnLoad = True
+        Dim id As String = m_UI.ShowModalWindow(m_Src, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND")
+        Assert.NotEqual("", id)
+        Assert.Equal(New String() {"OnLoad", "UnloadValid", "OnUnload"}, m_Src.Log.ToArray())
+        Assert.Equal(New String() {"Initialise WND", "Unload"}, ctrlFrameTest.Log.ToArray())
+        Assert.Equal(0, m_UI.Count)
+    End Sub
+
+    <Fact> Public Sub ProgIdResolvesBareAssemblyAndPathForms()
+        Dim t As Type = GetType(ctrlFrameTest)
+        Assert.Equal(t, m_UI.ResolveProgId("ctrlFrameTest", m_Src))
+        Assert.Equal(t, m_UI.ResolveProgId("PWTests.ctrlFrameTest", New Object))
+        Assert.Equal(t, m_UI.ResolveProgId(t.Assembly.Location & "|PWTests.ctrlFrameTest", New Object))
+    End Sub
+
+    <Fact> Public Sub MenuClickOpensTheProgIdsWindowElseStartsTheApplication()
+        Dim id As String = m_UI.MenuClick(m_Src, New PWUtil3.clsMenuItem("Window", False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND"))
+        Assert.Equal(1, m_UI.Count)
+        Assert.True(m_UI.Item(id).Unload())
+        Assert.Equal("started", m_UI.MenuClick(m_Src, New PWUtil3.clsMenuItem("App", False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "APP")))
+        Assert.Contains("StartApplication APP", m_Src.Log)
+    End Sub
+
+    <Fact> Public Sub AsyncActionReportsSuccessOnlyWhenEveryProviderSucceeds()
+        m_UI.AddEventSink3(m_Src)
+        Assert.True(m_UI.StartAsyncAction("ok", "Load", New FrameTestProviders(True, True)))
+        Assert.True(m_UI.StartAsyncAction("fail", "Load", New FrameTestProviders(True, False)))
+        Assert.Equal(New String() {"OnStartAsyncAction ok True", "OnStartAsyncAction fail False"}, m_Src.Log.ToArray())
+    End Sub
+
+    <Fact> Public Sub UnknownProgIdOpensNothing()
+        m_Src.ProgId = "ctrlNoSuchControl"
+        Assert.Equal("", m_UI.ShowWindow(m_Src, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND"))
+        Assert.Equal(0, m_UI.Count)
+    End Sub
+
+    <Fact> Public Sub ControlRefusingUnloadKeepsItsWindowOpen()
+        Dim id As String = m_UI.ShowWindow(m_Src, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND")
+        ctrlFrameTest.RefuseUnload = True
+        Assert.False(m_UI.Item(id).Unload())
+        Assert.Same(m_UI.Item(1), m_UI.Item(id))
+        Assert.DoesNotContain("OnUnload", m_Src.Log)
+        ctrlFrameTest.RefuseUnload = False
+        Assert.True(m_UI.Item(id).Unload())
+        Assert.Equal(0, m_UI.Count)
+    End Sub
+
+    <Fact> Public Sub KernelFailingToInitialiseStopsTheStart()
+        Assert.False(m_UI.Start(New FrameTestFailingKernel))
+        Assert.Null(m_UI.PACTwareKernel())
+        Assert.Empty(m_UI.Addins)
+    End Sub
+End Class
