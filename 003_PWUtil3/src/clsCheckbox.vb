@@ -15,4 +15,12 @@ Public Module clsCheckbox
 
     End Function
 
+    ''' <summary>
+    ''' The check box name & index (chkUser2) among ctrls and their children; Nothing when there
+    ''' is none.
+    ''' </summary>
+    Public Function GetCheckboxObj(ByVal ctrls As Control.ControlCollection, ByVal name As String, Optional ByVal index As Long = -1) As CheckBox
+        Return TryCast(clsControl.GetControl(ctrls, name, index), CheckBox)
+    End Function
+
 End Module

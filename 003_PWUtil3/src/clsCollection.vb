@@ -6,6 +6,7 @@
 ''' </summary>
 Public Class clsCollection
     Implements ICloneable
+    Implements IEnumerable
 
     Private m_Items As New System.Collections.Generic.List(Of Object)
     Private m_Keys As New System.Collections.Generic.List(Of String)
@@ -74,6 +75,13 @@ Public Class clsCollection
         col.m_Items.AddRange(m_Items)
         col.m_Keys.AddRange(m_Keys)
         Return col
+    End Function
+
+    ''' <summary>
+    ''' Walks the entries in order (For Each).
+    ''' </summary>
+    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return m_Items.GetEnumerator
     End Function
 
     ''' <summary>

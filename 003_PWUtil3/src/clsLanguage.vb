@@ -70,6 +70,32 @@ Public Class clsLanguage
 		LangSet(j)
 	End Sub
 
+	''' <summary>
+	''' Help file of the current language (the file's [Main] Help entry, or the help file given
+	''' for the default language).
+	''' </summary>
+	Public ReadOnly Property Helpfile() As String
+		Get
+			Return LangHelpFile(LangIndex + 1)
+		End Get
+	End Property
+
+	''' <summary>
+	''' Number of languages, the default language included.
+	''' </summary>
+	Public ReadOnly Property LanguageCount() As Integer
+		Get
+			Return LangAnz
+		End Get
+	End Property
+
+	''' <summary>
+	''' LCID of the language at the 0-based index; index 0 is the default language.
+	''' </summary>
+	Public Function GetLanguageLcid(ByVal index As Integer) As Integer
+		Return LangLCIDs(index + 1)
+	End Function
+
 
   Public Function LangGetString(ByRef section As String, ByRef name As String, ByRef defvalue As String) As String
     ' This is the built-in default language, with no file, so callers get their own default text.
