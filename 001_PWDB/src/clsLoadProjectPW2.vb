@@ -121,7 +121,7 @@ Partial Friend Class clsLoadProjectPW2
         prg = prg + max
         OnProgress(prg, typ)
 
-        rc = PWBO.NewProject(filename, CType(1, PWID.PACTwareEnumSaveMode))
+        rc = DirectCast(PWBO, PWID.IPACTwareAction).NewProject(filename, CType(1, PWID.PACTwareEnumSaveMode))
 
         pht = PWBO.Catalogue
 
@@ -279,7 +279,7 @@ Partial Friend Class clsLoadProjectPW2
                             End If
                             If ParentFound Then
                                 ' The blob is the ResX XML decoded as UTF-8 text.
-                                ph.DeviceObject.CreateNodeFromBlob(ParentObject, System.Text.Encoding.UTF8.GetString(btdata.ToArray()))
+                                DirectCast(ph.DeviceObject, PWID.IPACTwareDeviceInt).CreateNodeFromBlob(ParentObject, System.Text.Encoding.UTF8.GetString(btdata.ToArray()))
                             End If
                             ' rc is True once any row matched the catalogue. Otherwise it keeps
                             ' the NewProject result.
@@ -378,7 +378,7 @@ Partial Friend Class clsLoadProjectPW2
                                     Next datRow
 
                                     wr.Generate()
-                                    ph.DeviceObject.CreateNodeFromBlob(ParentObject, System.Text.Encoding.UTF8.GetString(btdata.ToArray()))
+                                    DirectCast(ph.DeviceObject, PWID.IPACTwareDeviceInt).CreateNodeFromBlob(ParentObject, System.Text.Encoding.UTF8.GetString(btdata.ToArray()))
 
                                     ' Called only after the node exists, with the GUID it was
                                     ' created under.

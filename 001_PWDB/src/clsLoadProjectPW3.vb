@@ -70,7 +70,7 @@ Friend Class clsLoadProjectPW3
 
 			' Message 702 takes the file name and the error text as one argument, separated by
 			' "|".
-			ShowMessage(702, PACTwareEnumMessageTypes.PACTwareErr, 0, filename & "|" & ex.Message)
+			ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, filename & "|" & ex.Message)
 			ok = False
 
 		End Try
@@ -98,7 +98,7 @@ Friend Class clsLoadProjectPW3
 			ver = xml.GetInformation(CPROJ_HEAD & "/" & CPROJ_MAIN & "/" & CPROJ_VERSION)
             ' The version must be exactly the string "2".
             ok = (ver = "2")
-            If Not ok Then ShowMessage(700, PACTwareEnumMessageTypes.PACTwareErr, 0, "")
+            If Not ok Then ShowMessage(700, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
 		End If
 
         If ok Then
@@ -115,7 +115,7 @@ Friend Class clsLoadProjectPW3
             If ok Then
                 ' The new project is created only after all checks pass, so nothing is created for
                 ' a rejected file.
-                ok = DirectCast(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.PACTwareDbOnly)
+                ok = DirectCast(PWBO, IPACTwareAction).NewProject(filename, PACTwareEnumSaveMode.ID_SAVE_NO)
                 hasdb = True
             End If
         End If
@@ -182,7 +182,7 @@ Friend Class clsLoadProjectPW3
                 If ok Then
                     beingloaded = loadcol.Item(bnid, False)
                     If Not beingloaded Then
-                        childe = xml.GetFirstElement(CPROJ_HEAD & "/" & CPROJ_MAIN & "/" & CPROJ_NODES & "/" & CPROJ_NODE & "[@" & CPROJ_NODEID & "='" & bnid & "']")
+                        childe = xml.GetFirstElement(CPROJ_HEAD & "/" & CPROJ_NODES & "/" & CPROJ_NODE & "[@" & CPROJ_NODEID & "='" & bnid & "']")
                         If Not childe Is Nothing Then
                             ok = LoadDataNode(xml, childe, loadcol, failcol)
                         Else
@@ -197,7 +197,7 @@ Friend Class clsLoadProjectPW3
                     btyp = Val(xml.GetInformation(CPROJ_NODETYPE, element))
 
                     Select Case btyp
-                        Case PACTwareEnumObjectTyp.PACTwarePlantNode
+                        Case PACTwareEnumObjectTyp.ID_PLANTVIEWNODE
                             isloaded = True
                             If bnid <> "" Then
                                 pn3 = PWBO3.Plant.GetPlantNode(bnid)
@@ -205,9 +205,11 @@ Friend Class clsLoadProjectPW3
                             End If
                             blob = xml.GetInformation(CPROJ_DATAELEMENT & "/" & CPROJ_DATAATTRIBUTE, element)
                             DirectCast(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(blob)
+                            ' Recorded so that a child's recursion does not create this node twice.
+                            loadcol.Add(True, nid)
                             GoTo quick_exit2
 
-                        Case PACTwareEnumObjectTyp.PACTwarePhysicalDevice
+                        Case PACTwareEnumObjectTyp.ID_PWPROJECTNODE
 
                             Dim devtyp As String
 
@@ -235,7 +237,7 @@ Friend Class clsLoadProjectPW3
                                     If Not ok Then
                                         devtyp = xml.GetInformation(CPROJ_NODECAPTION, element)
                                         If devtyp = "" Then devtyp = "<UNKNOWN>"
-                                        ShowMessage(705, PACTwareEnumMessageTypes.PACTwareErr, 0, devtyp)
+                                        ShowMessage(705, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, devtyp)
                                         ' Recording the failure makes every child of this node
                                         ' fail as well.
                                         failcol.Add(True, nid)

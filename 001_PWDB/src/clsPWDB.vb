@@ -72,11 +72,11 @@ Public Class clsPWDB
 
 	Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
 		Get
-			IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.PACTwareDatabase
+			IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.ID_PWDB
 		End Get
 	End Property
 
-	Public Function AddEventSink(ByVal sink As PWID.IPACTwareDatabaseEvents) As Boolean Implements IPACTwareDatabaseInt.AddEventSink
+	Public Function AddEventSink(ByVal sink As PWID.IPACTwareDatabaseEvents) As Boolean Implements IPACTwareDatabase.AddEventSink
 		Dim ok As Boolean
 		Dim db As IPACTwareDescriptor
 
@@ -103,7 +103,7 @@ Public Class clsPWDB
 		AddEventSink = ok
 	End Function
 
-	Public Function RemoveEventSink(ByVal sink As PWID.IPACTwareDatabaseEvents) As Boolean Implements IPACTwareDatabaseInt.RemoveEventSink
+	Public Function RemoveEventSink(ByVal sink As PWID.IPACTwareDatabaseEvents) As Boolean Implements IPACTwareDatabase.RemoveEventSink
 		Dim ok As Boolean
 		Dim db As IPACTwareDescriptor
 
@@ -128,7 +128,7 @@ Public Class clsPWDB
 		RemoveEventSink = ok
 	End Function
 
-    Public Function LockData(ByVal srcobj As PWID.IPACTwareDescriptor, ByVal destobj As PWID.IPACTwareDescriptor) As Boolean Implements IPACTwareDatabaseInt.LockData
+    Public Function LockData(ByVal srcobj As PWID.IPACTwareDescriptor, ByVal destobj As PWID.IPACTwareDescriptor) As Boolean Implements IPACTwareDatabase.LockData
 		Dim ok As Boolean
 
 		ok = False
@@ -145,7 +145,7 @@ Public Class clsPWDB
 		LockData = ok
 	End Function
 
-	Public Function UnLockData(ByVal srcobj As PWID.IPACTwareDescriptor, ByVal destobj As PWID.IPACTwareDescriptor) As Boolean Implements IPACTwareDatabaseInt.UnLockData
+	Public Function UnLockData(ByVal srcobj As PWID.IPACTwareDescriptor, ByVal destobj As PWID.IPACTwareDescriptor) As Boolean Implements IPACTwareDatabase.UnLockData
 		Dim ok As Boolean
 
 		ok = False
@@ -162,7 +162,7 @@ Public Class clsPWDB
 		UnLockData = ok
 	End Function
 
-	Public Function AddPersistentObject(ByVal data As IPACTwareDescriptor) As Boolean Implements IPACTwareDatabaseInt.AddPersistentObject
+	Public Function AddPersistentObject(ByVal data As IPACTwareDescriptor) As Boolean Implements IPACTwareDatabase.AddPersistentObject
 		Dim ok As Boolean
 
 		ok = False
@@ -185,7 +185,7 @@ Public Class clsPWDB
 		AddPersistentObject = ok
 	End Function
 
-	Public Function RemovePersistentObject(ByVal data As IPACTwareDescriptor) As Boolean Implements IPACTwareDatabaseInt.RemovePersistentObject
+	Public Function RemovePersistentObject(ByVal data As IPACTwareDescriptor) As Boolean Implements IPACTwareDatabase.RemovePersistentObject
 		Dim ok As Boolean
 
 		ok = False
@@ -207,7 +207,7 @@ Public Class clsPWDB
 		RemovePersistentObject = ok
 	End Function
 
-	Public Function Initialise(ByVal kernel As IPACTwareKernel) As Boolean Implements IPACTwareDatabase.Initialise
+	Public Function Initialise(ByVal kernel As IPACTwareKernel) As Boolean Implements IPACTwareDatabaseInt.Initialise
 		Dim ok As Boolean
 
 		ok = False
@@ -244,7 +244,7 @@ Public Class clsPWDB
 		Initialise = ok
 	End Function
 
-	Public Sub Terminate() Implements IPACTwareDatabase.Terminate
+	Public Sub Terminate() Implements IPACTwareDatabaseInt.Terminate
 		Try
 			TraceIn()
 
@@ -271,7 +271,7 @@ Public Class clsPWDB
 
 	End Sub
 
-	Public Property Language() As Integer Implements IPACTwareDatabase.Language
+	Public Property Language() As Integer Implements IPACTwareDatabaseInt.Language
 		Get
 			Language = MainLanguage.SelectedLCID
 		End Get
@@ -283,7 +283,7 @@ Public Class clsPWDB
 	''' <summary>
 	''' Only records the file name. Reading the file happens in StartAction, which uses m_Filename.
 	''' </summary>
-	Public Function LoadData(ByVal name As String) As Boolean Implements IPACTwareDatabase.LoadData
+	Public Function LoadData(ByVal name As String) As Boolean Implements IPACTwareDatabaseInt.LoadData
 		Dim dialog As Windows.Forms.OpenFileDialog
 		Dim ok As Boolean
 
@@ -317,7 +317,7 @@ Public Class clsPWDB
 		LoadData = ok
 	End Function
 
-	Public Function SaveData(ByVal name As String) As Boolean Implements IPACTwareDatabase.SaveData
+	Public Function SaveData(ByVal name As String) As Boolean Implements IPACTwareDatabaseInt.SaveData
 		Dim dialog As Windows.Forms.SaveFileDialog
 		Dim filename As String
 		Dim ok As Boolean
@@ -348,9 +348,9 @@ Public Class clsPWDB
 						End If
 						' Roles up to Service1 may not overwrite an existing file. They get
 						' message 704 and nothing is saved.
-						If PWBO.UserRole <= PACTwareEnumUserRole.Service1 Then
+						If PWBO.UserRole <= PACTwareEnumUserRole.ID_USER_MAINTENANCE Then
 							If clsFile.FileExist(filename) Then
-								ShowMessage(704, PACTwareEnumMessageTypes.PACTwareErr, 0, "")
+								ShowMessage(704, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
 								ok = False
 							End If
 						End If
@@ -408,13 +408,13 @@ Public Class clsPWDB
                 If ok Then ok = clsFile.FileExist(project)
                 If ok = False Then
                     ' Datei nicht vorhanden,...
-                    ShowMessage(703, PACTwareEnumMessageTypes.PACTwareErr, 0, "")
+                    ShowMessage(703, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                 Else
                     ' ... Datei vorhanden, öffnen
                     Try
                         xml.Load(project)
                     Catch ex As Exception
-                        ShowMessage(702, PACTwareEnumMessageTypes.PACTwareErr, 0, project & "|" & ex.Message)
+                        ShowMessage(702, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, project & "|" & ex.Message)
                         ok = False
                     End Try
                 End If
@@ -425,7 +425,7 @@ Public Class clsPWDB
                         ok = (ver = "2")
                     End If
                     If ok = False Then
-                        ShowMessage(700, PACTwareEnumMessageTypes.PACTwareErr, 0, "")
+                        ShowMessage(700, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                     End If
                 End If
 
@@ -465,7 +465,7 @@ Public Class clsPWDB
                             End If
                         End If
                     Catch ex As Exception
-                        ShowMessage(706, PACTwareEnumMessageTypes.PACTwareErr, 0, ex.Message)
+                        ShowMessage(706, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, ex.Message)
                         ok = False
                         Try
                             writer.Close()
@@ -504,8 +504,8 @@ Public Class clsPWDB
                         ' These attributes are what clsLoadProjectPW3 reads to rebuild the node:
                         ' id, type, device type, parent and the data blob.
                         xml.AddAttribute(xmlc, CPROJ_NODEID, nidn)
-                        xml.AddAttribute(xmlc, CPROJ_NODETYPE, CStr(node.typ))
-                        xml.AddAttribute(xmlc, CPROJ_NODEBASETYPE, node.CatalogueObject.DeviceObject.id)
+                        xml.AddAttribute(xmlc, CPROJ_NODETYPE, CStr(CType(node, IPACTwareDescriptor).typ))
+                        xml.AddAttribute(xmlc, CPROJ_NODEBASETYPE, DirectCast(node.CatalogueObject.DeviceObject, IPACTwareDescriptor).id)
                         xml.AddAttribute(xmlc, CPROJ_PARENTNODE, DirectCast(node, IPACTwarePersistentData).ParentNode.id)
 
                         xmln = xml.AddElement(xmlc, CPROJ_DATAELEMENT)
@@ -520,7 +520,7 @@ Public Class clsPWDB
                         writer.Close()
                     Catch ex As Exception
                         ' Any failure while building or writing gives message 706 and False.
-                        ShowMessage(706, PACTwareEnumMessageTypes.PACTwareErr, 0, ex.Message)
+                        ShowMessage(706, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, ex.Message)
                         ok = False
                         Try
                             writer.Close()
@@ -569,7 +569,7 @@ Public Class clsPWDB
         m_LoadProject = Nothing
         ' The load result reaches the kernel through OnEndAction.
         events.OnEndAction(refid, ok)
-        StartAction = fc
+        StartAction = True
     End Function
 
 	Public Sub New()

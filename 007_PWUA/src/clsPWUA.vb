@@ -12,7 +12,7 @@ Public Class clsPWUA
 
 #Region "Public Properties (Class Group User Authentification)"
 
-    Friend Property [UserAvailable](ByVal index As Integer) As Boolean
+    Default Friend Property [UserAvailable](ByVal index As Integer) As Boolean
         Get
             ' And and AndAlso share one precedence level and group left to right, so an index
             ' outside 0 to 4 yields False before the array is read.
@@ -48,12 +48,12 @@ Public Class clsPWUA
 
 
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.pwuiWindow
+                Case PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW
                     Select Case typinfo
                         Case "USERLOGIN"
                             GetUserInterfaceProgId = "ctrlUserLogin"
                     End Select
-                Case PACTwareEnumUserinterfaceType.pwuiOptions
+                Case PACTwareEnumUserinterfaceType.PW_FRM_OPTIONS
                     GetUserInterfaceProgId = "ctrlOptions"
             End Select
 
@@ -68,7 +68,7 @@ Public Class clsPWUA
 
 #Region "IPACTwareInitialize"
 
-    Function Initialise(ByVal kernel As PWID.IPACTwareKernel) As Boolean
+    Function Initialise(ByVal kernel As PWID.IPACTwareKernel) As Boolean Implements PWID.IPACTwareUserAuthentication.Initialise
         ' -----------------------------------------------------------
         ' Funktion: InitializePlugIn wird einmal beim Start des PlugIns
         '           aufgerufen.
@@ -138,7 +138,7 @@ Public Class clsPWUA
 
                 strMessage = ""
 
-                messageType = PWID.PACTwareEnumMessageTypes.pwmtInfo
+                messageType = PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION
                 lngReturn = 0
                 modMessage.ShowMessage(1000, messageType, lngReturn, strMessage)
             Else
@@ -153,7 +153,7 @@ Public Class clsPWUA
 #End Region
 
 #Region "IPACTwareTerminate"
-    Sub Terminate()
+    Sub Terminate() Implements PWID.IPACTwareUserAuthentication.Terminate
         ' -----------------------------------------------------------
         ' Funktion: TerminatePlugIn wird beim Stoppen des PlugIns
         '           aufgerufen.
@@ -180,7 +180,7 @@ Public Class clsPWUA
 #End Region
 #Region "IPACTwareLanguage"
 
-    Property Language() As Integer
+    Property Language() As Integer Implements PWID.IPACTwareUserAuthentication.Language
 
         Get
 
@@ -210,7 +210,7 @@ Public Class clsPWUA
         ' -----------------------------------------------------------
 
         Dim uitype As PWID.PACTwareEnumUserinterfaceType
-        uitype = PWID.PACTwareEnumUserinterfaceType.pwuiWindow
+        uitype = PWID.PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW
         Try
             TraceIn()
 
@@ -234,7 +234,7 @@ Public Class clsPWUA
 
             ' The modal window does not set the result here; Login returns whatever m_UserRole
             ' holds once the window closes.
-            If displayMask Then PWPOUiKernel.ShowModalWindow(CType(Me, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.pwuiWindow, "USERLOGIN")
+            If displayMask Then PWPOUiKernel.ShowModalWindow(CType(Me, PWID.IPACTwareDescriptor), PWID.PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW, "USERLOGIN")
 
 
             ' On an exception this line is skipped, and Login returns the enum's default
@@ -248,7 +248,7 @@ Public Class clsPWUA
         End Try
     End Function
 
-    ReadOnly Property UserName() As String
+    ReadOnly Property UserName() As String Implements PWID.IPACTwareUserAuthentication.UserName
         Get
 
             UserName = ""
@@ -298,7 +298,7 @@ Public Class clsPWUA
     End Property
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.pwtypUserAuth
+            IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.ID_PWUA
         End Get
     End Property
 
@@ -314,7 +314,7 @@ Public Class clsPWUA
 
         ' Login returns pwurNone unless the login window or the administrator shortcut sets
         ' another role.
-        m_UserRole = PWID.PACTwareEnumUserRole.pwurNone
+        m_UserRole = PWID.PACTwareEnumUserRole.ID_USER_NOTHING
 
     End Sub
 #End Region

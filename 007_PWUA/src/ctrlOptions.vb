@@ -78,6 +78,34 @@ Partial Public Class ctrlOptions
 		Return True
 	End Function
 
+	''' <summary>
+	''' Stores the roles that are switched on as Users\UserAvail ("1" or "0" for roles 0 to 3) and every
+	''' changed password encrypted as Users\Password0-4, then closes the window.
+	''' </summary>
+	Private Sub btOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+		Dim sAvail As String = ""
+		Try
+			TraceIn()
+			For i As Int16 = 0 To 3
+				m_Source(i) = GetCheckbox(GetCheckboxObj(Controls, "chkUser", i), True, False)
+				sAvail = sAvail & IIf(m_Source(i), "1", "0")
+			Next
+			SetRegValue(LocalMachine, "Software\PACTware\PACTware 3.5\", "Users", "UserAvail", sAvail)
+			For i As Int16 = 0 To 4
+				If m_PasswordChanged(i) Then
+					SetRegValue(LocalMachine, "Software\PACTware\PACTware 3.5\", "Users", "Password" & i, Encrypt(m_Passwords(i)))
+					m_PasswordChanged(i) = False
+					' The Administrator counts as available once a password is stored for it.
+					If i = 4 Then m_Source(4) = True
+				End If
+			Next
+			TraceOut(Nothing)
+		Catch ex As Exception
+			ShowExeption(ex)
+		End Try
+		m_PWWindow.Unload()
+	End Sub
+
 	Private Sub btCancel_Click( _
 			ByVal sender As System.Object, _
 			ByVal e As System.EventArgs) _
@@ -92,7 +120,7 @@ Partial Public Class ctrlOptions
 			' Without write access the warning is shown, but the loop still runs so every control
 			' is explicitly disabled.
 			If RegActionAllowed(LocalMachine, "Software\PACTware\PACTware 3.5\\Users", 1) = False Then
-				ShowMessage(1003, PWID.PACTwareEnumMessageTypes.OC_MsgBoxExclamation, 0, "")
+				ShowMessage(1003, PWID.PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION, 0, "")
 				enabled = False
 			End If
 			' Requires the control to sit on a form; Enter and Esc then trigger OK and Cancel.

@@ -40,7 +40,7 @@ Public Class ctrlUserLogin
 			
 			If sTemp <> txtPassword.Text Or crypt Then
 				iMessage = 1001
-				iType = PWID.PACTwareEnumMessageTypes.PACTware_Error
+				iType = PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL
 				lReturn = 0
                 sCaption = ""
                 ShowMessage(iMessage, iType, lReturn, sCaption)
@@ -50,7 +50,7 @@ Public Class ctrlUserLogin
 			End If
 		Else
 			iMessage = 1001
-			iType = PWID.PACTwareEnumMessageTypes.PACTware_Error
+			iType = PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL
 			lReturn = 0
             sCaption = ""
             ShowMessage(iMessage, iType, lReturn, sCaption)

@@ -86,7 +86,7 @@ Partial Class frmUserChangePassword
         'Image1
         '
         Me.Image1.Cursor = System.Windows.Forms.Cursors.Default
-        Me.Image1.Image = CType(resources.GetObject("Image1.Image"), System.Drawing.Image)
+        Me.Image1.Image = New System.Drawing.Bitmap(1, 1) ' blank placeholder: the image resource is not in the source
         Me.Image1.Location = New System.Drawing.Point(6, 8)
         Me.Image1.Name = "Image1"
         Me.Image1.Size = New System.Drawing.Size(34, 34)

@@ -33,7 +33,7 @@ Friend Class frmUserChangePassword
     Private Sub btOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btOk.Click
         ' On a mismatch the message is shown and the dialog stays open for another try.
         If txtPassword0.Text <> txtPassword1.Text Then
-            Call ShowMessage(1002, PWID.PACTwareEnumMessageTypes.PACTware_Err, 0, "")
+            Call ShowMessage(1002, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
             Exit Sub
         End If
         m_Password = txtPassword0.Text

@@ -71,11 +71,11 @@ Module modDebug
         If Not PWBOLog Is Nothing Then
             Select Case typ
                 Case PROT_ERROR
-                    logtype = PWID.PACTwareEnumLogTyp.PACTware_Err
+                    logtype = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
                 Case PROT_TRACE
-                    logtype = PWID.PACTwareEnumLogTyp.PACTware_Trace
+                    logtype = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
                 Case Else
-                    logtype = PWID.PACTwareEnumLogTyp.PACTware_Info
+                    logtype = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE
             End Select
             ' The log gets the text without the depth indentation; only the trace object sees the
             ' indentation.

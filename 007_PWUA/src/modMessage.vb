@@ -49,7 +49,7 @@ Module modMessage
     'Return Value
     '   Idb_Yes, Idb_No, Idb_Cancel, Idb_Retry, Idb_Ok
     Public Function ShowMessage(ByRef id As Short, _
-                                Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.PW_Info, _
+                                Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, _
                                 Optional ByRef helpid As Long = 0, _
                                 Optional ByRef fstr As String = "") As PWID.PACTwareEnumMessageReturn
 

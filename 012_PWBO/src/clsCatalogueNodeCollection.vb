@@ -118,7 +118,7 @@ Public Class clsCatalogueNodeCollection
             m_CatalogueNodeCol = New PWUtil3.clsCollection
             ' Beginnen die Knoten ab zu suchen.
             nodeels = m_Xml.GetFirstElement("PACTwareCatalogue/Nodes", Nothing)
-            Me.Max = m_Xml.ChildNodes.Count
+            Me.Max = nodeels.ChildNodes.Count
             curel = m_Xml.GetFirstChildElement(nodeels)
             i = 0
             While Not (curel Is Nothing)

@@ -25,7 +25,7 @@ Public Class clsLogDescriptor
 
     ' ===================================================================
     ' Schnittstelle zu PWID.IPACTwareLogDescriptor
-    Public ReadOnly Property Destination() As PWID.IPACTwareDescriptor Implements PWID.IPACTwareLogDescriptor.Destination, PWID.IPACTwareLogDescriptor3.Destination
+    Public ReadOnly Property Destination() As PWID.IPACTwareDescriptor Implements PWID.IPACTwareLogDescriptor3.Destination
         Get
             Return m_Destination
         End Get

@@ -164,7 +164,7 @@ Public Class clsPWBO
         Dim projectname As String
 
         result = False
-        If PWUA.UserRole >= PWID.PACTwareEnumUserRole.rolMaintenance Then
+        If PWUA.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE Then
             result = True
             ' Walking backwards keeps the remaining indices valid if Unload takes the window out
             ' of the collection.
@@ -175,7 +175,7 @@ Public Class clsPWBO
                         ' The first project window that refuses to unload stops the walk, and the
                         ' unload is refused.
                         If Not wnd.Unload() Then
-                            modMessage.ShowMessage(217, PWID.PACTwareEnumMessageTypes.matError, 0, wnd.Caption)
+                            modMessage.ShowMessage(217, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, wnd.Caption)
                             result = False
                             Exit For
                         End If
@@ -190,13 +190,13 @@ Public Class clsPWBO
                 If PWBO.Project.Changed Or PWBO3.Plant.Changed Then
                     ' For any mode other than Ask, changes are left unsaved and the unload goes
                     ' ahead.
-                    If mode = PWID.PACTwareEnumSaveMode.Ask Then
+                    If mode = PWID.PACTwareEnumSaveMode.ID_SAVE_ASK Then
                         ' Reset to 0 so that a dialog closed without a choice counts as cancel.
                         ' The dialog reports its choice through AskChangedState.
                         m_AskChangeState = 0
                         ' This typinfo string must match the one in GetUserInterfaceProgId, which
                         ' maps it to the control that shows the dialog.
-                        PWPOUiKernel.ShowModalWindow(Me, PWID.PACTwareEnumUserinterfaceType.usiControl, "######SAVEDIALOG#######")
+                        PWPOUiKernel.ShowModalWindow(Me, PWID.PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW, "######SAVEDIALOG#######")
                         ' 0 cancels the unload, 1 continues without saving, and 2 saves first. Any
                         ' other value leaves result True.
                         Select Case m_AskChangeState
@@ -207,7 +207,7 @@ Public Class clsPWBO
                             Case 2
                                 ' The maintenance role saves with an empty name. Higher roles save
                                 ' under the current project name.
-                                If PWUA.UserRole = PWID.PACTwareEnumUserRole.rolMaintenance Then
+                                If PWUA.UserRole = PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE Then
                                     projectname = ""
                                 Else
                                     projectname = PWBO.Project.Name
@@ -567,13 +567,13 @@ Public Class clsPWBO
                 result = False
             End Try
             If Not result Then
-                modMessage.ShowMessage(216, PWID.PACTwareEnumMessageTypes.matError, 0, "")
+                modMessage.ShowMessage(216, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
             End If
             If result Then
                 ' No scan is allowed while the open project has nodes.
                 If Not PWBO.Project Is Nothing Then
                     If PWBO.Project.Collection.Count > 0 Then
-                        modMessage.ShowMessage(212, PWID.PACTwareEnumMessageTypes.matError, 0, "")
+                        modMessage.ShowMessage(212, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
                         result = False
                     End If
                 End If
@@ -619,7 +619,7 @@ Public Class clsPWBO
         Try
             Call modDebug.TraceIn()
             Select Case typ
-                Case PWID.PACTwareEnumUserinterfaceType.usiControl
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW
                     Select Case typinfo
                         Case "######SAVEDIALOG#######"
                             progid = "ctrlChanged"
@@ -643,7 +643,7 @@ Public Class clsPWBO
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.objKernel
+            IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.ID_PWBO
         End Get
     End Property
 
@@ -661,13 +661,13 @@ Public Class clsPWBO
         End Try
     End Sub
 
-    Public Sub OnCreateNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareProjectEvents.OnCreateNode
+    Public Sub OnCreateNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareDeviceEvents.OnCreateNode
     End Sub
 
-    Public Sub OnDeleteNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareProjectEvents.OnDeleteNode
+    Public Sub OnDeleteNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareDeviceEvents.OnDeleteNode
     End Sub
 
-    Public Sub OnMoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode, ByVal oldparentnode As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareProjectEvents.OnMoveNode
+    Public Sub OnMoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode, ByVal oldparentnode As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareDeviceEvents.OnMoveNode
     End Sub
 
     Public Function IPACTwareLog_AddEventSink(ByVal sink As PWID.IPACTwareLogEvents) As Boolean Implements PWID.IPACTwareLog.AddEventSink
@@ -762,7 +762,7 @@ Public Class clsPWBO
         End Get
     End Property
 
-    Private ReadOnly Property IPACTwareLog_Item(ByVal id As Object) As PWID.IPACTwareLogDescriptor Implements PWID.IPACTwareLog.Item
+    Private ReadOnly Property IPACTwareLog_Item(ByVal id As Object) As PWID.IPACTwareLogDescriptor Implements PWID.IPACTwareLog.LogItem
         Get
             Try
                 IPACTwareLog_Item = CType(m_LogCol.Item(id), PWID.IPACTwareLogDescriptor)
@@ -777,7 +777,7 @@ Public Class clsPWBO
     ''' dropped. An id already in m_LogCol makes Collection.Add throw, and this method does not
     ''' catch it.
     ''' </summary>
-    Public Sub Add(ByVal src As PWID.IPACTwareDescriptor, ByVal dest As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumLogTyp, ByVal desc As String) Implements PWID.IPACTwareLog.Add
+    Public Sub Add(ByVal src As PWID.IPACTwareDescriptor, ByVal dest As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumLogTyp, ByVal desc As String) Implements PWID.IPACTwareLog3.Add
         Dim i As Integer
         Dim id As String
         Dim clsDesc As clsLogDescriptor
@@ -1163,7 +1163,7 @@ Public Class clsPWBO
             DOName = PWUtil3.clsRegistry.EnumerateSections(Microsoft.Win32.Registry.LocalMachine, "Software\PACTware\PACTware 3.5\\PWDO")
             If DOName Is Nothing Then DOName = New Collection
             If DOName.Count = 0 Then
-                modMessage.ShowMessage(208, PWID.PACTwareEnumMessageTypes.matError, 0, "")
+                modMessage.ShowMessage(208, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
             End If
             For i = 1 To DOName.Count
                 ' Device objects are loaded from the subkey names under the PWDO registry section.
@@ -1387,7 +1387,7 @@ Public Class clsPWBO
         End Get
     End Property
 
-    Private ReadOnly Property IPACTwareErrorHandler_Item(ByVal id As Object) As PWID.IPACTwareErrorDescriptor Implements IPACTwareErrorHandler.Item
+    Private ReadOnly Property IPACTwareErrorHandler_Item(ByVal id As Object) As PWID.IPACTwareErrorDescriptor Implements IPACTwareErrorHandler.ErrorItem
         Get
             Try
                 IPACTwareErrorHandler_Item = CType(m_ErrorCol.Item(id), PWID.IPACTwareErrorDescriptor)

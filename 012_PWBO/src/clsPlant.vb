@@ -356,7 +356,7 @@ Public Class clsPlant
                     End If
                 Next
             Else
-                Call ShowMessage(220, PWID.PACTwareEnumMessageTypes.ePACTwareMessageTypeErrorMode0, , node.Caption)
+                Call ShowMessage(220, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, , node.Caption)
             End If
 
             If (success) Then
@@ -513,7 +513,7 @@ Public Class clsPlant
     ''' Sinks are keyed by their descriptor id, so the sink must also implement IPACTwareDescriptor.
     ''' A second sink with the same id is refused and False is returned.
     ''' </summary>
-    Public Function AddEventSink(ByVal sink As IPACTwarePlantEvents3) As Boolean Implements IPACTwarePlantInt3.AddEventSink
+    Public Function AddEventSink(ByVal sink As IPACTwarePlantEvents3) As Boolean Implements IPACTwarePlant3.AddEventSink
         Dim success As Boolean = True
 
         Try
@@ -541,7 +541,7 @@ Public Class clsPlant
         Return success
     End Function
 
-    Public Function RemoveEventSink(ByVal sink As IPACTwarePlantEvents3) As Boolean Implements IPACTwarePlantInt3.RemoveEventSink
+    Public Function RemoveEventSink(ByVal sink As IPACTwarePlantEvents3) As Boolean Implements IPACTwarePlant3.RemoveEventSink
         Dim success As Boolean = True
 
         Try
@@ -567,7 +567,7 @@ Public Class clsPlant
     End Function
 
 
-    Public Function AddPlantNode(ByVal parent As IPACTwarePlantNode3, ByVal previous As IPACTwarePlantNode3, ByVal caption As String, ByVal icon As Icon, ByVal projnode As IPACTwareProjectNode, ByRef refid As String) As Boolean Implements IPACTwarePlantInt3.AddPlantNode
+    Public Function AddPlantNode(ByVal parent As IPACTwarePlantNode3, ByVal previous As IPACTwarePlantNode3, ByVal caption As String, ByVal icon As Icon, ByVal projnode As IPACTwareProjectNode, ByRef refid As String) As Boolean Implements IPACTwarePlant3.AddPlantNode
         Dim success As Boolean = False
 
         Try
@@ -598,9 +598,8 @@ Public Class clsPlant
                 refid = clsGuid.GetGuid()
 
                 Dim crossdel As New clsPlant.AddPlantNodeDelegate(AddressOf AddPlantNodeInt)
-                'The following is a asynchronous callback that is not
-                'done in the same thread.
-                Dim bCancel As Boolean = (crossdel.BeginInvoke(refid, CType(parent, clsPlantNode), CType(previous, clsPlantNode), caption, icon, projnode, Nothing, Nothing) Is Nothing)
+                'The following is a asynchronous callback, queued to the GUI thread.
+                Dim bCancel As Boolean = (PWPOGuiInvoke.BeginInvoke(crossdel, refid, CType(parent, clsPlantNode), CType(previous, clsPlantNode), caption, icon, projnode) Is Nothing)
                 If bCancel Then success = False
 
             End If
@@ -618,20 +617,20 @@ Public Class clsPlant
         Return success
     End Function
 
-    Public ReadOnly Property Collection() As IPACTwarePlantNodeCollection3 Implements IPACTwarePlantInt3.Collection
+    Public ReadOnly Property Collection() As IPACTwarePlantNodeCollection3 Implements IPACTwarePlant3.Collection
         Get
             Return m_PlantCollection
         End Get
     End Property
 
-    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwarePlantInt3.Changed
+    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwarePlant3.Changed
         Get
             Return m_Changed
         End Get
     End Property
 
 
-    Public Function GetPlantNode(ByVal id As String) As IPACTwarePlantNode3 Implements IPACTwarePlantInt3.GetPlantNode
+    Public Function GetPlantNode(ByVal id As String) As IPACTwarePlantNode3 Implements IPACTwarePlant3.GetPlantNode
         Dim plntnode As IPACTwarePlantNode3 = Nothing
 
         Try
@@ -650,7 +649,7 @@ Public Class clsPlant
     End Function
 
 
-    Public Function MovePlantNode(ByVal newparent As IPACTwarePlantNode3, ByVal newprevious As IPACTwarePlantNode3, ByVal node As IPACTwarePlantNode3, ByRef refid As String) As Object Implements IPACTwarePlantInt3.MovePlantNode
+    Public Function MovePlantNode(ByVal newparent As IPACTwarePlantNode3, ByVal newprevious As IPACTwarePlantNode3, ByVal node As IPACTwarePlantNode3, ByRef refid As String) As Object Implements IPACTwarePlant3.MovePlantNode
         Dim success As Boolean = False
 
         Try
@@ -689,7 +688,7 @@ Public Class clsPlant
         Return success
     End Function
 
-    Public Sub ReleasePlantNode(ByVal id As String) Implements IPACTwarePlantInt3.ReleasePlantNode
+    Public Sub ReleasePlantNode(ByVal id As String) Implements IPACTwarePlant3.ReleasePlantNode
 
         Try
             TraceIn()
@@ -703,7 +702,7 @@ Public Class clsPlant
 
     End Sub
 
-    Public Function RemovePlantNode(ByVal node As IPACTwarePlantNode3, ByRef refid As String) As Boolean Implements IPACTwarePlantInt3.RemovePlantNode
+    Public Function RemovePlantNode(ByVal node As IPACTwarePlantNode3, ByRef refid As String) As Boolean Implements IPACTwarePlant3.RemovePlantNode
         Dim success As Boolean = False
 
         Try

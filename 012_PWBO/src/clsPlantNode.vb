@@ -102,7 +102,7 @@ Public Class clsPlantNode
             Try
                 cb.OnChanged(Me, m_Changed)
             Catch ex
-                ShowData(eMsgLevel.l1_Error, "Error in callback IPACTwarePlantNodeEvents3->OnChange. Error: " & ex.Message)
+                ShowData(PROT_ERROR, "Error in callback IPACTwarePlantNodeEvents3->OnChange. Error: " & ex.Message)
             End Try
         Next
         ' PlantChanged
@@ -172,7 +172,7 @@ Public Class clsPlantNode
     '--------------------------IPACTwareDescriptor members-------------------------
     Public Overloads Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            Return PACTwareEnumObjectTyp.Plantnode
+            Return PACTwareEnumObjectTyp.ID_PLANTVIEWNODE
         End Get
     End Property
     ''' <summary>
@@ -240,7 +240,7 @@ Public Class clsPlantNode
     ''' A node without a parent reports PWBO as its parent. This reads m_Parent directly, so it
     ''' does not resolve a pending parent id.
     ''' </summary>
-    Public ReadOnly Property ParentNode() As IPACTwareDescriptor Implements IPACTwarePlantNode3.ParentNode
+    Public ReadOnly Property ParentNode() As IPACTwareDescriptor Implements PWID.IPACTwarePersistentData.ParentNode
         Get
             If m_Parent Is Nothing Then
                 Return CType(PWBO, IPACTwareDescriptor)
@@ -318,7 +318,7 @@ Public Class clsPlantNode
                 ret = False
             End Try
             If ret = False Then
-                ShowData(eMsgLevel.l1_Error, "Eventsink already defined! (" & desc.id & ")")
+                ShowData(PROT_ERROR, "Eventsink already defined! (" & desc.id & ")")
             End If
             TraceOut()
         Catch ex As Exception

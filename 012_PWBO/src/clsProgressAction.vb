@@ -53,7 +53,7 @@ Public Class clsProgressAction
     Private m_PWWindow As IPACTwareWindow
 #End Region
 
-    Public ReadOnly Property WindowTitle() As Object Implements IPACTwareDescriptor.WindowTitle
+    Public ReadOnly Property WindowTitle() As Object
         Get
             Return m_Title
         End Get
@@ -93,7 +93,7 @@ Public Class clsProgressAction
             Else
                 ' This id must match the Case in GetUserInterfaceProgId, or the host gets no
                 ' control name for the dialog.
-                sResult = PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.pactChangedialog, "######PROGRESSDIALOG#######")
+                sResult = PWPOUiKernel.ShowModalWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW, "######PROGRESSDIALOG#######")
                 If sResult <> "" Then
                     bRet = True
                 End If
@@ -168,7 +168,7 @@ Public Class clsProgressAction
             'id supplied in the ShowModalWindow of ShowProgressWindow
             'call.
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.pactChangedialog
+                Case PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW
                     Select Case typinfo
                         Case "######SAVEDIALOG#######"
                             'here we show the particular dialog that

@@ -791,7 +791,7 @@ Public Class clsProject
         Return ConnectNode(id, childsflag, True)
     End Function
 
-    Public Function ConnectNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean
+    Public Function ConnectNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.ConnectNode
         Dim rc As Boolean
         rc = False
         Try
@@ -828,7 +828,7 @@ Public Class clsProject
         Return DownloadNode(id, childsflag, True)
     End Function
 
-    Public Function DownloadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean
+    Public Function DownloadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.DownloadNode
         Dim rc As Boolean
         rc = False
         Try
@@ -882,7 +882,7 @@ Public Class clsProject
     '''  block the entire user interface of the host application. If the plug-in crashes after it has called
     '''  LockProject(), then the user is forced to close the host
     ''' </remarks>
-    Public Function LockProject() As Boolean
+    Public Function LockProject() As Boolean Implements PWID.IPACTwareProject4.LockProject
         Dim result As Boolean
         result = False
         Try
@@ -927,6 +927,8 @@ Public Class clsProject
             ' Begin of transaction
             tid = DoTransactionStart()
             prjnode = m_ProjectCollection.Item(id)
+            ' An id that is not in the project removes nothing.
+            rc = Not prjnode Is Nothing
 
             If rc Then
 
@@ -961,7 +963,7 @@ Public Class clsProject
     ''' <remarks>Nested calls to the LockProject() method are not allowed. Every call to the LockProject() 
     ''' method must be balanced with the same number of calls to the UnLockProject() method.
     ''' </remarks>
-    Public Function UnLockProject() As Boolean
+    Public Function UnLockProject() As Boolean Implements PWID.IPACTwareProject4.UnLockProject
         Dim result As Boolean
 
         result = True
@@ -978,7 +980,7 @@ Public Class clsProject
     Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean) As Boolean Implements PWID.IPACTwareProject4.UploadNode
         Return UploadNode(id, childsflag, True)
     End Function
-    Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean
+    Public Function UploadNode(ByVal id As String, ByVal childsflag As Boolean, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.UploadNode
         Dim rc As Boolean
         rc = False
         Try
@@ -1012,8 +1014,8 @@ Public Class clsProject
                 rc = True
             End If
 
-            If node.OnlineState = PWID.PACTwareEnumNodeOnlineState.eDownloaded Or _
-               node.OnlineState = PWID.PACTwareEnumNodeOnlineState.eUploaded Then
+            If node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or _
+               node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
                 rc = False
             End If
             If rc Then
@@ -1073,7 +1075,7 @@ Public Class clsProject
 
                     node = m_ProjectCollection.Item(i)
                     haschange = False
-                    If node.ChangeState = PWID.PACTwareEnumNodeChangeState.eDirty Then
+                    If node.ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Then
                         haschange = True
                         Exit For
                     End If
@@ -1094,7 +1096,7 @@ Public Class clsProject
     ''' <summary>
     ''' Sets only m_Changed, so a later SaveProjectNode can clear the flag again.
     ''' </summary>
-    Public Function TriggerProjectChange() As Boolean Implements PWID.IPACTwareProject4.TriggerProjectChange
+    Public Function TriggerProjectChange() As Boolean Implements PWID.IPACTwareProject3.TriggerProjectChange
         Dim rc As Boolean
         rc = False
         Try
@@ -1112,7 +1114,7 @@ Public Class clsProject
     ''' <summary>
     ''' Returns False after Dispose has cleared m_CallbackCol3.
     ''' </summary>
-    Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject4.AddEventSink3
+    Public Function AddEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.AddEventSink3
         Dim rc As Boolean
         Dim this As PWID.IPACTwareDescriptor
         rc = False
@@ -1132,7 +1134,7 @@ Public Class clsProject
         Return rc
     End Function
 
-    Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject4.RemoveEventSink3
+    Public Function RemoveEventSink3(ByVal sink As PWID.IPACTwareProjectEvents3) As Boolean Implements PWID.IPACTwareProject3.RemoveEventSink3
         Dim rc As Boolean
         Dim this As PWID.IPACTwareDescriptor
         rc = False
@@ -1153,7 +1155,7 @@ Public Class clsProject
     ''' A missing parent is reported as "". Only a successful move marks the project structure as
     ''' changed.
     ''' </summary>
-    Public Sub OnMoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode, ByVal oldparentnode As PWID.IPACTwareProjectNode, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnMoveNode
+    Public Sub OnMoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode, ByVal oldparentnode As PWID.IPACTwareProjectNode, ByVal success As Boolean) Implements PWID.IPACTwareDeviceEvents2.OnMoveNode
         Dim i As Int32
         Dim newparentid, oldParentId As String
         Dim sink As PWID.IPACTwareProjectEvents
@@ -1185,6 +1187,7 @@ Public Class clsProject
                 Next i
 
                 If success Then
+                    SetChangeFlag(True)
                     m_ProjectChanged = True
                 End If
             End If
@@ -1194,7 +1197,7 @@ Public Class clsProject
         End Try
     End Sub
 
-    Public Sub OnCreateNode(ByVal parent As PWID.IPACTwareProjectNode, ByVal node As PWID.IPACTwareProjectNode, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnCreateNode
+    Public Sub OnCreateNode(ByVal parent As PWID.IPACTwareProjectNode, ByVal node As PWID.IPACTwareProjectNode, ByVal success As Boolean) Implements PWID.IPACTwareDeviceEvents2.OnCreateNode
         Dim nodeid As String
         Dim i As Int32
 
@@ -1251,7 +1254,7 @@ Public Class clsProject
                 node.AddEventSink(CType(Me, PWID.IPACTwareProjectNodeEvents))
                 CType(node, PWID.IPACTwareProjectNodeInt).AddEventSink(CType(Me, PWID.IPACTwareProjectNodeIntEvents))
                 m_ProjectChanged = True
-                If node.ChangeState = PWID.PACTwareEnumNodeChangeState.eDirty Then
+                If node.ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Then
                     SetChangeFlag(True)
                 End If
             End If
@@ -1269,7 +1272,7 @@ Public Class clsProject
     ''' <summary>
     ''' Removes the node from the project without disposing it.
     ''' </summary>
-    Public Sub OnDeleteNode(ByVal node As PWID.IPACTwareProjectNode, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDeleteNode
+    Public Sub OnDeleteNode(ByVal node As PWID.IPACTwareProjectNode, ByVal success As Boolean) Implements PWID.IPACTwareDeviceEvents2.OnDeleteNode
         Try
             modDebug.TraceIn()
             If success Then
@@ -1284,7 +1287,7 @@ Public Class clsProject
     Public Sub OnGetCatalogueNodes(ByVal nodes As PWID.IPACTwareCatalogueNodeCollection, ByVal success As Boolean) Implements PWID.IPACTwareDeviceEvents2.OnGetCatalogueNodes
     End Sub
 
-    Public Sub OnMoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode, ByVal oldparentnode As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareProjectNodeEvents.OnMoveNode
+    Public Sub OnMoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode, ByVal oldparentnode As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareDeviceEvents.OnMoveNode
         Try
             modDebug.TraceIn()
             OnMoveNode(node, newparentnode, oldparentnode, True)
@@ -1294,7 +1297,7 @@ Public Class clsProject
         End Try
     End Sub
 
-    Public Sub OnCreateNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareProjectNodeEvents.OnCreateNode
+    Public Sub OnCreateNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareDeviceEvents.OnCreateNode
         Try
             modDebug.TraceIn()
             If Not node Is Nothing Then
@@ -1314,7 +1317,7 @@ Public Class clsProject
         End Try
     End Sub
 
-    Public Sub OnDeleteNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareProjectNodeEvents.OnDeleteNode
+    Public Sub OnDeleteNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareDeviceEvents.OnDeleteNode
         Try
             modDebug.TraceIn()
 
@@ -1326,7 +1329,7 @@ Public Class clsProject
         End Try
     End Sub
 
-    Public Sub OnGetCatalogueNodes(ByVal nodes As PWID.IPACTwareCatalogueNodeCollection) Implements PWID.IPACTwareProjectNodeEvents.OnGetCatalogueNodes
+    Public Sub OnGetCatalogueNodes(ByVal nodes As PWID.IPACTwareCatalogueNodeCollection) Implements PWID.IPACTwareDeviceEvents.OnGetCatalogueNodes
 
     End Sub
 
@@ -1344,7 +1347,7 @@ Public Class clsProject
                              ByVal state As PWID.PACTwareEnumNodeChangeState) Implements PWID.IPACTwareProjectNodeEvents.OnChangeState
         Try
             modDebug.TraceIn()
-            If state = PWID.PACTwareEnumNodeChangeState.eDirty Then
+            If state = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED Then
                 SetChangeFlag(True)
 
             End If
@@ -1381,7 +1384,7 @@ Public Class clsProject
             changedflag = False
             For j = 1 To m_ProjectCollection.Count
                 node = m_ProjectCollection.Item(j)
-                changedflag = (node.ChangeState = PWID.PACTwareEnumNodeChangeState.eDirty)
+                changedflag = (node.ChangeState = PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED)
                 If changedflag Then
                     Exit For
                 End If
@@ -1497,7 +1500,7 @@ Public Class clsProject
 
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OndTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
     End Sub
 
     Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload

@@ -129,7 +129,7 @@ Public Class clsProjectClipboard
             End Try
 
             If result = False Then
-                ShowData(SHOWDATASEVERITY_FLAG.INFO, "Eventsink already defined! (" & sinkob.id & ")")
+                ShowData(PROT_INFO, "Eventsink already defined! (" & sinkob.id & ")")
             End If
 
             modDebug.TraceOut()
@@ -403,7 +403,7 @@ Public Class clsProjectClipboard
         Return False
     End Function
 
-    Public Function TriggerProjectChange() As Boolean Implements PWID.IPACTwareProjectInt.TriggerProjectChange
+    Public Function TriggerProjectChange() As Boolean Implements PWID.IPACTwareProject3.TriggerProjectChange
         Return True
     End Function
 
@@ -430,7 +430,7 @@ Public Class clsProjectClipboard
                 Dim sinkob As PWID.IPACTwareDescriptor = DirectCast(sink, PWID.IPACTwareDescriptor)
                 result = m_CallbackCol3.Add(sink, sinkob.id)
                 If result = False Then
-                    ShowData(SHOWDATASEVERITY_FLAG.INFO, "Eventsink already defined! (" & sinkob.id & ")")
+                    ShowData(PROT_INFO, "Eventsink already defined! (" & sinkob.id & ")")
                 End If
             End If
 
@@ -664,9 +664,9 @@ Class clsProjectConnectHelper
                 projnode = projcollection.Item(idx)
 
                 'ANT+1
-                If Not projnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTING And
-                    Not projnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTED And
-                    (projnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTware_DEVUSECASE_ONLINE) = True) Then
+                If Not projnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE And
+                    Not projnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE And
+                    (projnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) = True) Then
                     result = False
                     Exit For
                 End If
@@ -676,9 +676,9 @@ Class clsProjectConnectHelper
             ' its parents are not examined.
             node = projcollection.Item(CObj(m_NodeId))
             result = True
-            If Not node.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTING And
-                    Not node.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTED And
-                    node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTware_DEVUSECASE_ONLINE) Then
+            If Not node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE And
+                    Not node.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE And
+                    node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                 result = False
             End If
         End If
@@ -756,10 +756,10 @@ Class clsProjectConnectHelper
 
                 ' This reduces to: not connecting, not connected, and online-capable. A top-level
                 ' node that is already connected is therefore not queued.
-                If (Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTING) And
-                    Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTED) Or
-                    Not cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTware_DEVUSECASE_ONLINE)) AndAlso
-                    cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTware_DEVUSECASE_ONLINE) Then
+                If (Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) And
+                    Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) Or
+                    Not cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT)) AndAlso
+                    cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                     m_Col.Add(cnode)
                 End If
             Next
@@ -775,12 +775,12 @@ Class clsProjectConnectHelper
             While node.Parents.Count <> 0
                 cnode = node.Parents.Item(1)
                 node = cnode
-                If Not (Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTING) And
-                    Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_CONNECTED) Or
-                    Not cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTware_DEVUSECASE_ONLINE)) Then
+                If Not (Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) And
+                    Not (cnode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) Or
+                    Not cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT)) Then
                     Exit While
                 End If
-                If cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTware_DEVUSECASE_ONLINE) Then
+                If cnode.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                     ' Insert at position 1 so the list runs from the topmost ancestor down to the
                     ' requested node, and parents connect before their children. Example: chain A
                     ' > B > C with C requested gives m_Col = A, B, C.
@@ -796,7 +796,7 @@ Class clsProjectConnectHelper
             m_Progress.Max = m_Col.Count + 2
 
             succeed = 1
-            m_Progress.SetState(succeed)
+            m_Progress.SetState(succeed, "")
 
             ' Starts the chain. Every later step is triggered from OnConnect of the node currently
             ' connecting.
@@ -854,7 +854,7 @@ Class clsProjectConnectHelper
                     While m_Col.Count > 0
                         m_CurrentNode = m_Col.Item(1)
                         m_Col.Remove(1)
-                        If (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_DISCONNECTED) Or (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTware_NODEONLINESTATE_UNKNOWN) Then
+                        If (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION) Or (m_CurrentNode.OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN) Then
                             iprojnodeint = m_CurrentNode
                             iprojnodeint.AddEventSink(Me)
                             With m_Progress
@@ -889,7 +889,7 @@ Class clsProjectConnectHelper
 
 #Region "Implements IPACTwareProjectNodeIntEvents"
 
-    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
         Try
             modDebug.TraceIn()
 
@@ -909,49 +909,49 @@ Class clsProjectConnectHelper
         End Try
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisConnect
+    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisConnect
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
     End Sub
 
 #End Region
 
 #Region "Implements IPACTwareProjectNodeIntEvents2"
 
-    Public Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
         ' The event without a success flag counts as a successful connect.
         OnConnect(nodeid, True)
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisConnect
+    Public Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisConnect
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
     End Sub
 
 #End Region

@@ -87,8 +87,8 @@ Friend Class clsProjectDisconnectHelper
             ret = True
             For i = 1 To pcollNodes.Count
                 cCurrentProjectNode = pcollNodes.Item(i)
-                If (cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online Or cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_ConnectionInProgress) _
-                    And cCurrentProjectNode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUsecase_Online) Then
+                If (cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) _
+                    And cCurrentProjectNode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                     ret = False
                     Exit For
                 End If
@@ -96,8 +96,8 @@ Friend Class clsProjectDisconnectHelper
         Else
             cCurrentProjectNode = pcollNodes.Item(m_NodeId)
             ret = True
-            If (cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online Or cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_ConnectionInProgress) _
-                And cCurrentProjectNode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUsecase_Online) Then
+            If (cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or cCurrentProjectNode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) _
+                And cCurrentProjectNode.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                 ret = False
             End If
         End If
@@ -121,8 +121,8 @@ Friend Class clsProjectDisconnectHelper
     ''' </summary>
     Private Sub AddToDisconnectCol(ByVal node As IPACTwareProjectNode)
         Dim i As Long
-        If node.OnlineState = PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online Or node.OnlineState = PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_ConnectionInProgress Or node.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUsecase_Online) = False Then
-            If node.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUsecase_Online) Then
+        If node.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or node.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or node.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) = False Then
+            If node.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_CONNECT) Then
                 ' Collection.Add with a Before index fails on an empty collection, so the first
                 ' node is appended.
                 If m_Col.Count = 0 Then
@@ -147,11 +147,11 @@ Friend Class clsProjectDisconnectHelper
     Private Function DisConnectCallbackStopValid() As Boolean
         Dim ret As Boolean = False
         If m_Active = True Then
-            Select Case ShowMessage(215, PACTwareEnumMessageTypes.PACTwareEnumMessageTypes_YesNoCancelIDNoDefault, , )
-                Case PACTwareEnumMessageReturn.PACTwareEnumMessageReturn_Yes
+            Select Case ShowMessage(215, (PACTwareEnumMessageTypes.ID_MSG_YESNOCANCEL Or PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2), , )
+                Case PACTwareEnumMessageReturn.ID_MSGRC_YES
                     ret = True
                     m_Cancel = True
-                Case PACTwareEnumMessageReturn.PACTwareEnumMessageReturn_Cancel
+                Case PACTwareEnumMessageReturn.ID_MSGRC_CANCEL
                     If m_CurrentNode Is Nothing = False Then
                         If DirectCast(m_CurrentNode, IPACTwareProjectNodeInt).Cancel Then
                             ret = True
@@ -225,7 +225,7 @@ Friend Class clsProjectDisconnectHelper
     End Function
 
 #Region "Connect"
-    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnDisconnect
+    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnDisconnect
         Try
             modDebug.TraceIn()
             ' Only the event for the current node drives the queue. The next step is posted to the
@@ -284,52 +284,52 @@ Friend Class clsProjectDisconnectHelper
 
 #End Region
 #Region "unused"
-    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnConnect
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnDownload
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements IPACTwareProjectNodeIntEvents2.OnUpload
     End Sub
 
 
     ''' <summary>
     ''' This interface carries no result, so the event is treated as a success.
     ''' </summary>
-    Public Sub OnDisConnect(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents2.OnDisconnect
+    Public Sub OnDisConnect(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnDisconnect
         OnDisConnect(nodeid, True)
     End Sub
 
-    Public Sub OnConnect(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents2.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnConnect
     End Sub
 
 
-    Public Sub OnDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents2.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnDownload
 
     End Sub
 
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnEndProjectDownload
     End Sub
 
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String) Implements IPACTwareProjectNodeIntEvents2.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String) Implements IPACTwareProjectNodeIntEvents.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents2.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String) Implements IPACTwareProjectNodeIntEvents.OnUpload
     End Sub
 
 #End Region

@@ -121,8 +121,8 @@ Friend Class clsProjectDownloadHelper
         Dim ret As Boolean = False
         Dim res As PWID.PACTwareEnumMessageReturn
         If m_Active = True Then
-            res = ShowMessage(206, PWID.PACTwareEnumMessageTypes.PACTwareEnumMessageTypes_YesNoIDNoDefault, , )
-            If res = PWID.PACTwareEnumMessageReturn.PACTwareEnumMessageReturn_Yes Then
+            res = ShowMessage(206, (PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO Or PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2), , )
+            If res = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                 ret = True
             End If
             If ret Then
@@ -147,7 +147,7 @@ Friend Class clsProjectDownloadHelper
     ''' </summary>
     Private Sub AddToDownloadCol(ByVal node As PWID.IPACTwareProjectNode)
         Dim i As Long
-        If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUsecase_Download) Then
+        If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_DOWNLOAD) Then
             m_Col.Add(node)
         End If
         For i = 1 To node.Childs.Count
@@ -233,16 +233,6 @@ Friend Class clsProjectDownloadHelper
                 cCurrentNode.RemoveEventSink(Me)
                 m_CurrentNode = Nothing
             End If
-            ' Runs once the queue is empty and the run was not cancelled, whether or not the last
-            ' download succeeded. Project downloads end in reverse order of their start, so the
-            ' node started last ends first.
-            If (m_Cancel = False) And (m_Col.Count = 0) Then
-                Dim i As Integer
-                For i = m_ColEndDownload.Count To 1 Step -1
-                    cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
-                    cCurrentNode.EndProjectDownload()
-                Next
-            End If
             If success = True Then
                 success = False
                 If (m_Cancel = False) And (m_Col.Count > 0) Then
@@ -254,11 +244,11 @@ Friend Class clsProjectDownloadHelper
                     m_Progress.SetState(m_Progress.CurrentValue + 1, m_CurrentNode.Caption)
                     ' An offline node is connected only after the user agrees. A No leaves success
                     ' False and ends the run.
-                    If (m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online) And (m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_ConnectionInProgress) Then
+                    If (m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE) And (m_CurrentNode.OnlineState <> PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE) Then
                         msgid = 205
-                        res = ShowMessage(msgid, PWID.PACTwareEnumMessageTypes.PACTwareEnumMessageTypes_YesNoIDYesDefault, , m_CurrentNode.Caption)
+                        res = ShowMessage(msgid, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO, , m_CurrentNode.Caption)
 
-                        If res = PWID.PACTwareEnumMessageReturn.PACTwareEnumMessageReturn_Yes Then
+                        If res = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                             success = PWBO.Project.ConnectNode(DirectCast(m_CurrentNode, PWID.IPACTwareDescriptor).id, m_ChildFlag)
                         End If
                     Else
@@ -282,7 +272,8 @@ Friend Class clsProjectDownloadHelper
                             success = True
                         End If
                         If success Then
-                            cCurrentNode.Download()
+                            ' A node that cannot start its download sends no event; the run ends here.
+                            success = cCurrentNode.Download()
                         End If
                     End If
                 End If
@@ -293,13 +284,20 @@ Friend Class clsProjectDownloadHelper
                 If m_Col.Count > 0 Then
                     m_Cancel = True
                 End If
+                ' The run is over, also after a failed or cancelled node: project downloads end in
+                ' reverse order of their start, so the node started last ends first.
+                Dim i As Integer
+                For i = m_ColEndDownload.Count To 1 Step -1
+                    cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
+                    cCurrentNode.EndProjectDownload()
+                Next
                 m_Progress.UnloadWindow()
                 Dispose()
             End If
         End If
     End Sub
 
-    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
         Try
             modDebug.TraceIn()
             If IsDisposed = False Then
@@ -321,48 +319,48 @@ Friend Class clsProjectDownloadHelper
 #End Region
 
 #Region "unused"
-    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisconnect
+    Public Sub OnDisConnect(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisconnect
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String, ByVal success As Boolean) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
     End Sub
 
 
     ''' <summary>
     ''' This interface carries no result, so the event is treated as a success.
     ''' </summary>
-    Public Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDownload
+    Public Sub OnDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDownload
         OnDownload(nodeid, True)
     End Sub
 
-    Public Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnConnect
+    Public Sub OnConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnConnect
     End Sub
 
-    Public Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnDisconnect
+    Public Sub OnDisConnect(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnDisconnect
     End Sub
 
-    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnEndProjectDownload
+    Public Sub OnEndProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnEndProjectDownload
     End Sub
 
-    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnStartProjectDownload
+    Public Sub OnStartProjectDownload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnStartProjectDownload
     End Sub
 
-    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnTerminateApplication
+    Public Sub OnTerminateApplication(ByVal refid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnTerminateApplication
     End Sub
 
-    Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents2.OnUpload
+    Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
     End Sub
 
 

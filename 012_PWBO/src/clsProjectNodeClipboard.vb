@@ -55,7 +55,7 @@ Public Class clsProjectNodeClipboard
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PACTwareEnumObjectTyp.PACTwareTypProjectNodeClipboard
+            Return PACTwareEnumObjectTyp.ID_PWPROJECTNODE
         End Get
     End Property
 
@@ -129,7 +129,7 @@ Public Class clsProjectNodeClipboard
     '****************************************************************** 
     '                   IPACTwarePersistentData INERFACE
     '****************************************************************** 
-    Public Function GetPersistentData(ByVal descriptor As PWID.IPACTwareDescriptor) As String Implements PWID.IPACTwarePersistentData.GetPersistentData
+    Public Function GetPersistentData(ByVal descriptor As PWID.IPACTwareDescriptor) As String Implements PWID.IPACTwareProjectNode.GetPersistentData
         Dim ret As String = ""
         Try
             TraceIn()
@@ -140,7 +140,7 @@ Public Class clsProjectNodeClipboard
         Return ret
     End Function
 
-    Public Function SetPersistentData(ByVal descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwarePersistentData.SetPersistentData
+    Public Function SetPersistentData(ByVal descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwareProjectNode.SetPersistentData
         Dim ret As Boolean = False
         Try
             TraceIn()
@@ -165,7 +165,7 @@ Public Class clsProjectNodeClipboard
     ''' </summary>
     Public ReadOnly Property ChangeState() As PWID.PACTwareEnumNodeChangeState Implements PWID.IPACTwareProjectNode.ChangeState
         Get
-            Return PACTwareEnumNodeChangeState.PACTwareNodeChangeStateNone
+            Return PACTwareEnumNodeChangeState.ID_PSTATE_UNKNOWN
         End Get
     End Property
 
@@ -203,7 +203,7 @@ Public Class clsProjectNodeClipboard
     End Property
     Public ReadOnly Property OnlineState() As PWID.PACTwareEnumNodeOnlineState Implements PWID.IPACTwareProjectNode.OnlineState
         Get
-            Return PACTwareEnumNodeOnlineState.PACTwareNodeOnlineStateNA
+            Return PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN
         End Get
     End Property
 
@@ -255,12 +255,12 @@ Public Class clsProjectNodeClipboard
         Set(ByVal Value As Boolean)
         End Set
     End Property
-    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwareProjectNodeInt.Changed
+    Public ReadOnly Property Changed() As Boolean Implements PWID.IPACTwarePersistentData.Changed
         Get
             Return False
         End Get
     End Property
-    Public Function GetData() As String Implements PWID.IPACTwareProjectNodeInt.GetData
+    Public Function GetData() As String Implements PWID.IPACTwarePersistentData.GetData
         Dim ret As String = ""
         Try
             TraceIn()
@@ -276,7 +276,7 @@ Public Class clsProjectNodeClipboard
         Return ret
     End Function
     '#### reference counting overhead ####
-    Public Function LockData() As Boolean Implements PWID.IPACTwareProjectNodeInt.LockData
+    Public Function LockData() As Boolean Implements PWID.IPACTwarePersistentData.LockData
         Dim ret As Boolean = False
         Try
             TraceIn()
@@ -289,7 +289,7 @@ Public Class clsProjectNodeClipboard
         End Try
         Return ret
     End Function
-    Public ReadOnly Property ParentNode() As PWID.IPACTwareDescriptor Implements PWID.IPACTwareProjectNodeTopology.ParentNode
+    Public ReadOnly Property ParentNode() As PWID.IPACTwareDescriptor Implements PWID.IPACTwarePersistentData.ParentNode
         Get
 
             ' The first parent is the clipboard parent given to the constructor. With none given,
@@ -304,7 +304,7 @@ Public Class clsProjectNodeClipboard
         End Get
     End Property
 
-    Public Sub SetData(ByVal data As String) Implements PWID.IPACTwareProjectNodeInt.SetData
+    Public Sub SetData(ByVal data As String) Implements PWID.IPACTwarePersistentData.SetData
         Try
             TraceIn()
             TraceOut(Nothing)
@@ -312,7 +312,7 @@ Public Class clsProjectNodeClipboard
             ShowExeption(ex)
         End Try
     End Sub
-    Public Function UnlockData() As Boolean Implements PWID.IPACTwareProjectNodeInt.UnlockData
+    Public Function UnlockData() As Boolean Implements PWID.IPACTwarePersistentData.UnlockData
         Try
             TraceIn()
             TraceOut(Nothing)
@@ -321,7 +321,7 @@ Public Class clsProjectNodeClipboard
         End Try
     End Function
 
-    Public Function AddChildValid(ByVal node As PWID.IPACTwareCatalogueNode) As Boolean Implements PWID.IPACTwareProjectNodeInt.AddChildValid
+    Public Function AddChildValid(ByVal node As PWID.IPACTwareCatalogueNode) As Boolean Implements PWID.IPACTwareProjectNodeTopology.AddChildValid
         Dim ret As Boolean = False
         Try
             TraceIn()
@@ -357,7 +357,7 @@ Public Class clsProjectNodeClipboard
             ShowExeption(ex)
         End Try
     End Sub
-    Public Function RemoveChildValid(ByVal node As PWID.IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareProjectNodeInt.RemoveChildValid
+    Public Function RemoveChildValid(ByVal node As PWID.IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareProjectNodeTopology.RemoveChildValid
         Dim ret As Boolean = False
         Try
             TraceIn()

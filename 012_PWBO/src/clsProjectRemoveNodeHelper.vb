@@ -79,7 +79,7 @@ Friend Class clsProjectRemoveNodeHelper
                 ' the project anyway and carries on; errors from that call are ignored.
                 If verbose And success = False Then
                     '#### HILFE ####
-                    Select Case ShowMessage(200, PACTwareEnumMessageTypes.MessageYesNo, 0, m_CurrentNode.Caption)
+                    Select Case ShowMessage(200, PACTwareEnumMessageTypes.ID_MSG_YESNO, 0, m_CurrentNode.Caption)
                         Case Windows.Forms.DialogResult.Yes
                             Try
                                 CType(PWBO.Project, clsProject).NodeDestroyed(m_CurrentNode, True)
@@ -114,7 +114,7 @@ Friend Class clsProjectRemoveNodeHelper
                 ' changes nothing.
                 If m_Active = True Then
                     '#### HILFE ####
-                    Select Case ShowMessage(207, PACTwareEnumMessageTypes.MessageCancelYesNo, 0, "")
+                    Select Case ShowMessage(207, PACTwareEnumMessageTypes.ID_MSG_YESNOCANCEL, 0, "")
                         Case Windows.Forms.DialogResult.No
                             ret = True
                             m_Cancel = True

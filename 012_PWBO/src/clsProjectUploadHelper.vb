@@ -96,8 +96,8 @@ Friend Class clsProjectUploadHelper
         ' Stopping while uploads are active needs confirmation. Once confirmed, the running node
         ' is cancelled and the flag stops any further nodes from being dequeued.
         If m_Active Then
-            Dim _result As PWID.PACTwareEnumMessageReturn = ShowMessage(214, PACTwareEnumMessageTypes.PACTWARE_MESSAGE_Y_N_WARNING_DEF2)
-            If _result = PWID.PACTwareEnumMessageReturn.PACTWARE_RESULT_YES Then
+            Dim _result As PWID.PACTwareEnumMessageReturn = ShowMessage(214, (PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION Or PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2))
+            If _result = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                 Retval = True
             End If
             If Retval = True Then
@@ -115,7 +115,7 @@ Friend Class clsProjectUploadHelper
     Private Sub AddToUploadCol(ByVal node As PWID.IPACTwareProjectNode)
         ' Only nodes supporting the configure use case are queued, but their children are still
         ' visited either way.
-        If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.DEVICEUSECASE_CONFIGURATE) = True Then
+        If node.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_UPLOAD) = True Then
             m_Col.Add(node)
         End If
         For i As Long = 1 To node.Childs.Count
@@ -203,9 +203,9 @@ Friend Class clsProjectUploadHelper
 
                     ' Offline nodes need the user's consent to connect. Declining or a failed
                     ' connect ends the whole run.
-                    If m_CurrentNode.OnlineState <> PACTwareEnumNodeOnlineState.NODEONLINESTATE_CONNECTDONE And Not m_CurrentNode.OnlineState = PACTwareEnumNodeOnlineState.NODEONLINESTATE_CONNECTVALID Then
-                        Dim ans As PWID.PACTwareEnumMessageReturn = ShowMessage(205, PACTwareEnumMessageTypes.PACTWARE_MESSAGE_Y_N_WARNING, 0, m_CurrentNode.caption)
-                        If ans = PACTwareEnumMessageReturn.PACTWARE_RESULT_YES Then
+                    If m_CurrentNode.OnlineState <> PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE And Not m_CurrentNode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
+                        Dim ans As PWID.PACTwareEnumMessageReturn = ShowMessage(205, (PACTwareEnumMessageTypes.ID_MSG_YESNO Or PACTwareEnumMessageTypes.ID_MSG_EXCLAMATION), 0, m_CurrentNode.caption)
+                        If ans = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                             success = PWBO.Project.ConnectNode(m_CurrentNode.id, m_ChildFlag)
                         End If
                     Else
@@ -217,7 +217,8 @@ Friend Class clsProjectUploadHelper
                         ' not missed.
                         prjnode_int.AddEventSink(Me)
                         If success Then
-                            prjnode_int.Upload()
+                            ' A node that cannot start its upload sends no event; the run ends here.
+                            success = prjnode_int.Upload()
                         End If
                     End If
 
@@ -301,7 +302,7 @@ Friend Class clsProjectUploadHelper
     End Sub
 
     Public Sub OnUpload(ByVal nodeid As String) Implements PWID.IPACTwareProjectNodeIntEvents.OnUpload
-
+        OnUpload(nodeid, True)
     End Sub
 
 #End Region

@@ -77,7 +77,7 @@ Public Class ctrlChanged
     Private Sub btNo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btNo.Click
         ' Answering No to message 209 gives state 2, the same as Yes; any other answer gives 1.
         ' Cancel gives 0.
-        If ShowMessage(209, PACTwareEnumMessageTypes.msgYESNO, 0, "") = PACTwareEnumMessageReturn.msgNO Then
+        If ShowMessage(209, PACTwareEnumMessageTypes.ID_MSG_YESNO, 0, "") = PACTwareEnumMessageReturn.ID_MSGRC_NO Then
             m_Source.AskChangedState = 2
         Else
             m_Source.AskChangedState = 1

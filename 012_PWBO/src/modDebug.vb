@@ -102,11 +102,11 @@ Module modDebug
 
             Select Case typ
                 Case PROT_ERROR
-                    proty = PWID.PACTwareEnumLogTyp.PWLOG_Errors
+                    proty = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
                 Case PROT_TRACE
-                    proty = PWID.PACTwareEnumLogTyp.PWLOG_Debug
+                    proty = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
                 Case Else
-                    proty = PWID.PACTwareEnumLogTyp.PWLOG_General
+                    proty = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE
             End Select
             ' The log gets the text without the indentation.
             PWBOLog.Add(m_DebugClass, proty, datastr)

@@ -114,7 +114,7 @@ Module modMessage
     ''' fstr holds the values for the %s markers, separated by "|", as LoadObject builds them.
     ''' </summary>
     Public Function ShowMessage(ByRef id As Int16, _
-                                Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.PWMT_OK, _
+                                Optional ByRef buttons As PWID.PACTwareEnumMessageTypes = PWID.PACTwareEnumMessageTypes.ID_MSG_OKONLY, _
                                 Optional ByRef helpid As Long = 0, _
                                 Optional ByRef fstr As String = "") As PWID.PACTwareEnumMessageReturn
         Dim msg As String
