@@ -8,6 +8,7 @@ Public Module modMain
 
     ''' <summary>The settings file in the program folder holding the registry entries of the parts.</summary>
     Public Const CSETTINGSFILE As String = "PWPO.settings"
+    Private Const CHKLM As String = "HKEY_LOCAL_MACHINE\"
 
     <STAThread()> _
     Public Sub Main()
@@ -28,9 +29,10 @@ Public Module modMain
 
     ''' <summary>
     ''' Writes the file's entries below HKLM\Software\PACTware\PACTware 3.5\: "[key]" opens a key
-    ''' ("[]" the root), "name=value" sets a value at every start, "name?=value" only where the value
-    ''' is missing (so what the program changes stays). $(ProgramPath) is the program folder; lines
-    ''' starting with ";" are comments.
+    ''' ("[]" the root, "[HKEY_LOCAL_MACHINE\...]" a key outside it), "name=value" sets a value at
+    ''' every start ("=value" the key's default value), "name?=value" only where the value is missing
+    ''' (so what the program changes stays). $(ProgramPath) is the program folder; lines starting
+    ''' with ";" are comments.
     ''' </summary>
     Public Sub ApplySettings(ByVal filename As String, ByVal programpath As String)
         Dim key As RegistryKey = Nothing
@@ -43,7 +45,13 @@ Public Module modMain
             If line = "" OrElse line.StartsWith(";") Then Continue For
             If line.StartsWith("[") AndAlso line.EndsWith("]") Then
                 If key IsNot Nothing Then key.Close()
-                key = Registry.LocalMachine.CreateSubKey((clsUIKernel.CREGPATH & line.Substring(1, line.Length - 2)).TrimEnd("\"c))
+                name = line.Substring(1, line.Length - 2)
+                If name.StartsWith(CHKLM, StringComparison.OrdinalIgnoreCase) Then
+                    name = name.Substring(CHKLM.Length)
+                Else
+                    name = clsUIKernel.CREGPATH & name
+                End If
+                key = Registry.LocalMachine.CreateSubKey(name.TrimEnd("\"c))
             Else
                 p = line.IndexOf("="c)
                 name = line.Substring(0, p).Trim()

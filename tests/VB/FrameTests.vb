@@ -185,6 +185,23 @@ Public Class FrameTests
         Assert.Equal(0, m_UI.Count)
     End Sub
 
+    <Fact> Public Sub SettingsSetPlainValuesAtEveryStartAndDefaultsOnlyWhereMissing()
+        Dim file As String = IO.Path.GetTempFileName()
+        Dim key As String = "HKEY_LOCAL_MACHINE\" & clsUIKernel.CREGPATH & "FrameTest"
+        IO.File.WriteAllLines(file, New String() {"; comment", "[FrameTest]", "PATH=$(ProgramPath)x.dll", "User?=1"})
+        Try
+            modMain.ApplySettings(file, "/p")
+            Microsoft.Win32.Registry.SetValue(key, "PATH", "old")
+            Microsoft.Win32.Registry.SetValue(key, "User", "2")
+            modMain.ApplySettings(file, "/p")
+            Assert.Equal("/p/x.dll", Microsoft.Win32.Registry.GetValue(key, "PATH", ""))
+            Assert.Equal("2", Microsoft.Win32.Registry.GetValue(key, "User", ""))
+        Finally
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "FrameTest")
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
     <Fact> Public Sub KernelFailingToInitialiseStopsTheStart()
         Assert.False(m_UI.Start(New FrameTestFailingKernel))
         Assert.Null(m_UI.PACTwareKernel())
