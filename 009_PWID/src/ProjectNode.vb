@@ -9,6 +9,14 @@ Public Enum PACTwareEnumProjectNodeTyp
     ''' </summary>
     ID_CHANNEL = 1
     ID_PLANT = 2
+    ''' <summary>
+    ''' project root (never copied to the clipboard)
+    ''' </summary>
+    ID_PROJECTROOT = 3
+    ''' <summary>
+    ''' quickstart node (a child takes its protocols from the node above it)
+    ''' </summary>
+    ID_QUICKSTART = 4
 End Enum
 ''' <summary>
 ''' Event arguments are interface types, so handlers depend only on the contract and not on a

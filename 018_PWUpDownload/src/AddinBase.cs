@@ -70,7 +70,7 @@ namespace PWUpDownload
         {
             get
             {
-                return PACTwareEnumObjectTyp.pwAddin;
+                return PACTwareEnumObjectTyp.ID_PWADDIN;
             }
         }
 
@@ -157,7 +157,7 @@ namespace PWUpDownload
         {
             get
             {
-                return PACTwareEnumAddinTyp.pwStandardAddin;
+                return PACTwareEnumAddinTyp.ID_ADDIN_GENERAL;
             }
         }
 
@@ -173,6 +173,7 @@ namespace PWUpDownload
             mManager        = new Manager(mPWProject, mRootNode);
 			mMainForm       = new MainForm(mManager, this);
             mMainForm.ShowDialog();
+            mManager.Dispose();
             return null;
         }
 
@@ -184,7 +185,7 @@ namespace PWUpDownload
 
 			// The menu is only offered for the project-tree menu and only while the project holds
 			// at least one node; every other case returns null.
-			if (typ == PACTwareEnumMenuTyp.pwProjectTreeMenu && mPWProject.Collection.Count > 0)
+			if (typ == PACTwareEnumMenuTyp.ID_MENU_DEVICE && mPWProject.Collection.Count > 0)
 			{
 				if(node != null)
 				{
@@ -209,12 +210,12 @@ namespace PWUpDownload
 						// The child collection is indexed from 1, so position i is read as Item(i
 						// + 1).
 						IPACTwareProjectNode knoten = node.Childs.Item(i+1);
-						if (knoten.Typ == PACTwareEnumProjectNodeTyp.pwProjectModuleInstance)
+						if (knoten.Typ == PACTwareEnumProjectNodeTyp.ID_DEVICE)
 						{
 							sichtbarerKnoten = true;
 							break;
 						}
-						else if(knoten.Typ == PACTwareEnumProjectNodeTyp.pwProjectContainer && knoten.Childs != null && knoten.Childs.Count > 0)
+						else if(knoten.Typ == PACTwareEnumProjectNodeTyp.ID_CHANNEL && knoten.Childs != null && knoten.Childs.Count > 0)
 						{
 							sichtbarerKnoten = true;
 							break;
@@ -222,7 +223,7 @@ namespace PWUpDownload
 					}
 				}
 				clsMenuItem itmUpDownloadPlugin = new clsMenuItem("Up-/Download-Manager", false, sichtbarerKnoten, null, null,
-													PACTwareEnumUserinterfaceType.pwuForm, CUIPWUPDOWNLOADPLUGINLOAD);
+													PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, CUIPWUPDOWNLOADPLUGINLOAD);
                 clsMenu mnuContext = new clsMenu();
 				mnuContext.Add(itmUpDownloadPlugin);
                 // The node is remembered here because StartApplication builds the Manager from the
@@ -258,7 +259,7 @@ namespace PWUpDownload
 
             switch (typ)
             {
-                case PACTwareEnumUserinterfaceType.pwuUserControl:
+                case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT:
                 {
                     // Only the user-control request gets a ProgId, the About control; all other
                     // interface types get an empty string.

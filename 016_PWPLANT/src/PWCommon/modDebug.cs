@@ -8,8 +8,25 @@ namespace PWCommon
 	/// </summary>
 	public class modDebug
 	{
-		[System.Runtime.InteropServices.DllImport("user32.dll", EntryPoint = "FindWindow", CharSet = System.Runtime.InteropServices.CharSet.Auto)]
-		internal static extern IntPtr FindWindow( int lpClassName,  string lpWindowName);
+		/// <summary>
+		/// Managed replacement of user32 FindWindow (no user32 here): the main window handle of the
+		/// process whose main window carries the given title, else zero.
+		/// </summary>
+		internal static IntPtr FindWindow( int lpClassName,  string lpWindowName)
+		{
+			foreach (System.Diagnostics.Process p in System.Diagnostics.Process.GetProcesses())
+			{
+				try
+				{
+					if (p.MainWindowTitle == lpWindowName)
+						return p.MainWindowHandle;
+				}
+				catch
+				{
+				}
+			}
+			return IntPtr.Zero;
+		}
 
 		private static object m_TracObj = null;
 		private static bool m_Initialized = false;
@@ -101,13 +118,13 @@ namespace PWCommon
 					switch (typ)
 					{
 						case PROT.ERROR:
-							ltyp = PWID.PACTwareEnumLogTyp.PACTwareLogTypError;
+							ltyp = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR;
 							break;
 						case PROT.TRACE:
-							ltyp = PWID.PACTwareEnumLogTyp.PACTwareLogTypInterface;
+							ltyp = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE;
 							break;
 						default:
-							ltyp = PWID.PACTwareEnumLogTyp.PACTwareLogTypInfo;
+							ltyp = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG;
 							break;
 					}
 				m_PWBOLog.Add(m_DebugClass, ltyp, datastr);

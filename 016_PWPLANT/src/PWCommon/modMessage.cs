@@ -3,6 +3,7 @@ namespace PWCommon
 	public class modMessage
 	{
 		public const int MSG_REMOVE_NODE = 501;
+		public const int MSG_NODE_CONNECTED = 502;
 		
 		public modMessage()
 		{
@@ -24,6 +25,10 @@ namespace PWCommon
 						case MSG_REMOVE_NODE:
 							// -> Remove node <%s>?
 							stemp = "Remove node <%s>?";
+							break;
+						case MSG_NODE_CONNECTED:
+							// -> Node is connected
+							stemp = "The device is connected. Disconnect it before removing it.";
 							break;
 					}
 			}

@@ -61,7 +61,7 @@ namespace PWPLANT
 				m_PlantviewWndId = value;
 				if (m_PWPOUiKernel is PWID.IPACTwareAddinKernelEvents)
 				{
-					((PWID.IPACTwareAddinKernelEvents) (object) m_PWPOUiKernel).OnMenuChanged(this, PWID.PACTwareEnumMenuTyp.PACTwareMenuTypView);
+					((PWID.IPACTwareAddinKernelEvents) (object) m_PWPOUiKernel).OnMenuChanged(this, PWID.PACTwareEnumMenuTyp.ID_MENU_VIEW);
 				}
 				PWCommon.modDebug.TraceOut();
 			}
@@ -110,7 +110,7 @@ namespace PWPLANT
 		{
 			get
 			{
-				return PWID.PACTwareEnumObjectTyp.PACTwareObjectTypPACTware;
+				return PWID.PACTwareEnumObjectTyp.ID_PWADDIN;
 			}
 		}
 		
@@ -127,9 +127,9 @@ namespace PWPLANT
 			PWUtil3.clsMenuItem c;
 				switch (typ)
 				{
-					case PWID.PACTwareEnumMenuTyp.PACTwareMenuTypView:
+					case PWID.PACTwareEnumMenuTyp.ID_MENU_VIEW:
 						b = new PWUtil3.clsMenu();
-						c = new PWUtil3.clsMenuItem(m_MenuPlantviewStr, m_PlantviewWndId != "", true, null, null, PWID.PACTwareEnumUserinterfaceType.PACTwareUserinterfaceTypeUnknown, ((m_PlantviewWndId != "")?CUIPLANTVIEWUNLOAD:CUIPLANTVIEWLOAD));
+						c = new PWUtil3.clsMenuItem(m_MenuPlantviewStr, m_PlantviewWndId != "", true, null, null, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, ((m_PlantviewWndId != "")?CUIPLANTVIEWUNLOAD:CUIPLANTVIEWLOAD));
 						b.Add(c);
 						break;
 				}
@@ -209,7 +209,7 @@ namespace PWPLANT
 			PWID.IPACTwareWindow b;
 			switch (typ)
 			{
-				case PWID.PACTwareEnumUserinterfaceType.PACTwareUserinterfaceTypeUnknown:
+				case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED:
 					switch (typinfo)
 					{
 						case CUIPLANTVIEWUNLOAD:
@@ -247,7 +247,7 @@ namespace PWPLANT
 		{
 			get
 			{
-				return PWID.PACTwareEnumAddinTyp.PACTwareAddinTypNormal;
+				return PWID.PACTwareEnumAddinTyp.ID_ADDIN_GENERAL;
 			}
 		}
 		
@@ -322,7 +322,7 @@ namespace PWPLANT
 			PWCommon.modDebug.TraceIn();
 				switch (typ)
 				{
-					case PWID.PACTwareEnumUserinterfaceType.PACTwareUserinterfaceTypeUnknown:
+					case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED:
 						switch (typinfo)
 						{
 							case CUIPLANTVIEWLOAD:
@@ -331,7 +331,7 @@ namespace PWPLANT
 						}
 						break;
 					
-					case PWID.PACTwareEnumUserinterfaceType.PACTwareUserinterfaceTypeDialogAbout:
+					case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT:
 						a = "ctrlAbout";
 						break;
 				}
@@ -358,7 +358,7 @@ namespace PWPLANT
 			// leaves the window closed.
 			if (PWUtil3.clsRegistry.GetSettingExt(@"Software\PACTware\PACTware 3.5", "Settings", "frmPlantview", "0").Trim() == "1")
 			{
-				m_PWPOUiKernel.ShowWindow(this, PWID.PACTwareEnumUserinterfaceType.PACTwareUserinterfaceTypeUnknown, CUIPLANTVIEWLOAD);
+				m_PWPOUiKernel.ShowWindow(this, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, CUIPLANTVIEWLOAD);
 			}
 			PWCommon.modDebug.TraceOut();
 		}

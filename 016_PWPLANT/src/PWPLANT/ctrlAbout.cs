@@ -103,7 +103,7 @@ namespace PWPLANT
             // PictureBox1
             // 
             this.PictureBox1.Cursor = System.Windows.Forms.Cursors.Default;
-            this.PictureBox1.Image = ((System.Drawing.Image)(resources.GetObject("PictureBox1.Image")));
+            this.PictureBox1.Image = new System.Drawing.Bitmap(70, 76);
             this.PictureBox1.Location = new System.Drawing.Point(48, 124);
             this.PictureBox1.Name = "PictureBox1";
             this.PictureBox1.Size = new System.Drawing.Size(70, 76);
@@ -188,7 +188,7 @@ namespace PWPLANT
             // Image1
             // 
             this.Image1.Cursor = System.Windows.Forms.Cursors.Default;
-            this.Image1.Image = ((System.Drawing.Image)(resources.GetObject("Image1.Image")));
+            this.Image1.Image = new System.Drawing.Bitmap(32, 32);
             this.Image1.Location = new System.Drawing.Point(8, 6);
             this.Image1.Name = "Image1";
             this.Image1.Size = new System.Drawing.Size(32, 32);

@@ -152,7 +152,7 @@ namespace PWPLANT
 			// imglstData
 			// 
 			this.imglstData.ImageSize = new System.Drawing.Size(16, 16);
-			this.imglstData.ImageStream = ((System.Windows.Forms.ImageListStreamer)(resources.GetObject("imglstData.ImageStream")));
+			this.imglstData.Images.AddStrip(new System.Drawing.Bitmap(160, 16));
 			this.imglstData.TransparentColor = System.Drawing.Color.Transparent;
 			// 
 			// gridData
@@ -192,8 +192,8 @@ namespace PWPLANT
 			this.gridData.TabIndex = 2;
 			this.gridData.Tree.Column = 0;
 			this.gridData.Tree.LineColor = System.Drawing.Color.FromArgb(((System.Byte)(128)), ((System.Byte)(128)), ((System.Byte)(128)));
-			this.gridData.Tree.NodeImageCollapsed = ((System.Drawing.Image)(resources.GetObject("gridData.Tree.NodeImageCollapsed")));
-			this.gridData.Tree.NodeImageExpanded = ((System.Drawing.Image)(resources.GetObject("gridData.Tree.NodeImageExpanded")));
+			this.gridData.Tree.NodeImageCollapsed = new System.Drawing.Bitmap(9, 9);
+			this.gridData.Tree.NodeImageExpanded = new System.Drawing.Bitmap(9, 9);
 			this.gridData.Tree.Style = C1.Win.C1FlexGrid.TreeStyleFlags.CompleteLeaf;
 			this.gridData.SetupEditor += new C1.Win.C1FlexGrid.RowColEventHandler(this.gridData_SetupEditor);
 			this.gridData.MouseDown += new System.Windows.Forms.MouseEventHandler(this.gridData_MouseDown);
@@ -978,6 +978,9 @@ namespace PWPLANT
 					{
 						UpdateProjectNodeCaption(i, (IPACTwareProjectNode)descriptor);
 					}
+					// A plant node's own caption goes to its tag cell.
+					if((string)gridData[i,CCOL_NODEID] == nodeid)
+						gridData[i,CCOL_TAG] = caption;
 				}
 			}
 			modDebug.TraceOut();
@@ -1139,7 +1142,7 @@ namespace PWPLANT
 				node = m_Source.PWBO.Project().GetProjectNode((string)gridData[gridData.RowSel,CCOL_PROJNODEID]);
 				if(node != null)
 				{
-					((IPACTwareUIKernelAction)m_Source.PWPOUiKernel).DoProjectNodeAction(node, PACTwareEnumUserinterfaceType.PACTwareAction_Configuration, "");
+					((IPACTwareUIKernelAction)m_Source.PWPOUiKernel).DoProjectNodeAction(node, PACTwareEnumUserinterfaceType.PW_FRM_CONFIGURATION, "");
 				}
 			}
 		}
@@ -1478,7 +1481,8 @@ namespace PWPLANT
 			PACTwareEnumNodeChangeState state = projnode.ChangeState;
 			switch(state)
 			{
-				case PACTwareEnumNodeChangeState.ddtmchange:
+				case PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED:
+				case PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTMODIFIED:
 					gridData.SetCellImage(row, gridData.Cols[CCOL_DATACHANGED].Index, this.imglstData.Images[CIMG_CHANGED]);
 					gridData[row,CCOL_DATACHANGEDSORT] = 1;
 					break;
@@ -1498,11 +1502,11 @@ namespace PWPLANT
 				PACTwareEnumDeviceChangeState state = ((IPACTwareProjectNode3)projnode).DeviceChangeState;
 				switch(state)
 				{
-					case PACTwareEnumDeviceChangeState.Changed:
+					case PACTwareEnumDeviceChangeState.ID_DSTATE_CHANGED:
 						gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, this.imglstData.Images[CIMG_CHANGED]);
 						gridData[row,CCOL_DEVICECHANGEDSORT] = 1;
 						break;
-					case PACTwareEnumDeviceChangeState.Unknown:
+					case PACTwareEnumDeviceChangeState.ID_DSTATE_UNKNOWN:
 						gridData.SetCellImage(row, gridData.Cols[CCOL_DEVICECHANGED].Index, this.imglstData.Images[CIMG_UNKNOWN]);
 						gridData[row,CCOL_DEVICECHANGEDSORT] = 2;
 						break;
@@ -1529,19 +1533,19 @@ namespace PWPLANT
 			CellRange cell2 = gridData.GetCellRange(row,gridData.Cols[CCOL_DEVICEDTM].Index);
 			switch(projnode.OnlineState)
 			{
-				case PACTwareEnumNodeOnlineState.CONNECTEDONLINE:
+				case PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE:
 					cell.Style = gridData.Styles[CSTYLE_ONLINEHIGHLIGHT];
 					cell2.Style = gridData.Styles[CSTYLE_ONLINE];
 					gridData.SetCellImage(row, colindex, this.imglstData.Images[CIMG_CONNECTEDONLINE]);
 					gridData[row,CCOL_CONNECTEDSORT] = 3;
 					break;
-				case PACTwareEnumNodeOnlineState.CONNECTED:
+				case PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE:
 					cell.Style = gridData.Styles[CSTYLE_NORMAL];
 					cell2.Style = gridData.Styles[CSTYLE_ONLINE];
 					gridData.SetCellImage(row, colindex, this.imglstData.Images[CIMG_CONNECTED]);
 					gridData[row,CCOL_CONNECTEDSORT] = 2;
 					break;
-				case PACTwareEnumNodeOnlineState.NOTCONNECTED:
+				case PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION:
 					cell.Style = gridData.Styles[CSTYLE_NORMAL];
 					cell2.Style = gridData.Styles[CSTYLE_NORMAL];
 					gridData.SetCellImage(row, colindex, this.imglstData.Images[CIMG_NOTCONNECTED]);
@@ -1886,7 +1890,7 @@ namespace PWPLANT
 					IPACTwarePlantNode3 node = m_Source.PWBO3.SelectedPlantNode;
 					if(node != null)
 					{
-						if(modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, PACTwareEnumMessageTypes.PACTwareMT_YesNo, node.Caption) == PACTwareEnumMessageReturn.PACTwareMR_Yes)
+						if(modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, PACTwareEnumMessageTypes.ID_MSG_YESNO, node.Caption) == PACTwareEnumMessageReturn.ID_MSGRC_YES)
 						{
 							string reqid = "";
 							m_Source.PWBO3.Plant.RemovePlantNode(node, ref reqid);
@@ -1937,7 +1941,7 @@ namespace PWPLANT
 					if(sourceprojnode != null)
 					{
 						// Project nodes of type NetDevice cannot be dropped into the plant view.
-						if(sourceprojnode.Typ != PACTwareEnumProjectNodeTyp.NetDevice)
+						if(sourceprojnode.Typ != PACTwareEnumProjectNodeTyp.ID_CHANNEL)
 							b = DragDropEffects.Copy;
 					}
 					else if(sourcenode != null)
@@ -2232,6 +2236,40 @@ namespace PWPLANT
 		private void gridData_MouseUp(object sender, MouseEventArgs e)
 		{
 			m_DragBox = System.Drawing.Rectangle.Empty;
+		}
+		/// <summary>
+		/// Remembers the button for the double-click edit and, for a left press on a row, the drag
+		/// box that gridData_MouseMove leaves to drag the node out. A right click on the header
+		/// offers the column and table view menu, on a plant node row the plant node menu.
+		/// </summary>
+		private void gridData_MouseDown(object sender, MouseEventArgs e)
+		{
+			HitTestInfo hit = gridData.HitTest(new Point(e.X, e.Y));
+			m_LastMouseButton = e.Button;
+			m_InsideGridClick = hit.Row > 0;
+			if(e.Button == MouseButtons.Left && hit.Row > 0)
+			{
+				Size size = SystemInformation.DragSize;
+				m_DragBox = new Rectangle(new Point(e.X - size.Width/2, e.Y - size.Height/2), size);
+			}
+			else
+				m_DragBox = System.Drawing.Rectangle.Empty;
+			if(e.Button != MouseButtons.Right)
+				return;
+			if(hit.Row == 0)
+			{
+				ContextMenu menu = new ContextMenu();
+				// The item index is the CCOL_ID_ of the column, as mnHeaderColumn_Click expects.
+				for(int i=0;i<m_HeaderToolTip.Length;i++)
+					menu.MenuItems.Add(m_HeaderToolTip[i], new EventHandler(this.mnHeaderColumn_Click)).Checked = gridData.Cols[GetColnameFromIndex(i)].Visible;
+				menu.MenuItems.Add("-");
+				menu.MenuItems.Add(m_TableView ? m_TreeViewStr : m_TableViewStr, new EventHandler(this.mnHeaderTableView_Click));
+				menu.Show(gridData, new Point(e.X, e.Y));
+			}
+			else if(hit.Row > 0 && (NODETYPE)gridData[hit.Row,CCOL_TYPE] == NODETYPE.PLANTNODE && m_Source.PWPOUiKernel3 != null)
+			{
+				m_Source.PWPOUiKernel3.ShowPlantNodeMenu(m_Source.PWBO3.Plant.GetPlantNode((string)gridData[hit.Row,CCOL_NODEID]));
+			}
 		}
 
 		private void gridData_ValidateEdit(object sender, C1.Win.C1FlexGrid.ValidateEditEventArgs arg)

@@ -190,11 +190,11 @@ namespace PWPROJECT3
         {
             PWID.IPACTwareProjectNode projnod = m_Source.PWBO.SelectedProjectNode;
 
-            if (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Maintenance && projnod != null && projnod.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.Remove) && modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, PWID.PACTwareEnumMessageTypes.MessageConfirmSelectNo, projnod.Caption) == PWID.PACTwareEnumMessageReturn.Yes)
+            if (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE && projnod != null && projnod.CatalogueObject.UseCaseSupported(PWID.PACTwareEnumDeviceUseCase.ID_DELETE) && modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 501, PWID.PACTwareEnumMessageTypes.ID_MSG_YESNO | PWID.PACTwareEnumMessageTypes.ID_MSG_QUESTION | PWID.PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, projnod.Caption) == PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES)
             {
-                if (projnod.OnlineState == PWID.PACTwareEnumNodeOnlineState.Online || projnod.OnlineState == PWID.PACTwareEnumNodeOnlineState.Connected)
+                if (projnod.OnlineState == PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE || projnod.OnlineState == PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)
                 {
-                    modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 502, PWID.PACTwareEnumMessageTypes.MessageError, "");
+                    modMessage.ShowMessage(m_Source.MainLanguage, m_Source.PWPOUiKernel, 502, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, "");
                     return;
                 }
 
@@ -213,12 +213,12 @@ namespace PWPROJECT3
             bool success = false;
 
             modDebug.TraceIn();
-            if (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Maintenance)
+            if (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE)
             {
                 PWID.IPACTwareProjectNode projnod = null;
 
                 projnod = m_Source.PWBO.SelectedProjectNode;
-                if (projnod.Typ != PWID.PACTwareEnumProjectNodeTyp.ProjectRoot)
+                if (projnod != null && projnod.Typ != PWID.PACTwareEnumProjectNodeTyp.ID_PROJECTROOT)
                     success = ((PWID.IPACTwareProjectInt)m_Source.PWBO.Clipboard()).AddProjectNode(projnod);
 
             }
@@ -313,7 +313,7 @@ namespace PWPROJECT3
                         node = m_Source.PWBO.Project().GetProjectNode((string)gridData[row, CCOL_NODEID]);
                         if (node != null)
                         {
-                            ((PWID.IPACTwareUIKernelAction)m_Source.PWPOUiKernel).DoProjectNodeAction(node, PWID.PACTwareEnumUserinterfaceType.Edit, "");
+                            ((PWID.IPACTwareUIKernelAction)m_Source.PWPOUiKernel).DoProjectNodeAction(node, PWID.PACTwareEnumUserinterfaceType.PW_FRM_EDIT, "");
                         }
                         break;
                     default: 
@@ -478,7 +478,7 @@ namespace PWPROJECT3
                     if (gridData.Rows[i].Node.Children > 1)
                     {
                         projnod2 = m_Source.PWBO.Project().GetProjectNode((string)gridData[i+1, CCOL_NODEID]);
-                        if (projnod2 != null && projnod2.Typ == PWID.PACTwareEnumProjectNodeTyp.Device)
+                        if (projnod2 != null && projnod2.Typ == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
                         {
                             gridData.Rows[i].Node.Sort(m_SortOrder, icol, icol);
                         }
@@ -558,7 +558,8 @@ namespace PWPROJECT3
             PWID.PACTwareEnumNodeChangeState chgstate = projnode.ChangeState;
             switch (chgstate)
             {
-                case PWID.PACTwareEnumNodeChangeState.Changed:
+                case PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED:
+                case PWID.PACTwareEnumNodeChangeState.ID_PSTATE_TRANSIENTMODIFIED:
                     gridData.SetCellImage(row, ((C1.Win.C1FlexGrid.Column)gridData.Cols[CCOL_DATACHANGED]).Index, (System.Drawing.Image)imglstData.Images[CIMG_CHANGED]);
                     gridData[row, CCOL_DATACHANGEDSORT] = 1;
                     break;
@@ -580,16 +581,16 @@ namespace PWPROJECT3
                 // Sort order: DataOK 0, DataMismatch 1, verification not supported 2.
                 switch (((PWID.IPACTwareProjectNode3)projnode).DeviceChangeState)
                 {
-                    case PWID.PACTwareEnumDeviceChangeState.DataMismatch:
+                    case PWID.PACTwareEnumDeviceChangeState.ID_DSTATE_CHANGED:
                         gridData.SetCellImage(row, ((C1.Win.C1FlexGrid.Column)gridData.Cols[CCOL_DEVICECHANGED]).Index, (System.Drawing.Image)imglstData.Images[CIMG_CHANGED]);
                         gridData[row, CCOL_DEVICECHANGEDSORT] = 1;
                         break;
-                    case PWID.PACTwareEnumDeviceChangeState.DeviceVerificationNotSupported:
+                    case PWID.PACTwareEnumDeviceChangeState.ID_DSTATE_UNKNOWN:
                         gridData.SetCellImage(row, ((C1.Win.C1FlexGrid.Column)gridData.Cols[CCOL_DEVICECHANGED]).Index, (System.Drawing.Image)imglstData.Images[CIMG_UNKNOWN]);
                         gridData[row, CCOL_DEVICECHANGEDSORT] = 2;
                         break;
 
-                    case PWID.PACTwareEnumDeviceChangeState.DataOK:
+                    case PWID.PACTwareEnumDeviceChangeState.ID_DSTATE_UNCHANGED:
                     default:
                         gridData.SetCellImage(row, ((C1.Win.C1FlexGrid.Column)gridData.Cols[CCOL_DEVICECHANGED]).Index, null);
                         gridData[row, CCOL_DEVICECHANGEDSORT] = 0;
@@ -615,19 +616,19 @@ namespace PWPROJECT3
 			C1.Win.C1FlexGrid.Row gridRow = gridData.Rows[row];
             switch (projnode.OnlineState)
             {
-                case PWID.PACTwareEnumNodeOnlineState.Online:
+                case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE:
 					gridRow.Style = gridData.Styles[CSTYLE_ONLINE];
 					cell.Style = gridData.Styles[CSTYLE_ONLINEHIGHLIGHT]; ;
 					gridData.SetCellImage(row, col, (System.Drawing.Image)imglstData.Images[CIMG_CONNECTEDONLINE]);
                     gridData[row, CCOL_CONNECTEDSORT] = 3;
                     break;
-                case PWID.PACTwareEnumNodeOnlineState.Connected:
+                case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE:
 					gridRow.Style = gridData.Styles[CSTYLE_ONLINE];
 					cell.Style = gridData.Styles[CSTYLE_NORMAL]; ;
 					gridData.SetCellImage(row, col, (System.Drawing.Image)imglstData.Images[CIMG_CONNECTED]);
                     gridData[row, CCOL_CONNECTEDSORT] = 2;
                     break;
-                case PWID.PACTwareEnumNodeOnlineState.Offline:
+                case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION:
 					gridRow.Style = gridData.Styles[CSTYLE_NORMAL];
 					cell.Style = gridData.Styles[CSTYLE_NORMAL]; ;
 					gridData.SetCellImage(row, col, (System.Drawing.Image)imglstData.Images[CIMG_NOTCONNECTED]);
@@ -729,7 +730,7 @@ namespace PWPROJECT3
                         }
                     }
                     newnod.Sort(m_SortOrder, icol, icol);
-                    if (node.Typ != PWID.PACTwareEnumProjectNodeTyp.ProjectRoot)
+                    if (node.Typ != PWID.PACTwareEnumProjectNodeTyp.ID_PROJECTROOT)
                     {
                         parnod.Sort(m_SortOrder, icol, icol);
                     }
@@ -842,7 +843,7 @@ namespace PWPROJECT3
 
             tmp = "";
             // For devices, the channel column shows the caption of the first parent.
-            if (node.Typ == PWID.PACTwareEnumProjectNodeTyp.Device)
+            if (node.Typ == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
             {
                 if (node.Parents != null && node.Parents.Count>0)
                 {
@@ -1071,7 +1072,7 @@ namespace PWPROJECT3
 			// imglstData
 			// 
 			this.imglstData.ImageSize = new System.Drawing.Size(16, 16);
-			this.imglstData.ImageStream = ((System.Windows.Forms.ImageListStreamer) (resources.GetObject("imglstData.ImageStream")));
+			this.imglstData.Images.AddStrip(new System.Drawing.Bitmap(208, 16));
 			this.imglstData.TransparentColor = System.Drawing.Color.Transparent;
 			// 
 			// gridData
@@ -1111,8 +1112,8 @@ namespace PWPROJECT3
 			this.gridData.TabIndex = 2;
 			this.gridData.Tree.Column = 0;
 			this.gridData.Tree.LineColor = System.Drawing.Color.FromArgb(((System.Byte)(128)), ((System.Byte)(128)), ((System.Byte)(128)));
-			this.gridData.Tree.NodeImageCollapsed = ((System.Drawing.Image) (resources.GetObject("gridData.Tree.NodeImageCollapsed")));
-			this.gridData.Tree.NodeImageExpanded = ((System.Drawing.Image) (resources.GetObject("gridData.Tree.NodeImageExpanded")));
+			this.gridData.Tree.NodeImageCollapsed = new System.Drawing.Bitmap(9, 9);
+			this.gridData.Tree.NodeImageExpanded = new System.Drawing.Bitmap(9, 9);
 			this.gridData.Tree.Style = C1.Win.C1FlexGrid.TreeStyleFlags.SimpleLeaf;
 			this.gridData.MouseDown += new System.Windows.Forms.MouseEventHandler(this.gridData_MouseDown);
 			this.gridData.ValidateEdit += new C1.Win.C1FlexGrid.ValidateEditEventHandler(this.gridData_ValidateEdit);
@@ -1345,11 +1346,11 @@ namespace PWPROJECT3
             // The flags are fixed from the user role at initialisation. Index 2 (Maintenance)
             // gates slow-click renaming. Index 3 (Supervisor) gates delete, cut, paste and
             // dragging.
-            m_UserFlags[0] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Operator);
-            m_UserFlags[1] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Expert);
-            m_UserFlags[2] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Maintenance);
-            m_UserFlags[3] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Supervisor);
-            m_UserFlags[4] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.Service);
+            m_UserFlags[0] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_OBSERVER);
+            m_UserFlags[1] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_OPERATOR);
+            m_UserFlags[2] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE);
+            m_UserFlags[3] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_PLANNINGENGINEER);
+            m_UserFlags[4] = (m_Source.PWBO.UserRole >= PWID.PACTwareEnumUserRole.ID_USER_ADMINISTRATOR);
 
             // The language must be applied before the first fill, so the host root row gets its
             // localised caption.
@@ -1907,6 +1908,8 @@ namespace PWPROJECT3
 
         public void OnOpenProject(bool success)
         {
+            // An opened project brings new nodes, which need the sinks just as a new one does.
+            OnNewProject(success);
 		}
         #endregion IPACTwareAction Events
 
@@ -1947,7 +1950,7 @@ namespace PWPROJECT3
                 projnod = m_Source.PWBO.Project().GetProjectNode((string)gridData[hit.Row, CCOL_NODEID]); ;
                 if (projnod != null && projnod == m_Source.PWBO.SelectedProjectNode)
                 {
-                    if (projnod.Typ == PWID.PACTwareEnumProjectNodeTyp.Device)
+                    if (projnod.Typ == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
                     {
                         m_StartRowEditor = true;
                         m_EditTimer.Start();
@@ -1996,7 +1999,7 @@ namespace PWPROJECT3
                     if (gridData.Rows[i].Node.Children > 0)
                     {
                         projnod = m_Source.PWBO.Project().GetProjectNode((string)gridData[i + 1, CCOL_NODEID]);
-                        if (projnod != null && projnod.Typ == PWID.PACTwareEnumProjectNodeTyp.Device)
+                        if (projnod != null && projnod.Typ == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
                         {
                             ((C1.Win.C1FlexGrid.C1FlexGridBase)gridData).Rows[i].Node.Sort(e.Order, icol, icol);
                         }
@@ -2096,8 +2099,8 @@ namespace PWPROJECT3
         }
 
         /// <summary>
-        /// This applies the same lookup and parent check as gridData_DragDrop. Move is offered only
-        /// where the drop would be accepted.
+        /// This applies the same lookup and parent check as gridData_DragDrop. Move (clipboard node) or
+        /// Copy (catalogue entry) is offered only where the drop would be accepted.
         /// </summary>
         private void gridData_DragOver(object sender, DragEventArgs e)
         {
@@ -2154,7 +2157,7 @@ namespace PWPROJECT3
                         }
                         if (IsValidParent(node, m_Source.PWBO.Project().GetProjectNode(id)))
                         {
-                            effect = DragDropEffects.Move;
+                            effect = (projnode != null) ? DragDropEffects.Move : DragDropEffects.Copy;
                         }
                     }
                 }
@@ -2306,7 +2309,7 @@ namespace PWPROJECT3
                 if (nodetyp == NODETYPE.PROJECTNODE)
                 {
                     id = (string)gridData[hit.Row, CCOL_NODEID];
-                    gridData.DoDragDrop(id, DragDropEffects.Move);
+                    gridData.DoDragDrop(id, DragDropEffects.Move | DragDropEffects.Copy);
                 }
 			}
         }
@@ -2314,6 +2317,46 @@ namespace PWPROJECT3
 		private void gridData_MouseUp(object sender, MouseEventArgs e)
         {
             m_DragBox = Rectangle.Empty;
+        }
+
+        /// <summary>
+        /// Remembers the button for the double-click edit and, for a left press on a row, the drag
+        /// box that gridData_MouseMove leaves to drag the node out. A right click on the header
+        /// offers the column and table view menu, on a project node the device menu of its device
+        /// object.
+        /// </summary>
+        private void gridData_MouseDown(object sender, MouseEventArgs e)
+        {
+            C1.Win.C1FlexGrid.HitTestInfo hit = gridData.HitTest(new Point(e.X, e.Y));
+
+            m_LastMouseButton = e.Button;
+            if (e.Button == MouseButtons.Left && hit.Row > 0)
+            {
+                Size size = SystemInformation.DragSize;
+                m_DragBox = new Rectangle(new Point(e.X - size.Width / 2, e.Y - size.Height / 2), size);
+            }
+            else
+            {
+                m_DragBox = Rectangle.Empty;
+            }
+            if (e.Button != MouseButtons.Right)
+                return;
+            if (hit.Row == 0)
+            {
+                ContextMenu menu = new ContextMenu();
+                // The item index is the CCOL_ID_ of the column, as mnHeaderColumn_Click expects.
+                for (int i = 0; i < m_HeaderToolTip.Length; i++)
+                    menu.MenuItems.Add(m_HeaderToolTip[i], new EventHandler(mnHeaderColumn_Click)).Checked = gridData.Cols[GetColnameFromIndex(i)].Visible;
+                menu.MenuItems.Add("-");
+                menu.MenuItems.Add(m_TableView ? m_TreeViewStr : m_TableViewStr, new EventHandler(mnHeaderTableView_Click));
+                menu.Show(gridData, new Point(e.X, e.Y));
+            }
+            else if (hit.Row > 0 && (NODETYPE)gridData[hit.Row, CCOL_TYPE] == NODETYPE.PROJECTNODE)
+            {
+                PWID.IPACTwareProjectNode node = m_Source.PWBO.Project().GetProjectNode((string)gridData[hit.Row, CCOL_NODEID]);
+                if (node != null)
+                    m_Source.PWPOUiKernel.ShowDeviceMenu(node);
+            }
         }
 
 

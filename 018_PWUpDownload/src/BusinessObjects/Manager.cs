@@ -78,7 +78,7 @@ namespace PWUpDownload.BusinessObjects
                   IPACTwareProjectNode tmpNode = proj.Collection.Item(i) as IPACTwareProjectNode;
 				  // The as-cast yields null for items that are not project nodes, which would fail
 				  // on this access.
-				  if (tmpNode.Typ == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE)
+				  if (tmpNode.Typ == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
 				  {
 					  // Only nodes without parents become top-level children; all others are
 					  // reached through their parents.
@@ -173,7 +173,7 @@ namespace PWUpDownload.BusinessObjects
         {
             if (protocols == null || t == null) return;
             Node n = t as Node;
-            if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE)
+            if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
             {
                 ArrayList usedProts = n.GetUsedProtocols();
                 // The node is first deselected, so after this call selection reflects exactly the
@@ -216,7 +216,7 @@ namespace PWUpDownload.BusinessObjects
 	public void ResetNodeStates(Traversable t)
         {
             Node n = t as Node;
-            if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE)
+            if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
             {
                 n.NodeState = NodeState.INACTIVE;
             }
@@ -254,7 +254,7 @@ namespace PWUpDownload.BusinessObjects
 		{
             Node n = t as Node;
 
-			if (n != null &&n.Type == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE)
+			if (n != null &&n.Type == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
             {
                 // Each node gets the manager as its node event sink and forwards NodeState changes
                 // to RefreshGUI.
@@ -287,6 +287,7 @@ namespace PWUpDownload.BusinessObjects
           if (n != null)
           {
             n.RemoveNodeEventSink(this);
+            n.RemoveNodeEventSink(n);
             // Removing a new delegate instance works because delegate equality compares target and
             // method, so the handler added in RegisterNodeEvents is removed.
             n.NodeStateChanged -= new Node.NodeStateChangedHandler(RefreshGUI);
@@ -358,7 +359,7 @@ namespace PWUpDownload.BusinessObjects
 		private void RefreshGUI(Node n)
         {
 			// Only nodes of type PACT_PNTYP_NODE reach the view.
-			if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE)
+			if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
             {
                 if (DoRefreshEvent != null)
                 {
@@ -429,7 +430,7 @@ namespace PWUpDownload.BusinessObjects
 		//<metadata descriptoridtoken="TOKEN0904292328258280262514">
 		public PACTwareEnumObjectTyp typ
 		{
-			get {return PACTwareEnumObjectTyp.PACT_OTYP_OTHER;}
+			get {return PACTwareEnumObjectTyp.ID_OTHERS;}
 		}
 
 		//<metadata descriptoridtoken="TOKEN0904292328258280262515">
@@ -573,7 +574,7 @@ namespace PWUpDownload.BusinessObjects
 		private void NodeEntries(ArrayList list, Traversable t)
 		{
 			Node n = t as Node;
-			if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE)
+			if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
 			{
 				if (n.Selected)
 				{

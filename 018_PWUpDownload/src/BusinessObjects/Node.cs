@@ -59,7 +59,7 @@ namespace PWUpDownload.BusinessObjects
                     parents = this.mProjectNode.Parents.Item(1);
                     // A quickstart parent is skipped, and its own first parent supplies the
                     // supported protocols instead.
-                    if (parents.Typ == PACTwareEnumProjectNodeTyp.ptnQuickstart)
+                    if (parents.Typ == PACTwareEnumProjectNodeTyp.ID_QUICKSTART)
                     {
                         parents = parents.Parents.Item(1);
                     }
@@ -152,7 +152,7 @@ namespace PWUpDownload.BusinessObjects
         }
 
         public PACTwareEnumObjectTyp typ =>
-            PACTwareEnumObjectTyp.onNode;
+            PACTwareEnumObjectTyp.ID_PWPROJECTNODE;
 
         /// <summary>
         /// Plain stored value. It is not read from or kept in step with OnlineState.
@@ -181,7 +181,7 @@ namespace PWUpDownload.BusinessObjects
             {
                 // Quickstart nodes keep their selection value. The event fires only on an actual
                 // change.
-                if ((this.Type != PACTwareEnumProjectNodeTyp.ptnQuickstart) && (this.mSelected != value))
+                if ((this.Type != PACTwareEnumProjectNodeTyp.ID_QUICKSTART) && (this.mSelected != value))
                 {
                     this.mSelected = value;
                     if (this.NodeStateChanged != null)

@@ -9,6 +9,7 @@ using C1.Win.C1FlexGrid;
 using System.Xml;
 
 using Node = PWUpDownload.BusinessObjects.Node;
+using NodeFunctions = PWUpDownload.BusinessObjects.NodeFunctions;
 
 namespace PWUpDownload.GUI
 {
@@ -97,11 +98,11 @@ namespace PWUpDownload.GUI
 			// Each flag is true for that role and every higher one, which relies on the enum's
 			// ordering. Index 1 gates Upload and index 2 gates Download, here and in
 			// LockDuringExecution.
-			m_UserFlags[0] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.Service;
-			m_UserFlags[1] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.Maintain;
-			m_UserFlags[2] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.Control;
-			m_UserFlags[3] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.Engineer;
-			m_UserFlags[4] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.Administrator;
+			m_UserFlags[0] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.ID_USER_OBSERVER;
+			m_UserFlags[1] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.ID_USER_OPERATOR;
+			m_UserFlags[2] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.ID_USER_MAINTENANCE;
+			m_UserFlags[3] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.ID_USER_PLANNINGENGINEER;
+			m_UserFlags[4] = addinBase.PWBO.UserRole>=PWID.PACTwareEnumUserRole.ID_USER_ADMINISTRATOR;
 
 			bDownload.Enabled = m_UserFlags[2];
 			bUpload.Enabled   = m_UserFlags[1];
@@ -463,7 +464,7 @@ namespace PWUpDownload.GUI
             this.Controls.Add(this.groupBoxTreeDisplay);
             this.Controls.Add(this.groupBoxProtocols);
             this.Controls.Add(this.panelButtons);
-            this.Icon = ((System.Drawing.Icon)(resources.GetObject("$this.Icon")));
+            this.Icon = System.Drawing.SystemIcons.Application;
             this.MinimumSize = new System.Drawing.Size(752, 335);
             this.Name = "MainForm";
             this.ShowInTaskbar = false;
@@ -507,7 +508,7 @@ namespace PWUpDownload.GUI
 		private void bClose_Click(object sender, System.EventArgs e)
 		{
 			mManager.NodeFunctions.Abort();
-			base.Dispose();
+			Close();
 		}
 
 		private void bAbort_Click(object sender, System.EventArgs e)
@@ -1019,16 +1020,16 @@ namespace PWUpDownload.GUI
 		{
 			switch (onlineState)
 			{
-				case PWID.PACTwareEnumNodeOnlineState.CONNECTED_OFFLINE:
+				case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE:
 					r[(int)Columns.ONLINESTATE]=this.mStateConnectedOffline;
 					break;
-				case PWID.PACTwareEnumNodeOnlineState.CONNECTED_ONLINE:
+				case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE:
 					r[(int)Columns.ONLINESTATE]=this.mStateConnectedOnline;
 					break;
-				case PWID.PACTwareEnumNodeOnlineState.NO_CONNECTION:
+				case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION:
 					r[(int)Columns.ONLINESTATE]=this.mStateNoConnection;
 					break;
-				case PWID.PACTwareEnumNodeOnlineState.UNKWNOWN:
+				case PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN:
 					r[(int)Columns.ONLINESTATE]=this.mStateUnknown;
 					break;
 			}

@@ -5,8 +5,6 @@ using System.Windows.Forms;
 using System.IO;
 
 using PWID;
-using PWID.Events;
-using PWID.Methods;
 
 namespace PWUpDownload.GUI
 {
@@ -62,7 +60,7 @@ namespace PWUpDownload.GUI
         #region Property typ
         public PWID.PACTwareEnumObjectTyp typ
         {
-            get { return PACTwareEnumObjectTyp.DownloadSoftware;}
+            get { return PACTwareEnumObjectTyp.ID_PWUSERINTERFACE;}
         }
         #endregion
 
@@ -294,7 +292,7 @@ namespace PWUpDownload.GUI
             // 
             // pbIxmetiaLogo
             // 
-            this.pbIxmetiaLogo.Image = ((System.Drawing.Image)(resources.GetObject("pbIxmetiaLogo.Image")));
+            this.pbIxmetiaLogo.Image = new System.Drawing.Bitmap(201, 50);
             this.pbIxmetiaLogo.Location = new System.Drawing.Point(120, 8);
             this.pbIxmetiaLogo.Name = "pbIxmetiaLogo";
             this.pbIxmetiaLogo.Size = new System.Drawing.Size(201, 50);
@@ -303,7 +301,7 @@ namespace PWUpDownload.GUI
             // 
             // pwLogo
             // 
-            this.pwLogo.Image = ((System.Drawing.Image)(resources.GetObject("pwLogo.Image")));
+            this.pwLogo.Image = new System.Drawing.Bitmap(32, 32);
             this.pwLogo.Location = new System.Drawing.Point(8, 8);
             this.pwLogo.Name = "pwLogo";
             this.pwLogo.Size = new System.Drawing.Size(32, 32);

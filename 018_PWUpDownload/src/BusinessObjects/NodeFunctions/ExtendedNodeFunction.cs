@@ -17,7 +17,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
         {
             if (node.UseCaseSupported(UseCase))
             {
-                if (node.OnlineState == PACTwareEnumNodeOnlineState.eNodeOffline)
+                if (node.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
                 {
                     // Offline nodes are marked for automatic mode and connected before the step
                     // runs.
@@ -45,9 +45,9 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
         {
             // Disconnect only nodes this step brought online: ones that started offline and are
             // now neither offline nor failed.
-            if (n.OnlineState != PACTwareEnumNodeOnlineState.eNodeOffline
-                && n.OnlineState != PACTwareEnumNodeOnlineState.eNodeFailure
-                && n.InitialOnlineState == PACTwareEnumNodeOnlineState.eNodeOffline)
+            if (n.OnlineState != PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
+                && n.OnlineState != PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN
+                && n.InitialOnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
             {
                 mPWProject.DisconnectNode(n.ID);
             }

@@ -193,7 +193,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
           Node n = t as Node;
           // Only selected nodes of type PACT_PNTYP_NODE are queued; other tree entries are still
           // walked so their descendants can be picked up.
-          if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.PACT_PNTYP_NODE && n.Selected)
+          if (n != null && n.Type == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE && n.Selected)
           {
             n.NeedsAutomaticMode = false;
             // The online state at collection time is kept on the node before any action changes
@@ -649,7 +649,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		//<metadata TOKEN0903312352252326301988</metadata>
 		public PACTwareEnumObjectTyp typ
 		{
-			get {return PACTwareEnumObjectTyp.PACT_OTYP_OTHER;}
+			get {return PACTwareEnumObjectTyp.ID_OTHERS;}
 		}
 		//<metadata TOKEN0903312352252326301989</metadata>
 		public string id

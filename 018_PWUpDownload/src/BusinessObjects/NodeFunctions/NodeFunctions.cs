@@ -13,7 +13,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		protected override PACTwareEnumDeviceUseCase UseCase
 		{
 			// Connect runs on nodes that support the online use case.
-			get {return PACTwareEnumDeviceUseCase.PACT_UC_ONLINE;}
+			get {return PACTwareEnumDeviceUseCase.ID_CONNECT;}
 		}
 		//</metadata>
 
@@ -24,9 +24,9 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			get 
 			{
 				ArrayList onlineStates = new ArrayList();
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_NOTAVAILABLE);
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_ONCONNECT);
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_ONLINE);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE);
 				return onlineStates;
 			}
 		}
@@ -58,8 +58,8 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		{
 			// Nodes already online or connecting are skipped as successful before the base class
 			// checks anything, so they are never marked as errors.
-			if (node.OnlineState == PACTwareEnumNodeOnlineState.PACT_NODS_ONLINE ||
-				node.OnlineState == PACTwareEnumNodeOnlineState.PACT_NODS_ONCONNECT)
+			if (node.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE ||
+				node.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)
 			{
 				ProcessNextNode(node, true);
 				return;
@@ -99,7 +99,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		//<metadata descriptoridtoken="TOKEN0904021128042260562500">
 		protected override PACTwareEnumDeviceUseCase UseCase
 		{
-			get {return PACTwareEnumDeviceUseCase.PACT_UC_ONLINE;}
+			get {return PACTwareEnumDeviceUseCase.ID_CONNECT;}
 		}
 		//</metadata>
 
@@ -109,8 +109,8 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			get 
 			{
 				ArrayList onlineStates = new ArrayList();
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_NOTAVAILABLE);
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_OFFLINE);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION);
 				return onlineStates;
 			}
 		}
@@ -151,7 +151,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		protected override void Execute (Node node)
 		{
 			// A node that is already offline counts as done without any call to the project.
-			if (node.OnlineState == PACTwareEnumNodeOnlineState.PACT_NODS_OFFLINE)
+			if (node.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
 			{
 				ProcessNextNode(node, true);
 				return;
@@ -180,7 +180,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		//<metadata descriptoridtoken="TOKEN0904030954404063472356">
 		protected override PACTwareEnumDeviceUseCase UseCase
 		{
-			get {return PACTwareEnumDeviceUseCase.PACT_UC_DOWNLOAD;}
+			get {return PACTwareEnumDeviceUseCase.ID_DOWNLOAD;}
 		}
 		//</metadata>
 
@@ -190,7 +190,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			get 
 			{
 				ArrayList onlineStates = new ArrayList();
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_NOTAVAILABLE);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN);
 				return onlineStates;
 			}
 		}
@@ -206,7 +206,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			switch (ActionState)
 			{
 				case ACTIONSTATE.START:
-					if (node.OnlineState == PACTwareEnumNodeOnlineState.PACT_NODS_OFFLINE)
+					if (node.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
 					{
 						// The flag records that this function opened the connection, so it is
 						// closed again after the download.
@@ -392,7 +392,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		//<metadata descriptoridtoken="TOKEN0904030946123839218764">
 		protected override PACTwareEnumDeviceUseCase UseCase
 		{
-			get {return PACTwareEnumDeviceUseCase.PACT_UC_UPLOAD;}
+			get {return PACTwareEnumDeviceUseCase.ID_UPLOAD;}
 		}
 		//</metadata>
 
@@ -402,7 +402,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			get 
 			{
 				ArrayList onlineStates = new ArrayList();
-				onlineStates.Add(PACTwareEnumNodeOnlineState.PACT_NODS_NOTAVAILABLE);
+				onlineStates.Add(PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN);
 				return onlineStates;
 			}
 		}
@@ -427,7 +427,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			switch (ActionState)
 			{
 				case ACTIONSTATE.START:
-					if (node.OnlineState == PACTwareEnumNodeOnlineState.PACT_NODS_OFFLINE)
+					if (node.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
 					{
 						// The flag records that this function opened the connection, so it is
 						// closed again after the upload.
