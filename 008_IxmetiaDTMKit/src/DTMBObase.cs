@@ -11,11 +11,7 @@ using Jigfdt.COMInterop;
 using Ixmetia.DTMKit.Trace;
 using Ixmetia.IDTMKitRemote.Events;
 using Ixmetia.DTMKit.ErrorHandling;
-using Ixmetia.DTMKit.PluginContracts;
-using Ixmetia.DTMKit.Protocol;
-using Ixmetia.DTMKit.Versioning;
 using Ixmetia.DTMKit.Engine;
-using Ixmetia.DTMKit.Constants;
 using Ixmetia.DTMKit.FDT;
 using Ixmetia.ProtocolContract;
 using Ixmetia.Common.Localization;
@@ -27,12 +23,12 @@ using Microsoft.Practices.Unity;
 
 using Ixmetia.DTMKit.Remoting;
 using Ixmetia.IDTMKit.DtmFunctions;
-using Ixmetia.Common.Helper;
 using Ixmetia.IDTMKitRemote.Kernel;
 using System.IO;
 
 namespace Ixmetia.DTMKit
 {
+    using Handler = Ixmetia.DTMKit.ErrorHandling.Handler;
     [ComVisible(true)]
     public abstract class DTMBObase : RemotingObject, IDisposable, IDtm, IDtmInformation, IDtmParameter, IDtmActiveXInformation,
         IDtmChannel, IFdtEvents, UCOMIPersistStreamInit, UCOMIPersist, Ixmetia.IDTMKit.Tracing.IDTMTrace, Ixmetia.IDTMKitRemote.Kernel.IBO,

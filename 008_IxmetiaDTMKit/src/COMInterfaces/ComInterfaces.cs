@@ -20,6 +20,13 @@ namespace Ixmetia.DTMKit.COMInterfaces
         void UnRegisterClassReqCategories([In] ref Guid rclsid, int cCategories, [In, MarshalAs(UnmanagedType.LPArray)] Guid[] rgcatid);
     }
 
+    /// <summary>The system's component category manager (COM class).</summary>
+    [ComImport]
+    [Guid("0002E005-0000-0000-C000-000000000046")]
+    internal class StdComponentCategoriesMgr
+    {
+    }
+
     [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
     [Guid("0000010c-0000-0000-C000-000000000046")]
     public interface IPersist

@@ -1,5 +1,6 @@
 namespace Ixmetia.DTMKit.Controls
 {
+    using Parameters = Ixmetia.DTMKit.DeviceDescription.Parameters;
     using System;
     using System.Collections;
     using System.Collections.Generic;

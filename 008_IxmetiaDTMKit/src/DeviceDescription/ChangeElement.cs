@@ -1,5 +1,4 @@
 using System;
-using Ixmetia.DTMKit.Checking;
 
 namespace Ixmetia.DTMKit.DeviceDescription
 {

@@ -8,6 +8,7 @@ using Encoding = Ixmetia.DTMKit.Util.Encoding;
 
 namespace Ixmetia.DTMKit.DeviceDescription
 {
+    using Array = System.Array;
     /// <summary>
     /// Converts between ParameterDataType values, .NET values, device byte sequences and strings.
     /// </summary>

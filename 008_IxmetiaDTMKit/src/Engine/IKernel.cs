@@ -3,7 +3,6 @@ using System.Drawing;
 using Jigfdt.Fdt100;
 using DRASATOR.IDTMLib.ProgressBar;
 using log4net;
-using Ixmetia.DTMKit.BasicControls;
 using Ixmetia.DTMKit.Configuration;
 using Ixmetia.DTMKit.Controls.BasicControls;
 using Ixmetia.DTMKit.FDT;

@@ -1,4 +1,3 @@
-using Ixmetia.DTMKit.Information;
 
 namespace Ixmetia.DTMKit.Remoting
 {

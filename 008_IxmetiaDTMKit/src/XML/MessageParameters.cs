@@ -1,4 +1,3 @@
-using Ixmetia.DTMKit.Collections;
 
 namespace Ixmetia.DTMKit.XML
 {

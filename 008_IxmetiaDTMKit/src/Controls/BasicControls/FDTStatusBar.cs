@@ -3,7 +3,6 @@ using System.Text;
 using System.Windows.Forms;
 using Ixmetia.Common;
 using Ixmetia.Common.Localization;
-using Ixmetia.DTMKit.Communication;
 using Ixmetia.DTMKit.Controls;
 using Ixmetia.DTMKit.DeviceDescription;
 using Ixmetia.DTMKit.FDT;
@@ -11,6 +10,7 @@ using Ixmetia.DTMKit.Localisation;
 
 namespace Ixmetia.DTMKit.Controls.BasicControls
 {
+	using Manager = Ixmetia.Common.Localization.Manager;
 	/// <summary>
 	/// StatusBar widget control
 	/// </summary>

@@ -2,22 +2,16 @@ using System;
 using System.ComponentModel;
 using System.Windows.Forms;
 using Ixmetia.DTMKit;
-using Ixmetia.DTMKit.Communication;
 using Ixmetia.DTMKit.Controls;
-using Ixmetia.DTMKit.Data;
-using Ixmetia.DTMKit.DataAccess;
-using Ixmetia.DTMKit.DataAccess.Parameter;
-using Ixmetia.DTMKit.DataAccess.Diagnosis;
 using Ixmetia.DTMKit.DeviceDescription;
 using Ixmetia.DTMKit.FDT;
-using Ixmetia.DTMKit.Proxies;
 using Ixmetia.DTMKit.Trace;
-using Ixmetia.DTMKit.Widgets;
 using System.IO;
 using Ixmetia.Common.Localization;
 
 namespace Ixmetia.DTMKit.Controls.BasicControls
 {
+	using Manager = Ixmetia.Common.Localization.Manager;
 	/// <summary>
 	/// A group box with a path field and a button that opens an open or save dialog. Reading
 	/// FileName asks before an existing file is used.

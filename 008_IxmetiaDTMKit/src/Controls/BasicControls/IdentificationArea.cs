@@ -9,6 +9,7 @@ using System.IO;
 
 namespace Ixmetia.DTMKit.Controls.BasicControls
 {
+	using Parameter = Ixmetia.DTMKit.DeviceDescription.Parameter;
 	/// <summary>
 	/// Header showing the device and company logos, the product and family names, and a device tag.
 	/// </summary>

@@ -14,6 +14,7 @@ using Ixmetia.DTMKit.XML;
 
 namespace Ixmetia.DTMKit.Controls.DTMActiveX
 {
+	using Localization = Ixmetia.Common.Localization;
 	/// <summary>
 	/// Parameter dialog control showing the parameter views of a device.
 	/// </summary>

@@ -14,6 +14,9 @@ using Message = System.Windows.Forms.Message;
 
 namespace Ixmetia.DTMKit.Controls.DTMActiveX
 {
+    using Parameter = Ixmetia.DTMKit.DeviceDescription.Parameter;
+    using String = System.String;
+    using Parameters = Ixmetia.DTMKit.DeviceDescription.Parameters;
     /// <summary>
     /// Baseclass for all dtm parameter control which are supported by this class
     /// </summary>

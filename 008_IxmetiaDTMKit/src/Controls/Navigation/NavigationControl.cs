@@ -10,16 +10,17 @@ using Ixmetia.DTMKit.Controls;
 using Ixmetia.DTMKit.DeviceDescription;
 using Ixmetia.DTMKit.Controls.Parameter;
 
-using Ixmetia.DTMKit.Controls.ErrorLogger;
 
 namespace Ixmetia.DTMKit.Controls.Navigation
 {
+    using Manager = Ixmetia.DTMKit.DeviceDescription.Manager;
     /// <summary>
     /// Hosts tabbed trees of parameter groups next to a panel that shows the page of the selected
     /// group. LoadParameters must run before any method that uses the data sets or the root node.
     /// </summary>
     public class NavigationControl : AbstractControl, IParameterView, IDtm2Component
     {
+        public List<IDtm2Component> Childs { get; } = new List<IDtm2Component>();
         private bool mShowGroupIdentifier = true;
         public bool ShowGroupIdentifier
         {

@@ -1,15 +1,12 @@
 using System.Windows.Forms;
 using Ixmetia.DTMKit.DeviceDescription;
-using Ixmetia.DTMKit.CommandLib;
 using Ixmetia.DTMKit.COMInterfaces;
 using Ixmetia.DTMKit.COMUtil;
-using Ixmetia.DTMKit.Communication;
 using Ixmetia.DTMKit.Controls.BasicControls;
 using Ixmetia.DTMKit.Controls.Parameter;
 using Ixmetia.DTMKit.Drivers.RS232;
 using Ixmetia.DTMKit.Engine;
 using Ixmetia.DTMKit.FDT;
-using Ixmetia.DTMKit.VariableServices;
 using Ixmetia.DTMKit.Localisation;
 using Ixmetia.DTMKit.Trace;
 using Ixmetia.DTMKit.ErrorHandling;

@@ -13,12 +13,15 @@ using Ixmetia.DTMKit.Controls.Parameter.DerivedParameterControls;
 using Ixmetia.DTMKit.Engine;
 using DRASATOR.IDTMLib;
 
-using Jigfdt.FDT100;
+using Jigfdt.Fdt100;
 using Ixmetia.Common.Localization;
 
 namespace Ixmetia.DTMKit.Controls.Parameter
 {
+    using Parameters = Ixmetia.DTMKit.DeviceDescription.Parameters;
     using Parameter = Ixmetia.DTMKit.DeviceDescription.Parameter;
+    using Manager = Ixmetia.DTMKit.DeviceDescription.Manager;
+    using Label = System.Windows.Forms.Label;
 
     /// <summary>
     /// Lists the parameters of one group and its nested groups as a single column in a flow panel,
@@ -829,7 +832,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter
             {
                 if (param.IsDependencyParameter)
                 {
-                    ParameterDataSetValues sValue = this.mEditDataSet.Read(param);
+                    ParameterValue sValue = this.mEditDataSet.Read(param);
 
                     if (sValue.Modified)
                     {

@@ -1,10 +1,8 @@
 using System.Drawing.Imaging;
 using System.Windows.Forms;
-using Ixmetia.DTMKit.BasicControls;
 using Ixmetia.DTMKit.DeviceDescription;
 using Ixmetia.DTMKit.Engine.Channel;
 using Ixmetia.DTMKit.FDT;
-using Ixmetia.DTMKit.VariableServices;
 
 namespace Ixmetia.DTMKit.Controls.Parameter
 {

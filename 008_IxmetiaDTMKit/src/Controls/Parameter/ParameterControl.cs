@@ -19,6 +19,9 @@ using Ixmetia.DTMKit.Localisation;
 
 namespace Ixmetia.DTMKit.Controls.Parameter
 {
+	using Parameters = Ixmetia.DTMKit.DeviceDescription.Parameters;
+	using Manager = Ixmetia.Common.Localization.Manager;
+	using Parameter = Ixmetia.DTMKit.DeviceDescription.Parameter;
 	[Serializable]
 	public abstract class ParameterControl : AbstractControl, Ixmetia.IDTMKitRemote.FactoryManager.ParameterControl.IParameterControl, IGUIView
 	{
@@ -50,7 +53,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter
 		#endregion
 		#region public properties
 
-		public abstract String ParameterSearchText { get; }
+		public abstract string ParameterSearchText { get; }
 		protected OurToolTip Tooltip { get { return mTooltip; } }
 		public Kernel Kernel { get { return mKernel; } }
 

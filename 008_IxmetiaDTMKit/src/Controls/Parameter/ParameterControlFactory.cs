@@ -6,6 +6,7 @@ using Ixmetia.DTMKit.Engine;
 
 namespace Ixmetia.DTMKit.Controls.Parameter
 {
+	using Parameter = Ixmetia.DTMKit.DeviceDescription.Parameter;
 	public class ParameterControlFactory
 	{
 		public ParameterControlFactory()
