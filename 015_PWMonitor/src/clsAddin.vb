@@ -35,7 +35,7 @@ Public Class clsAddin
 		Set(ByVal Value As String)
 			m_MonitorWndId = Value
 			If TypeOf PWPOUiKernel Is IPACTwareAddinKernelEvents Then
-				CType(PWPOUiKernel, IPACTwareAddinKernelEvents).OnMenuChanged(Me, PACTwareEnumMenuTyp.MainMenu)
+				CType(PWPOUiKernel, IPACTwareAddinKernelEvents).OnMenuChanged(Me, PACTwareEnumMenuTyp.ID_MENU_VIEW)
 			End If
 		End Set
 	End Property
@@ -58,14 +58,14 @@ Public Class clsAddin
 		Try
 			TraceIn()
 			Select Case typ
-				Case PACTwareEnumUserinterfaceType.KernelWindow
+				Case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
 					Select Case typinfo
 						' Only the load token maps to a window; the unload token is handled in
 						' StartApplication and yields "" here.
 						Case CUIMONITORLOAD
 							retval = "ctrlMonitor"
 					End Select
-				Case PACTwareEnumUserinterfaceType.AboutWindow
+				Case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
 					retval = "ctrlAbout"
 			End Select
 			TraceOut(Nothing)
@@ -84,7 +84,7 @@ Public Class clsAddin
 
 	Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
 		Get
-			Return PACTwareEnumObjectTyp.Type_Addin
+			Return PACTwareEnumObjectTyp.ID_PWADDIN
 		End Get
 	End Property
 
@@ -95,12 +95,12 @@ Public Class clsAddin
 			TraceIn()
 			Dim menu As clsMenu = Nothing
 			' Other menu types get Nothing, so the add-in adds entries only to the main menu.
-			If typ = PACTwareEnumMenuTyp.MainMenu Then
+			If typ = PACTwareEnumMenuTyp.ID_MENU_VIEW Then
 				menu = New clsMenu
 				Dim item As clsMenuItem
 				' Check mark and token both come from m_MonitorWndId; with an id the item is
 				' checked and sends UNLOAD.
-				item = New clsMenuItem(m_MenuViewMonitorStr, m_MonitorWndId <> "", True, Nothing, Nothing, PACTwareEnumUserinterfaceType.KernelWindow, IIf(m_MonitorWndId <> "", CUIMONITORUNLOAD, CUIMONITORLOAD))
+				item = New clsMenuItem(m_MenuViewMonitorStr, m_MonitorWndId <> "", True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, IIf(m_MonitorWndId <> "", CUIMONITORUNLOAD, CUIMONITORLOAD))
 				menu.Add(item)
 			End If
 			retval = menu
@@ -211,13 +211,13 @@ Public Class clsAddin
 		End Set
 	End Property
 
-	Public Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareControlInformation.StartApplication
+	Public Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareAddinKernel.StartApplication
 		Dim retval As String = ""
 
 		Try
 			TraceIn()
 			Select Case typ
-				Case PACTwareEnumUserinterfaceType.KernelWindow
+				Case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
 					Select Case typinfo
 						Case CUIMONITORUNLOAD
 							If m_MonitorWndId <> "" Then
@@ -243,7 +243,7 @@ Public Class clsAddin
 		Return retval
 	End Function
 
-	Public Function TerminateApplication(ByVal refid As String) As Boolean Implements PWID.IPACTwareControlInformation.TerminateApplication
+	Public Function TerminateApplication(ByVal refid As String) As Boolean Implements PWID.IPACTwareAddinKernel.TerminateApplication
 		Dim retval As Boolean = False
 
 		Try
@@ -258,7 +258,7 @@ Public Class clsAddin
 
 	ReadOnly Property Typ() As PWID.PACTwareEnumAddinTyp Implements PWID.IPACTwareAddinKernel.Typ
 		Get
-			Return PACTwareEnumAddinTyp.normal
+			Return PACTwareEnumAddinTyp.ID_ADDIN_GENERAL
 		End Get
 	End Property
 
@@ -271,7 +271,7 @@ Public Class clsAddin
 			' Val yields 0 for a missing or non-numeric value, so only a stored nonzero number
 			' reopens the monitor.
 			If Val(tmpStr) <> 0 Then
-				PWPOUiKernel.ShowWindow(Me, PACTwareEnumUserinterfaceType.KernelWindow, CUIMONITORLOAD)
+				PWPOUiKernel.ShowWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, CUIMONITORLOAD)
 			End If
 			TraceOut(Nothing)
 		Catch expt As Exception

@@ -314,13 +314,13 @@ Public Class ctrlMonitor
         ' IsFilteredGridEntry, so no class setting ever hides it.
         If Not (MsgClass = MESSAGE_CLASS.MSG_FDTCALL) Then
             Select Case desc.Typ
-                Case PWID.PACTwareEnumLogTyp.PACTware_DEBUG
+                Case PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
                     MsgClass = MESSAGE_CLASS.MSG_DEBUG
-                Case PWID.PACTwareEnumLogTyp.PACTware_TRACE
+                Case PWID.PACTwareEnumLogTyp.ID_LOG_TRACE
                     MsgClass = MESSAGE_CLASS.MSG_TRACE
-                Case PWID.PACTwareEnumLogTyp.PACTware_MATERROR, PWID.PACTwareEnumLogTyp.PACTware_ERROR
+                Case PWID.PACTwareEnumLogTyp.ID_LOG_WARNING, PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
                     MsgClass = MESSAGE_CLASS.MSG_ERROR
-                Case PWID.PACTwareEnumLogTyp.PACTware_MONITOR
+                Case PWID.PACTwareEnumLogTyp.ID_LOG_COM
                     MsgClass = MESSAGE_CLASS.MSG_COM
             End Select
         End If

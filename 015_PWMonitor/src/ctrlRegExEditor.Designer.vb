@@ -54,7 +54,7 @@ Partial Class ctrlRegExEditor
         'btRegEx
         '
         Me.btRegEx.Dock = System.Windows.Forms.DockStyle.Right
-        Me.btRegEx.Image = CType(resources.GetObject("btRegEx.Image"), System.Drawing.Image)
+        Me.btRegEx.Image = New System.Drawing.Bitmap(16, 16) ' blank placeholder: the image resource is not in the source
         Me.btRegEx.Location = New System.Drawing.Point(180, 0)
         Me.btRegEx.Name = "btRegEx"
         Me.btRegEx.Size = New System.Drawing.Size(20, 21)

@@ -66,37 +66,37 @@ Friend Class frmMonitorSettings
 
     Private Sub GetMonitorSettings()
 
-        regexRecSource.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExSource", "")
-        regexRecDest.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExDestination", "")
-        regexDispSource.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExSource", "")
-        regexDispDest.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExDest", "")
+        regexRecSource.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExSource", "")
+        regexRecDest.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExDestination", "")
+        regexDispSource.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExSource", "")
+        regexDispDest.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExDest", "")
 
         ' Checkbox states round-trip as text. Str(1) writes " 1" with a leading space, Val reads
         ' it back as 1, and multiplying by -1 gives -1. A stored "0" or a non-numeric value gives
         ' 0.
-        clsCheckbox.SetCheckbox(chkRecMsgDebug, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgDebug", "0")) * -1)
-        clsCheckbox.SetCheckbox(chkRecMsgTrace, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgTrace", "1")) * -1)
-        clsCheckbox.SetCheckbox(chkRecMsgError, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgError", "1")) * -1)
-        clsCheckbox.SetCheckbox(chkRecMsgFDTCall, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgFDTCall", "0")) * -1)
-        clsCheckbox.SetCheckbox(chkRecMsgComm, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgCom", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkRecMsgDebug, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgDebug", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkRecMsgTrace, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgTrace", "1")) * -1)
+        clsCheckbox.SetCheckbox(chkRecMsgError, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgError", "1")) * -1)
+        clsCheckbox.SetCheckbox(chkRecMsgFDTCall, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgFDTCall", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkRecMsgComm, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgCom", "0")) * -1)
 
-        clsCheckbox.SetCheckbox(chkDispMsgDebug, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgDebug", "0")) * -1)
-        clsCheckbox.SetCheckbox(chkDispMsgTrace, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgTrace", "1")) * -1)
-        clsCheckbox.SetCheckbox(chkDispMsgError, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgError", "1")) * -1)
-        clsCheckbox.SetCheckbox(chkDispMsgFDTCall, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgFDTCall", "0")) * -1)
-        clsCheckbox.SetCheckbox(chkDispMsgComm, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgCom", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkDispMsgDebug, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgDebug", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkDispMsgTrace, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgTrace", "1")) * -1)
+        clsCheckbox.SetCheckbox(chkDispMsgError, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgError", "1")) * -1)
+        clsCheckbox.SetCheckbox(chkDispMsgFDTCall, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgFDTCall", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkDispMsgComm, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgCom", "0")) * -1)
 
-        regexRecMsgText.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExMsgText", "")
-        regexDispMsgText.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExMsgText", "")
+        regexRecMsgText.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExMsgText", "")
+        regexDispMsgText.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExMsgText", "")
 
-        clsCheckbox.SetCheckbox(chkDispTimeSpan, Val(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispFilterTimeStamp", "0")) * -1)
+        clsCheckbox.SetCheckbox(chkDispTimeSpan, Val(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispFilterTimeStamp", "0")) * -1)
         Dim dateStartDate, dateStartTime As Date
         ' Dates are stored as locale-formatted strings, so DateValue parses them with the current
         ' regional format. If that format changes between save and load, parsing can throw. OnLoad
         ' catches the exception, and every field read after this point, including the maximum log
         ' length, keeps its designer value.
-        dateStartDate = DateValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartDate", FormatDateTime(Now, DateFormat.ShortDate)))
-        dateStartTime = TimeValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartTime", FormatDateTime(Now, DateFormat.LongTime)))
+        dateStartDate = DateValue(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartDate", FormatDateTime(Now, DateFormat.ShortDate)))
+        dateStartTime = TimeValue(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartTime", FormatDateTime(Now, DateFormat.LongTime)))
         Dim dateStart As Date
         ' DateValue yields only a date and TimeValue only a time, so both are merged into one
         ' Date. Both pickers get the same value and each shows its own part.
@@ -106,8 +106,8 @@ Friend Class frmMonitorSettings
 
 
         Dim dateEndDate, dateEndTime As Date
-        dateEndDate = DateValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndDate", FormatDateTime(Now, DateFormat.ShortDate)))
-        dateEndTime = TimeValue(clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndTime", FormatDateTime(Now, DateFormat.LongTime)))
+        dateEndDate = DateValue(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndDate", FormatDateTime(Now, DateFormat.ShortDate)))
+        dateEndTime = TimeValue(clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndTime", FormatDateTime(Now, DateFormat.LongTime)))
         Dim dateEnd As Date
         dateEnd = New Date(dateEndDate.Year, dateEndDate.Month, dateEndDate.Day, dateEndTime.Hour, dateEndTime.Minute, dateEndTime.Second)
         dtpDispEndDate.Value = dateEnd
@@ -115,7 +115,7 @@ Friend Class frmMonitorSettings
 
         ' The registry default is "10000", but the designer text is "5000". The designer value
         ' remains whenever loading fails before this line.
-        txtRecMaxLogLength.Text = clsRegistry.GetSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMaxLogLen", "10000")
+        txtRecMaxLogLength.Text = clsRegistry.GetSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMaxLogLen", "10000")
 
     End Sub
 
@@ -177,36 +177,36 @@ Friend Class frmMonitorSettings
             Return False
         End If
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExSource", regexRecSource.Text)
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExDestination", regexRecDest.Text)
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExSource", regexDispSource.Text)
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExDest", regexDispDest.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExSource", regexRecSource.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExDestination", regexRecDest.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExSource", regexDispSource.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExDest", regexDispDest.Text)
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgDebug", Str(clsCheckbox.GetCheckbox(chkRecMsgDebug, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgTrace", Str(clsCheckbox.GetCheckbox(chkRecMsgTrace, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgError", Str(clsCheckbox.GetCheckbox(chkRecMsgError, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgFDTCall", Str(clsCheckbox.GetCheckbox(chkRecMsgFDTCall, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgCom", Str(clsCheckbox.GetCheckbox(chkRecMsgComm, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgDebug", Str(clsCheckbox.GetCheckbox(chkRecMsgDebug, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgTrace", Str(clsCheckbox.GetCheckbox(chkRecMsgTrace, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgError", Str(clsCheckbox.GetCheckbox(chkRecMsgError, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgFDTCall", Str(clsCheckbox.GetCheckbox(chkRecMsgFDTCall, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMsgCom", Str(clsCheckbox.GetCheckbox(chkRecMsgComm, 1, 0)))
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgDebug", Str(clsCheckbox.GetCheckbox(chkDispMsgDebug, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgTrace", Str(clsCheckbox.GetCheckbox(chkDispMsgTrace, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgError", Str(clsCheckbox.GetCheckbox(chkDispMsgError, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgFDTCall", Str(clsCheckbox.GetCheckbox(chkDispMsgFDTCall, 1, 0)))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgCom", Str(clsCheckbox.GetCheckbox(chkDispMsgComm, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgDebug", Str(clsCheckbox.GetCheckbox(chkDispMsgDebug, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgTrace", Str(clsCheckbox.GetCheckbox(chkDispMsgTrace, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgError", Str(clsCheckbox.GetCheckbox(chkDispMsgError, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgFDTCall", Str(clsCheckbox.GetCheckbox(chkDispMsgFDTCall, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispMsgCom", Str(clsCheckbox.GetCheckbox(chkDispMsgComm, 1, 0)))
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExMsgText", regexRecMsgText.Text)
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExMsgText", regexDispMsgText.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecRegExMsgText", regexRecMsgText.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispRegExMsgText", regexDispMsgText.Text)
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispFilterTimeStamp", Str(clsCheckbox.GetCheckbox(chkDispTimeSpan, 1, 0)))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispFilterTimeStamp", Str(clsCheckbox.GetCheckbox(chkDispTimeSpan, 1, 0)))
         ' The short date format written here must match what DateValue accepts on the next load,
         ' or loading stops at the start date.
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartDate", FormatDateTime(dtpDispStartDate.Value, DateFormat.ShortDate))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartTime", FormatDateTime(dtpDispStartTime.Value, DateFormat.LongTime))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartDate", FormatDateTime(dtpDispStartDate.Value, DateFormat.ShortDate))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispStartTime", FormatDateTime(dtpDispStartTime.Value, DateFormat.LongTime))
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndDate", FormatDateTime(dtpDispEndDate.Value, DateFormat.ShortDate))
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndTime", FormatDateTime(dtpDispEndTime.Value, DateFormat.LongTime))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndDate", FormatDateTime(dtpDispEndDate.Value, DateFormat.ShortDate))
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "DispEndTime", FormatDateTime(dtpDispEndTime.Value, DateFormat.LongTime))
 
-        clsRegistry.SaveSettingExt("Software\QuaneVel\QuaneVel 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMaxLogLen", txtRecMaxLogLength.Text)
+        clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}", "RecMaxLogLen", txtRecMaxLogLength.Text)
 
         Return True
 

@@ -66,7 +66,7 @@ Partial Class frmMsgProperties
 		'ImageListButtons
 		'
 		Me.ImageListButtons.ImageSize = New System.Drawing.Size(16, 16)
-		Me.ImageListButtons.ImageStream = CType(resources.GetObject("ImageListButtons.ImageStream"), System.Windows.Forms.ImageListStreamer)
+		Me.ImageListButtons.Images.AddStrip(New System.Drawing.Bitmap(32, 16))
 		Me.ImageListButtons.TransparentColor = System.Drawing.Color.Silver
 		'
 		'btPrev
@@ -283,7 +283,7 @@ Partial Class frmMsgProperties
 		'ImageList1
 		'
 		Me.ImageList1.ImageSize = New System.Drawing.Size(16, 16)
-		Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
+		Me.ImageList1.Images.AddStrip(New System.Drawing.Bitmap(32, 16))
 		Me.ImageList1.TransparentColor = System.Drawing.Color.Transparent
 		'
 		'btClose
@@ -347,7 +347,7 @@ Partial Class frmMsgProperties
 		Me.Controls.Add(Me.frameData)
 		Me.Cursor = System.Windows.Forms.Cursors.Default
 		Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
-		Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+		Me.Icon = System.Drawing.Icon.FromHandle(New System.Drawing.Bitmap(16, 16).GetHicon())
 		Me.Location = New System.Drawing.Point(3, 22)
 		Me.MaximizeBox = False
 		Me.MinimizeBox = False
