@@ -8,7 +8,7 @@ Imports PWID
 ''' project persistence. It only becomes active for SERVICE or AUDIT user roles.
 ''' </summary>
 Public Class clsAddin
-    Inherits PWHARTScan.clsPWBase
+    Inherits PWUtil3.clsPWBase
     Implements PWID.IPACTwareAddinKernel
     Implements PWID.IPACTwareControlInformation
     Implements PWID.IPACTwareUIKernelEvents
@@ -26,7 +26,7 @@ Public Class clsAddin
 #End Region
 
     Private Sub SetLanguage()
-        m_MenuExtHartScanStr = LangGetString(TypeName(Me), "MenuExtHartScan", "&Hart Advanced Scan")
+        m_MenuExtHartScanStr = MainLanguage.GetString(TypeName(Me), "MenuExtHartScan", "&Hart Advanced Scan")
     End Sub
 
     WriteOnly Property MainWndId() As String
@@ -65,15 +65,27 @@ Public Class clsAddin
 
 #Region " IPACTwareDescriptor "
 
-    Overrides ReadOnly Property id() As String
+    Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
-            id = "{1595CDAE-B828-438b-96C3-731627ED702D}"
+            IPACTwareDescriptor_id = "{1595CDAE-B828-438b-96C3-731627ED702D}"
         End Get
     End Property
 
-    Overrides ReadOnly Property typ() As PACTwareEnumObjectTyp
+    Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            typ = PACTwareEnumObjectTyp.PACTwareAddin
+            IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.PACTwareAddin
+        End Get
+    End Property
+
+    Overrides ReadOnly Property IPACTwareInfomation_Description() As String
+        Get
+            Return "PACtware 3.0 Hart Scan Addin"
+        End Get
+    End Property
+
+    Overrides ReadOnly Property IPACTwareInfomation_Name() As String
+        Get
+            Return "ZX Hart Scan Addin"
         End Get
     End Property
 
@@ -118,7 +130,7 @@ Public Class clsAddin
     ''' </summary>
     Function GetMenu(ByVal typ As PACTwareEnumMenuTyp, ByVal node As IPACTwareProjectNode) As PWID.IPACTwareMenu Implements PWID.IPACTwareAddinKernel.GetMenu
         Dim oMenu As clsMenu
-        Dim oItem As PWHARTScan.clsMenuItem
+        Dim oItem As PWUtil3.clsMenuItem
 
         GetMenu = Nothing
         Try
@@ -157,6 +169,7 @@ Public Class clsAddin
             PWBO = kernel.PACTwareKernel
             If PWBO.UserRole = PACTwareEnumUserRole.PACTwareUserSERVICE Or PWBO.UserRole = PACTwareEnumUserRole.PACTwareUserAUDIT Then
                 PACTware = New clsPACTware
+                MainLanguage = New clsLanguage(PACTware, "PWLNG", "PWGER.HLP", "GER", "Deutsch", 1031)
                 m_oBO = New clsBO
 
                 ' Empty scan data is created before any event sink is registered, so events never

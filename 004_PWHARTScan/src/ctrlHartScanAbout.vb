@@ -21,7 +21,7 @@ Public Class ctrlHartScanAbout
 	'-------------------
 	'Public
 	'-------------------
-	Public Overrides Function Initialise(ByVal eventsink As PWID.IPACTwareControlEvents, ByVal srcobj As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean
+	Public Overrides Function IPACTwareControl_Initialise(ByVal eventsink As PWID.IPACTwareControlEvents, ByVal srcobj As PWID.IPACTwareDescriptor, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As Boolean
 
 		' copy UI parameters
 		m_PWEvent = eventsink
@@ -41,7 +41,7 @@ Public Class ctrlHartScanAbout
 
 	End Function
 
-	Public Overrides Function Unload() As Boolean
+	Public Overrides Function IPACTwareControl_Unload() As Boolean
 
 		' The sink is told before the references are cleared; a second Unload call would find
 		' m_PWEvent Nothing and fail.

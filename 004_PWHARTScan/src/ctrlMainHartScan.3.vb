@@ -269,7 +269,7 @@ Partial Public Class ctrlMainHartScan
     ''' <summary>
     ''' User Control icon. Is loaded from resource file.
     ''' </summary>
-    Public Overrides ReadOnly Property Icon() As System.Drawing.Icon
+    Public Overrides ReadOnly Property IPACTwareInfomation_Icon() As System.Drawing.Icon
         Get
             Return New System.Drawing.Icon(MyBase.GetType(), "HartScan.ICO")
         End Get
@@ -278,7 +278,7 @@ Partial Public Class ctrlMainHartScan
     ''' Initialise User Control and PACTware connection. No function without this call!
     ''' </summary>
     ''' <returns>True if successful initialised</returns>
-    Public Overrides Function Initialise( _
+    Public Overrides Function IPACTwareControl_Initialise( _
                   ByVal eventsink As PWID.IPACTwareControlEvents, _
                   ByVal srcobj As PWID.IPACTwareDescriptor, _
                   ByVal typ As PWID.PACTwareEnumUserinterfaceType, _
@@ -323,7 +323,7 @@ Partial Public Class ctrlMainHartScan
     ''' Free all resources.
     ''' </summary>
     ''' <returns>True if successful unloaded</returns>
-    Public Overrides Function Unload() As Boolean
+    Public Overrides Function IPACTwareControl_Unload() As Boolean
 
         ' Unloading is refused while a scan is running. The caller gets False and the window stays
         ' connected.

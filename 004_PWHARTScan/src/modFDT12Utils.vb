@@ -113,7 +113,7 @@ Module modFDT12Utils
         xsl = LoadXmlFile(File, notfoundiserror, False)
         xsl = ResolveString(xsl, "$(DTMNAME)", AnsiToHtml(name))
         For i = 1 To XslDictCount
-            xsl = ResolveString(xsl, "$(" & XslDict(i).placeholder & ")", AnsiToHtml(LangGetString("Print", XslDict(i).placeholder, XslDict(i).deftext)))
+            xsl = ResolveString(xsl, "$(" & XslDict(i).placeholder & ")", AnsiToHtml(MainLanguage.GetString("Print", XslDict(i).placeholder, XslDict(i).deftext)))
         Next i
         LoadXslFile = xsl
     End Function

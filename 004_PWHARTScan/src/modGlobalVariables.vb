@@ -7,7 +7,8 @@ Imports PWID
 ''' clsCommDtm is created or its menu is built.
 ''' </summary>
 Module modGlobalVariables
-    Public PACTware As PWHARTScan.clsPACTware
+    Public PACTware As PWUtil3.clsPACTware
+    Public MainLanguage As PWUtil3.clsLanguage
     Public PWPOUiKernel As IPACTwareUIKernel
     Public PWPOWindowCol As IPACTwareWindowCollection
     Public PWBO As IPACTwareKernel
