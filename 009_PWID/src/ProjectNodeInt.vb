@@ -70,5 +70,9 @@ Public Enum PACTwareEnumDeviceUseCase
     ID_DELETE
     ID_VISIBLE
     ID_SERIALNUMBER
+    ID_IMPORT
+    ID_EXPORT
+    ID_COMPARE
+    ID_ETCP_USE
 
 End Enum
