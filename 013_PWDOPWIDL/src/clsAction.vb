@@ -248,7 +248,7 @@ ErrorHandler:
                 If errnr = 0 Then
                     If dtm Is Nothing Then
                         If bisolateentry = True Then
-                            ShowMessage(1200, PACTwareEnumMessageTypes.PACTWARE_MESSAGE_ERROR, 0, strnicname)
+                            ShowMessage(1200, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, strnicname)
                         End If
                         Exit Function
                     End If
@@ -498,7 +498,7 @@ InErrorHandler:
                 parentTopoN.OnRemoveChild(nodeTopoN)
                 ' After the removal, UpdateChildDtms gives a node to any child DTM of the parent
                 ' that has none.
-                If nodeTopoN.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.DEVUSECASE_ETCP_USE) = True Then
+                If nodeTopoN.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_ETCP_USE) = True Then
                     'Auch bei gezogenen Projektbäumen gibt es ETCP-Kinder
                     UpdateChildDtms(CType(parentTopoN, clsProjectNode))
                 End If
@@ -588,8 +588,8 @@ InErrorHandler:
 
         For Each dtm In projnode.Dtm.ChildDTMs
             residstr = dtm.LoadResString(201)
-            For idx = 1 To CType(PWBO, PWID.IPACTwareBusinessObject).Catalogue.Count
-                catobj = CType(PWBO, PWID.IPACTwareBusinessObject).Catalogue.Item(idx)
+            For idx = 1 To PWBO.Catalogue.Count
+                catobj = PWBO.Catalogue.Item(idx)
                 If TypeOf catobj Is clsCatalogueNode = True Then
                     cataloguenode = catobj
                     If cataloguenode.Nicname = residstr Then
@@ -616,7 +616,7 @@ InErrorHandler:
                     ' registered on the new node.
                     For cnt = 1 To collEvents.Count
                         event_ = CType(collEvents.Item(cnt, Nothing), PWID.IPACTwareProjectNodeEvents)
-                        event_.OnOnlineState(newprjnode, PWID.PACTwareEnumNodeOnlineState.NODE_ONLINESTATE_ALL)
+                        event_.OnOnlineState(newprjnode, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE)
                     Next
                 End If
             End If
@@ -662,8 +662,8 @@ InErrorHandler:
                     residstr = ""
                 End Try
                 If residstr <> "" Then
-                    For idx = 1 To CType(PWBO, PWID.IPACTwareBusinessObject).Catalogue.Count
-                        catobj = CType(PWBO, PWID.IPACTwareBusinessObject).Catalogue.Item(idx)
+                    For idx = 1 To PWBO.Catalogue.Count
+                        catobj = PWBO.Catalogue.Item(idx)
                         If TypeOf catobj Is clsCatalogueNode = True Then
                             cataloguenode = catobj
                             If cataloguenode.Nicname = residstr Then

@@ -123,13 +123,13 @@ Public Class clsCatalogueNode
 
     '##ModelId=3D91323001A0
     Public Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String _
-Implements PWID.IPACTwareCatalogueNode.GetUserInterfaceProgId
+Implements PWID.IPACTwareControlInformation.GetUserInterfaceProgId
         Dim RetVal As String = ""
         Try
             modDebug.TraceIn()
             ' Only the About interface has a ProgId; every other type yields an empty string.
             Select Case typ
-                Case PWID.PACTwareEnumUserinterfaceType.PACTUT_ABOUT
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
                     RetVal = "ctrlAbout"
             End Select
             modDebug.TraceOut(Nothing)
@@ -189,7 +189,7 @@ Implements PWID.IPACTwareCatalogueNode.RemoveEventSink
 
     '##ModelId=3D9144B50302
     Public Function GetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor) As String _
-Implements PWID.IPACTwarePersistentData.GetPersistentData
+Implements PWID.IPACTwareCatalogueNode.GetPersistentData
         Dim RetVal As String = ""
         Dim datset As clsDataSet
         Try
@@ -212,7 +212,7 @@ Implements PWID.IPACTwarePersistentData.GetPersistentData
 
     '##ModelId=3D9144B50310
     Public Function SetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean _
-Implements PWID.IPACTwarePersistentData.SetPersistentData
+Implements PWID.IPACTwareCatalogueNode.SetPersistentData
         Dim RetVal As Boolean
         Dim callback As PWID.IPACTwareCatalogueNodeEvents
         Dim datset As clsDataSet
@@ -354,7 +354,7 @@ Implements PWID.IPACTwareCatalogueNode.Visible
     End Property
 
     '##ModelId=3D9144B50176
-    Public ReadOnly Property PrivateNode() As Boolean
+    Public ReadOnly Property PrivateNode() As Boolean Implements PWID.IPACTwareCatalogueNode.PrivateNode
         Get
             ' Category 0 marks a private node.
             PrivateNode = (m_Category = 0)
@@ -372,11 +372,11 @@ Implements PWID.IPACTwareCatalogueNode.UseCaseSupported
             ' other use case is always supported. For example, 5 allows readback and compare but
             ' not import or export.
             Select Case usecase
-                Case PWID.PACTwareEnumDeviceUseCase.PACTDUC_IMPORT, PWID.PACTwareEnumDeviceUseCase.PACTDUC_EXPORT
+                Case PWID.PACTwareEnumDeviceUseCase.ID_IMPORT, PWID.PACTwareEnumDeviceUseCase.ID_EXPORT
                     RetVal = ((m_DTMFeature And &H2I) <> 0)
-                Case PWID.PACTwareEnumDeviceUseCase.PACTDUC_COMPARE
+                Case PWID.PACTwareEnumDeviceUseCase.ID_COMPARE
                     RetVal = ((m_DTMFeature And &H4I) <> 0)
-                Case PWID.PACTwareEnumDeviceUseCase.PACTDUC_READBACK
+                Case PWID.PACTwareEnumDeviceUseCase.ID_UPLOAD
                     RetVal = ((m_DTMFeature And &H1I) <> 0)
                 Case Else
                     RetVal = True
@@ -595,7 +595,7 @@ Implements PWID.IPACTwarePersistentData.LockData
     End Function
 
     Public ReadOnly Property ParentNode() As PWID.IPACTwareDescriptor _
-Implements PWID.IPACTwareDataNode.ParentNode
+Implements PWID.IPACTwarePersistentData.ParentNode
         Get
             ParentNode = PWDO
         End Get

@@ -77,7 +77,7 @@ Public Class clsPACTwareEvent
 
                 ' Any state other than offline or not connectable counts as connected, so the
                 ' request is granted without asking.
-                If Not (pnode.OnlineState = PACTwareEnumNodeOnlineState.eNodeStateOffline) And Not (pnode.OnlineState = PACTwareEnumNodeOnlineState.eNodeStateNotConnectable) Then
+                If Not (pnode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION) And Not (pnode.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN) Then
                     ConnectRequest = True
                 Else
 
@@ -85,16 +85,16 @@ Public Class clsPACTwareEvent
                     Dim MLngRetVal As Long
                     Dim MTypeMessage As PACTwareEnumMessageTypes
                     Dim MState As Short
-                    MState = PWID.eState.eState_CancelOk
-                    MTypeMessage = PWID.PACTwareEnumMessageTypes.eMessageYesNoCancel
+                    MState = MSG_NO_CONNECTION
+                    MTypeMessage = PWID.PACTwareEnumMessageTypes.ID_MSG_YESNOCANCEL
 
                     MStrCap = pnode.Caption
-                    MLngRetVal = PWID.PACTwareEnumMessageReturn.eYes
+                    MLngRetVal = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES
                     ' The question names the node by its caption. Only Yes connects, and the
                     ' answer then is whatever ConnectNode returns.
                     MLngRetVal = ShowMessage(MState, MTypeMessage, 0, MStrCap)
 
-                    If MLngRetVal = PWID.PACTwareEnumMessageReturn.eYes Then
+                    If MLngRetVal = PWID.PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                         ConnectRequest = modGlobalVariables.PWBO.Project.ConnectNode(pnode.ID, False)
                     End If
                 End If
@@ -143,11 +143,11 @@ Public Class clsPACTwareEvent
                     Select Case typ
                         ' Received and transmitted serial data are logged under the same type.
                         Case PACTwareDTM.PACTwareProtocolTypes.eSerialReceivedDatas, PACTwareDTM.PACTwareProtocolTypes.eSerialTransmittedDatas
-                            msg = LOG_SERIAL
+                            msg = PWID.PACTwareEnumLogTyp.ID_LOG_COM
                         Case PACTwareDTM.PACTwareProtocolTypes.eGeneralInfo
-                            msg = LOG_INFO
+                            msg = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
                         Case PACTwareDTM.PACTwareProtocolTypes.eError
-                            msg = LOG_ERROR
+                            msg = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
                     End Select
                     modGlobalVariables.PWBOLog.Add(pnode, msg, data)
                 End If

@@ -115,10 +115,10 @@ Public Class clsPWDO
             ' returns True.
             Case clsProgessAction.CALLBACK_TYPE.STOPVALID
                 If scanobject.m_ScanStarted Then
-                    If Not ShowMessage(1201S, PACTwareEnumMessageTypes.ID_QUESTION Or _
-                                      PACTwareEnumMessageTypes.ID_YESNO Or _
-                                      PACTwareEnumMessageTypes.ID_DEFAULT_BUTTON2, 0, "") _
-                                      = PACTwareEnumMessageReturn.ID_YES Then
+                    If Not ShowMessage(1201S, PACTwareEnumMessageTypes.ID_MSG_QUESTION Or _
+                                      PACTwareEnumMessageTypes.ID_MSG_YESNO Or _
+                                      PACTwareEnumMessageTypes.ID_MSG_DEFAULTBUTTON2, 0, "") _
+                                      = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
                         Return False
                     Else
                         m_ScanCancel = True
@@ -144,7 +144,7 @@ Public Class clsPWDO
                 scanobject.m_ScanProgress.Max = sections.Count
                 For index As Integer = 1 To sections.Count
                     Dim sectionname As String = CType(sections.Item(index), String)
-                    PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_TYP_INFORMATION, "PW-IDL DTM: " & sectionname)
+                    PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_DEBUG, "PW-IDL DTM: " & sectionname)
                     ' SetState returning False ends the scan early. Nodes gathered so far are
                     ' still reported.
                     If Not scanobject.m_ScanProgress.SetState(index, sectionname) Then
@@ -177,7 +177,7 @@ Public Class clsPWDO
                     Dim classstring As String = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, _
                                                                         "Software\PACTware Edition 2\Components", _
                                                                         sectionname, "", "")
-                    PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_TYP_INFORMATION, " CASS: " & classstring)
+                    PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_DEBUG, " CASS: " & classstring)
                     If classstring <> "" Then
                         Try
                             ' A failed CreateObject leaves dtm as Nothing. The error number
@@ -314,7 +314,7 @@ Public Class clsPWDO
                                         sr.Close()
                                     End If
                                 Catch ex As Exception
-                                    PWBOLog.Add(Me, PACTwareEnumLogTyp.ID_LOG_TYP_ERROR, "Icon not loadable. Error: " & ex.Message)
+                                    PWBOLog.Add(Me, PACTwareEnumLogTyp.ID_LOG_ERROR, "Icon not loadable. Error: " & ex.Message)
                                 End Try
                             End With
                         Else
@@ -364,7 +364,7 @@ Public Class clsPWDO
                             Catch ex As Exception
                             End Try
                         Else
-                            PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_TYP_INFORMATION, " PARENTINTERFACE <" & clsStringUtil.FormatHexString(parent_interface, "00000000") & "> not found!")
+                            PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_DEBUG, " PARENTINTERFACE <" & clsStringUtil.FormatHexString(parent_interface, "00000000") & "> not found!")
                         End If
                         Dim child_interface As Integer = clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, _
                                                                "Software\PACTware Edition 2\Components", _
@@ -378,7 +378,7 @@ Public Class clsPWDO
                             Catch ex As Exception
                             End Try
                         Else
-                            PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_TYP_INFORMATION, " CHILDINTERFACE <" & clsStringUtil.FormatHexString(child_interface, "00000000") & "> not found!")
+                            PWBOLog.Add(PWDO, PACTwareEnumLogTyp.ID_LOG_DEBUG, " CHILDINTERFACE <" & clsStringUtil.FormatHexString(child_interface, "00000000") & "> not found!")
                         End If
                         interfaceindex += 1S
                     Loop
@@ -497,7 +497,7 @@ Public Class clsPWDO
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PWID.PACTwareEnumObjectTyp.ID_OBJECT_TYP_DEVICE
+            Return PWID.PACTwareEnumObjectTyp.ID_PWDO
         End Get
     End Property
 
@@ -576,7 +576,7 @@ Public Class clsPWDO
         Return bret
     End Function
 
-    Public Function CreateNode(ByVal parent As PWID.IPACTwareProjectNode, ByVal clipboard As PWID.IPACTwareProjectNode, ByVal cataloguenode As PWID.IPACTwareCatalogueNode) As Boolean Implements PWID.IPACTwareDeviceInt.CreateNode
+    Public Function CreateNode(ByVal parent As PWID.IPACTwareProjectNode, ByVal clipboard As PWID.IPACTwareProjectNode, ByVal cataloguenode As PWID.IPACTwareCatalogueNode) As Boolean Implements PWID.IPACTwareDevice.CreateNode
         Dim bret As Boolean = False
         Try
             TraceIn()
@@ -649,7 +649,7 @@ Public Class clsPWDO
     ''' Deletion is queued like creation. Listeners hear of the outcome through
     ''' DoOnDeleteNodeCallback.
     ''' </summary>
-    Public Function DeleteNode(ByVal node As PWID.IPACTwareProjectNode, ByVal deletepermanent As Boolean) As Boolean Implements PWID.IPACTwareDeviceInt.DeleteNode
+    Public Function DeleteNode(ByVal node As PWID.IPACTwareProjectNode, ByVal deletepermanent As Boolean) As Boolean Implements PWID.IPACTwareDevice.DeleteNode
         Dim bret As Boolean = False
         Try
             TraceIn()
@@ -712,7 +712,7 @@ Public Class clsPWDO
 
 #Region "  IPACTwareDevice2"
 
-    Public Function MoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareDeviceInt.MoveNode
+    Public Function MoveNode(ByVal node As PWID.IPACTwareProjectNode, ByVal newparentnode As PWID.IPACTwareProjectNode) As Boolean Implements PWID.IPACTwareDevice.MoveNode
         Dim bret As Boolean = False
         Try
             TraceIn()
@@ -817,7 +817,7 @@ Public Class clsPWDO
     ''' <summary>
     ''' Returns Nothing if the blob cannot be loaded into a catalogue node.
     ''' </summary>
-    Public Function CreateCatalogueNodeFromBlob(ByVal data As String) As IPACTwareCatalogueNode Implements IPACTwareControlInformation.CreateCatalogueNodeFromBlob
+    Public Function CreateCatalogueNodeFromBlob(ByVal data As String) As IPACTwareCatalogueNode Implements IPACTwareDeviceInt.CreateCatalogueNodeFromBlob
         Dim bret As IPACTwareCatalogueNode = Nothing
         Try
             TraceIn()
@@ -838,7 +838,7 @@ Public Class clsPWDO
     ''' data is ResX XML. Every catalogue node of this plug-in matching both Nicname and Vendor
     ''' gets a queued action, and the result is that of the last one. With no match it is False.
     ''' </summary>
-    Public Function CreateNodeFromBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As Boolean Implements IPACTwareControlInformation.CreateNodeFromBlob
+    Public Function CreateNodeFromBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As Boolean Implements IPACTwareDeviceInt.CreateNodeFromBlob
         Dim bret As Boolean = False
         Try
             TraceIn()
@@ -878,7 +878,7 @@ Public Class clsPWDO
     ''' A new GUID becomes the node id and is returned whether or not a matching catalogue node
     ''' was found. "" is returned only after an exception.
     ''' </summary>
-    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As String Implements IPACTwareControlInformation.CreateNodeFromClipboardBlob
+    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As String Implements IPACTwareDeviceInt.CreateNodeFromClipboardBlob
         Dim bret As String = ""
         Try
             TraceIn()
@@ -925,7 +925,7 @@ Public Class clsPWDO
 
 
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.ID_UI_PROPERTIES
+                Case PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES
                     bret = "ctrlProperties"
                 Case Else
                     bret = "ctrlParameter"

@@ -239,7 +239,7 @@ Public Class clsProjectNode
            REM # Send the event to the PWDO #############################################################################
            For i = 1 To m_CallbackCol.Count()
                callback = CType(m_CallbackCol.Item(i), PWID.IPACTwareProjectNodeEvents)
-               callback.OnChangeState(Me, CType(IIf(m_Changed, PWID.PACTwareEnumNodeChangeState.PACTwareEnumNodeChangeState_Changed, PWID.PACTwareEnumNodeChangeState.PACTwareEnumNodeChangeState_Unchanged), PWID.PACTwareEnumNodeChangeState))
+               callback.OnChangeState(Me, CType(IIf(m_Changed, PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED, PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED), PWID.PACTwareEnumNodeChangeState))
            Next
 
 
@@ -446,7 +446,7 @@ Public Class clsProjectNode
                m_Dtm.Analyse()
            Catch en
                REM # The DTM is connected #####################################################################################
-               ShowMessage(1206, PWID.PACTwareEnumMessageTypes.PACTwareEnumMessageTypes_Information)
+               ShowMessage(1206, PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION)
                REM # Comdtm ist nicht verbunden                                #
                ScanStructure = True
 
@@ -565,7 +565,7 @@ Public Class clsProjectNode
        Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
 
            Get
-               IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.PACTwareEnumObjectTyp_ProjectNode
+               IPACTwareDescriptor_typ = PWID.PACTwareEnumObjectTyp.ID_PWPROJECTNODE
            End Get
 
        End Property
@@ -641,7 +641,7 @@ Public Class clsProjectNode
        REM ############################################################################################################
        REM # implementation PACTwareCallback interface ###############################################################
        REM ############################################################################################################
-       Function AddObjectCallbackObserver(ByVal sink As Object) As Boolean Implements PWID.IPACTwareCallback.AddObjectCallbackObserver
+       Function AddObjectCallbackObserver(ByVal sink As Object) As Boolean Implements PWID.IPACTwareProjectNode.AddObjectCallbackObserver
            AddObjectCallbackObserver = False
            Try
                TraceIn()
@@ -655,7 +655,7 @@ Public Class clsProjectNode
            End Try
 
        End Function
-       Function RemoveObjectCallbackObserver(ByVal sink As Object) As Boolean Implements PWID.IPACTwareCallback.RemoveObjectCallbackObserver
+       Function RemoveObjectCallbackObserver(ByVal sink As Object) As Boolean Implements PWID.IPACTwareProjectNode.RemoveObjectCallbackObserver
            RemoveObjectCallbackObserver = False
            Try
                TraceIn()
@@ -687,7 +687,7 @@ Public Class clsProjectNode
        REM ############################################################################################################
        REM # implementation PACTwarePersistentData persistent ########################################################
        REM ############################################################################################################
-       Public Function GetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor) As String Implements PWID.IPACTwarePersistentData.GetPersistentData
+       Public Function GetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor) As String Implements PWID.IPACTwareProjectNode.GetPersistentData
 
            Dim data As clsDataSet
 
@@ -724,7 +724,7 @@ Public Class clsProjectNode
        ''' store therefore counts as saved and fires OnChangeState(Unchanged) if the node was
        ''' changed, unless change tracking is blocked.
        ''' </summary>
-       Public Function SetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwarePersistentData.SetPersistentData
+       Public Function SetPersistentData(ByVal Descriptor As PWID.IPACTwareDescriptor, ByVal data As String) As Boolean Implements PWID.IPACTwareProjectNode.SetPersistentData
 
            Dim pdata As clsDataSet
 
@@ -793,8 +793,8 @@ Public Class clsProjectNode
 
            Get
                REM # Get the Changestate ####################################################################################
-               ChangeState = CType(IIf(m_Changed, PWID.PACTwareEnumNodeChangeState.PACTwareEnumNodeChangeState_Changed, _
-                   PWID.PACTwareEnumNodeChangeState.PACTwareEnumNodeChangeState_Unchanged), PWID.PACTwareEnumNodeChangeState)
+               ChangeState = CType(IIf(m_Changed, PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED, _
+                   PWID.PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED), PWID.PACTwareEnumNodeChangeState)
            End Get
 
        End Property
@@ -869,13 +869,13 @@ Public Class clsProjectNode
                Try
                    REM # Is it ain online DTM? ####################################################################################
                    If m_Dtm.Connected Then
-                       OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online
+                       OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE
                    Else
-                       OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Offline
+                       OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION
                    End If
 
                Catch ex As Exception
-                   OnlineState = PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_NotAccessible
+                   OnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN
                End Try
 
            End Get
@@ -945,7 +945,7 @@ Public Class clsProjectNode
 
        ReadOnly Property Typ() As PWID.PACTwareEnumProjectNodeTyp Implements PWID.IPACTwareProjectNode.Typ
            Get
-               Return PWID.PACTwareEnumProjectNodeTyp.PACTwareEnumProjectNodeTyp_Unknown
+               Return PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE
            End Get
        End Property
        Public Property Visible() As Boolean Implements PWID.IPACTwareProjectNode.Visible
@@ -1030,7 +1030,7 @@ Public Class clsProjectNode
        ''' Builds one of three menus. Menu types not handled here leave mainMnu unset and return
        ''' Nothing.
        ''' </summary>
-       Public Function GetMenu(ByVal typ As PWID.PACTwareEnumMenuTyp) As PWID.IPACTwareMenu Implements PWID.IPACTwareContext.GetMenu
+       Public Function GetMenu(ByVal typ As PWID.PACTwareEnumMenuTyp) As PWID.IPACTwareMenu Implements PWID.IPACTwareProjectNodeInt.GetMenu
 
            Dim mainMnu As clsMenu
            Dim mnu As clsMenuItem
@@ -1055,7 +1055,7 @@ Public Class clsProjectNode
                    REM #######################################################################################################
                    REM ### Main context menu #################################################################################
                    REM #######################################################################################################
-                   Case PWID.PACTwareEnumMenuTyp.PACTwareEnumMenuTyp_MainMenu
+                   Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_MAIN
 
                        mainMnu = New clsMenu
 
@@ -1067,42 +1067,42 @@ Public Class clsProjectNode
                        ' DtmType 65 gives the submenu and DtmType 1 the single entry.
                        If (bits And 1) <> 0 And (bits And 64) <> 0 Then
 
-                           mnu = New clsMenuItem(MenuParameterStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, "")
+                           mnu = New clsMenuItem(MenuParameterStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "")
                            mainMnu.Add(mnu)
                            ' Passing mnu as the parent argument places offline and online under
                            ' the parameter item.
-                           mainMnu.Add(New clsMenuItem(MenuOfflineStr, False, True, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_ParaOffline, ""))
-                           mainMnu.Add(New clsMenuItem(MenuOnlineStr, False, True, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_ParaOnline, ""))
+                           mainMnu.Add(New clsMenuItem(MenuOfflineStr, False, True, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, ""))
+                           mainMnu.Add(New clsMenuItem(MenuOnlineStr, False, True, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE, ""))
 
                        ElseIf (bits And 1) <> 0 Then
 
-                           mainMnu.Add(New clsMenuItem(MenuOfflineStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_ParaOffline, ""))
+                           mainMnu.Add(New clsMenuItem(MenuOfflineStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER, ""))
 
                        Else
 
-                           mainMnu.Add(New clsMenuItem(MenuOfflineStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_ParaOnline, ""))
+                           mainMnu.Add(New clsMenuItem(MenuOfflineStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE, ""))
 
                        End If
 
                        REM # Measurement and Trendmenu item is only available when the DTM #########################
                        REM # supports measurement and trends #########################################################
-                       mainMnu.Add(New clsMenuItem(MenuMeasurementStr, False, (bits And 16) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Measurement, ""))
+                       mainMnu.Add(New clsMenuItem(MenuMeasurementStr, False, (bits And 16) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT, ""))
                        ' Measurement (bit 16), trend (bit 256), simulation (bit 32) and diagnosis
                        ' (bit 2) items are always added and only enabled by their bit, so the
                        ' menu layout does not change with the DTM type.
-                       mainMnu.Add(New clsMenuItem(MenuTrendStr, False, (bits And 256) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Trend, ""))
+                       mainMnu.Add(New clsMenuItem(MenuTrendStr, False, (bits And 256) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_TREND, ""))
 
                        REM # Simulation menu item if the DTM supports simulation ##############################################
-                       mainMnu.Add(New clsMenuItem(MenuSimulateStr, False, (bits And 32) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Simulation, ""))
+                       mainMnu.Add(New clsMenuItem(MenuSimulateStr, False, (bits And 32) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_SIMULATE, ""))
 
                        REM # Diagnosis menu parameter if the DTM supports diagnosis and the window is not #############
                        REM # hidden ##################################################################################
-                       mainMnu.Add(New clsMenuItem(MenuDiagnosisStr, False, (bits And 2) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Diagnosis, ""))
+                       mainMnu.Add(New clsMenuItem(MenuDiagnosisStr, False, (bits And 2) <> 0, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_DIAGNOSIS, ""))
 
                        REM #######################################################################################################
                        REM ### Main context menu #################################################################################
                        REM #######################################################################################################
-                   Case PWID.PACTwareEnumMenuTyp.PACTwareEnumMenuTyp_TreeviewMenu
+                   Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL
 
                        REM # Create the collection #######################################################################
                        mainMnu = New clsMenu
@@ -1121,10 +1121,10 @@ Public Class clsProjectNode
                        ' The marker "##ANALYSSTRUCTURE##" is also matched in StartApplication and
                        ' GetUserInterfaceProgId, so all three must change together. mnu is not
                        ' set in this branch, so these items get no parent.
-                       mainMnu.Add(New clsMenuItem(MenuAnalyseStr, False, enabled, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, "##ANALYSSTRUCTURE##"))
+                       mainMnu.Add(New clsMenuItem(MenuAnalyseStr, False, enabled, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "##ANALYSSTRUCTURE##"))
 
                        REM # Service menu parameter if the DTM corposet a service ##############################################
-                       mainMnu.Add(New clsMenuItem(MenuServiceStr, False, (bits And 128) <> 0, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Services, ""))
+                       mainMnu.Add(New clsMenuItem(MenuServiceStr, False, (bits And 128) <> 0, Nothing, mnu, PWID.PACTwareEnumUserinterfaceType.PW_FRM_SERVICE, ""))
 
 
                        REM # Request the context menu ####################################################################
@@ -1148,12 +1148,12 @@ Public Class clsProjectNode
                                ' separatorExist was just set to False, so a separator always
                                ' precedes this group. The flag is reset before the parent group
                                ' for the same effect.
-                               mainMnu.Add(New clsMenuItem("-", False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, ""))
+                               mainMnu.Add(New clsMenuItem("-", False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, ""))
                                separatorExist = True
                            End If
 
                            For Each parentItem In parentMenu
-                               mainMnu.Add(New clsMenuItem(parentItem.text, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, CStr(parentItem.typeid)))
+                               mainMnu.Add(New clsMenuItem(parentItem.text, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, CStr(parentItem.typeid)))
                            Next
 
                        End If
@@ -1179,7 +1179,7 @@ Public Class clsProjectNode
                            If parentMenu IsNot Nothing Then
                                REM # Fill menu to main menu 2000-350-18 ####################################################
                                If separatorExist = False Then
-                                   mainMnu.Add(New clsMenuItem("-", False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, ""))
+                                   mainMnu.Add(New clsMenuItem("-", False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, ""))
                                    separatorExist = True
                                End If
 
@@ -1194,7 +1194,7 @@ Public Class clsProjectNode
                                    End If
                                    ' The "#PWPARENT#" prefix routes the item to the connector
                                    ' control branch of GetUserInterfaceProgId.
-                                   mainMnu.Add(New clsMenuItem(parentItem.text, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, "#PWPARENT#" & parentkey))
+                                   mainMnu.Add(New clsMenuItem(parentItem.text, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "#PWPARENT#" & parentkey))
                                Next
 
                                GetMenu = mainMnu
@@ -1206,7 +1206,7 @@ Public Class clsProjectNode
                        REM #######################################################################################################
                        REM ### Report menu #######################################################################################
                        REM #######################################################################################################
-                   Case PWID.PACTwareEnumMenuTyp.PACTwareEnumMenuTyp_ReportMenu
+                   Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_PRINT
 
                        mainMnu = New clsMenu
 
@@ -1226,7 +1226,7 @@ Public Class clsProjectNode
 
                        If enabled Then
                            REM # Menu Item Paramaeterprintout #######################################################################
-                           mainMnu.Add(New clsMenuItem(MenuParameterStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, "#PWPRINT#"))
+                           mainMnu.Add(New clsMenuItem(MenuParameterStr, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "#PWPRINT#"))
                        End If
 
 
@@ -1256,7 +1256,7 @@ Public Class clsProjectNode
        ''' sinks get Online, and COM sinks get OnConnect. Each clsProjectNode child that already
        ''' reports connected is also announced Online. This method does not connect children.
        ''' </summary>
-       Function Connect() As Boolean Implements PWID.IPACTwareProjectNode.Connect
+       Function Connect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Connect
 
            Dim callback As PWID.IPACTwareProjectNodeEvents
            Dim callbackint As PWID.IPACTwareProjectNodeIntEvents
@@ -1292,7 +1292,7 @@ Public Class clsProjectNode
                        Connect = False
                        ' A connect failure is reported as message 1205 with "caption|exception
                        ' text" and returns False.
-                       ShowMessage(1205, PWID.PACTwareEnumMessageTypes.PACTwareEnumMessageTypes_Information, , CType(Me, PWID.IPACTwareProjectNode).Caption & "|" & ex.Message)
+                       ShowMessage(1205, PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, , CType(Me, PWID.IPACTwareProjectNode).Caption & "|" & ex.Message)
                    End Try
 
                    If Connect Then
@@ -1308,7 +1308,7 @@ Public Class clsProjectNode
                        REM # Send Callback to the observer ####################################################################
                        For i = 1 To m_CallbackCol.Count()
                            callback = CType(m_CallbackCol.Item(i), PWID.IPACTwareProjectNodeEvents)
-                           callback.OnOnlineState(Me, PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online)
+                           callback.OnOnlineState(Me, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE)
                        Next
 
                        REM # Callback the COM interface also ##################################################################
@@ -1328,7 +1328,7 @@ Public Class clsProjectNode
                                    If child.Dtm.Connected Then
                                        For i = 1 To m_CallbackCol.Count()
                                            callback = CType(m_CallbackCol.Item(i), PWID.IPACTwareProjectNodeEvents)
-                                           callback.OnOnlineState(child, PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Online)
+                                           callback.OnOnlineState(child, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE)
                                        Next
                                    End If
                                End If
@@ -1347,7 +1347,7 @@ Public Class clsProjectNode
            End Try
 
        End Function
-       ReadOnly Property DeviceObject() As PWID.IPACTwareDevice Implements PWID.IPACTwareProjectNode.DeviceObject
+       ReadOnly Property DeviceObject() As PWID.IPACTwareDevice Implements PWID.IPACTwareProjectNodeInt.DeviceObject
            Get
                DeviceObject = PWDO
            End Get
@@ -1356,7 +1356,7 @@ Public Class clsProjectNode
        ''' Mirrors Connect but also disconnects the child DTMs. If the DTM is already offline it
        ''' returns True without events.
        ''' </summary>
-       Function Disconnect() As Boolean Implements PWID.IPACTwareProjectNode.Disconnect
+       Function Disconnect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Disconnect
 
            Dim callback As PWID.IPACTwareProjectNodeEvents
            Dim callbackint As PWID.IPACTwareProjectNodeIntEvents
@@ -1401,7 +1401,7 @@ Public Class clsProjectNode
                        REM # Send Callback to the observer ####################################################################
                        For i = 1 To m_CallbackCol.Count()
                            callback = CType(m_CallbackCol.Item(i), PWID.IPACTwareProjectNodeEvents)
-                           callback.OnOnlineState(Me, PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Offline)
+                           callback.OnOnlineState(Me, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
                        Next
 
                        REM # Callback the COM interface also ##################################################################
@@ -1433,7 +1433,7 @@ Public Class clsProjectNode
                                    If child.Dtm.Connected = False Then
                                        For i = 1 To m_CallbackCol.Count()
                                            callback = CType(m_CallbackCol.Item(i), PWID.IPACTwareProjectNodeEvents)
-                                           callback.OnOnlineState(child, PWID.PACTwareEnumNodeOnlineState.PACTwareEnumNodeOnlineState_Offline)
+                                           callback.OnOnlineState(child, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
                                        Next
                                    End If
                                End If
@@ -1458,7 +1458,7 @@ Public Class clsProjectNode
        ''' counts as success, refreshes the forms and fires OnDownload. A failed DownloadParameter
        ''' returns False with no message and no events. Only COM sinks are notified.
        ''' </summary>
-       Function Download() As Boolean Implements PWID.IPACTwareProjectNode.Download
+       Function Download() As Boolean Implements PWID.IPACTwareProjectNodeInt.Download
 
            Dim callbackint As PWID.IPACTwareProjectNodeIntEvents
            Dim wndData As clsWindowDataSet
@@ -1525,7 +1525,7 @@ Public Class clsProjectNode
        ''' Same shape as Download, but for UploadParameter. Open forms are not saved first; they
        ''' are only refilled after success.
        ''' </summary>
-       Function Upload() As Boolean Implements PWID.IPACTwareProjectNode.Upload
+       Function Upload() As Boolean Implements PWID.IPACTwareProjectNodeInt.Upload
 
            Dim callbackint As PWID.IPACTwareProjectNodeIntEvents
            Dim wndData As clsWindowDataSet
@@ -1590,7 +1590,7 @@ Public Class clsProjectNode
        ''' "". The wait cursor is restored in both paths, and in the error path before the
        ''' exception is shown.
        ''' </summary>
-       Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareProjectNode.StartApplication
+       Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareProjectNodeInt.StartApplication
 
            Dim oldCursor As Cursor = Cursor.Current
            StartApplication = ""
@@ -1602,7 +1602,7 @@ Public Class clsProjectNode
                Select Case typ
 
                    REM # If the user has requested the structure scan ###############################################
-                   Case PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None
+                   Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED
                        Select Case typinfo
 
                            REM # Analyse structure ################################################################
@@ -1628,7 +1628,7 @@ Public Class clsProjectNode
        ''' The stop escape is sent only when DTMFeature has both bit 2 and bit 16, for example 18.
        ''' Otherwise nothing is sent and the result is True.
        ''' </summary>
-       Function EndProjectDownload() As Boolean Implements PWID.IPACTwareProjectNode.EndProjectDownload
+       Function EndProjectDownload() As Boolean Implements PWID.IPACTwareProjectNodeInt.EndProjectDownload
 
            EndProjectDownload = False
            Try
@@ -1672,7 +1672,7 @@ Public Class clsProjectNode
        ''' Counterpart of EndProjectDownload, using the start escape with the same bit and error
        ''' rules.
        ''' </summary>
-       Function StartProjectDownload() As Boolean Implements PWID.IPACTwareProjectNode.StartProjectDownload
+       Function StartProjectDownload() As Boolean Implements PWID.IPACTwareProjectNodeInt.StartProjectDownload
 
            StartProjectDownload = False
            Try
@@ -1713,10 +1713,10 @@ Public Class clsProjectNode
        ''' <summary>
        ''' Reports every node function as available.
        ''' </summary>
-       Function FunctionAvailable(ByVal typ As PWID.PACTwareEnumNodeFunction)
+       Function FunctionAvailable(ByVal typ As PWID.PACTwareEnumNodeFunction) As Object Implements PWID.IPACTwareProjectNodeInt.FunctionAvailable
            Return True
        End Function
-       Function TerminateApplication(ByVal refid As String)
+       Function TerminateApplication(ByVal refid As String) As Object Implements PWID.IPACTwareProjectNodeInt.TerminateApplication
            TerminateApplication = False
            Try
 
@@ -1732,7 +1732,7 @@ Public Class clsProjectNode
 
        End Function
 
-       Function Cancel() As Boolean Implements PWID.IPACTwareProjectNode.Cancel
+       Function Cancel() As Boolean Implements PWID.IPACTwareProjectNodeInt.Cancel
            Cancel = False
 
            Try
@@ -1755,7 +1755,7 @@ Public Class clsProjectNode
        ''' other request gets the parameter control, except typ None with one of the markers
        ''' handled below.
        ''' </summary>
-       Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareProjectNode.GetUserInterfaceProgId, PWID.IPACTwareControlInformation.GetUserInterfaceProgId
+       Function GetUserInterfaceProgId(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareControlInformation.GetUserInterfaceProgId
 
            Dim bits As Long
            Dim assembly As System.Reflection.Assembly
@@ -1773,13 +1773,13 @@ Public Class clsProjectNode
                    REM #######################################################################################################
                    REM ### Properties Register ###############################################################################
                    REM #######################################################################################################
-                   Case PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_Info
+                   Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES
                        GetUserInterfaceProgId = CCTRL_PROPERTIES
 
                        REM #######################################################################################################
                        REM ### UIRegister parameter default and measurement ######################################################
                        REM #######################################################################################################
-                   Case PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_ParaDefault, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_ParaMeasurement
+                   Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_CONFIGURATION, PWID.PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT
 
                        bits = CType(m_CatalogueNode, clsCatalogueNode).DtmType
                        ' Or is used here, so a DtmType of 64 alone opens the parameter control as
@@ -1793,7 +1793,7 @@ Public Class clsProjectNode
                    Case Else
                        GetUserInterfaceProgId = CCTRL_PARAMETER
 
-                       If typ = PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None Then
+                       If typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED Then
 
                            If typinfo = "##ANALYSSTRUCTURE##" Then
                                ' The structure scan runs without a window, so no control is
@@ -1943,7 +1943,7 @@ Public Class clsProjectNode
 
        End Function
 
-       Function LockData() As Boolean Implements PWID.IPACTwarePersistentData.Lock
+       Function LockData() As Boolean Implements PWID.IPACTwarePersistentData.LockData
 
            LockData = False
 
@@ -1996,7 +1996,7 @@ Public Class clsProjectNode
            End Try
        End Sub
 
-       Function UnlockData() As Boolean Implements PWID.IPACTwarePersistentData.Unlock
+       Function UnlockData() As Boolean Implements PWID.IPACTwarePersistentData.UnlockData
 
            Try
                TraceIn()
@@ -2118,7 +2118,7 @@ Public Class clsProjectNode
        ''' Returns text unchanged unless a dummy DTM is registered for the node. In that case the
        ''' dummy's parent DTM may rewrite the text.
        ''' </summary>
-       Function GetCaption(ByVal node As PWID.IPACTwareProjectNode, ByVal text As String) As String Implements PWID.IPACTwareProjectNodeTopology.GetCaption
+       Function GetCaption(ByVal node As PWID.IPACTwareProjectNode, ByVal text As String) As String Implements PWFDTCONNECTOR.IPWFDTConnector.GetCaption
 
            Dim dtm As PACTwareDTM.PACTwareConfigDTM
 
@@ -2153,7 +2153,7 @@ Public Class clsProjectNode
        ''' Returns the parent DTM of the node's dummy DTM, or this node's DTM when there is no
        ''' dummy or the dummy has no parent.
        ''' </summary>
-       Function GetCommunicationParent(ByVal node As PWID.IPACTwareProjectNode) As Object Implements PWID.IPACTwareProjectNodeTopology.GetCommunicationParent
+       Function GetCommunicationParent(ByVal node As PWID.IPACTwareProjectNode) As Object Implements PWFDTCONNECTOR.IPWFDTConnector.GetCommunicationParent
 
            Dim dtm As PACTwareDTM.PACTwareConfigDTM
 
@@ -2190,7 +2190,7 @@ Public Class clsProjectNode
        ''' Only the treeview menu is served, and only from the parent DTM of the node's dummy DTM;
        ''' all other cases return Nothing. Keys carry "#PWPARENT#", as in the node's own menu.
        ''' </summary>
-       Function GetMenu(ByVal node As PWID.IPACTwareProjectNode, ByVal type As PWID.PACTwareEnumMenuTyp) As PWID.IPACTwareMenu Implements PWID.IPACTwareProjectNodeTopology.GetMenu
+       Function GetMenu(ByVal node As PWID.IPACTwareProjectNode, ByVal type As PWID.PACTwareEnumMenuTyp) As PWID.IPACTwareMenu Implements PWFDTCONNECTOR.IPWFDTConnector.GetMenu
 
            Dim mainMnu As PWUtil3.clsMenu
            Dim parentDtm As PACTwareDTM.PACTwareConfigDTM
@@ -2211,7 +2211,7 @@ Public Class clsProjectNode
                    REM #######################################################################################################
                    REM ### Context menu #####################################################################################
                    REM #######################################################################################################
-                   Case PWID.PACTwareEnumMenuTyp.PACTwareEnumMenuTyp_TreeviewMenu
+                   Case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE_ADDITIONAL
 
                        REM # Identify the dtm ###############################################################################
                        parentDtmChild = CType(m_DtmDummyCol.Item(CType(node, PWID.IPACTwareDescriptor).Id), PACTwareDTM.PACTwareConfigDTM)
@@ -2238,7 +2238,7 @@ Public Class clsProjectNode
 
                                    REM # Fill menu to main menu 2000-350-18 ####################################################
                                    If separatorExist = False Then
-                                       mainMnu.Add(New clsMenuItem("-", False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, ""))
+                                       mainMnu.Add(New clsMenuItem("-", False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, ""))
                                        separatorExist = True
                                    End If
 
@@ -2248,7 +2248,7 @@ Public Class clsProjectNode
                                        Else
                                            parentkey = Trim(Str(parentItem.typeid))
                                        End If
-                                       mainMnu.Add(New clsMenuItem(parentItem.text, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PACTwareEnumUserinterfaceType_None, "#PWPARENT#" & parentkey))
+                                       mainMnu.Add(New clsMenuItem(parentItem.text, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "#PWPARENT#" & parentkey))
                                    Next
 
                                    GetMenu = mainMnu
@@ -2273,7 +2273,7 @@ Public Class clsProjectNode
        ''' typ and typinfo are not used. Every request for a child gets the connector control from
        ''' this class's own assembly, as "location|name.ctrlFDTConnectorParameter".
        ''' </summary>
-       Function GetUserInterfaceProgId(ByVal node As PWID.IPACTwareProjectNode, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareProjectNodeTopology.GetUserInterfaceProgId
+       Function GetUserInterfaceProgId(ByVal node As PWID.IPACTwareProjectNode, ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWFDTCONNECTOR.IPWFDTConnector.GetUserInterfaceProgId
 
            Dim assembly As System.Reflection.Assembly
            Dim progid As String
@@ -2307,7 +2307,7 @@ Public Class clsProjectNode
        ''' from the database, the dummy is created directly and appended to ChildDTMs. If
        ''' CreateObject fails, the outer handler runs and no dummy is registered.
        ''' </summary>
-       Sub AddNode(ByVal node As PWID.IPACTwareProjectNode, ByVal fromdatabase As Boolean) Implements PWID.IPACTwareProjectNodeTopology.AddNode
+       Sub AddNode(ByVal node As PWID.IPACTwareProjectNode, ByVal fromdatabase As Boolean) Implements PWFDTCONNECTOR.IPWFDTConnector.AddNode
 
            Dim dtm As PACTwareDTM.PACTwareConfigDTM
            Dim i As Int32

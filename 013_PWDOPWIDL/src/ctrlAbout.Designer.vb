@@ -150,7 +150,7 @@ Partial Class ctrlAbout
         '
         'picDtm
         '
-        Me.picDtm.Image = CType(resources.GetObject("picDtm.Image"), System.Drawing.Image)
+        Me.picDtm.Image = New System.Drawing.Bitmap(32, 32)
         Me.picDtm.Location = New System.Drawing.Point(8, 14)
         Me.picDtm.Name = "picDtm"
         Me.picDtm.Size = New System.Drawing.Size(32, 32)

@@ -117,7 +117,7 @@ Public Class ctrlAbout
 
 
 ERRORHANDLER:
-        ShowMessage(1202, (PACTwareEnumMessageTypes.MSGERR), 0, "")
+        ShowMessage(1202, (PACTwareEnumMessageTypes.ID_MSG_CRITICAL), 0, "")
 
     End Sub
 

@@ -72,13 +72,13 @@ Public Class ctrlFDTConnectorParameter
                     m_RealTyp = m_Typ
 
                     Select Case m_Typ
-                        Case PWID.PACTwareEnumUserinterfaceType.abstimmbar : m_PwTyp = DTM_TYPE.dtmtypDT
-                        Case PWID.PACTwareEnumUserinterfaceType.online : m_PwTyp = DTM_TYPE.dtmtypOnline
-                        Case PWID.PACTwareEnumUserinterfaceType.messungen : m_PwTyp = DTM_TYPE.dtmtypMeasure
-                        Case PWID.PACTwareEnumUserinterfaceType.trend : m_PwTyp = DTM_TYPE.dtmtypTrend
-                        Case PWID.PACTwareEnumUserinterfaceType.simulation : m_PwTyp = DTM_TYPE.dtmtypSimulate
-                        Case PWID.PACTwareEnumUserinterfaceType.diagnosis : m_PwTyp = DTM_TYPE.dtmtypDiag
-                        Case PWID.PACTwareEnumUserinterfaceType.service : m_PwTyp = DTM_TYPE.dtmtypService
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER : m_PwTyp = DTM_TYPE.ID_TYPE_PARAMETER
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE : m_PwTyp = DTM_TYPE.ID_TYPE_ONLINE
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT : m_PwTyp = DTM_TYPE.ID_TYPE_MEASURE
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_TREND : m_PwTyp = DTM_TYPE.ID_TYPE_TREND
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SIMULATE : m_PwTyp = DTM_TYPE.ID_TYPE_SIMULATE
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_DIAGNOSIS : m_PwTyp = DTM_TYPE.ID_TYPE_DIAGNOSE
+                        Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SERVICE : m_PwTyp = DTM_TYPE.ID_TYPE_SERVICE
                         Case Else
                             ' For view types outside the known list, the raw typinfo string
                             ' replaces the enum both for class lookup and for dtmtype.
@@ -113,7 +113,7 @@ Public Class ctrlFDTConnectorParameter
                                 ' The message text is the class name and the container's last
                                 ' error joined by "|"; m_ctlMain is cleared so no later call uses
                                 ' a half-loaded container.
-                                ShowMessage(1203, PWID.PACTwareEnumMessageTypes.Fehler, 0, NewDTMName + "|" + m_ctlMain.LastError)
+                                ShowMessage(1203, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, NewDTMName + "|" + m_ctlMain.LastError)
                                 m_ctlMain = Nothing
                                 bCtlOk = False
                             Else
@@ -175,13 +175,13 @@ Public Class ctrlFDTConnectorParameter
         ctlMain.Language = MainLanguage.SelectedLCID And &HFF
 
         Select Case m_RealTyp
-            Case PWID.PACTwareEnumUserinterfaceType.abstimmbar : vCaption = MenuParameterStr
-            Case PWID.PACTwareEnumUserinterfaceType.online : vCaption = MenuOnlineStr
-            Case PWID.PACTwareEnumUserinterfaceType.messungen : vCaption = MenuMeasurementStr
-            Case PWID.PACTwareEnumUserinterfaceType.trend : vCaption = MenuTrendStr
-            Case PWID.PACTwareEnumUserinterfaceType.simulation : vCaption = MenuSimulateStr
-            Case PWID.PACTwareEnumUserinterfaceType.diagnosis : vCaption = MenuDiagnosisStr
-            Case PWID.PACTwareEnumUserinterfaceType.service : vCaption = MenuServiceStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER : vCaption = MenuParameterStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE : vCaption = MenuOnlineStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT : vCaption = MenuMeasurementStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_TREND : vCaption = MenuTrendStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SIMULATE : vCaption = MenuSimulateStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_DIAGNOSIS : vCaption = MenuDiagnosisStr
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SERVICE : vCaption = MenuServiceStr
             Case Else : vCaption = ""
         End Select
         ' Removes menu accelerator ampersands from the caption, e.g. "&Online" becomes "Online";
@@ -336,7 +336,7 @@ Public Class ctrlFDTConnectorParameter
         Exit Sub
 
 L0:
-        ShowMessage(1202, PWID.PACTwareEnumMessageTypes.Fehler, 0, "")
+        ShowMessage(1202, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
     End Sub
 
 End Class

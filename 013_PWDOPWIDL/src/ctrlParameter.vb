@@ -66,20 +66,20 @@ Public Class ctrlParameter
 		Try
 			m_PwTypInfo = ""
 			Select Case m_Typ
-				Case PWID.PACTwareEnumUserinterfaceType.pactwKonfiguration
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_PARAMETER
-				Case PWID.PACTwareEnumUserinterfaceType.pactwLive
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_ONLINE
-				Case PWID.PACTwareEnumUserinterfaceType.pactwMeasurement
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_MEASUREMENT
-				Case PWID.PACTwareEnumUserinterfaceType.pactwTrend
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_TREND
-				Case PWID.PACTwareEnumUserinterfaceType.pactwSimulation
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_SIMULATION
-				Case PWID.PACTwareEnumUserinterfaceType.pactwDiagnosis
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_DIAGNOSIS
-				Case PWID.PACTwareEnumUserinterfaceType.pactwService
-					m_PwTyp = PACTwareDTM.DTM_TYPE.DTM_TYPE_SERVICE
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_PARAMETER
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_ONLINE
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_MEASURE
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_TREND
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_TREND
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SIMULATE
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_SIMULATE
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_DIAGNOSIS
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_DIAGNOSE
+				Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SERVICE
+					m_PwTyp = PACTwareDTM.DTM_TYPE.ID_TYPE_SERVICE
 				' For any other view type, the type info string picks the driver class instead of
 				' a DTM_TYPE value.
 				Case Else
@@ -114,7 +114,7 @@ Public Class ctrlParameter
 				End If
 				If m_ctlMain Is Nothing = False And theClass <> "" Then
 					If m_ctlMain.SetControl(theClass) Is Nothing Then
-						Call ShowMessage(1203, PWID.PACTwareEnumMessageTypes.pacTypeError, 0, theClass & "|" & m_ctlMain.LastError)
+						Call ShowMessage(1203, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, theClass & "|" & m_ctlMain.LastError)
 						m_ctlMain = Nothing
 						Error_Renamed = False
 					Else
@@ -204,19 +204,19 @@ Public Class ctrlParameter
 		
 		
 		Select Case m_Typ
-			Case PWID.PACTwareEnumUserinterfaceType.pactwKonfiguration
+			Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
                 Caption = modGlobalVariables.MenuParameterStr
-            Case PWID.PACTwareEnumUserinterfaceType.pactwLive
+            Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE
                 Caption = modGlobalVariables.MenuOnlineStr
-			Case PWID.PACTwareEnumUserinterfaceType.pactwMeasurement
+			Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_MEASUREMENT
                 Caption = modGlobalVariables.MenuMeasurementStr
-			Case PWID.PACTwareEnumUserinterfaceType.pactwTrend
+			Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_TREND
                 Caption = modGlobalVariables.MenuTrendStr
-			Case PWID.PACTwareEnumUserinterfaceType.pactwSimulation
+			Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SIMULATE
                 Caption = modGlobalVariables.MenuSimulateStr
-			Case PWID.PACTwareEnumUserinterfaceType.pactwDiagnosis
+			Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_DIAGNOSIS
                 Caption = modGlobalVariables.MenuDiagnosisStr
-			Case PWID.PACTwareEnumUserinterfaceType.pactwService
+			Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_SERVICE
                 Caption = modGlobalVariables.MenuServiceStr
             Case Else
                 Caption = ""
@@ -256,20 +256,20 @@ Public Class ctrlParameter
 			' If no view type is given, a master that is online gets the online view when the
 			' driver offers one. Otherwise the parameter view is preferred when the driver
 			' supports it.
-			If typ = PWID.PACTwareEnumUserinterfaceType.pactwUnknown Then
+			If typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED Then
 				theOnlineState = m_Source.OnlineState
 				theDtmType = CType(m_Source.CatalogueObject, clsCatalogueNode).DtmType
-				If theOnlineState = PWID.PACTwareEnumNodeOnlineState.pacMasterOnline Or theOnlineState = PWID.PACTwareEnumNodeOnlineState.pacMasterOnlineSlavesOffline Then
-					If theDtmType And PACTwareDTM.DTM_TYPE.DTM_TYPE_ONLINE Then
-						typ = PWID.PACTwareEnumUserinterfaceType.pactwLive
+				If theOnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or theOnlineState = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
+					If theDtmType And PACTwareDTM.DTM_TYPE.ID_TYPE_ONLINE Then
+						typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE
 					Else
-						typ = PWID.PACTwareEnumUserinterfaceType.pactwKonfiguration
+						typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
 					End If
 				Else
-					If theDtmType And PACTwareDTM.DTM_TYPE.DTM_TYPE_PARAMETER Then
-						typ = PWID.PACTwareEnumUserinterfaceType.pactwKonfiguration
+					If theDtmType And PACTwareDTM.DTM_TYPE.ID_TYPE_PARAMETER Then
+						typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_PARAMETER
 					Else
-						typ = PWID.PACTwareEnumUserinterfaceType.pactwLive
+						typ = PWID.PACTwareEnumUserinterfaceType.PW_FRM_ONLINE
 					End If
 				End If
 			End If
@@ -438,7 +438,7 @@ Public Class ctrlParameter
         dtmObject.AboutBox()
         Exit Sub
 Err_Create:
-        Call ShowMessage(1202, PWID.PACTwareEnumMessageTypes.pacTypeError, 0, "")
+        Call ShowMessage(1202, PWID.PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, "")
 
     End Sub
 End Class

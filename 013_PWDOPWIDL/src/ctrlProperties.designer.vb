@@ -20,7 +20,6 @@ Partial Class ctrlProperties
         Me.components = New System.ComponentModel.Container
         Dim resources As System.Resources.ResourceManager = New System.Resources.ResourceManager(GetType(ctrlProperties))
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
-        Me.picTab = New Microsoft.VisualBasic.Compatibility.VB6.PanelArray(Me.components)
         Me.lblModuleDesc = New System.Windows.Forms.Label
         Me.lblModule = New System.Windows.Forms.Label
         Me.Panel4 = New System.Windows.Forms.Panel
@@ -54,7 +53,6 @@ Partial Class ctrlProperties
         Me.imgCompany = New System.Windows.Forms.PictureBox
         Me.lblLastChanged = New System.Windows.Forms.Label
         Me.lblGenerated = New System.Windows.Forms.Label
-        CType(Me.picTab, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.Panel4.SuspendLayout()
         Me.Panel6.SuspendLayout()
         Me.Panel1.SuspendLayout()
@@ -170,7 +168,7 @@ Partial Class ctrlProperties
         '
         'picDtm
         '
-        Me.picDtm.Image = CType(resources.GetObject("picDtm.Image"), System.Drawing.Image)
+        Me.picDtm.Image = New System.Drawing.Bitmap(32, 32)
         Me.picDtm.Location = New System.Drawing.Point(12, 10)
         Me.picDtm.Name = "picDtm"
         Me.picDtm.Size = New System.Drawing.Size(32, 32)
@@ -433,7 +431,6 @@ Partial Class ctrlProperties
         Me.Name = "ctrlProperties"
         Me.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.Size = New System.Drawing.Size(482, 248)
-        CType(Me.picTab, System.ComponentModel.ISupportInitialize).EndInit()
         Me.Panel4.ResumeLayout(False)
         Me.Panel6.ResumeLayout(False)
         Me.Panel1.ResumeLayout(False)
@@ -450,7 +447,6 @@ Partial Class ctrlProperties
 
     End Sub
     Public ToolTip1 As System.Windows.Forms.ToolTip
-    Public WithEvents picTab As Microsoft.VisualBasic.Compatibility.VB6.PanelArray
     Public WithEvents lblModuleDesc As System.Windows.Forms.Label
     Public WithEvents lblModule As System.Windows.Forms.Label
     Friend WithEvents Panel4 As System.Windows.Forms.Panel

@@ -64,7 +64,7 @@ Public Class ctrlProperties
 
                 ' This relies on the order of the role enum: every role at or below Srv_Sales gets
                 ' a read-only comment.
-                If PWBO.UserRole <= PWID.PACTwareEnumUserRole.Srv_Sales Then
+                If PWBO.UserRole <= PWID.PACTwareEnumUserRole.ID_USER_OPERATOR Then
                     'Usergruppe Viewer und Sales dürfen die Beschreibung nicht editieren
                     .ReadOnly = True
                     .BackColor = Me.BackColor
@@ -172,7 +172,7 @@ Public Class ctrlProperties
                 ' exception.
                 Dtm.AboutBox()
             Catch
-                ShowMessage(1202, PWID.PACTwareEnumMessageTypes.PWMsgInformation, 0, "")
+                ShowMessage(1202, PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, 0, "")
             End Try
 
 

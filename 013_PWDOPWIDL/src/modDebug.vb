@@ -112,11 +112,11 @@ Module modDebug
             ' PROT_INFO and any unknown value are logged as PACTwareEnumLogTypNone.
             Select Case typ
                 Case PROT_ERROR
-                    logTyp = PACTwareEnumLogTyp.PACTwareEnumLogTypError
+                    logTyp = PACTwareEnumLogTyp.ID_LOG_ERROR
                 Case PROT_TRACE
-                    logTyp = PACTwareEnumLogTyp.PACTwareEnumLogTypTrace
+                    logTyp = PACTwareEnumLogTyp.ID_LOG_TRACE
                 Case Else
-                    logTyp = PACTwareEnumLogTyp.PACTwareEnumLogTypNone
+                    logTyp = PACTwareEnumLogTyp.ID_LOG_DEBUG
             End Select
             PWBOLog.Add(m_DebugClass, logTyp, datastr)
 

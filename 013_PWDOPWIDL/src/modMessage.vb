@@ -66,7 +66,7 @@ Module modMessage
 
     Public Function ShowMessage( _
     ByRef id As Short, _
-    Optional ByRef buttons As PACTwareEnumMessageTypes = PACTwareEnumMessageTypes.PACTwareEnumBitMessageButtonYes + PACTwareEnumMessageTypes.PACTwareEnumBitMessageButtonNo, _
+    Optional ByRef buttons As PACTwareEnumMessageTypes = PACTwareEnumMessageTypes.ID_MSG_YESNO, _
     Optional ByRef helpid As Long = 0, _
     Optional ByRef fstr As String = "" _
     ) As PACTwareEnumMessageReturn
