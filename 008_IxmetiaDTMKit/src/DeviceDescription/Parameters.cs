@@ -21,6 +21,8 @@ namespace Ixmetia.DTMKit.DeviceDescription
         {
             mManager = manager;
             mOnlineManager = new OnlineManager(this);
+            // Values saved from a parameter window are reported to the frame.
+            mManager.InstanceDataSet.Saved += delegate { OnSave(); };
         }
 
         public Manager Manager { get { return mManager; } }

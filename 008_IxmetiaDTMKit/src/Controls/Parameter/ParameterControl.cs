@@ -369,7 +369,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter
 
 			imgListParameterStatus = new System.Windows.Forms.ImageList();
 			imgListParameterStatus.ImageSize = new System.Drawing.Size(16, 16);
-			imgListParameterStatus.ImageStream = ((System.Windows.Forms.ImageListStreamer)(resources.GetObject("imgListParameterStatus.ImageStream")));
+			// The status images' .resx is not in the repository: the list stays empty (blank placeholder).
 			imgListParameterStatus.TransparentColor = System.Drawing.Color.Transparent;
 		}
 

@@ -78,22 +78,20 @@ namespace Ixmetia.DTMKit.Controls.Parameter
             RaiseParameterValidEvent("");
         }
 
-        /// <summary>Takes the typed text as the new value.</summary>
-        private void OnValueEntered(object sender, EventArgs e)
+        /// <summary>
+        /// Takes the typed text as the new value; text that does not convert marks the value
+        /// invalid until it does.
+        /// </summary>
+        private void OnValueTextChanged(object sender, EventArgs e)
         {
             if (mRecursive || mPartnerControlChanged || txtValue.Text == mParameterValue.DisplayValue)
                 return;
             mParameterValue.Modified = !EqualToInstanceValue(txtValue.Text);
-            if (!mParameterValue.SetDisplayValue(txtValue.Text, false))
-                txtValue.Text = mParameterValue.DisplayValue;
-            mParameterValue.Check();
+            if (mParameterValue.SetDisplayValue(txtValue.Text, false))
+                mParameterValue.Check();
+            else
+                mParameterValue.Valid = false;
             ShowContent(false, true);
-        }
-
-        private void OnKeyDown(object sender, KeyEventArgs e)
-        {
-            if (e.KeyCode == Keys.Enter)
-                OnValueEntered(sender, e);
         }
 
         protected override void SetAutoRefreshLED(bool imageOn, bool imageOff)
@@ -132,8 +130,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter
             txtValue.Location = new Point(204, 0);
             txtValue.Size = new Size(160, 20);
             txtValue.Name = "txtValue";
-            txtValue.Leave += OnValueEntered;
-            txtValue.KeyDown += OnKeyDown;
+            txtValue.TextChanged += OnValueTextChanged;
             lUnit.Location = new Point(368, 4);
             lUnit.Size = new Size(60, 20);
             lUnit.Name = "lUnit";
