@@ -1,0 +1,100 @@
+using System;
+using Ixmetia.DTMKit.DeviceDescription;
+using Ixmetia.DTMKit.Example;
+using Jigfdt.COMInterop;
+using Jigfdt.Fdt100;
+using Xunit;
+
+#pragma warning disable 618
+/// <summary>008 DTM kit: the jobs through the example DTM and host, then the rules they rest on.</summary>
+public class DTMKitTests
+{
+    private static string Params(IDtm dtm) { return ((IDtmParameter)dtm).GetParameters(""); }
+
+    [Fact]
+    public void DtmInitialisesAndReportsInformationAndFunctions()
+    {
+        IDtm dtm = Program.StartDtm(new FrameHost(), "T1");
+        Assert.Contains("name=\"Example DTM\"", ((IDtmInformation)dtm).GetInformation());
+        Assert.Contains("functionId=\"1\" name=\"Parameter\" enabled=\"1\"", dtm.GetFunctions(""));
+    }
+
+    [Fact]
+    public void ParameterWindowKeepsAChangedValueAndReportsIt()
+    {
+        FrameHost host = new FrameHost();
+        IDtm dtm = Program.StartDtm(host, "T2");
+        host.RunParameterWindow(dtm, ExampleKernel.ParameterFunctionId, w => Program.TypeValue(w, "OFFSET", "-7"));
+        Assert.Contains("name=\"OFFSET\" value=\"-7\"", Params(dtm));
+        Assert.Contains("OnParameterChanged(T2, <FDT/>)", host.Events);
+        Assert.True(host.Events.IndexOf("OnParameterChanged(T2, <FDT/>)") < host.Events.IndexOf("CloseActiveXControlRequest"));
+    }
+
+    [Fact]
+    public void SetParametersThenSaveAndReloadKeepTheValues()
+    {
+        IDtm dtm = Program.StartDtm(new FrameHost(), "T3");
+        Assert.Contains("name=\"TAG\" value=\"TT-100\"", Params(dtm));
+        Assert.True(((IDtmParameter)dtm).SetParameters("", "<FDT xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"><fdt:DtmVariable name=\"TAG\" value=\"TT-9\"/><fdt:DtmVariable name=\"OFFSET\" value=\"12\"/></FDT>"));
+        MemoryComStream stream = new MemoryComStream();
+        ((UCOMIPersistStreamInit)dtm).Save(stream, true);
+
+        IDtm reloaded = new ExampleDtm();
+        reloaded.Config(Program.User);
+        stream.Stream.Position = 0;
+        ((UCOMIPersistStreamInit)reloaded).Load(stream);
+        reloaded.Environment("T3", new FrameHost());
+        string xml = Params(reloaded);
+        Assert.Contains("name=\"TAG\" value=\"TT-9\"", xml);
+        Assert.Contains("name=\"OFFSET\" value=\"12\"", xml);
+    }
+
+    [Fact]
+    public void SetParametersRejectsAValueOfTheWrongType()
+    {
+        FrameHost host = new FrameHost();
+        IDtm dtm = Program.StartDtm(host, "T4");
+        Assert.False(((IDtmParameter)dtm).SetParameters("", "<FDT xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"><fdt:DtmVariable name=\"OFFSET\" value=\"abc\"/></FDT>"));
+        Assert.Contains("name=\"OFFSET\" value=\"0\"", Params(dtm));
+        Assert.Equal("UnlockDataSet(T4)", host.Events[host.Events.Count - 1]);
+    }
+
+    [Fact]
+    public void ReleaseTellsTheFrameLast()
+    {
+        FrameHost host = new FrameHost();
+        IDtm dtm = Program.StartDtm(host, "T5");
+        int before = host.Events.Count;
+        Assert.True(dtm.PrepareToRelease());
+        Assert.Equal(new[] { "OnPreparedToRelease(T5)" }, host.Events.GetRange(before, host.Events.Count - before).ToArray());
+    }
+
+    [Fact]
+    public void DeviceValuesEncodeBigEndianAndDecodeIncluding64Bit()
+    {
+        byte[] be = ParameterDataTypeUtil.GetNumeralValueAsBigEndianBytes(0x0102030405060708L, ParameterDataType.Int64);
+        Assert.Equal(new byte[] { 1, 2, 3, 4, 5, 6, 7, 8 }, be);
+        Assert.Equal(ulong.MaxValue, ParameterDataTypeUtil.GetNumeralValueFromLittleEndianBytes(
+            ParameterDataTypeUtil.GetNumeralValueAsLittleEndianBytes(ulong.MaxValue, ParameterDataType.UInt64), ParameterDataType.UInt64));
+        Assert.Equal(-2L, ParameterDataTypeUtil.GetNumeralValueFromLittleEndianBytes(
+            ParameterDataTypeUtil.GetNumeralValueAsLittleEndianBytes(-2L, ParameterDataType.Int64), ParameterDataType.Int64));
+        Assert.Equal(new byte[] { 0, 0, 5 }, ParameterDataTypeUtil.GetNumeralValueAsBigEndianBytes(0x01000005u, ParameterDataType.UInt24));
+        Assert.Throws<OverflowException>(() => ParameterDataTypeUtil.GetNumeralValueAsBigEndianBytes(200, ParameterDataType.Int8));
+    }
+
+    [Fact]
+    public void HighPriorityRequestsGoFirstAndARequestEndsWithItsLastJob()
+    {
+        RequestManager requests = new RequestManager();
+        Job a1 = requests.Add(true, false, "", null, "a1", "A");
+        Job a2 = requests.Add(true, false, "", null, "a2", "A");
+        Job b = requests.Add(false, true, "", null, "b", "B");
+        Assert.Same(b, requests.NextJob(false));
+        Assert.Same(a1, requests.NextJob(false));
+        Assert.False(requests.IsLastJobOfRequest(a1));
+        requests.Remove(a1);
+        Assert.Same(a2, requests.NextJob(false));
+        Assert.True(requests.IsLastJobOfRequest(a2));
+        Assert.Null(requests.NextJob(true));
+    }
+}
