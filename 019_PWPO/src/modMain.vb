@@ -20,7 +20,7 @@ Public Module modMain
         main = New frmMain
         ui = New clsUIKernel(main)
         main.UIKernel = ui
-        If Not ui.Start(CType(Activator.CreateInstanceFrom(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PWBO.dll"), "PWBO.clsPWBO").Unwrap(), IPACTwareKernelInt)) Then
+        If Not ui.Start(New PWBO.clsPWBO) Then
             MessageBox.Show("The kernel could not be initialised; the program ends.", "PWPO", MessageBoxButtons.OK, MessageBoxIcon.Stop)
             Exit Sub
         End If
