@@ -60,6 +60,17 @@ public class DTMKitTests
     }
 
     [Fact]
+    public void GetParametersXmlSetIntoAnotherDtmGivesTheSameValues()
+    {
+        IDtm a = Program.StartDtm(new FrameHost(), "T6");
+        ((IDtmParameter)a).SetParameters("", "<FDT xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"><fdt:DtmVariable name=\"TAG\" value=\"A &amp; B\"/><fdt:DtmVariable name=\"UNIT\" value=\"33\"/></FDT>");
+        IDtm b = Program.StartDtm(new FrameHost(), "T6");
+        Assert.True(((IDtmParameter)b).SetParameters("", Params(a)));
+        Assert.Equal(Params(a), Params(b));
+        Assert.Contains("name=\"TAG\" value=\"A &amp; B\"", Params(b));
+    }
+
+    [Fact]
     public void ReleaseTellsTheFrameLast()
     {
         FrameHost host = new FrameHost();
