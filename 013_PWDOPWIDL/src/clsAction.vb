@@ -136,6 +136,10 @@ Public Class clsAction
 
         'Create the DTM projectnode
         prjnode = New clsProjectNode(dtm, actiondata.CatalogueNode, actiondata.ParentNode, id, ncre, nch, nco)
+        ' The persistent records GetData wrote as DataId<n>/Data<n> come back with the node.
+        For Each entry In actiondata.ResXml
+            If Left(entry.Key, "DataId".Length) = "DataId" Then prjnode.RestorePersistentData(entry.Value, GetEntry(actiondata.ResXml, "Data" & Mid(entry.Key, "DataId".Length + 1), ""))
+        Next
         dtm.DTMEvent = PWIDLEvent
 
         'Add the node to the parent..
@@ -212,8 +216,9 @@ ErrorHandler:
         On Error GoTo 0
 
         If parentTopo Is Nothing = False Then
-            ' A veto returns False without raising any create callback.
+            ' A veto returns False and reports the failed create.
             If parentTopo.AddChildValid(cataloguenode) = False Then
+                CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentTopo, Nothing, False)
                 Exit Function
             End If
         End If
@@ -250,6 +255,7 @@ ErrorHandler:
                         If bisolateentry = True Then
                             ShowMessage(1200, PACTwareEnumMessageTypes.ID_MSG_CRITICAL, 0, strnicname)
                         End If
+                        CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentTopo, Nothing, False)
                         Exit Function
                     End If
 
@@ -273,6 +279,7 @@ ErrorHandler:
             If dtm Is Nothing Then
                 dtm = CreateObject(cataloguenode.Classname)
                 If dtm Is Nothing Then
+                    CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentTopo, Nothing, False)
                     Exit Function
                 End If
                 On Error GoTo InErrorHandler
@@ -286,6 +293,7 @@ ErrorHandler:
                     If errnr = 0 Then
                         ReleaseComDtm(dtm)
                         dtm = Nothing
+                        CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentTopo, Nothing, False)
                         Exit Function
                     End If
                 End If
@@ -433,7 +441,7 @@ InErrorHandler:
                 Exit Function
             End If
 
-            parent = CType(parentTopoN, clsProjectNode).Dtm
+            If TypeOf parentTopoN Is clsProjectNode Then parent = CType(parentTopoN, clsProjectNode).Dtm
         End If
 
         dtm = nodeTopoN.ObjectPointer
@@ -498,7 +506,7 @@ InErrorHandler:
                 parentTopoN.OnRemoveChild(nodeTopoN)
                 ' After the removal, UpdateChildDtms gives a node to any child DTM of the parent
                 ' that has none.
-                If nodeTopoN.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_ETCP_USE) = True Then
+                If nodeTopoN.CatalogueObject.UseCaseSupported(PACTwareEnumDeviceUseCase.ID_ETCP_USE) = True AndAlso TypeOf parentTopoN Is clsProjectNode Then
                     'Auch bei gezogenen Projektbäumen gibt es ETCP-Kinder
                     UpdateChildDtms(CType(parentTopoN, clsProjectNode))
                 End If

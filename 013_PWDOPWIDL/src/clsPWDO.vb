@@ -165,12 +165,12 @@ Public Class clsPWDO
                                                                 "Software\PACTware Edition 2\Components", _
                                                                 sectionname, "Group", "")
                     Dim dtm As PACTwareConfigDTM = Nothing
-                    Dim dtmerror As String
-                    Dim id As String
-                    Dim DataDescriptor As String
-                    Dim DataCaption As String
-                    Dim DtmType As Long
-                    Dim new_icon As Icon
+                    Dim dtmerror As String = ""
+                    Dim id As String = ""
+                    Dim DataDescriptor As String = ""
+                    Dim DataCaption As String = ""
+                    Dim DtmType As Long = 0
+                    Dim new_icon As Icon = Nothing
 
                     ' The unnamed default value of the section is the ProgID handed to
                     ' CreateObject.

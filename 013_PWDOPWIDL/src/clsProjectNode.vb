@@ -203,6 +203,14 @@ Public Class clsProjectNode
 
        End Sub
 
+       ''' <summary>
+       ''' Puts back a persistent record read from saved data (see GetData), without touching the
+       ''' change flag.
+       ''' </summary>
+       Friend Sub RestorePersistentData(ByVal key As String, ByVal data As String)
+           m_PersDataCol.Add(New clsDataSet(key, data), key)
+       End Sub
+
        Friend ReadOnly Property DummyDtmCol() As clsCollection
            Get
                Return m_DtmDummyCol
@@ -389,6 +397,36 @@ Public Class clsProjectNode
                    window.Unload()
                End If
            End If
+       End Sub
+
+       ''' <summary>
+       ''' Tells the COM-side sinks that Connect, DisConnect, Download or Upload ended. Sinks with
+       ''' the result flag (IPACTwareProjectNodeIntEvents2) hear of success and failure, for the
+       ''' kernel's helpers wait for either; the others hear only of a success.
+       ''' </summary>
+       Private Sub SendIntCompleted(ByVal action As String, ByVal success As Boolean)
+           Dim id As String = CType(Me, PWID.IPACTwareDescriptor).id
+           Dim sink As Object
+           For i As Integer = 1 To m_CallbackIntCol.Count()
+               sink = m_CallbackIntCol.Item(i)
+               If TypeOf sink Is PWID.IPACTwareProjectNodeIntEvents2 Then
+                   Dim sink2 As PWID.IPACTwareProjectNodeIntEvents2 = CType(sink, PWID.IPACTwareProjectNodeIntEvents2)
+                   Select Case action
+                       Case "Connect" : sink2.OnConnect(id, success)
+                       Case "DisConnect" : sink2.OnDisConnect(id, success)
+                       Case "Download" : sink2.OnDownload(id, success)
+                       Case "Upload" : sink2.OnUpload(id, success)
+                   End Select
+               ElseIf success Then
+                   Dim sink1 As PWID.IPACTwareProjectNodeIntEvents = CType(sink, PWID.IPACTwareProjectNodeIntEvents)
+                   Select Case action
+                       Case "Connect" : sink1.OnConnect(id)
+                       Case "DisConnect" : sink1.OnDisConnect(id)
+                       Case "Download" : sink1.OnDownload(id)
+                       Case "Upload" : sink1.OnUpload(id)
+                   End Select
+               End If
+           Next i
        End Sub
 
        ''' <summary>
@@ -1251,9 +1289,9 @@ Public Class clsProjectNode
 #Region "Implementation PWID.IPACTwareProjectNode"
 
        ''' <summary>
-       ''' Returns True at once, without events, if the DTM is already connected. Otherwise open
-       ''' parameter forms are saved, the DTM connects, and on success the forms are refilled,
-       ''' sinks get Online, and COM sinks get OnConnect. Each clsProjectNode child that already
+       ''' Returns True at once if the DTM is already connected. Otherwise open
+       ''' parameter forms are saved, the DTM connects, and on success the forms are refilled
+       ''' and sinks get Online. COM sinks get OnConnect in every case (SendIntCompleted). Each clsProjectNode child that already
        ''' reports connected is also announced Online. This method does not connect children.
        ''' </summary>
        Function Connect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Connect
@@ -1311,11 +1349,6 @@ Public Class clsProjectNode
                            callback.OnOnlineState(Me, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE)
                        Next
 
-                       REM # Callback the COM interface also ##################################################################
-                       For i = 1 To m_CallbackIntCol.Count()
-                           callbackint = CType(m_CallbackIntCol.Item(i), PWID.IPACTwareProjectNodeIntEvents)
-                           callbackint.OnConnect(CType(Me, PWID.IPACTwareDescriptor).id)
-                       Next
 
                        REM # Connect also the lower connected childs #########################################################
                        childcol = m_ChildsCol
@@ -1337,6 +1370,7 @@ Public Class clsProjectNode
                    End If
                End If
 
+               SendIntCompleted("Connect", Connect)
                TraceOut()
 
            Catch ex As Exception
@@ -1354,7 +1388,7 @@ Public Class clsProjectNode
        End Property
        ''' <summary>
        ''' Mirrors Connect but also disconnects the child DTMs. If the DTM is already offline it
-       ''' returns True without events.
+       ''' returns True.
        ''' </summary>
        Function Disconnect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Disconnect
 
@@ -1404,11 +1438,6 @@ Public Class clsProjectNode
                            callback.OnOnlineState(Me, PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION)
                        Next
 
-                       REM # Callback the COM interface also ##################################################################
-                       For i = 1 To m_CallbackIntCol.Count()
-                           callbackint = CType(m_CallbackIntCol.Item(i), PWID.IPACTwareProjectNodeIntEvents)
-                           callbackint.OnDisConnect(CType(Me, PWID.IPACTwareDescriptor).id)
-                       Next
 
                        REM # Disconnect also the lower connected childs ####################################################
                        childcol = m_ChildsCol
@@ -1442,6 +1471,7 @@ Public Class clsProjectNode
                    End If
                End If
 
+               SendIntCompleted("DisConnect", Disconnect)
                TraceOut()
 
            Catch ex As Exception
@@ -1455,8 +1485,8 @@ Public Class clsProjectNode
 
        ''' <summary>
        ''' The download runs only when DTMFeature bit 2 is set. Without that bit the call still
-       ''' counts as success, refreshes the forms and fires OnDownload. A failed DownloadParameter
-       ''' returns False with no message and no events. Only COM sinks are notified.
+       ''' counts as success and refreshes the forms. A failed DownloadParameter returns False with no
+       ''' message. Only COM sinks are notified, of success and failure alike.
        ''' </summary>
        Function Download() As Boolean Implements PWID.IPACTwareProjectNodeInt.Download
 
@@ -1503,14 +1533,10 @@ Public Class clsProjectNode
                        End If
                    Next
 
-                   REM # Callback the COM interface also ##################################################################
-                   For i = 1 To m_CallbackIntCol.Count()
-                       callbackint = CType(m_CallbackIntCol.Item(i), PWID.IPACTwareProjectNodeIntEvents)
-                       callbackint.OnDownload(CType(Me, PWID.IPACTwareDescriptor).id)
-                   Next
 
                End If
 
+               SendIntCompleted("Download", Download)
                TraceOut()
 
            Catch ex As Exception
@@ -1564,14 +1590,10 @@ Public Class clsProjectNode
                        End If
                    Next
 
-                   REM # Callback the COM interface also ##################################################################
-                   For i = 1 To m_CallbackIntCol.Count()
-                       callbackint = CType(m_CallbackIntCol.Item(i), PWID.IPACTwareProjectNodeIntEvents)
-                       callbackint.OnUpload(CType(Me, PWID.IPACTwareDescriptor).id)
-                   Next
 
                End If
 
+               SendIntCompleted("Upload", Upload)
                TraceOut()
 
            Catch ex As Exception
