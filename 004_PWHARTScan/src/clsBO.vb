@@ -1578,7 +1578,7 @@ Public Class clsBO
             Dim sRefId As String
             Dim sDESCId As String
             Dim oProjectNode As PWID.IPACTwareProjectNode
-            sRefId = modGuid.GetGuid()
+            sRefId = clsGuid.GetGuid()
             sDESCId = oDevice.MostCorrectDTM.CatalogObject.id
             ' The ref is registered before the host add, so OnNodeAdded can map the new node back
             ' to this device whenever it arrives. It is removed again on failure, so m_colRefId

@@ -16,7 +16,6 @@ Module modGlobalConsts
 
   ''' <summary>
   ''' Ends with a backslash, so GetRegValue is given "" as subsection to avoid a doubled separator.
-  ''' LangInit reads PATH from this key under LocalMachine.
   ''' </summary>
   Public Const REG_QUANEVEL As String = "Software\QuaneVel\QuaneVel 3.0\"
 
