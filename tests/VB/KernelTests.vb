@@ -240,6 +240,123 @@ Public Class KernelTestData
     Public ReadOnly Property typ() As PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
 End Class
 
+''' <summary>A device object of the catalogue job: its scan delivers two catalogue nodes, whose blob is their name.</summary>
+Public Class KernelTestDevice
+    Implements IPACTwareDescriptor, IPACTwareDevice, IPACTwareDeviceInt
+    Public Shared Scans As Integer
+    Private m_Sink As IPACTwareDeviceEvents
+    Public Function AddEventSink(ByVal sink As IPACTwareDeviceEvents) As Boolean Implements IPACTwareDevice.AddEventSink
+        m_Sink = sink
+        Return True
+    End Function
+    Public Function RemoveEventSink(ByVal sink As IPACTwareDeviceEvents) As Boolean Implements IPACTwareDevice.RemoveEventSink
+        Return True
+    End Function
+    Public Function GetCatalogueNodes() As Boolean Implements IPACTwareDevice.GetCatalogueNodes
+        Scans += 1
+        m_Sink.OnGetCatalogueNodes(New KernelTestNodes(CreateCatalogueNodeFromBlob("Sensor A"), CreateCatalogueNodeFromBlob("Sensor B")))
+        Return True
+    End Function
+    Public Function CreateNode(ByVal parent As IPACTwareProjectNode, ByVal clipboard As IPACTwareProjectNode, ByVal cataloguenode As IPACTwareCatalogueNode) As Boolean Implements IPACTwareDevice.CreateNode
+        Return False
+    End Function
+    Public Function DeleteNode(ByVal node As IPACTwareProjectNode, ByVal deletepermanent As Boolean) As Boolean Implements IPACTwareDevice.DeleteNode
+        Return False
+    End Function
+    Public Function MoveNode(ByVal node As IPACTwareProjectNode, ByVal newparentnode As IPACTwareProjectNode) As Boolean Implements IPACTwareDevice.MoveNode
+        Return False
+    End Function
+    Public Property Language() As Integer Implements IPACTwareDevice.Language
+    Public Function Initialise(ByVal kernel As IPACTwareKernel) As Boolean Implements IPACTwareDeviceInt.Initialise
+        Return True
+    End Function
+    Public Sub Terminate() Implements IPACTwareDeviceInt.Terminate
+    End Sub
+    Public Function CreateNodeFromBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As Boolean Implements IPACTwareDeviceInt.CreateNodeFromBlob
+        Return False
+    End Function
+    Public Function CreateCatalogueNodeFromBlob(ByVal data As String) As IPACTwareCatalogueNode Implements IPACTwareDeviceInt.CreateCatalogueNodeFromBlob
+        Return New KernelTestCatalogueNode With {.Name = data, .DeviceObject = Me}
+    End Function
+    Public Function CreateNodeFromClipboardBlob(ByVal parentnode As IPACTwareDescriptor, ByVal data As String) As String Implements IPACTwareDeviceInt.CreateNodeFromClipboardBlob
+        Return ""
+    End Function
+    Public ReadOnly Property id() As String Implements IPACTwareDescriptor.id
+        Get
+            Return "{KERNELTEST-DEVICE}"
+        End Get
+    End Property
+    Public ReadOnly Property version() As String Implements IPACTwareDescriptor.version
+    Public ReadOnly Property typ() As PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+End Class
+
+Public Class KernelTestNodes
+    Implements IPACTwareCatalogueNodeCollection
+    Private m_Nodes As IPACTwareCatalogueNode()
+    Public Sub New(ByVal ParamArray nodes As IPACTwareCatalogueNode())
+        m_Nodes = nodes
+    End Sub
+    Public ReadOnly Property Count() As Integer Implements IPACTwareCatalogueNodeCollection.Count
+        Get
+            Return m_Nodes.Length
+        End Get
+    End Property
+    Public Function Item(ByVal index As Object) As IPACTwareCatalogueNode Implements IPACTwareCatalogueNodeCollection.Item
+        Return m_Nodes(CInt(index) - 1)
+    End Function
+End Class
+
+Public Class KernelTestCatalogueNode
+    Implements IPACTwareDescriptor, IPACTwareCatalogueNode, IPACTwarePersistentData
+    Public Function AddEventSink(ByVal sink As IPACTwareCatalogueNodeEvents) As Boolean Implements IPACTwareCatalogueNode.AddEventSink
+        Return True
+    End Function
+    Public Function RemoveEventSink(ByVal sink As IPACTwareCatalogueNodeEvents) As Boolean Implements IPACTwareCatalogueNode.RemoveEventSink
+        Return True
+    End Function
+    Public Property Name() As String Implements IPACTwareCatalogueNode.Name
+    Public ReadOnly Property Description() As String Implements IPACTwareCatalogueNode.Description
+    Public ReadOnly Property Vendor() As String Implements IPACTwareCatalogueNode.Vendor
+    Public ReadOnly Property DeviceTypeid() As String Implements IPACTwareCatalogueNode.DeviceTypeid
+    Public ReadOnly Property Group() As String Implements IPACTwareCatalogueNode.Group
+    Public ReadOnly Property SupportedProtocols() As IPACTwareProtocolCollection Implements IPACTwareCatalogueNode.SupportedProtocols
+    Public ReadOnly Property RequiredProtocols() As IPACTwareProtocolCollection Implements IPACTwareCatalogueNode.RequiredProtocols
+    Public ReadOnly Property Icon() As Icon Implements IPACTwareCatalogueNode.Icon
+    Public Property Language() As Integer Implements IPACTwareCatalogueNode.Language
+    Public Property DeviceObject() As IPACTwareDevice Implements IPACTwareCatalogueNode.DeviceObject
+    Public Property Visible() As Boolean Implements IPACTwareCatalogueNode.Visible
+    Public ReadOnly Property PrivateNode() As Boolean Implements IPACTwareCatalogueNode.PrivateNode
+    Public Function SetPersistentData(ByVal Descriptor As IPACTwareDescriptor, ByVal data As String) As Boolean Implements IPACTwareCatalogueNode.SetPersistentData
+        Return False
+    End Function
+    Public Function GetPersistentData(ByVal Descriptor As IPACTwareDescriptor) As String Implements IPACTwareCatalogueNode.GetPersistentData
+        Return ""
+    End Function
+    Public Function UseCaseSupported(ByVal usecase As PACTwareEnumDeviceUseCase) As Boolean Implements IPACTwareCatalogueNode.UseCaseSupported
+        Return False
+    End Function
+    Public ReadOnly Property Changed() As Boolean Implements IPACTwarePersistentData.Changed
+    Public Function LockData() As Boolean Implements IPACTwarePersistentData.LockData
+        Return True
+    End Function
+    Public Function UnlockData() As Boolean Implements IPACTwarePersistentData.UnlockData
+        Return True
+    End Function
+    Public Function GetData() As String Implements IPACTwarePersistentData.GetData
+        Return Name
+    End Function
+    Public Sub SetData(ByVal data As String) Implements IPACTwarePersistentData.SetData
+    End Sub
+    Public ReadOnly Property ParentNode() As IPACTwareDescriptor Implements IPACTwarePersistentData.ParentNode
+    Public ReadOnly Property id() As String Implements IPACTwareDescriptor.id
+        Get
+            Return "cat:" & Name
+        End Get
+    End Property
+    Public ReadOnly Property version() As String Implements IPACTwareDescriptor.version
+    Public ReadOnly Property typ() As PACTwareEnumObjectTyp Implements IPACTwareDescriptor.typ
+End Class
+
 <CollectionDefinition("Kernel", DisableParallelization:=True)> Public Class KernelCollection
 End Class
 
@@ -420,6 +537,25 @@ End Class
         answer = "btYes_Click"
         Assert.True(action.NewProject("", PACTwareEnumSaveMode.ID_SAVE_ASK))
         Assert.Contains("Tank", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact> Public Sub CatalogueIsScannedFromTheDeviceObjectsSavedAndLoadedAtTheNextStart()
+        Dim cat As String = IO.Path.Combine(m_Bin, "PACTWARE.CAT")
+        SetReg("PWDO\KernelTest", "PATH", GetType(KernelTestDevice).Assembly.Location)
+        SetReg("PWDO\KernelTest", "OBJECT", "KernelTestDevice")
+        KernelTestDevice.Scans = 0
+        Assert.True(Start(3, "pw3"))
+        Assert.Equal(1, KernelTestDevice.Scans)
+        Assert.Equal(2, CType(m_Kernel, IPACTwareKernel).Catalogue.Count)
+        Assert.Contains("Sensor B", IO.File.ReadAllText(cat))
+        Assert.True(Start(3, "pw3"))
+        Assert.Equal(1, KernelTestDevice.Scans)
+        Assert.Equal("Sensor B", CType(m_Kernel, IPACTwareKernel).Catalogue.Item(2).Name)
+        ' A damaged catalogue file is scanned again.
+        IO.File.WriteAllText(cat, "<PACTwareCatalogue>")
+        Assert.True(Start(3, "pw3"))
+        Assert.Equal(2, KernelTestDevice.Scans)
+        Assert.Equal(2, CType(m_Kernel, IPACTwareKernel).Catalogue.Count)
     End Sub
 
     <Fact> Public Sub ErrorsAndLogEntriesReachTheirSinks()
