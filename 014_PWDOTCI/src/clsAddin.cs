@@ -96,7 +96,7 @@ namespace PWDO_TCI
 						{
 							//show: nothing to do
 							modMessage.ShowMessage(m_MainLanguage, m_PWPOUiKernel, 101,
-								PWID.PACTwareEnumMessageTypes.pactwareEnumMessageTypeInformation, "");
+								PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, "");
 							
 							//destroy old desc
 							m_TpfDesc.Dispose();
@@ -110,7 +110,7 @@ namespace PWDO_TCI
 					{
 						//show: file not found
 						modMessage.ShowMessage(m_MainLanguage, m_PWPOUiKernel, 102,
-							PWID.PACTwareEnumMessageTypes.pactwareEnumMessageTypeInformation, p_file);
+							PWID.PACTwareEnumMessageTypes.ID_MSG_INFORMATION, p_file);
 						
 						//use empty file
 						p_file = "";
@@ -390,7 +390,7 @@ namespace PWDO_TCI
 			get
 			{
 				//Addintype = DeviceObject
-				return PWID.PACTwareEnumObjectTyp.pactwareEnumObjectTypDeviceObject;
+				return PWID.PACTwareEnumObjectTyp.ID_PWADDIN;
 			}
 		}
 
@@ -411,9 +411,9 @@ namespace PWDO_TCI
 				{
 					// Only device nodes that are not TCI project nodes get the menu; other menu
 					// types return null.
-					case PWID.PACTwareEnumMenuTyp.pactwareEnumDeviceMenu:
+					case PWID.PACTwareEnumMenuTyp.ID_MENU_DEVICE:
 						//Valid Device Node only, no TCI Project Node
-						if (((object) node != null) && (node.Typ == PWID.PACTwareEnumProjectNodeTyp.pactwareProjectNodeTypeDevice)
+						if (((object) node != null) && (node.Typ == PWID.PACTwareEnumProjectNodeTyp.ID_DEVICE)
 							&& (!(node is clsTCIProjectNode)))
 						{
 							//create a new menu
@@ -606,7 +606,7 @@ namespace PWDO_TCI
 
 				switch (typ)
 			    {
-					case PWID.PACTwareEnumUserinterfaceType.pactwareEnumUITypeAddin:
+					case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED:
 						//Parameter holen und Zuweisung der einzelnen Teile
 						string l_args = "";
 						// typinfo is consumed up to the first pipe; what remains is passed on,
@@ -621,13 +621,13 @@ namespace PWDO_TCI
 								// GetUserInterfaceProgId, which map them to control classes.
 								case modCommon.cmdSelectTCIDevice:
 									//select the tpf-file
-									m_PWPOUiKernel.ShowModalWindow(this, PWID.PACTwareEnumUserinterfaceType.pactwareEnumUITypeAddin,
+									m_PWPOUiKernel.ShowModalWindow(this, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED,
 										"{0E912FBA-DA4D-4641-A762-8A8AFDC0B426}");
 									break;
 									
 								case modCommon.cmdShowTCIDeviceInfo:
 									//show the device info
-									m_PWPOUiKernel.ShowModalWindow(this, PWID.PACTwareEnumUserinterfaceType.pactwareEnumUITypeAddin,
+									m_PWPOUiKernel.ShowModalWindow(this, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED,
 										"{0A065644-9EAE-44F0-9C86-A1AB20EA3253}" + modCommon.strPipe + typinfo );
 									break;
 							
@@ -663,7 +663,7 @@ namespace PWDO_TCI
 			get
 			{
 				//DeviceObject
-				return PWID.PACTwareEnumAddinTyp.pactwareEnumAddinDeviceObject;
+				return PWID.PACTwareEnumAddinTyp.ID_ADDIN_GENERAL;
 			}
 		}
 		///<summary>
@@ -713,7 +713,7 @@ namespace PWDO_TCI
 				//Switch for detection of type of user interface
 				switch (typ)
 				{
-					case PWID.PACTwareEnumUserinterfaceType.pactwareEnumUITypeAddin:
+					case PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED:
 						//Parameter holen und Zuweisung der einzelnen Teile
 						string l_args = "";
 						string l_Interraction = PWUtil3.clsStringUtil.NextString(ref typinfo, "|", ref l_args, true);
@@ -736,7 +736,7 @@ namespace PWDO_TCI
 						}
 						break;
 					
-					case PWID.PACTwareEnumUserinterfaceType.pactwareEnumUITypeAbout:
+					case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT:
 						//Anzeigen der Info zu dieser Komponente
 						l_UserClass = "ctrlAbout";
 						break;

@@ -119,7 +119,7 @@ namespace PWDO_TCI
 				catch (System.Exception Exc)
 				{
 					modMessage.ShowMessage(m_MainLanguage, m_PWPOUiKernel, 105,
-						PACTwareEnumMessageTypes.PACTWARE_MESSAGE_TYPE_STOP, Exc.Message);
+						PACTwareEnumMessageTypes.ID_MSG_CRITICAL, Exc.Message);
 				}
 
 				if (result)
@@ -327,7 +327,7 @@ namespace PWDO_TCI
 		{
 			get
 			{
-				return PACTwareEnumObjectTyp.PACTWARE_OBJECT_TYP_DEVICE;
+				return PACTwareEnumObjectTyp.ID_PWDO;
 			}
 		}
 		#endregion
@@ -549,7 +549,7 @@ namespace PWDO_TCI
 						if (projectCol.Item(Index) is clsTCIProjectNode)
 						{
 							modMessage.ShowMessage(m_MainLanguage, m_PWPOUiKernel, 103,
-								PACTwareEnumMessageTypes.PACTWARE_MESSAGE_TYPE_STOP, "");
+								PACTwareEnumMessageTypes.ID_MSG_CRITICAL, "");
 							result = false;
 							break;
 						}

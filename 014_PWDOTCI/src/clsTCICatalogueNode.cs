@@ -163,12 +163,12 @@ namespace PWDO_TCI
 			    // answered false, as is any value not listed.
 			    switch(usecase)
                 {
-				        case PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUseCaseCommissioning:
-				        case PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUseCaseMaintenance:
+				        case PACTwareEnumDeviceUseCase.ID_CONNECT:
+				        case PACTwareEnumDeviceUseCase.ID_DELETE:
 					        functionReturnValue = true;
 					        break;
-				        case PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUseCaseAll:
-				        case PACTwareEnumDeviceUseCase.PACTwareEnumDeviceUseCaseConfiguration:
+				        case PACTwareEnumDeviceUseCase.ID_UPLOAD:
+				        case PACTwareEnumDeviceUseCase.ID_DOWNLOAD:
 				        default:
 					        functionReturnValue = false;
 					        break;
@@ -475,7 +475,7 @@ namespace PWDO_TCI
                         if(pd!=null)
                         {
                             rsw.AddResource("DataId"+index,pd.Id);
-                            rsw.AddResource("Data" + index,pd.Tag);
+                            rsw.AddResource("Data" + index,pd.Text);
                         }
                     }
                     // The writer is closed first so all resources are flushed into the stream.

@@ -45,7 +45,7 @@ namespace PWDO_TCI
         private bool m_Changed = false;
         private DateTime m_ChangeDate = System.DateTime.Now;
         private DateTime m_CreationDate = System.DateTime.Now;
-        private PACTwareEnumNodeOnlineState m_OnlineState = PACTwareEnumNodeOnlineState.eOffline;
+        private PACTwareEnumNodeOnlineState m_OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION;
 
         private clsProtocolCollection m_SupportedProtocollCol = null;
 
@@ -85,7 +85,6 @@ namespace PWDO_TCI
             m_Tagname = cataloguenode.Name;
             m_BusAddress = busaddress;
             m_CommObjectProgId = commobjectprogid;
-            ((clsPWDO)pwdo).PWBO.Database().AddPersistentObject(this);
 
             // A node created without saved data is marked changed, so the project saves it at
             // least once. Loading saved data goes through SetData, which clears the flag instead.
@@ -97,6 +96,7 @@ namespace PWDO_TCI
             {
                 m_Changed = true;
             }
+            ((clsPWDO)pwdo).PWBO.Database().AddPersistentObject(this);
             // No callbacks are sent here, because no observer can be registered while the
             // constructor is still running.
             UpdateCaption(false);
@@ -168,13 +168,13 @@ namespace PWDO_TCI
                     // failed connect leaves the state as it was.
                     if (success)
                     {
-                        m_OnlineState = PACTwareEnumNodeOnlineState.eOnline;
+                        m_OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE;
                         // The collections are indexed from 1, which is why the loop runs from 1 to
                         // Count inclusive.
                         for (i = 1; i <= col.Count; i++)
                         {
                             cb = col.Item(i) as IPACTwareProjectNodeEvents;
-                            cb.OnOnlineState(this, PACTwareEnumNodeOnlineState.eOnline);
+                            cb.OnOnlineState(this, PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE);
                         }
                     }
 
@@ -219,11 +219,11 @@ namespace PWDO_TCI
                     // only sent, on success.
                     if (success)
                     {
-                        m_OnlineState = PACTwareEnumNodeOnlineState.eOffline;
+                        m_OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION;
                         for (i = 1; i <= col.Count; i++)
                         {
                             cb = col.Item(i) as IPACTwareProjectNodeEvents;
-                            cb.OnOnlineState(this, PACTwareEnumNodeOnlineState.eOffline);
+                            cb.OnOnlineState(this, PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION);
                         }
                     }
 
@@ -281,14 +281,14 @@ namespace PWDO_TCI
                 // send an event callback
                 clsCollection col = (clsCollection)m_CallbackCol.Clone();
                 IPACTwareProjectNodeEvents cb = null;
-                PACTwareEnumNodeChangeState t = PACTwareEnumNodeChangeState.eChanged;
+                PACTwareEnumNodeChangeState t = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED;
                 if (m_Changed)
                 {
-                    t = PACTwareEnumNodeChangeState.eChanged;
+                    t = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED;
                 }
                 else
                 {
-                    t = PACTwareEnumNodeChangeState.eNotChanged;
+                    t = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED;
                 }
                 // Sinks that do not implement the events interface are skipped here.
                 for (int i = 1; i <= col.Count; i++)
@@ -413,7 +413,7 @@ namespace PWDO_TCI
 
         public override PACTwareEnumObjectTyp IPACTwareDescriptor_typ
         {
-            get { return PACTwareEnumObjectTyp.eProjectNode; }
+            get { return PACTwareEnumObjectTyp.ID_PWPROJECTNODE; }
         }
         // +++++++++++++++++++++++++++++++++
         // IPACTwareProjectNode Members
@@ -530,14 +530,14 @@ namespace PWDO_TCI
         {
             get
             {
-                PACTwareEnumNodeChangeState functionReturnValue = PACTwareEnumNodeChangeState.eNotChanged;
+                PACTwareEnumNodeChangeState functionReturnValue = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED;
                 if (m_Changed)
                 {
-                    functionReturnValue = PACTwareEnumNodeChangeState.eChanged;
+                    functionReturnValue = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED;
                 }
                 else
                 {
-                    functionReturnValue = PACTwareEnumNodeChangeState.eNotChanged;
+                    functionReturnValue = PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTLOADED;
                 }
                 return functionReturnValue;
             }
@@ -559,7 +559,7 @@ namespace PWDO_TCI
 
         PACTwareEnumProjectNodeTyp IPACTwareProjectNode.Typ
         {
-            get { return PACTwareEnumProjectNodeTyp.ePLCCommChannel; }
+            get { return PACTwareEnumProjectNodeTyp.ID_DEVICE; }
         }
 
         string IPACTwareProjectNode.Caption
@@ -714,7 +714,7 @@ namespace PWDO_TCI
 
         PACTwareEnumDeviceChangeState IPACTwareProjectNode3.DeviceChangeState
         {
-            get { return PACTwareEnumDeviceChangeState.eUnsupported; }
+            get { return PACTwareEnumDeviceChangeState.ID_DSTATE_UNKNOWN; }
         }
 
         /// <summary>
@@ -763,7 +763,7 @@ namespace PWDO_TCI
         /// </summary>
         PACTwareEnumProjectNodeState IPACTwareProjectNode3.ProjectNodeState
         {
-            get { return PACTwareEnumProjectNodeState.eConnected; }
+            get { return PACTwareEnumProjectNodeState.STATE_ONLINE; }
         }
         void IPACTwareProjectNode3.ReleaseObjectPointer()
         {
@@ -818,10 +818,10 @@ namespace PWDO_TCI
             bool functionReturnValue = false;
             switch (typ)
             {
-                case PACTwareEnumNodeFunction.eDelete:
+                case PACTwareEnumNodeFunction.ID_REMOVECHILDS:
                     functionReturnValue = true;
                     break;
-                case PACTwareEnumNodeFunction.eProperties:
+                case PACTwareEnumNodeFunction.ID_PROPERTY_WINDOW:
                     functionReturnValue = true;
                     break;
             }
@@ -874,9 +874,10 @@ namespace PWDO_TCI
                     else
                     {
                         Type t = null;
+                        object server = null;
                         try
                         {
-                            t = Type.GetTypeFromProgID(m_CommObjectProgId);
+                            server = Microsoft.VisualBasic.Interaction.CreateObject(m_CommObjectProgId, ""); t = server.GetType();
                             if (t == null)
                             {
                                 ShowLogError(106, m_CommObjectProgId + "|Type not found");
@@ -893,7 +894,7 @@ namespace PWDO_TCI
                                 // The cast throws if the created object does not implement
                                 // IFdtCommunication. That is caught below, reported as 106, and
                                 // then m_CommServer keeps its previous value.
-                                m_CommServer = (IFdtCommunication)Activator.CreateInstance(t);
+                                m_CommServer = (IFdtCommunication)server;
                                 functionReturnValue = true;
                             }
                             catch (Exception ex1)
@@ -1078,7 +1079,7 @@ namespace PWDO_TCI
                             // The numbering follows the collection position, so SetData, which
                             // stops at the first missing index, reads every pair written here.
                             writer.AddResource("DataId" + i, item.Id);
-                            writer.AddResource("Data" + i, item.Tag); 
+                            writer.AddResource("Data" + i, item.Text);
                         }
                     }
                   
@@ -1242,7 +1243,7 @@ namespace PWDO_TCI
                             string busaddress = "";
                              
                             xml.XmlStream = fieldbusFrame;
-                            xmlelement = xml.SelectSingleNode("//x:FDT/x:ConnectRequest") as XmlElement;
+                            xmlelement = xml.GetFirstElement("//x:FDT/x:ConnectRequest");
                             if (xmlelement != null)
                             {
                                 if (xmlelement.HasAttribute("busAddress"))

@@ -361,7 +361,7 @@ namespace PWDO_TCI
                             // Only an existing busAddress attribute on the MasterSlaveBus element
                             // is overwritten; if either is missing the parameters are left
                             // unchanged.
-                            objElement = objXml.SelectSingleNode("//x:FDT/x:DtmDevice/x:BusInformation/x:MasterSlaveBus") as System.Xml.XmlElement;
+                            objElement = objXml.GetFirstElement("//x:FDT/x:DtmDevice/x:BusInformation/x:MasterSlaveBus");
                             if (objElement != null)
                             {
                                 if (objElement.HasAttribute("busAddress"))
