@@ -320,8 +320,8 @@ Public Class clsUIKernel
         End If
         If progid <> "" Then Return ShowWindow(CType(owner, IPACTwareDescriptor), uityp, typinfo)
         If TypeOf owner Is IPACTwareAddinKernel Then Return CType(owner, IPACTwareAddinKernel).StartApplication(uityp, typinfo)
-        ' project nodes offer StartApplication without a PWID interface for it
-        Return CStr(CallByName(owner, "StartApplication", CallType.Method, uityp, typinfo))
+        If TypeOf owner Is IPACTwareProjectNodeInt Then Return CType(owner, IPACTwareProjectNodeInt).StartApplication(uityp, typinfo)
+        Return ""
     End Function
 #End Region
 

@@ -121,13 +121,9 @@ Public Class frmMain
         Next
     End Sub
 
-    ''' <summary>A project node's menu; nodes offer GetMenu without a PWID interface for it.</summary>
     Private Function NodeMenu(ByVal node As IPACTwareProjectNode, ByVal typ As PACTwareEnumMenuTyp) As IPACTwareMenu
-        Try
-            Return CType(CallByName(node, "GetMenu", CallType.Method, typ), IPACTwareMenu)
-        Catch ex As MissingMemberException
-            Return Nothing
-        End Try
+        If Not TypeOf node Is IPACTwareProjectNodeInt Then Return Nothing
+        Return CType(node, IPACTwareProjectNodeInt).GetMenu(typ)
     End Function
 
     Private Sub AddMenu(ByVal items As ToolStripItemCollection, ByVal owner As Object, ByVal menu As IPACTwareMenu, ByVal seqid As String)
