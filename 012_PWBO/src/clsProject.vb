@@ -553,6 +553,7 @@ Public Class clsProject
             If Not parentid = "" Then
                 Try
                     parentnod = m_ProjectCollection.Item(parentid)
+                    rc = Not parentnod Is Nothing
                 Catch ex As Exception
                     rc = False
                 End Try
@@ -561,6 +562,7 @@ Public Class clsProject
                 If Not catalogueid = "" Then
                     Try
                         catalognod = modGlobalVariables.PWBO.Catalogue.Item(catalogueid)
+                        rc = Not catalognod Is Nothing
                     Catch ex As Exception
                         rc = False
                     End Try
@@ -605,6 +607,7 @@ Public Class clsProject
                 ElseIf Not clipboardid = "" Then
                     Try
                         ClipNode = modGlobalVariables.PWBO.Clipboard.Collection.Item(clipboardid)
+                        rc = Not ClipNode Is Nothing
                     Catch ex As Exception
                         rc = False
                     End Try

@@ -511,6 +511,15 @@ End Class
         Assert.True(open())
     End Sub
 
+    <Fact> Public Sub UnknownIdsAddAndRemoveNothing()
+        Assert.True(Start(3, "pw3"))
+        Dim project As IPACTwareProject = CType(m_Kernel, IPACTwareKernel).Project
+        Assert.False(project.AddProjectNode("", "", "{UNKNOWN}", "r1"))
+        Assert.False(project.AddProjectNode("{UNKNOWN}", "", "{UNKNOWN}", "r2"))
+        Assert.False(project.RemoveProjectNode("{UNKNOWN}", "r3"))
+        Assert.False(project.Changed)
+    End Sub
+
     <Fact> Public Sub SaveDialogCancelKeepsTheProjectNoDropsTheChangesYesSavesThem()
         Dim refid As String = ""
         Dim file As String = IO.Path.Combine(m_Dir, "ask.PW3")
