@@ -366,6 +366,7 @@ End Class
 ''' collection runs alone, since it sets the program's registry entries.
 ''' </summary>
 <Collection("Kernel")> Public Class KernelTests
+    Implements IDisposable
     Public Const CREG As String = "Software\PACTware\PACTware 3.5\"
     Private m_UI As New KernelTestUI
     Private m_Kernel As PWBO.clsPWBO
@@ -388,9 +389,29 @@ End Class
         IO.File.Delete(IO.Path.Combine(m_Bin, "PACTWARE.CAT"))
     End Sub
 
-    ' Written the way the parts write and read them: Mono keeps one cache per spelling of a key path.
-    Private Shared Sub SetReg(ByVal key As String, ByVal name As String, ByVal value As String)
+    ' Written the way the parts write and read them: Mono keeps one cache per spelling of a key
+    ' path. The first value of each entry is kept for Dispose.
+    Private m_Saved As New List(Of Object())
+    Private Sub SetReg(ByVal key As String, ByVal name As String, ByVal value As String)
+        If Not m_Saved.Exists(Function(e) e(0).Equals(key) AndAlso e(1).Equals(name)) Then
+            m_Saved.Add(New Object() {key, name, PWUtil3.clsRegistry.GetRegValue(Registry.LocalMachine, CREG, key, name, Nothing)})
+        End If
         PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, CREG, key, name, value)
+    End Sub
+
+    ''' <summary>Gives the program its own entries back (users and passwords, part paths).</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Saved.Reverse()
+        For Each e As Object() In m_Saved
+            If e(2) IsNot Nothing Then
+                PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, CREG, CStr(e(0)), CStr(e(1)), e(2))
+            Else
+                Using k As RegistryKey = Registry.LocalMachine.OpenSubKey(If(CStr(e(0)) = "", CREG, CREG & "\" & CStr(e(0))), True)
+                    If k IsNot Nothing Then k.DeleteValue(CStr(e(1)), False)
+                End Using
+            End If
+        Next
+        Registry.LocalMachine.DeleteSubKeyTree(CREG & "PWDO\KernelTest", False)
     End Sub
 
     Private Shared Function Encrypt(ByVal password As String) As String
