@@ -26,9 +26,12 @@ Public Class ctrlFrameTest
     Public Property Language() As Integer Implements IPACTwareControl.Language
 End Class
 
-''' <summary>An add-in asking for windows: typinfo "APP" has no ProgId, any other gives ProgId.</summary>
+''' <summary>
+''' An add-in asking for windows: typinfo "APP" has no ProgId, any other gives ProgId. Its View menu
+''' holds "Test window" and "Test app".
+''' </summary>
 Public Class FrameTestSource
-    Implements IPACTwareDescriptor, IPACTwareControlInformation, IPACTwareWindowEvents, IPACTwareAddinKernel, IPACTwareUIKernelEvents3
+    Implements IPACTwareDescriptor, IPACTwareControlInformation, IPACTwareWindowEvents, IPACTwareAddinKernel, IPACTwareUIKernelEvents, IPACTwareUIKernelEvents3
 
     Public ProgId As String = "ctrlFrameTest"
     Public UnloadOnLoad As Boolean
@@ -53,14 +56,29 @@ Public Class FrameTestSource
         Return "started"
     End Function
     Public Function Initialise(ByVal kernel As IPACTwareUIKernel) As Boolean Implements IPACTwareAddinKernel.Initialise
-        Return True
+        Return kernel.AddEventSink(Me)
     End Function
+    Public Sub OnInitialisedFinished() Implements IPACTwareUIKernelEvents.OnInitialisedFinished
+        Log.Add("OnInitialisedFinished")
+    End Sub
+    Public Sub OnShowWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowWindow
+    End Sub
+    Public Sub OnShowModalWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowModalWindow
+    End Sub
+    Public Sub OnShowProgressWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowProgressWindow
+    End Sub
+    Public Sub OnShowDeviceMenu(ByVal seqid As String, ByVal item As IPACTwareMenuItem) Implements IPACTwareUIKernelEvents.OnShowDeviceMenu
+    End Sub
     Public Function Unload() As Boolean Implements IPACTwareAddinKernel.Unload
         Log.Add("AddinUnload")
         Return True
     End Function
     Public Function GetMenu(ByVal typ As PACTwareEnumMenuTyp, ByVal node As IPACTwareProjectNode) As IPACTwareMenu Implements IPACTwareAddinKernel.GetMenu
-        Return Nothing
+        If typ <> PACTwareEnumMenuTyp.ID_MENU_VIEW Then Return Nothing
+        Dim menu As New PWUtil3.clsMenu
+        menu.Add(New PWUtil3.clsMenuItem("Test window", False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND"))
+        menu.Add(New PWUtil3.clsMenuItem("Test app", False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "APP"))
+        Return menu
     End Function
     Public Function TerminateApplication(ByVal refid As String) As Boolean Implements IPACTwareAddinKernel.TerminateApplication
         Return True
@@ -129,12 +147,68 @@ Public Class FrameTestFailingKernel
 End Class
 
 Public Class FrameTests
-    Private m_UI As New clsUIKernel(New frmMain)
+    Implements IDisposable
+
+    Private Const CUSERS As String = "HKEY_LOCAL_MACHINE\" & clsUIKernel.CREGPATH & "Users"
+    Private Const CTESTADDIN As String = clsUIKernel.CREGPATH & "PWADDIN\{F7A5D0C3-1B2E-4D5F-8A9B-0C1D2E3F4A5B}"
+    Private m_Main As New frmMain
+    Private m_UI As New clsUIKernel(m_Main)
     Private m_Src As New FrameTestSource
+    Private m_Password4 As Object
 
     Public Sub New()
         ctrlFrameTest.Log.Clear()
         ctrlFrameTest.RefuseUnload = False
+        m_Main.UIKernel = m_UI
+    End Sub
+
+    ''' <summary>
+    ''' Starts the frame with the real kernel and the parts of the repository's program/ as the
+    ''' settings file registers them, plus this file's add-in; the administrator (empty password) logs in
+    ''' without the login window.
+    ''' </summary>
+    Private Function StartWithKernel() As FrameTestSource
+        Dim program As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until IO.File.Exists(IO.Path.Combine(program, "program", modMain.CSETTINGSFILE))
+            program = IO.Path.GetDirectoryName(program.TrimEnd(IO.Path.DirectorySeparatorChar))
+        Loop
+        program = IO.Path.Combine(program, "program")
+        modMain.ApplySettings(IO.Path.Combine(program, modMain.CSETTINGSFILE), program)
+        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(CTESTADDIN)
+        key.SetValue("PATH", GetType(FrameTestSource).Assembly.Location)
+        key.SetValue("OBJECT", "FrameTestSource")
+        key.Close()
+        m_Password4 = Microsoft.Win32.Registry.GetValue(CUSERS, "Password4", "")
+        Microsoft.Win32.Registry.SetValue(CUSERS, "Password4", "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ")
+        Assert.True(m_UI.Start(New PWBO.clsPWBO))
+        Return m_UI.Addins.OfType(Of FrameTestSource)().Single()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If m_Password4 Is Nothing Then Exit Sub
+        Microsoft.Win32.Registry.SetValue(CUSERS, "Password4", m_Password4)
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(CTESTADDIN, False)
+        m_UI.ExitProgram()
+    End Sub
+
+    <Fact> Public Sub StartLoadsTheAddinsWhoseMenuItemsOpenTheirWindows()
+        Dim addin As FrameTestSource = StartWithKernel()
+        Assert.Equal(New String() {"OnInitialisedFinished"}, addin.Log.ToArray())
+        Dim view As ToolStripMenuItem = m_Main.TopMenu(PACTwareEnumMenuTyp.ID_MENU_VIEW)
+        m_Main.BuildMenu(view)
+        Dim count As Integer = m_UI.Count
+        view.DropDownItems.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "Test window").PerformClick()
+        Assert.Equal(count + 1, m_UI.Count)
+        Assert.Same(addin, m_UI.Item(m_UI.Count).Source)
+    End Sub
+
+    <Fact> Public Sub ExitUnloadsAddinsAndWindowsAndTerminatesTheKernel()
+        Dim addin As FrameTestSource = StartWithKernel()
+        m_UI.ShowWindow(addin, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND")
+        Assert.True(m_UI.ExitProgram())
+        Assert.Equal(New String() {"OnInitialisedFinished", "AddinUnload", "UnloadValid", "OnUnload"}, addin.Log.ToArray())
+        Assert.Equal(0, m_UI.Count)
+        Assert.Null(m_UI.PACTwareKernel())
     End Sub
 
     <Fact> Public Sub ModalWindowBlocksUntilUnloadedAndReturnsItsId()
