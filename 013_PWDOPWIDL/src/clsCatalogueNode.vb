@@ -565,7 +565,8 @@ Implements PWID.IPACTwarePersistentData.SetData
         Dim settings As New System.Xml.XmlReaderSettings
         settings.DtdProcessing = System.Xml.DtdProcessing.Ignore
         settings.XmlResolver = Nothing
-        Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(New System.IO.StringReader(data), settings)
+        ' GetData's text starts with the byte order mark the resource writer puts first.
+        Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(New System.IO.StringReader(data.TrimStart(ChrW(&HFEFF))), settings)
             While reader.Read()
                 If reader.NodeType = System.Xml.XmlNodeType.Element AndAlso _
                    (reader.LocalName = "data" OrElse reader.LocalName = "metadata") Then

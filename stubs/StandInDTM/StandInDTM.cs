@@ -147,7 +147,7 @@ namespace StandInDTM
     [ProgId("StandInDTM.Device")]
     public class Device : DtmBase
     {
-        protected override string Nicname { get { return "StandInDevice"; } }
+        protected override string Nicname { get { return "standindevice"; } }
 
         protected override void AddDefaults(PACTwareParameters pars)
         {
@@ -165,7 +165,7 @@ namespace StandInDTM
         /// <summary>Addresses the simulated bus answers on when scanned.</summary>
         public static int[] BusAddresses = { 1, 2 };
 
-        protected override string Nicname { get { return "StandInBusMaster"; } }
+        protected override string Nicname { get { return "standinbusmaster"; } }
 
         protected override void AddDefaults(PACTwareParameters pars)
         {
@@ -196,7 +196,7 @@ namespace StandInDTM
                 PACTwareParameters pars = new PACTwareParametersClass();
                 pars.Add("ADDRESS", address, true);
                 pars.Add("TAGNAME", "TAG" + address, true);
-                AddChild("StandInDTM.Device", "StandInDevice", ref pars);
+                AddChild("StandInDTM.Device", "standindevice", ref pars);
             }
         }
     }
