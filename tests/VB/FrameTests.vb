@@ -202,6 +202,16 @@ Public Class FrameTests
         Assert.Same(addin, m_UI.Item(m_UI.Count).Source)
     End Sub
 
+    <Fact> Public Sub ProjectSavedAndOpenedAgainLoadsThroughTheAsyncAction()
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "FrameTest.PW3")
+        StartWithKernel()
+        Dim action As IPACTwareAction = CType(m_UI.PACTwareKernel(), IPACTwareAction)
+        Assert.True(action.SaveProject(file))
+        Assert.True(action.OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+        Assert.Equal(file, m_UI.PACTwareKernel().Project.Name)
+        IO.File.Delete(file)
+    End Sub
+
     <Fact> Public Sub ExitUnloadsAddinsAndWindowsAndTerminatesTheKernel()
         Dim addin As FrameTestSource = StartWithKernel()
         m_UI.ShowWindow(addin, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND")
@@ -248,11 +258,13 @@ Public Class FrameTests
         Assert.Equal(0, m_UI.Count)
     End Sub
 
-    <Fact> Public Sub ControlRefusingUnloadKeepsItsWindowOpen()
+    <Fact> Public Sub ControlRefusingUnloadKeepsItsWindowOpenAgainstUnloadAndCloseBox()
+        m_Main.Show()
         Dim id As String = m_UI.ShowWindow(m_Src, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND")
         ctrlFrameTest.RefuseUnload = True
         Assert.False(m_UI.Item(id).Unload())
-        Assert.Same(m_UI.Item(1), m_UI.Item(id))
+        CType(m_UI.Item(id), Form).Close()
+        Assert.True(CType(m_UI.Item(id), Form).Visible)
         Assert.DoesNotContain("OnUnload", m_Src.Log)
         ctrlFrameTest.RefuseUnload = False
         Assert.True(m_UI.Item(id).Unload())
