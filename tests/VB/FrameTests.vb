@@ -31,7 +31,7 @@ End Class
 ''' holds "Test window" and "Test app".
 ''' </summary>
 Public Class FrameTestSource
-    Implements IPACTwareDescriptor, IPACTwareControlInformation, IPACTwareWindowEvents, IPACTwareAddinKernel, IPACTwareUIKernelEvents, IPACTwareUIKernelEvents3
+    Implements IPACTwareDescriptor, IPACTwareControlInformation, IPACTwareWindowEvents, IPACTwareAddinKernel, IPACTwareUIKernelEvents, IPACTwareUIKernelEvents3, IPACTwareErrorhandlerEvents
 
     Public ProgId As String = "ctrlFrameTest"
     Public UnloadOnLoad As Boolean
@@ -68,6 +68,13 @@ Public Class FrameTestSource
     Public Sub OnShowProgressWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowProgressWindow
     End Sub
     Public Sub OnShowDeviceMenu(ByVal seqid As String, ByVal item As IPACTwareMenuItem) Implements IPACTwareUIKernelEvents.OnShowDeviceMenu
+    End Sub
+    Public Sub OnAdd(ByVal id As String) Implements IPACTwareErrorhandlerEvents.OnAdd
+        Log.Add("Error")
+    End Sub
+    Public Sub OnAcknowledge() Implements IPACTwareErrorhandlerEvents.OnAcknowledge
+    End Sub
+    Public Sub OnClear() Implements IPACTwareErrorhandlerEvents.OnClear
     End Sub
     Public Function Unload() As Boolean Implements IPACTwareAddinKernel.Unload
         Log.Add("AddinUnload")
@@ -252,10 +259,16 @@ Public Class FrameTests
         Assert.Equal(New String() {"OnStartAsyncAction ok True", "OnStartAsyncAction fail False"}, m_Src.Log.ToArray())
     End Sub
 
-    <Fact> Public Sub UnknownProgIdOpensNothing()
-        m_Src.ProgId = "ctrlNoSuchControl"
-        Assert.Equal("", m_UI.ShowWindow(m_Src, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND"))
-        Assert.Equal(0, m_UI.Count)
+    <Fact> Public Sub UnknownProgIdOpensNothingAndReachesTheKernelsErrorSinks()
+        Dim addin As FrameTestSource = StartWithKernel()
+        ' the error dialog add-in shows no dialog then
+        Assert.True(m_UI.SetParameter(m_UI.GetParameter().Replace("showDialogOnDeviceError=""1""", "showDialogOnDeviceError=""0""")))
+        CType(m_UI.PACTwareKernel(), IPACTwareErrorHandler).AddEventSink(addin)
+        addin.ProgId = "ctrlNoSuchControl"
+        Dim count As Integer = m_UI.Count
+        Assert.Equal("", m_UI.ShowWindow(addin, PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, "WND"))
+        Assert.Equal(count, m_UI.Count)
+        Assert.Equal("Error", addin.Log.Last())
     End Sub
 
     <Fact> Public Sub ControlRefusingUnloadKeepsItsWindowOpenAgainstUnloadAndCloseBox()
