@@ -58,7 +58,7 @@ Public Class clsLanguage
 	''' enough, so 2055 (German, Switzerland) selects a 1031 file. An LCID without a language
 	''' selects the default language.
 	''' </summary>
-	Public Sub SetLanguageLcid(ByVal lcid As Integer, ByVal exact As Boolean)
+	Public Sub SetLanguageLcid(ByVal lcid As Integer, Optional ByVal exact As Boolean = False)
 		Dim i As Short
 		Dim j As Short = 0
 		For i = 1 To LangAnz

@@ -57,11 +57,11 @@ Public Class clsAddin
 
                 ' A type value of 0 also opens the catalogue view, so a caller that passes no type
                 ' still gets a control.
-                Case PWID.PACTwareEnumUserinterfaceType.CommandView, CType(0, PWID.PACTwareEnumUserinterfaceType)
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, CType(0, PWID.PACTwareEnumUserinterfaceType)
 
                     result = "ctrlDeviceCatalogue"
 
-                Case PWID.PACTwareEnumUserinterfaceType.FDTAbout
+                Case PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
 
                     result = "ctrlAbout"
 
@@ -84,11 +84,11 @@ Public Class clsAddin
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_typ() As PWID.PACTwareEnumObjectTyp
         Get
-            Return PWID.PACTwareEnumObjectTyp.PACTWARE_DIALOGUE_MODULE
+            Return PWID.PACTwareEnumObjectTyp.ID_PWADDIN
         End Get
     End Property
 
-    Public Function GetMenu(ByVal typ As PWID.PACTwareEnumMenuTyp, ByVal node As PWID.IPACTwareProjectNode) As PWID.IPACTwareMenu
+    Public Function GetMenu(ByVal typ As PWID.PACTwareEnumMenuTyp, ByVal node As PWID.IPACTwareProjectNode) As PWID.IPACTwareMenu Implements PWID.IPACTwareAddinKernel.GetMenu
         Dim result As PWID.IPACTwareMenu = Nothing
         Try
             TraceIn()
@@ -157,7 +157,7 @@ Public Class clsAddin
     ''' Both getter and setter need Initialise to have run, because m_MainLanguage is Nothing before
     ''' that.
     ''' </summary>
-    Public Property Language() As Integer Implements PWID.IPACTwareAddinKernel.Language, PWID.IPACTwareControlInformation.Language
+    Public Property Language() As Integer Implements PWID.IPACTwareAddinKernel.Language
         Get
             Return m_MainLanguage.SelectedLCID
         End Get
@@ -208,7 +208,7 @@ Public Class clsAddin
 
     Public ReadOnly Property Typ() As PWID.PACTwareEnumAddinTyp Implements PWID.IPACTwareAddinKernel.Typ
         Get
-            Return PWID.PACTwareEnumAddinTyp.INTERNAL_ADDIN
+            Return PWID.PACTwareEnumAddinTyp.ID_ADDIN_CATALOGUE
         End Get
     End Property
 #End Region 'Standard Add in 

@@ -74,7 +74,7 @@ Partial Class ctrlAbout
         'Image1
         '
         Me.Image1.Cursor = System.Windows.Forms.Cursors.Default
-        Me.Image1.Image = CType(resources.GetObject("Image1.Image"), System.Drawing.Image)
+        Me.Image1.Image = New System.Drawing.Bitmap(32, 32)
         Me.Image1.Location = New System.Drawing.Point(8, 8)
         Me.Image1.Name = "Image1"
         Me.Image1.Size = New System.Drawing.Size(32, 32)
@@ -144,7 +144,7 @@ Partial Class ctrlAbout
         'PictureBox1
         '
         Me.PictureBox1.Cursor = System.Windows.Forms.Cursors.Default
-        Me.PictureBox1.Image = CType(resources.GetObject("PictureBox1.Image"), System.Drawing.Image)
+        Me.PictureBox1.Image = New System.Drawing.Bitmap(32, 32)
         Me.PictureBox1.Location = New System.Drawing.Point(48, 126)
         Me.PictureBox1.Name = "PictureBox1"
         Me.PictureBox1.Size = New System.Drawing.Size(70, 76)

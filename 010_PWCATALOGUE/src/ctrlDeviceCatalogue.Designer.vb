@@ -133,7 +133,7 @@ Partial Class ctrlDeviceCatalogue
         'imgTree
         '
         Me.imgTree.ImageSize = New System.Drawing.Size(16, 16)
-        Me.imgTree.ImageStream = CType(resources.GetObject("imgTree.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgTree.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)})
         Me.imgTree.TransparentColor = System.Drawing.Color.Transparent
         '
         'cmnModule
@@ -484,7 +484,7 @@ Partial Class ctrlDeviceCatalogue
         'imgShowTreeView
         '
         Me.imgShowTreeView.ImageSize = New System.Drawing.Size(16, 16)
-        Me.imgShowTreeView.ImageStream = CType(resources.GetObject("imgShowTreeView.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgShowTreeView.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)})
         Me.imgShowTreeView.TransparentColor = System.Drawing.Color.Transparent
         '
         'splitVertical

@@ -1267,7 +1267,7 @@ Public Class ctrlDeviceCatalogue
                 ctl = Nothing
             End If
             If Not ctl Is Nothing Then
-                strProgId = ctl.GetUserInterfaceProgId(PWID.PACTwareEnumUserinterfaceType.PACTware_UserInterfaceDialog, "")
+                strProgId = ctl.GetUserInterfaceProgId(PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
                 bEnabled = (Not strProgId = "")
             End If
         End If
@@ -1389,7 +1389,7 @@ Public Class ctrlDeviceCatalogue
     ''' </summary>
     ''' <param name="success"></param>
     ''' <remarks>Must be implemented</remarks>
-    Public Sub OnNewProject(ByVal success As Boolean) Implements PWID.IPACTwareKernelEvents.OnNewProject
+    Public Sub OnNewProject(ByVal success As Boolean) Implements PWID.IPACTwareActionEvents.OnNewProject
         Try
             Call TraceIn()
             Call TraceOut()
@@ -1403,7 +1403,7 @@ Public Class ctrlDeviceCatalogue
     ''' </summary>
     ''' <param name="success"></param>
     ''' <remarks>Must be implemented</remarks>
-    Public Sub OnOpenProject(ByVal success As Boolean) Implements PWID.IPACTwareKernelEvents.OnOpenProject
+    Public Sub OnOpenProject(ByVal success As Boolean) Implements PWID.IPACTwareActionEvents.OnOpenProject
         Try
             Call TraceIn()
             Call TraceOut()
@@ -1416,7 +1416,7 @@ Public Class ctrlDeviceCatalogue
     ''' Is fired on saving a project
     ''' </summary>
     ''' <remarks>Must be implemented</remarks>
-    Public Sub OnSaveProject() Implements PWID.IPACTwareKernelEvents.OnSaveProject
+    Public Sub OnSaveProject() Implements PWID.IPACTwareActionEvents.OnSaveProject
         Try
             Call TraceIn()
             Call TraceOut()
@@ -1430,7 +1430,7 @@ Public Class ctrlDeviceCatalogue
     ''' </summary>
     ''' <param name="success"></param>
     ''' <remarks>Must be implemented</remarks>
-    Public Sub OnScanDeviceCatalgue(ByVal success As Boolean) Implements PWID.IPACTwareKernelEvents.OnScanDeviceCatalgue
+    Public Sub OnScanDeviceCatalgue(ByVal success As Boolean) Implements PWID.IPACTwareActionEvents.OnScanDeviceCatalgue
         Try
             Call TraceIn()
             Call RefreshCataloague()
@@ -1446,7 +1446,7 @@ Public Class ctrlDeviceCatalogue
     ''' </summary>
     ''' <returns>Returns true or false</returns>
     ''' <remarks>Must be implemented</remarks>
-    Public Function ScanDeviceCatalogueValid() As Boolean Implements PWID.IPACTwareKernelEvents.ScanDeviceCatalogueValid
+    Public Function ScanDeviceCatalogueValid() As Boolean Implements PWID.IPACTwareActionEvents.ScanDeviceCatalogueValid
         Dim ret As Boolean = False
 
         Try
@@ -1611,7 +1611,7 @@ Public Class ctrlDeviceCatalogue
 
 #Region "PACTwareCatalogueNodeEvents"
 
-    Public Sub OnSelectCatalogueNode(ByVal catnode As PWID.IPACTwareCatalogueNode) Implements PWID.IPACTwareCatalogueNodeEvents.OnSelectCatalogueNode
+    Public Sub OnSelectCatalogueNode(ByVal catnode As PWID.IPACTwareCatalogueNode) Implements PWID.IPACTwareKernelEvents.OnSelectCatalogueNode
 
         Try
             Call TraceIn()
@@ -1636,7 +1636,7 @@ Public Class ctrlDeviceCatalogue
 
     End Sub
 
-    Public Sub OnSelectProjectNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareCatalogueNodeEvents.OnSelectProjectNode
+    Public Sub OnSelectProjectNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareKernelEvents.OnSelectProjectNode
         Try
             Call TraceIn()
             Call SetMenuState()
@@ -1646,7 +1646,7 @@ Public Class ctrlDeviceCatalogue
         End Try
     End Sub
 
-    Public Sub OnSelectClipboardNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareCatalogueNodeEvents.OnSelectClipboardNode
+    Public Sub OnSelectClipboardNode(ByVal node As PWID.IPACTwareProjectNode) Implements PWID.IPACTwareKernelEvents.OnSelectClipboardNode
         Try
             Call TraceIn()
             Call TraceOut()
@@ -1957,7 +1957,7 @@ Public Class ctrlDeviceCatalogue
             Call TraceIn()
 
             m_Source.PWPOUiKernel.ShowModalWindow(DirectCast(m_PWBO.SelectedCatalogueNode, PWID.IPACTwareDescriptor), _
-                    PWID.PACTwareEnumUserinterfaceType.PACTware_UserInterfaceDialog, "")
+                    PWID.PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, "")
 
             Call TraceOut()
         Catch ex As Exception

@@ -84,6 +84,9 @@ Public Class frmMain
                 items.Add("E&xit", Nothing, Sub() Close())
             Case PACTwareEnumMenuTyp.ID_MENU_DEVICE
                 AddMenuItems(items, node, typ, Nothing)
+            Case PACTwareEnumMenuTyp.ID_MENU_VIEW
+                items.Add("Device &catalogue", Nothing, Sub() m_UI.ShowWindow(CType(CatalogueAddin(), IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "")).Enabled = CatalogueAddin() IsNot Nothing
+                AddMenuItems(items, node, typ, Nothing)
             Case PACTwareEnumMenuTyp.ID_MENU_EXTRAS
                 items.Add("&Update device catalogue", Nothing, Sub() CType(Kernel, IPACTwareAction).ScanDeviceCatalogue())
                 items.Add("&Catalogue administration...", Nothing, Sub() ShowCatalogue(CUICATALOGUEADMIN)).Enabled = CatalogueAddin() IsNot Nothing
@@ -165,8 +168,14 @@ Public Class frmMain
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Opens the catalogue modally; the add-device picker leaves the chosen entry as the kernel's
+    ''' selected catalogue node (Nothing on Cancel), which is then added under the selected project node.
+    ''' </summary>
     Private Sub ShowCatalogue(ByVal typinfo As String)
         m_UI.ShowModalWindow(CType(CatalogueAddin(), IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, typinfo)
+        If typinfo <> CUIADDDEVICE OrElse Kernel.SelectedCatalogueNode Is Nothing Then Exit Sub
+        Kernel.Project.AddProjectNode(If(Kernel.SelectedProjectNode Is Nothing, "", CType(Kernel.SelectedProjectNode, IPACTwareDescriptor).id), "", CType(Kernel.SelectedCatalogueNode, IPACTwareDescriptor).id, Guid.NewGuid().ToString("B").ToUpper())
     End Sub
 
     Private Sub OpenProject()
