@@ -78,10 +78,11 @@ Public Class clsCollection
     End Function
 
     ''' <summary>
-    ''' Walks the entries in order (For Each).
+    ''' Walks the entries in order (For Each) over a copy, so a sink may add or remove entries
+    ''' during the walk, as with Microsoft.VisualBasic.Collection.
     ''' </summary>
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return m_Items.GetEnumerator
+        Return m_Items.ToArray.GetEnumerator
     End Function
 
     ''' <summary>

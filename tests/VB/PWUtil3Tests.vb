@@ -58,6 +58,10 @@ Public Class PWUtil3CollectionTests
         Dim copy As clsCollection = CType(col.Clone(), clsCollection)
         col.Remove(1)
         Assert.Equal(2, copy.Count)
+        For Each o As Object In copy
+            copy.Remove(1)
+        Next
+        Assert.Equal(0, copy.Count)
     End Sub
 
     <Fact> Public Sub MissingKeyOrIndexGivesDefault()
