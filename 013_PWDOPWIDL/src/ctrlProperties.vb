@@ -62,7 +62,7 @@ Public Class ctrlProperties
             With txtDesc
                 .Text = m_Source.Comment
 
-                ' This relies on the order of the role enum: every role at or below Srv_Sales gets
+                ' This relies on the order of the role enum: every role at or below ID_USER_OPERATOR gets
                 ' a read-only comment.
                 If PWBO.UserRole <= PWID.PACTwareEnumUserRole.ID_USER_OPERATOR Then
                     'Usergruppe Viewer und Sales dürfen die Beschreibung nicht editieren

@@ -6,6 +6,7 @@ Imports Microsoft.Win32
 ''' the stand-in DTMs (stubs/StandInDTM) that its catalogue scan finds through their settings.
 ''' </summary>
 <Collection("Kernel")> Public Class PWDOPWIDLTests
+    Implements IDisposable
     Private m_UI As New KernelTestUI
     Private m_Kernel As IPACTwareKernel
     Private Shared m_Bin As String = AppDomain.CurrentDomain.BaseDirectory
@@ -42,6 +43,12 @@ Imports Microsoft.Win32
                      End Function
         m_Kernel = New PWBO.clsPWBO
         Assert.True(CType(m_Kernel, IPACTwareKernelInt).Initialise(m_UI))
+    End Sub
+
+    ''' <summary>The device object and its catalogue are left registered for no other test.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Registry.LocalMachine.DeleteSubKeyTree(KernelTests.CREG & "PWDO\PWDO_PWIDL", False)
+        Registry.LocalMachine.DeleteSubKeyTree("Software\PACTware Edition 2\Components", False)
     End Sub
 
     Private Function Catalogue(ByVal name As String) As IPACTwareCatalogueNode
