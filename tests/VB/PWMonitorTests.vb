@@ -2,36 +2,20 @@ Imports System.Reflection
 Imports PWID
 Imports C1.Win.C1FlexGrid
 
-''' <summary>
-''' Stands in for the frame and the kernel around the trace monitor: the UI kernel shows the control the
-''' add-in names in a shown form and unloads it again; the kernel's log keeps entries and announces them
-''' to its sinks. The monitor's settings live under REG\SEC.
-''' </summary>
-Public Class LogHost
-    Public ReadOnly Ui As New Fake(GetType(IPACTwareUIKernel), GetType(IPACTwareWindowCollection))
-    Public ReadOnly Kernel As New Fake(GetType(IPACTwareKernel), GetType(IPACTwareErrorHandler), GetType(IPACTwareLog))
+''' <summary>The kernel's log on a kernel fake: entries are kept and announced to the log's sinks.</summary>
+Public Class FakeLog
+    Public ReadOnly Kernel As Fake
     Public ReadOnly Items As New List(Of IPACTwareLogDescriptor)
     Public ReadOnly Sinks As New List(Of IPACTwareLogEvents)
-    Public ReadOnly Windows As New Dictionary(Of String, Object)
-    Public ReadOnly Shown As New Dictionary(Of String, Control)
-    Public ReadOnly Addin As New PWMonitor.clsAddin
-    Private m_Count As Integer
-    Public Const REG As String = "Software\PACTware\PACTware 3.5\"
-    Public Const SEC As String = "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}"
 
-    Public Sub New(ParamArray settings As String())
-        Reset(settings)
-        Ui.Val("PACTwareKernel", Kernel.Obj).Val("get_Language", 1031) _
-          .On("ShowWindow", Function(a) Show(a(0), CType(a(1), PACTwareEnumUserinterfaceType), CStr(a(2)))) _
-          .On("IPACTwareWindowCollection.Item", Function(a) Windows(CStr(a(0))))
+    Public Sub New(ParamArray types As Type())
+        Kernel = New Fake(types)
         Kernel.On("IPACTwareLog.AddEventSink", Function(a) AddSink(a(0))) _
           .On("IPACTwareLog.RemoveEventSink", Function(a) Sinks.Remove(CType(a(0), IPACTwareLogEvents))) _
           .On("get_LogCount", Function(a) Items.Count) _
           .On("get_LogItem", Function(a) If(TypeOf a(0) Is String, Items.FirstOrDefault(Function(d) d.Id = CStr(a(0))), Items(CInt(a(0)) - 1))) _
           .On("IPACTwareLog.Add", Function(a) Log(a(0), Nothing, CType(a(1), PACTwareEnumLogTyp), CStr(a(2)))) _
           .On("IPACTwareLog.Clear", Function(a) Clear())
-        Assert.True(Addin.Initialise(CType(Ui.Obj, IPACTwareUIKernel)))
-        Addin.OnInitialisedFinished()
     End Sub
     Private Function AddSink(s As Object) As Boolean
         Sinks.Add(CType(s, IPACTwareLogEvents))
@@ -50,6 +34,34 @@ Public Class LogHost
         For Each s In Sinks.ToList() : s.OnAdd(id) : Next
         Return Nothing
     End Function
+    Public Sub Err(src As String, text As String, Optional typ As PACTwareEnumLogTyp = PACTwareEnumLogTyp.ID_LOG_ERROR)
+        Log(LogHost.Source(src, src), Nothing, typ, text)
+    End Sub
+End Class
+
+''' <summary>
+''' Stands in for the frame around the trace monitor: the UI kernel shows the control the add-in names in
+''' a shown form and unloads it again. The monitor's settings live under REG\SEC.
+''' </summary>
+Public Class LogHost
+    Inherits FakeLog
+    Public ReadOnly Windows As New Dictionary(Of String, Object)
+    Public ReadOnly Shown As New Dictionary(Of String, Control)
+    Public ReadOnly Addin As New PWMonitor.clsAddin
+    Private m_Count As Integer
+    Public Const REG As String = "Software\PACTware\PACTware 3.5\"
+    Public Const SEC As String = "Settings\{F6B6122F-C519-435b-97BB-0A88F5E0FC44}"
+
+    Public Sub New(ParamArray settings As String())
+        MyBase.New(GetType(IPACTwareKernel), GetType(IPACTwareErrorHandler), GetType(IPACTwareLog))
+        Reset(settings)
+        Dim ui As New Fake(GetType(IPACTwareUIKernel), GetType(IPACTwareWindowCollection))
+        ui.Val("PACTwareKernel", Kernel.Obj).Val("get_Language", 1031) _
+          .On("ShowWindow", Function(a) Show(a(0), CType(a(1), PACTwareEnumUserinterfaceType), CStr(a(2)))) _
+          .On("IPACTwareWindowCollection.Item", Function(a) Windows(CStr(a(0))))
+        Assert.True(Addin.Initialise(CType(ui.Obj, IPACTwareUIKernel)))
+        Addin.OnInitialisedFinished()
+    End Sub
     Public Shared Function Source(id As String, name As String) As Object
         Return New Fake(GetType(IPACTwareDescriptor), GetType(IPACTwareInfomation)).Val("get_id", id).Val("get_Name", name).Obj
     End Function
@@ -147,24 +159,39 @@ End Class
 
 <Collection("Addins")> Public Class PWMonitorTests
 
-    <Fact> Public Sub ViewToggleRecordsLiveAndOpenStateRestored()
-        Dim m As New LogHost
-        Assert.False(m.ViewItem().Checked)
-        Dim mon = m.View()
-        Assert.True(m.ViewItem().Checked)
-        m.Err("Pump", "broken")
-        Dim g = LogHost.Grid(mon)
+    ''' <summary>Starts the frame on a kernel fake, as the program does; gives the frame and the monitor add-in.</summary>
+    Private Shared Function StartFrame(log As FakeLog, ByRef addin As PWMonitor.clsAddin) As PWPO.clsUIKernel
+        PWPO.modMain.ApplySettings(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, PWPO.modMain.CSETTINGSFILE), AppDomain.CurrentDomain.BaseDirectory)
+        log.Kernel.Val("Initialise", True).Val("NewProject", True)
+        Dim frame As New PWPO.clsUIKernel(New PWPO.frmMain)
+        Assert.True(frame.Start(CType(log.Kernel.Obj, IPACTwareKernelInt)))
+        addin = frame.Addins.OfType(Of PWMonitor.clsAddin).Single()
+        Return frame
+    End Function
+    Private Shared Function ViewItem(addin As PWMonitor.clsAddin) As IPACTwareMenuItem
+        Return addin.GetMenu(PACTwareEnumMenuTyp.ID_MENU_VIEW, Nothing).Item(1)
+    End Function
+
+    <Fact> Public Sub ViewToggleFromTheFrameRecordsLiveAndOpenStateRestored()
+        LogHost.Reset()
+        Dim types = {GetType(IPACTwareKernelInt), GetType(IPACTwareKernel), GetType(IPACTwareErrorHandler), GetType(IPACTwareLog), GetType(IPACTwareAction)}
+        Dim log As New FakeLog(types)
+        Dim addin As PWMonitor.clsAddin = Nothing
+        Dim frame = StartFrame(log, addin)
+        Assert.False(ViewItem(addin).Checked)
+        Dim g = LogHost.Grid(CType(frame.Item(frame.MenuClick(addin, ViewItem(addin))), Form))
+        Assert.True(ViewItem(addin).Checked)
+        log.Err("Pump", "broken")
         Assert.Equal(2, g.Rows.Count)
         Assert.Equal({"1", "Pump", "", "Fehler", "broken"}, {"EntryNr", "Source", "Destination", "MsgClass", "MsgText"}.Select(Function(c) CStr(g(1, c))))
         Assert.IsType(Of Date)(g(1, "TimeStamp"))
         ' Ending the program with the monitor open reopens it at the next start; the View item closes it.
-        Assert.True(m.Addin.Unload())
-        Dim m2 As New LogHost("frmMonitor", PWUtil3.clsRegistry.GetSettingExt(LogHost.REG, LogHost.SEC, "frmMonitor", ""))
-        Assert.Equal(1, m2.Windows.Count)
-        Assert.True(m2.ViewItem().Checked)
-        Assert.Null(m2.View())
-        Assert.Empty(m2.Windows)
-        Assert.False(m2.ViewItem().Checked)
+        Assert.True(frame.ExitProgram())
+        frame = StartFrame(New FakeLog(types), addin)
+        Assert.True(ViewItem(addin).Checked)
+        frame.MenuClick(addin, ViewItem(addin))
+        Assert.False(ViewItem(addin).Checked)
+        frame.ExitProgram()
     End Sub
 
     <Fact> Public Sub RecordingAppliesSourceTextAndClassFiltersAndRowLimit()
