@@ -42,7 +42,9 @@ namespace StandInTCI
             m_Connections[reference] = new Connection { CallBack = callBack, Address = address };
             XmlElement res = Response(req, "ConnectResponse", reference);
             res.SetAttribute("busAddress", address.ToString());
-            res.SetAttribute("systemTag", FdtNs, req.GetAttribute("systemTag", FdtNs));
+            XmlAttribute tag = res.OwnerDocument.CreateAttribute("fdt", "systemTag", FdtNs);
+            tag.Value = req.GetAttribute("systemTag", FdtNs);
+            res.Attributes.Append(tag);
             callBack.OnConnectResponse(invokeId, res.OwnerDocument.OuterXml);
             return true;
         }
