@@ -239,15 +239,47 @@ namespace C1.Win.C1FlexGrid
             });
         }
 
+        /// <summary>
+        /// Sorts the scrollable rows. With tree nodes shown, each group of sibling nodes is sorted and
+        /// every node keeps its subtree below it; otherwise the rows are sorted as a flat list.
+        /// </summary>
         private void SortRows(IComparer<Row> cmp)
         {
             int f = Math.Min(m_Rows.Fixed, m_Rows.Count);
-            // Sorted as a copy: rows keep their old Index until the new order is written back.
-            List<RowCol> sorted = m_Rows.m_Items.Skip(f).Cast<Row>().OrderBy(r => r, cmp).Cast<RowCol>().ToList();
-            m_Rows.m_Items.RemoveRange(f, sorted.Count);
-            m_Rows.m_Items.AddRange(sorted);
-            m_Rows.Renumber();
+            List<Row> nodes = m_Rows.m_Items.Skip(f).Cast<Row>().Where(r => r.IsNode).ToList();
+            if (m_Tree.Column >= 0 && nodes.Count > 0)
+            {
+                SortBlocks(f, m_Rows.Count, nodes.Min(r => r.m_Level), cmp);
+                foreach (Row r in nodes) SortBlocks(r.Index + 1, r.Node.SubtreeEnd(), r.m_Level + 1, cmp);
+            }
+            else
+            {
+                // Sorted as a copy: rows keep their old Index until the new order is written back.
+                List<RowCol> sorted = m_Rows.m_Items.Skip(f).Cast<Row>().OrderBy(r => r, cmp).Cast<RowCol>().ToList();
+                m_Rows.m_Items.RemoveRange(f, sorted.Count);
+                m_Rows.m_Items.AddRange(sorted);
+                m_Rows.Renumber();
+            }
             LayoutChanged();
+        }
+
+        /// <summary>Within rows first..end-1, sorts the blocks that start at a node of the given level (a node with its subtree).</summary>
+        internal void SortBlocks(int first, int end, int level, IComparer<Row> cmp)
+        {
+            if (first >= end) return;
+            var blocks = new List<List<RowCol>>();
+            var head = new List<RowCol>();
+            for (int i = first; i < end; i++)
+            {
+                Row r = m_Rows[i];
+                if (r.IsNode && r.m_Level == level) blocks.Add(new List<RowCol>());
+                if (blocks.Count == 0) head.Add(r); else blocks[blocks.Count - 1].Add(r);
+            }
+            var result = new List<RowCol>(head);
+            foreach (var b in blocks.OrderBy(b => (Row)b[0], cmp)) result.AddRange(b);
+            m_Rows.m_Items.RemoveRange(first, end - first);
+            m_Rows.m_Items.InsertRange(first, result);
+            m_Rows.Renumber();
         }
 
         /// <summary>Sorts the scrollable rows by one column.</summary>

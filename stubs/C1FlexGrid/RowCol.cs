@@ -304,24 +304,7 @@ namespace C1.Win.C1FlexGrid
         /// <summary>Sorts the direct children of this node (each with its subtree) by two columns.</summary>
         public void Sort(SortFlags order, int col1, int col2)
         {
-            RowCollection rows = Grid.Rows;
-            int first = m_Row.Index + 1, end = SubtreeEnd();
-            if (first >= end) return;
-            var blocks = new List<List<RowCol>>();
-            var head = new List<RowCol>();
-            for (int i = first; i < end; i++)
-            {
-                Row r = rows[i];
-                if (r.IsNode && r.m_Level == m_Row.m_Level + 1) blocks.Add(new List<RowCol>());
-                if (blocks.Count == 0) head.Add(r); else blocks[blocks.Count - 1].Add(r);
-            }
-            var cmp = Grid.RowComparer(order, col1, col2);
-            var sorted = new List<List<RowCol>>(System.Linq.Enumerable.OrderBy(blocks, b => (Row)b[0], cmp));
-            var result = new List<RowCol>(head);
-            foreach (var b in sorted) result.AddRange(b);
-            rows.m_Items.RemoveRange(first, end - first);
-            rows.m_Items.InsertRange(first, result);
-            rows.Renumber();
+            Grid.SortBlocks(m_Row.Index + 1, SubtreeEnd(), m_Row.m_Level + 1, Grid.RowComparer(order, col1, col2));
             Grid.LayoutChanged();
         }
 

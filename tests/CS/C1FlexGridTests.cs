@@ -87,7 +87,7 @@ public class C1FlexGridTests
         Assert.Equal(Color.Red.ToArgb(), g.Styles["MsgError"].ForeColor.ToArgb());
     }
 
-    // Plant and project views: node levels, children, collapse, moving a subtree and sorting children.
+    // Plant and project views: node levels, children, sorting with subtrees, collapse, moving a subtree.
     [Fact]
     public void TreeNodesChildrenCollapseMoveAndSort()
     {
@@ -98,6 +98,8 @@ public class C1FlexGridTests
         for (int i = 0; i < tags.Length; i++) { Node n = g.Rows.InsertNode(i + 1, levels[i]); g[i + 1, "TAG"] = tags[i]; }
         Func<string> order = () => string.Join(" ", Enumerable.Range(1, g.Rows.Count - 1).Select(i => g[i, "TAG"] + g.Rows[i].Node.Level.ToString()));
         Assert.Equal(2, g.Rows[1].Node.Children);
+        g.Sort(SortFlags.Descending, 0);   // the grid's own sort keeps every subtree under its node
+        Assert.Equal("R0 b1 b12 a1 E0", order());
         g.Rows[1].Node.Sort(SortFlags.Ascending, 0, 0);
         Assert.Equal("R0 a1 b1 b12 E0", order());
         g.Rows[1].Node.Expanded = false;
