@@ -306,7 +306,7 @@ namespace C1.Win.C1FlexGrid
 
         #region selection
 
-        private bool RowMarks { get { return SelectionMode == SelectionModeEnum.ListBox || SelectionMode == SelectionModeEnum.Row || SelectionMode == SelectionModeEnum.RowRange; } }
+        private bool RowMarks { get { return SelectionMode == SelectionModeEnum.ListBox || SelectionMode == SelectionModeEnum.Row; } }
 
         internal void SelectionFlagsChanged()
         {

@@ -133,7 +133,6 @@ namespace C1.Win.C1FlexGrid
             AllowResizing = true;
             AllowDragging = true;
             ImageAndText = true;
-            TextAlignFixed = TextAlignEnum.LeftCenter;
             ImageAlign = TextAlignEnum.LeftCenter;
             ImageAlignFixed = TextAlignEnum.LeftCenter;
         }
@@ -235,14 +234,9 @@ namespace C1.Win.C1FlexGrid
             return null;
         }
 
-        private Row Sibling(int dir)
+        private Row PreviousSibling()
         {
             RowCollection rows = Grid.Rows;
-            if (dir > 0)
-            {
-                int i = SubtreeEnd();
-                return i < rows.Count && rows[i].IsNode && rows[i].m_Level == m_Row.m_Level ? rows[i] : null;
-            }
             for (int i = m_Row.Index - 1; i >= rows.Fixed; i--)
             {
                 if (!rows[i].IsNode) continue;
@@ -275,30 +269,20 @@ namespace C1.Win.C1FlexGrid
                     if (anchor == null) return;
                     delta = anchor.m_Level - Level;
                     break;
-                case NodeMoveEnum.Up:
-                    anchor = Sibling(-1);
+                default:
+                    anchor = PreviousSibling();
                     if (anchor == null) return;
                     before = true;
-                    break;
-                default:
-                    anchor = Sibling(1);
-                    if (anchor == null) return;
                     break;
             }
             foreach (Row r in block) r.m_Level += delta;
             rows.m_Items.RemoveRange(start, block.Count);
             rows.Renumber();
+            // Positions are taken with the moved rows already out of the list.
             int at = before ? anchor.Index : anchor.Node.SubtreeEnd();
-            if (how == NodeMoveEnum.ChildOf) at = AfterLastDescendant(anchor);
             rows.m_Items.InsertRange(at, block.ConvertAll(r => (RowCol)r));
             rows.Renumber();
             Grid.LayoutChanged();
-        }
-
-        private static int AfterLastDescendant(Row parent)
-        {
-            // Subtree end of the parent counted with the moved rows already removed.
-            return parent.Node.SubtreeEnd();
         }
 
         /// <summary>Sorts the direct children of this node (each with its subtree) by two columns.</summary>
@@ -496,12 +480,6 @@ namespace C1.Win.C1FlexGrid
                 {
                     case GlyphEnum.Ascending: g.FillPolygon(Brushes.Gray, new[] { new Point(0, 7), new Point(8, 7), new Point(4, 1) }); break;
                     case GlyphEnum.Descending: g.FillPolygon(Brushes.Gray, new[] { new Point(0, 1), new Point(8, 1), new Point(4, 7) }); break;
-                    default:
-                        g.DrawRectangle(Pens.Gray, 0, 0, 8, 8);
-                        g.DrawLine(Pens.Black, 2, 4, 6, 4);
-                        if (glyph == GlyphEnum.Collapsed) g.DrawLine(Pens.Black, 4, 2, 4, 6);
-                        if (glyph == GlyphEnum.Checked) g.DrawLine(Pens.Black, 2, 2, 6, 6);
-                        break;
                 }
             }
             return bmp;

@@ -5,20 +5,20 @@ using System.Windows.Forms;
 
 namespace C1.Win.C1FlexGrid
 {
-    public enum SelectionModeEnum { Default = 0, Cell = 1, CellRange = 2, Row = 3, RowRange = 4, Column = 5, ColumnRange = 6, ListBox = 7 }
+    public enum SelectionModeEnum { Default = 0, Row = 3, ListBox = 7 }
     [Flags] public enum SortFlags { None = 0, Ascending = 1, Descending = 2 }
     public enum CheckEnum { None = 0, Checked = 1, Unchecked = 2 }
     public enum AllowDraggingEnum { None = 0, Columns = 1, Rows = 2, Both = 3 }
     public enum AllowSortingEnum { None = 0, SingleColumn = 1, MultiColumn = 2 }
     public enum DropModeEnum { None = 0, Manual = 1 }
-    public enum FocusRectEnum { None = 0, Light = 1, Heavy = 2 }
+    public enum FocusRectEnum { None = 0, Light = 1 }
     public enum HighLightEnum { Never = 0, Always = 1, WithFocus = 2 }
-    public enum TextAlignEnum { LeftTop, LeftCenter, LeftBottom, CenterTop, CenterCenter, CenterBottom, RightTop, RightCenter, RightBottom, GeneralTop, GeneralCenter, GeneralBottom }
+    public enum TextAlignEnum { LeftCenter, CenterCenter, RightCenter }
     [Flags] public enum TreeStyleFlags { None = 0, Lines = 1, Symbols = 2, ButtonBar = 4, Leaf = 8, Simple = Lines | Symbols, Complete = Simple | ButtonBar, SimpleLeaf = Simple | Leaf, CompleteLeaf = Complete | Leaf }
-    public enum GlyphEnum { Ascending, Descending, Checked, Unchecked, Collapsed, Expanded }
+    public enum GlyphEnum { Ascending, Descending }
     /// <summary>ChildOf: last child of the given node. In: one level out, placed after its parent's
-    /// subtree. Up / Down: swapped with the previous / next sibling.</summary>
-    public enum NodeMoveEnum { ChildOf, In, Up, Down }
+    /// subtree. Up: swapped with the previous sibling.</summary>
+    public enum NodeMoveEnum { ChildOf, In, Up }
 
     public class RowColEventArgs : EventArgs
     {

@@ -15,9 +15,11 @@ namespace Crownwood.DotNetMagic.Controls
 {
     using Crownwood.DotNetMagic.Common;
 
-    public enum OfficeStyle { Light = 0, LightWhite = 1, LightEnhanced = 2, Dark = 3, DarkWhite = 4, DarkEnhanced = 5 }
-    public enum GradientColoring { None = 0, LightBackToBack = 1, LightBackToDarkBack = 2, LightBackToGradientColor = 3, BackToGradientColor = 4 }
-    public enum GradientDirection { TopToBottom = 90, BottomToTop = 270, LeftToRight = 0, RightToLeft = 180, TopLeftToBottomRight = 45, BottomLeftToTopRight = 315 }
+    public enum OfficeStyle { Light = 0, DarkEnhanced = 5 }
+    /// <summary>Any value but None fills the bar with a gradient from BackColor to GradientActiveColor.</summary>
+    public enum GradientColoring { None = 0 }
+    /// <summary>The gradient's angle in degrees.</summary>
+    public enum GradientDirection { LeftToRight = 0 }
     public enum ArrowButton { None = 0, UpArrow = 1, DownArrow = 2, LeftArrow = 3, RightArrow = 4 }
 
     /// <summary>A tab page whose tab text is its Title.</summary>
