@@ -17,7 +17,7 @@ using Xunit;
 /// An FDT device DTM below the TCI node is not in the repository: this class answers as that DTM
 /// (communication callbacks, parameters) where a job needs one.
 /// </summary>
-[Collection("Views")]
+[Collection("Program")]
 public class TCITests : IDisposable, IPACTwareUIKernelEvents, IFdtCommunicationEvents, IDtmParameter
 {
     const string CADDIN = "{41A8E35D-F73D-4A69-B8E7-BC335E60FD0D}";
@@ -270,3 +270,7 @@ public class TCITests : IDisposable, IPACTwareUIKernelEvents, IFdtCommunicationE
     public void OnInitialisedFinished() { }
     public void OnShowDeviceMenu(string seqid, IPACTwareMenuItem item) { }
 }
+
+/// <summary>The whole program in the test process: after the other classes, one test at a time.</summary>
+[CollectionDefinition("Program", DisableParallelization = true)]
+public class ProgramCollection { }
