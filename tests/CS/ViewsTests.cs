@@ -317,6 +317,10 @@ public class ViewHost
     }
 }
 
+/// <summary>The views' and the manager's tests run alone: their windows must not meet other tests' message loops.</summary>
+[CollectionDefinition("Views", DisableParallelization = true)]
+public class ViewsCollection { }
+
 [Collection("Views")]
 public class ProjectViewTests
 {
