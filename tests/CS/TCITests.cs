@@ -205,6 +205,23 @@ public class TCITests : IDisposable, IPACTwareUIKernelEvents, IFdtCommunicationE
     }
 
     [Fact]
+    public void SavedProjectOpensWithTheNodesIdAndData()
+    {
+        IPACTwareProjectNode tci = AddTci();
+        string id = tci.id, file = Path.Combine(Path.GetTempPath(), "tci" + Guid.NewGuid().ToString("N") + ".PW3");
+        Assert.True(tci.SetPersistentData((IPACTwareDescriptor)m_Addin, "DEV-0001"));
+        Assert.True(((IPACTwareAction)Kernel).SaveProject(file));
+        Assert.True(((IPACTwareAction)Kernel).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO));
+        Assert.True(((IPACTwareAction)Kernel).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO));
+        Pump();
+        IPACTwareProjectNode opened = Kernel.Project().Collection.Item(1);
+        Assert.Equal(id, opened.id);
+        Assert.Equal("DEV-0001", opened.GetPersistentData((IPACTwareDescriptor)m_Addin));
+        Assert.Same(opened, Kernel.Project().GetProjectNode(id));
+        File.Delete(file);
+    }
+
+    [Fact]
     public void ConnectRequestGetsTheSystemTagOfTheFilesDeviceAtItsAddressElseGoesUnchanged()
     {
         CallWith("Sample.tpf");
