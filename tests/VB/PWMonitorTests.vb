@@ -157,7 +157,11 @@ Public Class LogHost
     End Sub
 End Class
 
-<Collection("Addins")> Public Class PWMonitorTests
+''' <summary>The monitor's tests run alone: their windows and dialogs must not meet other tests' message loops.</summary>
+<CollectionDefinition("Monitor", DisableParallelization:=True)> Public Class MonitorCollection
+End Class
+
+<Collection("Monitor")> Public Class PWMonitorTests
 
     ''' <summary>Starts the frame on a kernel fake, as the program does; gives the frame and the monitor add-in.</summary>
     Private Shared Function StartFrame(log As FakeLog, ByRef addin As PWMonitor.clsAddin) As PWPO.clsUIKernel
