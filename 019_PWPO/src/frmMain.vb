@@ -85,7 +85,7 @@ Public Class frmMain
             Case PACTwareEnumMenuTyp.ID_MENU_DEVICE
                 AddMenuItems(items, node, typ, Nothing)
             Case PACTwareEnumMenuTyp.ID_MENU_VIEW
-                items.Add("Device &catalogue", Nothing, Sub() m_UI.ShowWindow(CType(CatalogueAddin(), IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "")).Enabled = CatalogueAddin() IsNot Nothing
+                items.Add("Device &catalogue", Nothing, AddressOf ShowCatalogueView).Enabled = CatalogueAddin() IsNot Nothing
                 AddMenuItems(items, node, typ, Nothing)
             Case PACTwareEnumMenuTyp.ID_MENU_EXTRAS
                 items.Add("&Update device catalogue", Nothing, Sub() CType(Kernel, IPACTwareAction).ScanDeviceCatalogue())
@@ -167,6 +167,12 @@ Public Class frmMain
         Next
         Return Nothing
     End Function
+
+    ''' <summary>The catalogue's docked view; it fills its lists once it is given the language.</summary>
+    Private Sub ShowCatalogueView()
+        Dim id As String = m_UI.ShowWindow(CType(CatalogueAddin(), IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "")
+        If id <> "" Then m_UI.Item(id).Language = m_UI.Language
+    End Sub
 
     ''' <summary>
     ''' Opens the catalogue modally; the add-device picker leaves the chosen entry as the kernel's
