@@ -156,7 +156,6 @@ End Class
 Public Class FrameTests
     Implements IDisposable
 
-    Private Const CUSERS As String = "HKEY_LOCAL_MACHINE\" & clsUIKernel.CREGPATH & "Users"
     Private Const CTESTADDIN As String = clsUIKernel.CREGPATH & "PWADDIN\{F7A5D0C3-1B2E-4D5F-8A9B-0C1D2E3F4A5B}"
     Private m_Main As New frmMain
     Private m_UI As New clsUIKernel(m_Main)
@@ -185,15 +184,16 @@ Public Class FrameTests
         key.SetValue("PATH", GetType(FrameTestSource).Assembly.Location)
         key.SetValue("OBJECT", "FrameTestSource")
         key.Close()
-        m_Password4 = Microsoft.Win32.Registry.GetValue(CUSERS, "Password4", "")
-        Microsoft.Win32.Registry.SetValue(CUSERS, "Password4", "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ")
+        ' written as the user authentication reads it (Mono caches a key per spelling of its path)
+        m_Password4 = PWUtil3.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", "")
+        PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ")
         Assert.True(m_UI.Start(New PWBO.clsPWBO))
         Return m_UI.Addins.OfType(Of FrameTestSource)().Single()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If m_Password4 Is Nothing Then Exit Sub
-        Microsoft.Win32.Registry.SetValue(CUSERS, "Password4", m_Password4)
+        PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", m_Password4)
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(CTESTADDIN, False)
         m_UI.ExitProgram()
     End Sub
