@@ -153,7 +153,8 @@ Public Class FrameTestFailingKernel
     End Property
 End Class
 
-Public Class FrameTests
+''' <summary>In the kernel's collection, which runs alone: it sets the program's registry entries and shows windows.</summary>
+<Collection("Kernel")> Public Class FrameTests
     Implements IDisposable
 
     Private Const CTESTADDIN As String = clsUIKernel.CREGPATH & "PWADDIN\{F7A5D0C3-1B2E-4D5F-8A9B-0C1D2E3F4A5B}"
