@@ -15,22 +15,14 @@ Imports Microsoft.Win32
     ''' <summary>The kernel's settings (as KernelTests has them), then the stand-ins' settings fragment.</summary>
     Public Sub New()
         Dim tests As New KernelTests
-        Dim key As RegistryKey = Nothing
         IO.Directory.CreateDirectory(m_Dir)
         Registry.LocalMachine.DeleteSubKeyTree("Software\PACTware Edition 2\Components", False)
-        For Each line As String In IO.File.ReadAllLines(IO.Path.Combine(m_Bin, "..", "..", "..", "stubs", "StandInDTM", "settings.fragment"))
-            If line = "" OrElse line.StartsWith(";") Then Continue For
-            If line.StartsWith("[") Then
-                line = line.Trim("["c, "]"c)
-                If key IsNot Nothing Then key.Close()
-                key = Registry.LocalMachine.CreateSubKey(If(line.StartsWith("HKEY_LOCAL_MACHINE\"), line.Substring(19), KernelTests.CREG & line))
-            Else
-                key.SetValue(line.Substring(0, line.IndexOf("="c)), line.Substring(line.IndexOf("="c) + 1))
-            End If
-        Next
-        key.Close()
+        ' Applied the way the frame applies its settings file at start.
+        PWPO.modMain.ApplySettings(IO.Path.Combine(m_Bin, "..", "..", "..", "stubs", "StandInDTM", "settings.fragment"), m_Bin)
         ' A catalogue entry whose DTM is not installed.
-        Registry.LocalMachine.CreateSubKey("Software\PACTware Edition 2\Components\standinmissing").SetValue("", "StandInDTM.Missing")
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\PACTware Edition 2\Components\standinmissing")
+            k.SetValue("", "StandInDTM.Missing")
+        End Using
         ' Log in as planning engineer (role index 3, password "pw3").
         m_UI.Modal = Function(src, typinfo)
                          KernelTestWindow.Open(src, PACTwareEnumUserinterfaceType.PW_FRM_PWPOWINDOW, typinfo,
