@@ -1,0 +1,2 @@
+' All tests share the program folder, Mono's registry and the WinForms thread: one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
