@@ -5,7 +5,7 @@ Imports PWID
 
 
 Public Class clsProtocolCollection
-    Inherits PWUtil3.clsPWBase
+    Inherits clsPWBase
     Implements IPACTwareProtocolCollection
     Private m_ProtocolCol As Collection
 
@@ -15,7 +15,7 @@ Public Class clsProtocolCollection
         m_ProtocolCol = New Collection
     End Sub
 
-    Friend Sub Add(ByVal item As IPACTwareProtocol)
+    Public Sub Add(ByVal item As IPACTwareProtocol)
         ' The descriptor id is the Collection key, so Remove finds an item only by that same
         ' id.
         Dim pwnLocal As IPACTwareDescriptor = item
