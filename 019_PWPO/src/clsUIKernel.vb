@@ -62,7 +62,12 @@ Public Class clsUIKernel
         End If
         LoadAddins()
         For Each sink As IPACTwareUIKernelEvents In m_Sinks.ToArray()
-            sink.OnInitialisedFinished()
+            ' an add-in failing here is reported; the start goes on
+            Try
+                sink.OnInitialisedFinished()
+            Catch ex As Exception
+                ReportError(Me, ex.Message)
+            End Try
         Next
         Return True
     End Function
