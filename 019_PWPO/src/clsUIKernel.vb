@@ -77,12 +77,12 @@ Public Class clsUIKernel
     ''' keeps those whose Initialise returns True.
     ''' </summary>
     Private Sub LoadAddins()
-        Dim key As Microsoft.Win32.RegistryKey
         Dim addin As IPACTwareAddinKernel
+        Dim names As Collection
 
-        key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(CREGPATH & "PWADDIN")
-        If key Is Nothing Then Exit Sub
-        For Each name As String In key.GetSubKeyNames()
+        names = PWUtil3.clsRegistry.EnumerateSections(Microsoft.Win32.Registry.LocalMachine, CREGPATH & "\PWADDIN")
+        If names Is Nothing Then Exit Sub
+        For Each name As String In names
             addin = CType(LoadObject("PWADDIN\" & name, "PWID.IPACTwareAddinKernel"), IPACTwareAddinKernel)
             If addin IsNot Nothing Then
                 Try
@@ -92,27 +92,20 @@ Public Class clsUIKernel
                 End Try
             End If
         Next
-        key.Close()
     End Sub
 
     ''' <summary>
-    ''' Reads PATH and OBJECT under the given key below CREGPATH. PATH may start with
+    ''' Reads PATH and OBJECT under the given key below CREGPATH as the kernel does. PATH may start with
     ''' $(PACTwarePath), the program folder. Without OBJECT the first type implementing
     ''' objecttype is created; with it, the class assemblyname.OBJECT. Failures are reported and
     ''' give Nothing.
     ''' </summary>
     Public Function LoadObject(ByVal registrypath As String, ByVal objecttype As String) As Object
-        Dim key As Microsoft.Win32.RegistryKey
-        Dim pathname As String = ""
-        Dim objecttypename As String = ""
+        Dim pathname, objecttypename As String
         Dim asm As Assembly
 
-        key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(CREGPATH & registrypath)
-        If key IsNot Nothing Then
-            pathname = CStr(key.GetValue("PATH", ""))
-            objecttypename = CStr(key.GetValue("OBJECT", ""))
-            key.Close()
-        End If
+        pathname = CStr(PWUtil3.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, CREGPATH, registrypath, "PATH", ""))
+        objecttypename = CStr(PWUtil3.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, CREGPATH, registrypath, "OBJECT", ""))
         pathname = Replace(pathname, "$(PACTwarePath)", ProgramPath())
         If pathname = "" OrElse Not IO.File.Exists(pathname) Then
             ReportError(Me, registrypath & ": " & pathname & " not found")
@@ -137,7 +130,7 @@ Public Class clsUIKernel
 
     ''' <summary>The program folder with a trailing separator, as the registry's PATH holds it.</summary>
     Public Shared Function ProgramPath() As String
-        Dim p As String = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\" & CREGPATH.TrimEnd("\"c), "PATH", ""))
+        Dim p As String = CStr(PWUtil3.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, CREGPATH, "", "PATH", ""))
         If p = "" Then p = AppDomain.CurrentDomain.BaseDirectory
         If Not p.EndsWith(IO.Path.DirectorySeparatorChar) Then p &= IO.Path.DirectorySeparatorChar
         Return p

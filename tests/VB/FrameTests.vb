@@ -157,7 +157,7 @@ End Class
 <Collection("Kernel")> Public Class FrameTests
     Implements IDisposable
 
-    Private Const CTESTADDIN As String = clsUIKernel.CREGPATH & "PWADDIN\{F7A5D0C3-1B2E-4D5F-8A9B-0C1D2E3F4A5B}"
+    Private Const CTESTADDIN As String = "PWADDIN\{F7A5D0C3-1B2E-4D5F-8A9B-0C1D2E3F4A5B}"
     Private m_Main As New frmMain
     Private m_UI As New clsUIKernel(m_Main)
     Private m_Src As New FrameTestSource
@@ -181,11 +181,9 @@ End Class
         Loop
         program = IO.Path.Combine(program, "program")
         modMain.ApplySettings(IO.Path.Combine(program, modMain.CSETTINGSFILE), program)
-        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(CTESTADDIN)
-        key.SetValue("PATH", GetType(FrameTestSource).Assembly.Location)
-        key.SetValue("OBJECT", "FrameTestSource")
-        key.Close()
-        ' written as the user authentication reads it (Mono caches a key per spelling of its path)
+        PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "PATH", GetType(FrameTestSource).Assembly.Location)
+        PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "OBJECT", "FrameTestSource")
+        ' keys spelled as the parts read them (Mono keeps one copy of a key per spelling of its path)
         m_Password4 = PWUtil3.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", "")
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ")
         Assert.True(m_UI.Start(New PWBO.clsPWBO))
@@ -195,7 +193,7 @@ End Class
     Public Sub Dispose() Implements IDisposable.Dispose
         If m_Password4 Is Nothing Then Exit Sub
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", m_Password4)
-        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(CTESTADDIN, False)
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "\" & CTESTADDIN, False)
         m_UI.ExitProgram()
     End Sub
 
@@ -287,17 +285,17 @@ End Class
 
     <Fact> Public Sub SettingsSetPlainValuesAtEveryStartAndDefaultsOnlyWhereMissing()
         Dim file As String = IO.Path.GetTempFileName()
-        Dim key As String = "HKEY_LOCAL_MACHINE\" & clsUIKernel.CREGPATH & "FrameTest"
+        Dim hklm As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
         IO.File.WriteAllLines(file, New String() {"; comment", "[FrameTest]", "PATH=$(ProgramPath)x.dll", "User?=1"})
         Try
             modMain.ApplySettings(file, "/p")
-            Microsoft.Win32.Registry.SetValue(key, "PATH", "old")
-            Microsoft.Win32.Registry.SetValue(key, "User", "2")
+            PWUtil3.clsRegistry.SetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "PATH", "old")
+            PWUtil3.clsRegistry.SetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "User", "2")
             modMain.ApplySettings(file, "/p")
-            Assert.Equal("/p/x.dll", Microsoft.Win32.Registry.GetValue(key, "PATH", ""))
-            Assert.Equal("2", Microsoft.Win32.Registry.GetValue(key, "User", ""))
+            Assert.Equal("/p/x.dll", PWUtil3.clsRegistry.GetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "PATH", ""))
+            Assert.Equal("2", PWUtil3.clsRegistry.GetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "User", ""))
         Finally
-            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "FrameTest")
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "\FrameTest")
             IO.File.Delete(file)
         End Try
     End Sub
