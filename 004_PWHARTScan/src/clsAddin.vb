@@ -5,7 +5,7 @@ Imports PWID
 
 ''' <summary>
 ''' Entry point of the add-in. It registers itself for UI-kernel, action and project events, and for
-''' project persistence. It only becomes active for SERVICE or AUDIT user roles.
+''' project persistence. It only becomes active for maintenance or administrator user roles.
 ''' </summary>
 Public Class clsAddin
     Inherits PWUtil3.clsPWBase
@@ -39,12 +39,12 @@ Public Class clsAddin
     ''' Maps a window request to a control ProgId. Any typ or typinfo not listed returns "", and so
     ''' does an exception.
     ''' </summary>
-    Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareAddinKernel.GetUserInterfaceProgId
+    Function GetUserInterfaceProgId(ByVal typ As PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareControlInformation.GetUserInterfaceProgId
         Dim sProgId As String = ""
         Try
             TraceIn()
             Select Case typ
-                Case PACTwareEnumUserinterfaceType.main
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD
                     Select Case typinfo
                         ' This typinfo must match the one passed in GetMenu, OnInitialisedFinished
                         ' and OnOpenProject. Change them all together.
@@ -52,7 +52,7 @@ Public Class clsAddin
                             sProgId = "ctrlMainHartScan"
                         Case Else
                     End Select
-                Case PACTwareEnumUserinterfaceType.aboutinfo
+                Case PACTwareEnumUserinterfaceType.PW_FRM_ABOUT
                     sProgId = "ctrlHartScanAbout"
                 Case Else
             End Select
@@ -73,7 +73,7 @@ Public Class clsAddin
 
     Overrides ReadOnly Property IPACTwareDescriptor_typ() As PACTwareEnumObjectTyp
         Get
-            IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.PACTwareAddin
+            IPACTwareDescriptor_typ = PACTwareEnumObjectTyp.ID_PWADDIN
         End Get
     End Property
 
@@ -137,11 +137,11 @@ Public Class clsAddin
             TraceIn()
             oMenu = Nothing
             Select Case typ
-                Case PACTwareEnumMenuTyp.PACTwareAddin
+                Case PACTwareEnumMenuTyp.ID_MENU_EXTRAS
                     oMenu = New clsMenu
                     ' The icon is an embedded resource. If it cannot be loaded, the exception is
                     ' caught and the method returns Nothing instead of a menu.
-                    oItem = New clsMenuItem(m_MenuExtHartScanStr, False, True, New System.Drawing.Icon(Me.GetType, "HartScan.ICO"), Nothing, PACTwareEnumUserinterfaceType.main, "####HART_SCAN####")
+                    oItem = New clsMenuItem(m_MenuExtHartScanStr, False, True, New System.Drawing.Icon(Me.GetType, "HartScan.ICO"), Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "####HART_SCAN####")
                     oMenu.Add(oItem)
                 Case Else
             End Select
@@ -167,7 +167,7 @@ Public Class clsAddin
         Try
             TraceIn()
             PWBO = kernel.PACTwareKernel
-            If PWBO.UserRole = PACTwareEnumUserRole.PACTwareUserSERVICE Or PWBO.UserRole = PACTwareEnumUserRole.PACTwareUserAUDIT Then
+            If PWBO.UserRole = PACTwareEnumUserRole.ID_USER_MAINTENANCE Or PWBO.UserRole = PACTwareEnumUserRole.ID_USER_ADMINISTRATOR Then
                 PACTware = New clsPACTware
                 MainLanguage = New clsLanguage(PACTware, "PWLNG", "PWGER.HLP", "GER", "Deutsch", 1031)
                 m_oBO = New clsBO
@@ -264,7 +264,7 @@ Public Class clsAddin
         End Try
     End Function
 
-    Property Language() As Integer Implements PWID.IPACTwareControlInformation.Language
+    Property Language() As Integer Implements PWID.IPACTwareAddinKernel.Language
         Get
 
         End Get
@@ -276,7 +276,7 @@ Public Class clsAddin
         End Set
     End Property
 
-    Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareControlInformation.StartApplication
+    Function StartApplication(ByVal typ As PWID.PACTwareEnumUserinterfaceType, ByVal typinfo As String) As String Implements PWID.IPACTwareAddinKernel.StartApplication
         Try
             TraceIn()
 
@@ -288,7 +288,7 @@ Public Class clsAddin
         StartApplication = CStr(False)
     End Function
 
-    Function TerminateApplication(ByVal refid As String) As Boolean Implements PWID.IPACTwareControlInformation.TerminateApplication
+    Function TerminateApplication(ByVal refid As String) As Boolean Implements PWID.IPACTwareAddinKernel.TerminateApplication
         Try
             TraceIn()
 
@@ -298,9 +298,9 @@ Public Class clsAddin
         End Try
     End Function
 
-    ReadOnly Property AddinTyp() As PWID.PACTwareEnumAddinTyp Implements PWID.IPACTwareControlInformation.Typ
+    ReadOnly Property AddinTyp() As PWID.PACTwareEnumAddinTyp Implements PWID.IPACTwareAddinKernel.Typ
         Get
-            AddinTyp = PACTwareEnumAddinTyp.PACTwareMenuAddin
+            AddinTyp = PACTwareEnumAddinTyp.ID_ADDIN_GENERAL
         End Get
     End Property
 
@@ -312,7 +312,7 @@ Public Class clsAddin
 
             '//HART SCAN
             If Val(GetSettingExt("Software\PACTware\PACTware 3.0\", "Settings", "frmHARTScan", "0")) Then
-                PWPOUiKernel.ShowWindow(Me, PACTwareEnumUserinterfaceType.main, "####HART_SCAN####")
+                PWPOUiKernel.ShowWindow(Me, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "####HART_SCAN####")
             End If
 
             TraceOut()
@@ -475,7 +475,7 @@ Public Class clsAddin
         ' again.
         If m_oBO.Config_AutoStartScan And m_bProjectLoaded Then
             m_oBO.FirstStart = True
-            PWPOUiKernel.ShowWindow(PWAddin, PACTwareEnumUserinterfaceType.main, "####HART_SCAN####")
+            PWPOUiKernel.ShowWindow(PWAddin, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, "####HART_SCAN####")
             m_bProjectLoaded = False
         End If
     End Sub

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports PWDotNetMagic
 Imports PWID
 Imports Jigfdt.fdt100
 Imports AsynchronizerLibrary
@@ -366,8 +365,8 @@ Public Class clsBO
         Return PWBO.Project.ConnectNode(oDtm.Id, False)
     End Function
     Private Function UploadDtm(ByVal oDtm As clsDevice) As Boolean
-        If oDtm.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE Or _
-        oDtm.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_INPROGRESS Then
+        If oDtm.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or _
+        oDtm.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
             PWBO.Project.UploadNode(oDtm.Id, False)
         End If
         Return True
@@ -488,7 +487,7 @@ Public Class clsBO
             Catch
             End Try
             If Not oProject Is Nothing Then
-                If oProject.Typ = PACTwareEnumProjectNodeTyp.PRJ_COMMDTM Then
+                If oProject.Typ = PACTwareEnumProjectNodeTyp.ID_DEVICE Then
                     AddProjectNode(oProject)
                 End If
             End If
@@ -551,8 +550,8 @@ Public Class clsBO
                 ' online or in progress. Other entries start offline and not instantiated.
                 If oProject.Loaded Then
                     oCommDtm.Instantiated = True
-                    If oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE Or _
-                    oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_INPROGRESS Then
+                    If oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or _
+                    oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Then
                         oCommDtm.Online = True
                         GetChannels(sId, oCommDtm)
                         SetObserverObject(oProject)
@@ -614,7 +613,7 @@ Public Class clsBO
         If bCommDTM And Not m_bDtmConnection Then
             If bConnect Then
                 If oCommDtm.Online = False Then
-                    If oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE Then
+                    If oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then
                         oCommDtm.Online = True
                         ' Old channels and devices are dropped before the channels are re-read, so
                         ' the tree never mixes results from two connections.
@@ -649,13 +648,13 @@ Public Class clsBO
                     ' and its node now reports online or in progress. The stored OnlineState is
                     ' overwritten only after this test, so the test compares the old state with
                     ' the new one.
-                    If Not (oDtm.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_INPROGRESS And _
-                        (oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_INPROGRESS Or _
-                        oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE)) AndAlso _
-                        ((oDtm.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_OFFLINE Or _
-                        oDtm.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_UNDEFINED) And _
-                        (oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE Or _
-                        oProject.OnlineState = PACTwareEnumNodeOnlineState.ONLINESTATE_INPROGRESS)) Then
+                    If Not (oDtm.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE And _
+                        (oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE Or _
+                        oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE)) AndAlso _
+                        ((oDtm.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION Or _
+                        oDtm.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_UNKNOWN) And _
+                        (oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Or _
+                        oProject.OnlineState = PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDOFFLINE)) Then
                         GetNextDeviceScanItem()
                     End If
                     oDtm.OnlineState = oProject.OnlineState
@@ -1647,8 +1646,8 @@ Public Class clsBO
         Catch ex As Exception
         End Try
         oProjectNode = GetProjectNode(sNodeId)
-        ' Plain PRJ_NODE nodes are ignored. The ref entry has already been removed by this point.
-        If oProjectNode.Typ = PACTwareEnumProjectNodeTyp.PRJ_NODE Then
+        ' Plain channel nodes are ignored. The ref entry has already been removed by this point.
+        If oProjectNode.Typ = PACTwareEnumProjectNodeTyp.ID_CHANNEL Then
             Exit Sub
         End If
         If Not oDevice Is Nothing Then
@@ -1923,7 +1922,7 @@ Public Class clsBO
         Else
             sMessage = "Address <" + oDevice.FdtScan_ShortAddress + ">: " + clsLanguageMessages.GetErrorMessage(enumError)
         End If
-        PWBOLog.Add(PWAddin, PACTwareEnumLogTyp.PWLOG_ERROR, sMessage)
+        PWBOLog.Add(PWAddin, PACTwareEnumLogTyp.ID_LOG_ERROR, sMessage)
         RaiseEvent OnError(sMessage)
 
     End Sub
@@ -1955,7 +1954,7 @@ Public Class clsBO
 
 #Region "AsyncMethod Callback"
     Private Sub m_oAsynchronizer_OnError(ByVal oMsg As String) Handles m_oAsynchronizer.OnError
-        PWBOLog.Add(PWAddin, PACTwareEnumLogTyp.PWLOG_ERROR, oMsg)
+        PWBOLog.Add(PWAddin, PACTwareEnumLogTyp.ID_LOG_ERROR, oMsg)
     End Sub
 
     Private Sub OnGetNextChannel(ByVal oResult As Object, ByVal oState As Object)
@@ -2190,7 +2189,7 @@ Public Class clsBO
     Public Sub OnOnlineState(ByVal descriptor As PWID.IPACTwareDescriptor, ByVal state As PWID.PACTwareEnumNodeOnlineState) Implements PWID.IPACTwareProjectNodeEvents.OnOnlineState
         ' Only online transitions are handled here. Going offline arrives through
         ' OnNodeDisconnected.
-        If state = PWID.PACTwareEnumNodeOnlineState.ONLINESTATE_ONLINE Then
+        If state = PWID.PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE Then
 
             ConnectProjectNode(descriptor, True)
 

@@ -105,7 +105,7 @@ Public Class clsCommDtm
             sCaption = Localization.GetMenuMessage(PWHARTScan.clsLanguageMessages.enumMenu.CommDtmInstantiationStatus)
         End If
 
-        o = New PWUtil3.clsMenuItem(sCaption, False, False, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.eUndefined, Nothing)
+        o = New PWUtil3.clsMenuItem(sCaption, False, False, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, Nothing)
         Dim oIcon As System.Drawing.Icon
         ' The icon is read from a resource embedded in the assembly, found by name next to this
         ' type's namespace. A new Icon is created each time the menu is built.
@@ -117,7 +117,7 @@ Public Class clsCommDtm
 
         '- Connect -
         sCaption = Localization.GetMenuMessage(clsLanguageMessages.enumMenu.CommDtmConnect)
-        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.eUndefined, Nothing)
+        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, Nothing)
         If m_bOnline = True Then
             o.SetEnabled(False)
         Else
@@ -131,7 +131,7 @@ Public Class clsCommDtm
 
         '- scan -
         sCaption = Localization.GetMenuMessage(clsLanguageMessages.enumMenu.CommDtmScan)
-        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.eUndefined, Nothing)
+        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, Nothing)
         ' Scan and Apply are offered only when the driver is online, not excluded and
         ' instantiated. If any one of these is missing, both items are shown disabled.
         If m_bOnline <> True Or m_bDisabled = True Or m_bInstantiated <> True Then
@@ -143,7 +143,7 @@ Public Class clsCommDtm
         GetMenu.Add(o)
 
         sCaption = Localization.GetMenuMessage(clsLanguageMessages.enumMenu.CommDtmApply)
-        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.eUndefined, Nothing)
+        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, Nothing)
         If m_bOnline <> True Or m_bDisabled = True Or m_bInstantiated <> True Then
             o.SetEnabled(False)
         Else
@@ -157,7 +157,7 @@ Public Class clsCommDtm
         ' Disable/Enable CommDtm button
         AddSeparator(GetMenu)
         sCaption = Localization.GetMenuMessage(clsLanguageMessages.enumMenu.CommDtmEnabled)
-        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.eUndefined, Nothing)
+        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, Nothing)
         If m_bInstantiated = True Then
             o.SetEnabled(True)
         Else
@@ -172,7 +172,7 @@ Public Class clsCommDtm
 
         '- delete -
         sCaption = Localization.GetMenuMessage(clsLanguageMessages.enumMenu.CommDtmDelete)
-        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.eUndefined, Nothing)
+        o = New PWUtil3.clsMenuItem(sCaption, False, True, Nothing, Nothing, PWID.PACTwareEnumUserinterfaceType.PW_FRM_USERDEFINED, Nothing)
         o.Callback = New delCallback(AddressOf cbDeleted)
         oIcon = New System.Drawing.Icon(Me.GetType(), "Remove.ico")
         o.SetIcon(oIcon)

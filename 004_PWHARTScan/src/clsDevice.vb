@@ -123,7 +123,7 @@ Public Class clsDevice
         ' When the device has not been added, that status replaces the online or offline text.
         If m_bAdded = False Then MenuText = clsLanguageMessages.GetMenuMessage(clsLanguageMessages.enumMenu.DeviceAddedStatus)
 
-        PrevMenuItem = New clsMenuItem(MenuText, False, False, Nothing, Nothing, PACTwareEnumUserinterfaceType.main, Nothing)
+        PrevMenuItem = New clsMenuItem(MenuText, False, False, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, Nothing)
         PrevMenuItem.SetIcon(New Icon(Me.GetType, "Info.ico"))
 
         PrevMenu.Add(PrevMenuItem)
@@ -132,7 +132,7 @@ Public Class clsDevice
 
         MenuText = clsLanguageMessages.GetMenuMessage(clsLanguageMessages.enumMenu.DeviceConnect)
 
-        PrevMenuItem = New clsMenuItem(MenuText, False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.main, Nothing)
+        PrevMenuItem = New clsMenuItem(MenuText, False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, Nothing)
         ' Connect is enabled only for a device that is added, offline and has a matched DTM.
         If m_bAdded = False Or Me.Online = True Or MostCorrectDTM Is Nothing Then
             PrevMenuItem.SetEnabled(False)
@@ -142,7 +142,7 @@ Public Class clsDevice
 
         ' The callbacks only raise events carrying this device. The subscriber performs the actual
         ' connect, apply or delete.
-        PrevMenuItem.Callback = AddressOf cbConnected
+        PrevMenuItem.Callback = New delCallback(AddressOf cbConnected)
 
         PrevMenuItem.SetIcon(New Icon(Me.GetType, "Connect.ico"))
 
@@ -151,7 +151,7 @@ Public Class clsDevice
         AddSeparator(PrevMenu)
 
         MenuText = clsLanguageMessages.GetMenuMessage(clsLanguageMessages.enumMenu.DeviceApply)
-        PrevMenuItem = New clsMenuItem(MenuText, False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.main, Nothing)
+        PrevMenuItem = New clsMenuItem(MenuText, False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, Nothing)
         ' Apply needs a matched DTM. Delete, below, is never disabled.
         If MostCorrectDTM Is Nothing Then
             PrevMenuItem.SetEnabled(False)
@@ -159,7 +159,7 @@ Public Class clsDevice
             PrevMenuItem.SetEnabled(True)
         End If
 
-        PrevMenuItem.Callback = AddressOf cbApply
+        PrevMenuItem.Callback = New delCallback(AddressOf cbApply)
 
         PrevMenuItem.SetIcon(New Icon(Me.GetType, "AddFound.ico"))
 
@@ -168,9 +168,9 @@ Public Class clsDevice
         AddSeparator(PrevMenu)
 
         MenuText = clsLanguageMessages.GetMenuMessage(clsLanguageMessages.enumMenu.DeviceDelete)
-        PrevMenuItem = New clsMenuItem(MenuText, False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.main, Nothing)
+        PrevMenuItem = New clsMenuItem(MenuText, False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, Nothing)
 
-        PrevMenuItem.Callback = AddressOf cbDeleted
+        PrevMenuItem.Callback = New delCallback(AddressOf cbDeleted)
 
         PrevMenuItem.SetIcon(New Icon(Me.GetType, "Remove.ico"))
 

@@ -117,7 +117,7 @@ Public Class clsFDT12
 
         Try
 
-            PWBOLog.Add(Me, PWEnumLogTyp.Info, "FDT_SCAN_RESPONSE: " & response & vbCrLf)
+            PWBOLog.Add(Me, PACTwareEnumLogTyp.ID_LOG_COM, "FDT_SCAN_RESPONSE: " & response & vbCrLf)
 
             oXml.InnerXml = response
 
@@ -239,6 +239,31 @@ Public Class clsFDT12
     End Property
 
     ''' <summary>
+    ''' The HART channels of the DTM set in Dtm, numbered from 0 in the DTM's order and keyed by that
+    ''' number as text, the key UpdateCommDtm and the scan response look them up by. Channels
+    ''' without HART are left out; a DTM without channels gives an empty collection.
+    ''' </summary>
+    Function GetChannels() As Collection
+        Dim colChannels As New Collection
+        ' Item is reached late-bound: the interop's channel collection declares Count only.
+        Dim oFdtChannels As Object
+        Dim oChannel As clsChannel
+        Dim i As Integer
+        Try
+            oFdtChannels = CType(m_oDtm, Jigfdt.Fdt100.IDtmChannel).GetChannels()
+            For i = 1 To oFdtChannels.Count
+                oChannel = GetChannelInfo(oFdtChannels.Item(i))
+                If Not oChannel Is Nothing Then
+                    oChannel.Number = colChannels.Count
+                    colChannels.Add(oChannel, CStr(colChannels.Count))
+                End If
+            Next
+        Catch ex As Exception
+        End Try
+        Return colChannels
+    End Function
+
+    ''' <summary>
     ''' Returns Nothing when the channel offers no matching bus category. The collection holds at
     ''' most the one category id, so Number ends as 0.
     ''' </summary>
@@ -345,7 +370,7 @@ Public Class clsFDT12
                 RaiseEvent ScanStarted()
             End If
         Catch ex As Exception
-            PWPOUiKernel.ShowMessageBox(PWAddin, ex.Message, "", PWEnumMessageTypes.Funktional_Error)
+            PWPOUiKernel.ShowMessageBox(PWAddin, ex.Message, "", PACTwareEnumMessageTypes.ID_MSG_CRITICAL)
         End Try
 
         Return bResult
@@ -417,7 +442,7 @@ Public Class clsFDT12
                 End If
             Case enumOnlineStates.Connected
                 m_enumOnlineState = enumOnlineStates.TransationStarted
-                If Not m_oFdtCommLayer.TransactionRequest(cstrOnlineInvokeId, oChannel.oChannel, oDevice.CommunicationReference, "0") Then
+                If Not m_oFdtCommLayer.TransactionRequest(cstrOnlineInvokeId, oChannel.oChannel, oDevice.CommunicationReference, "0", "") Then
                     m_enumOnlineState = enumOnlineStates.TransactFailed
                     StartStateMachine()
                 End If

@@ -15,7 +15,7 @@ Public Class clsNodeExt
     Protected Sub AddSeparator(ByRef oMenu As clsMenu)
         Dim oItem As clsMenuItem
         ' A "-" text with no callback adds a separator line.
-        oItem = New clsMenuItem("-", False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.main, Nothing)
+        oItem = New clsMenuItem("-", False, True, Nothing, Nothing, PACTwareEnumUserinterfaceType.PW_FRM_ADDIN_STANDARD, Nothing)
         oItem.Callback = Nothing
         oMenu.Add(oItem)
     End Sub

@@ -123,7 +123,7 @@ Partial Class ctrlHartScanAbout
         '
         Me.PictureBox1.BackColor = System.Drawing.SystemColors.Window
         Me.PictureBox1.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.PictureBox1.Image = CType(resources.GetObject("PictureBox1.Image"), System.Drawing.Image)
+        Me.PictureBox1.Image = New System.Drawing.Bitmap(16, 16)
         Me.PictureBox1.Location = New System.Drawing.Point(8, 8)
         Me.PictureBox1.Name = "PictureBox1"
         Me.PictureBox1.Size = New System.Drawing.Size(68, 68)
@@ -182,7 +182,7 @@ Partial Class ctrlHartScanAbout
         '
         Me.picManufacturer.BackColor = System.Drawing.SystemColors.Window
         Me.picManufacturer.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.picManufacturer.Image = CType(resources.GetObject("picManufacturer.Image"), System.Drawing.Image)
+        Me.picManufacturer.Image = New System.Drawing.Bitmap(16, 16)
         Me.picManufacturer.Location = New System.Drawing.Point(8, 8)
         Me.picManufacturer.Name = "picManufacturer"
         Me.picManufacturer.Size = New System.Drawing.Size(68, 77)
@@ -218,7 +218,7 @@ Partial Class ctrlHartScanAbout
         '
         Me.picIcon.BackColor = System.Drawing.SystemColors.ControlLightLight
         Me.picIcon.Dock = System.Windows.Forms.DockStyle.Left
-        Me.picIcon.Image = CType(resources.GetObject("picIcon.Image"), System.Drawing.Image)
+        Me.picIcon.Image = New System.Drawing.Bitmap(16, 16)
         Me.picIcon.Location = New System.Drawing.Point(1, 1)
         Me.picIcon.Name = "picIcon"
         Me.picIcon.Size = New System.Drawing.Size(26, 28)

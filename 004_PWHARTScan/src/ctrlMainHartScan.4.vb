@@ -317,7 +317,7 @@ Partial Public Class ctrlMainHartScan
         'imgList
         '
         Me.imgList.ImageSize = New System.Drawing.Size(12, 12)
-        Me.imgList.ImageStream = CType(resources.GetObject("imgList.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgList.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(12, 12), New System.Drawing.Bitmap(12, 12), New System.Drawing.Bitmap(12, 12), New System.Drawing.Bitmap(12, 12)})
         Me.imgList.TransparentColor = System.Drawing.Color.Transparent
         '
         'cbxDTMs
@@ -343,7 +343,7 @@ Partial Public Class ctrlMainHartScan
         'imgTree
         '
         Me.imgTree.ImageSize = New System.Drawing.Size(16, 16)
-        Me.imgTree.ImageStream = CType(resources.GetObject("imgTree.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgTree.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)})
         Me.imgTree.TransparentColor = System.Drawing.Color.Transparent
         '
         'tabSettings
@@ -507,7 +507,7 @@ Partial Public Class ctrlMainHartScan
         'imgContextMenu
         '
         Me.imgContextMenu.ImageSize = New System.Drawing.Size(16, 16)
-        Me.imgContextMenu.ImageStream = CType(resources.GetObject("imgContextMenu.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgContextMenu.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)})
         Me.imgContextMenu.TransparentColor = System.Drawing.Color.Red
         '
         'tabAdvanced
@@ -671,7 +671,7 @@ Partial Public Class ctrlMainHartScan
         '
         Me.picManufacturer.BackColor = System.Drawing.SystemColors.Window
         Me.picManufacturer.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.picManufacturer.Image = CType(resources.GetObject("picManufacturer.Image"), System.Drawing.Image)
+        Me.picManufacturer.Image = New System.Drawing.Bitmap(16, 16)
         Me.picManufacturer.Location = New System.Drawing.Point(16, 24)
         Me.picManufacturer.Name = "picManufacturer"
         Me.picManufacturer.Size = New System.Drawing.Size(68, 68)
@@ -753,7 +753,7 @@ Partial Public Class ctrlMainHartScan
         '
         'picOnlineIndicator
         '
-        Me.picOnlineIndicator.Image = CType(resources.GetObject("picOnlineIndicator.Image"), System.Drawing.Image)
+        Me.picOnlineIndicator.Image = New System.Drawing.Bitmap(16, 16)
         Me.picOnlineIndicator.Location = New System.Drawing.Point(504, 8)
         Me.picOnlineIndicator.Name = "picOnlineIndicator"
         Me.picOnlineIndicator.Size = New System.Drawing.Size(58, 15)
@@ -766,7 +766,7 @@ Partial Public Class ctrlMainHartScan
         '
         Me.picHeader.BackColor = System.Drawing.SystemColors.Window
         Me.picHeader.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.picHeader.Image = CType(resources.GetObject("picHeader.Image"), System.Drawing.Image)
+        Me.picHeader.Image = New System.Drawing.Bitmap(16, 16)
         Me.picHeader.Location = New System.Drawing.Point(8, 8)
         Me.picHeader.Name = "picHeader"
         Me.picHeader.Size = New System.Drawing.Size(112, CHEADER_HEIGHT)
@@ -818,7 +818,7 @@ Partial Public Class ctrlMainHartScan
         'imgMenu
         '
         Me.imgMenu.ImageSize = New System.Drawing.Size(16, 16)
-        Me.imgMenu.ImageStream = CType(resources.GetObject("imgMenu.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgMenu.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)})
         Me.imgMenu.TransparentColor = System.Drawing.Color.Transparent
         '
         'dlgOpenXml
@@ -833,7 +833,7 @@ Partial Public Class ctrlMainHartScan
         'imgTimeOut
         '
         Me.imgTimeOut.ImageSize = New System.Drawing.Size(32, 32)
-        Me.imgTimeOut.ImageStream = CType(resources.GetObject("imgTimeOut.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgTimeOut.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32), New System.Drawing.Bitmap(32, 32)})
         Me.imgTimeOut.TransparentColor = System.Drawing.Color.Transparent
         '
         'tmrOnlineIndicator
@@ -844,7 +844,7 @@ Partial Public Class ctrlMainHartScan
         'imgOnlineIndicator
         '
         Me.imgOnlineIndicator.ImageSize = New System.Drawing.Size(58, 15)
-        Me.imgOnlineIndicator.ImageStream = CType(resources.GetObject("imgOnlineIndicator.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.imgOnlineIndicator.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(58, 15), New System.Drawing.Bitmap(58, 15), New System.Drawing.Bitmap(58, 15), New System.Drawing.Bitmap(58, 15), New System.Drawing.Bitmap(58, 15), New System.Drawing.Bitmap(58, 15)})
         Me.imgOnlineIndicator.TransparentColor = System.Drawing.Color.Transparent
         '
         'ColumnHeader5

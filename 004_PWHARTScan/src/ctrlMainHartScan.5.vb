@@ -61,7 +61,7 @@ Partial Public Class ctrlMainHartScan
             If (modGlobalVariables.PWPOUiKernel.ShowMessageBox(Me, _
                                     clsLanguageMessages.GetMessage(enumMessages.MsgBoxCancelAddOperation), _
                                     clsLanguageMessages.GetMessage(enumMessages.MsgBoxCancelAddOperationTitle), _
-                                    CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation, PACTwareEnumMessageTypes)) = PACTwareEnumMessageReturn.PACTware_mrNo) Then
+                                    CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation, PACTwareEnumMessageTypes)) = PACTwareEnumMessageReturn.ID_MSGRC_NO) Then
 
                 Exit Sub
 
@@ -212,14 +212,14 @@ Partial Public Class ctrlMainHartScan
                                     clsLanguageMessages.GetMessage(enumMessages.MsgBoxSkipOperationTitle), _
                                     CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Question, PACTwareEnumMessageTypes)))
 
-        If mbrResult = PACTwareEnumMessageReturn.PACTware_mrNo Then
+        If mbrResult = PACTwareEnumMessageReturn.ID_MSGRC_NO Then
 
             'cancel current request
             m_oBusinessObject.CancelPendingRequest(True, False)
 
         End If
 
-        If mbrResult = PACTwareEnumMessageReturn.PACTware_mrYes Then
+        If mbrResult = PACTwareEnumMessageReturn.ID_MSGRC_YES Then
 
             'wait for more
             m_oBusinessObject.WaitMore()

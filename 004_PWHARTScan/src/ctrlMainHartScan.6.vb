@@ -1,6 +1,4 @@
-Imports PWID.PWIDModule
 Imports AsynchronizerLibrary
-Imports Namespace_IHART_Scan
 Imports System.Threading
 
 Partial Public Class ctrlMainHartScan
@@ -575,6 +573,76 @@ Partial Public Class ctrlMainHartScan
 
     Private Sub StopScan()
 
+    End Sub
+
+    ''' <summary>
+    ''' Continues the scan sequence at m_enumScanState. The step runs from ctrlScanAsync's queue,
+    ''' after the step in progress has stored its successor in ctrlScanAsync_OnExecutionFinished:
+    ''' business object events call this while the step that raised them is still running.
+    ''' </summary>
+    Private Sub InvokeNextScanStep()
+        ctrlScanAsync.StartAsyncMethod(New delScanStartFinish(AddressOf RunScanStep), Nothing, Nothing, "ctrlMainHartScan::InvokeNextScanStep")
+    End Sub
+
+    ''' <summary>
+    ''' Queues the business object call of the current step. Its state, on completion, selects the
+    ''' following step; the call's finish event (OnComDtmsConnectionFinished, OnFdtScanFinished ...)
+    ''' then invokes it. A cancel ends the sequence back at Start.
+    ''' </summary>
+    Private Sub RunScanStep()
+        Dim oStep As delScanStep = Nothing
+        Dim eState As enumAsyncUIExecutionStates
+        Select Case m_enumScanState
+            Case ScanSteps.Start
+                oStep = Function()
+                            m_oBusinessObject.StartScan()
+                            Return True
+                        End Function
+                eState = enumAsyncUIExecutionStates.ScanStarted
+            Case ScanSteps.ConnectCommDTMs
+                oStep = AddressOf m_oBusinessObject.StartConnectCommDTMs
+                eState = enumAsyncUIExecutionStates.CommDTMsConnected
+            Case ScanSteps.FDTScan
+                m_bStarted = True
+                oStep = AddressOf m_oBusinessObject.StartFDTScan
+                eState = enumAsyncUIExecutionStates.FDTScanStarted
+            Case ScanSteps.OnlineScan
+                oStep = AddressOf m_oBusinessObject.StartOnlineScan
+                eState = enumAsyncUIExecutionStates.OnlineScanStarted
+            Case ScanSteps.StartApply
+                oStep = Function()
+                            m_oBusinessObject.StartApply()
+                            Return True
+                        End Function
+                eState = enumAsyncUIExecutionStates.ApplyStarted
+            Case ScanSteps.AddFound
+                oStep = AddressOf m_oBusinessObject.StartAddDtms
+                eState = enumAsyncUIExecutionStates.FoundAdded
+            Case ScanSteps.ConnectAdded
+                oStep = AddressOf m_oBusinessObject.StartConnectFoundDevices
+                eState = enumAsyncUIExecutionStates.AddedConnected
+            Case ScanSteps.UploadAdded
+                oStep = AddressOf m_oBusinessObject.StartUploadFoundDevices
+                eState = enumAsyncUIExecutionStates.AddedUploaded
+            Case ScanSteps.SaveProject
+                oStep = AddressOf m_oBusinessObject.StartSave
+                eState = enumAsyncUIExecutionStates.ProjectSaved
+            Case ScanSteps.Finish
+                oStep = Function()
+                            m_oBusinessObject.FinishScan()
+                            Return True
+                        End Function
+                eState = enumAsyncUIExecutionStates.ScanFinished
+            Case ScanSteps.CloseWindow
+                ' ctrlScanAsync_OnExecutionCompleted closes the window when so configured.
+                oStep = Function() True
+                eState = enumAsyncUIExecutionStates.CloseWindow
+            Case ScanSteps.ScanCancel
+                m_enumScanState = ScanSteps.Start
+        End Select
+        If Not oStep Is Nothing Then
+            ctrlScanAsync.StartAsyncMethod(oStep, Nothing, eState, "ctrlMainHartScan::" & m_enumScanState.ToString())
+        End If
     End Sub
 
 

@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Threading
 Imports PWID
-Imports PWDotNetMagic
 
 #Region "Main Control"
 
@@ -173,6 +172,10 @@ Partial Public Class ctrlMainHartScan
 	Private Const CFOOTER_BTN_SEPARATOR As Integer = 10
 	Private Const CHEADER_PIC_MARGIN As Integer = 5
 	Private Const CSETTINGS_GRP_WIDTH As Integer = 450
+	''' <summary>
+	''' Gap between the header, main and footer panels and the inner margin of their contents.
+	''' </summary>
+	Private Const CONTROL_MARGIN As Integer = 4
 
 	''' <summary>
 	''' The structure constants of the scan ListView control

@@ -102,11 +102,11 @@ Module modDebug
             ' indentation.
             Select Case typ
                 Case PROT_ERROR
-                    typ2 = PWID.PACTwareEnumLogTyp.ENUMLOGERROR
+                    typ2 = PWID.PACTwareEnumLogTyp.ID_LOG_ERROR
                 Case PROT_TRACE
-                    typ2 = PWID.PACTwareEnumLogTyp.ENUMLOGTRACE
+                    typ2 = PWID.PACTwareEnumLogTyp.ID_LOG_TRACE
                 Case Else
-                    typ2 = PWID.PACTwareEnumLogTyp.ENUMLOGINFO
+                    typ2 = PWID.PACTwareEnumLogTyp.ID_LOG_DEBUG
             End Select
             PWBOLog.Add(m_DebugClass, typ2, datastr)
         End If
