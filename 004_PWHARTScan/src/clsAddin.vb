@@ -109,10 +109,10 @@ Public Class clsAddin
             Try
                 oAssembly = System.Reflection.Assembly.GetExecutingAssembly()
                 WorkDir = oAssembly.Location
-                ' Strips the file name but keeps the trailing backslash. Example: "C:\App\x.dll"
-                ' has Pos = 6, so Remove(7, 5) gives "C:\App\". With no backslash, or one only at
+                ' Strips the file name but keeps the trailing separator. Example: "C:\App\x.dll"
+                ' has Pos = 6, so Remove(7, 5) gives "C:\App\". With no separator, or one only at
                 ' index 0, the full location is returned.
-                Pos = WorkDir.LastIndexOf("\")
+                Pos = WorkDir.LastIndexOf(IO.Path.DirectorySeparatorChar)
                 If Pos > 0 Then
                     WorkDir = WorkDir.Remove(Pos + 1, WorkDir.Length - Pos - 1)
                 End If

@@ -1967,8 +1967,8 @@ Public Class clsBO
             ClearDevices(oChannel)
             StartTimeOutTimer()
             If Not m_oFDT.StartScanChannel(oCommDtm.Id, oChannel) Then
-                OnNoMoreChannels()
-                StopTimeOutTimer(False)
+                ' A channel refusing the scan is skipped; the scan goes on with the next one.
+                GetNextScanItem()
             Else
                 Dim sMessage As String
                 sMessage = clsLanguageMessages.GetMessage(clsLanguageMessages.enumMessages.ProgressFdtScan)

@@ -262,6 +262,11 @@ Partial Public Class ctrlMainHartScan
         m_Control.Invoke(oDelegate)
     End Sub
     Private Sub m_oBusinessObject_OnTimeOutProgress() Handles m_oBusinessObject.OnTimeOutProgress
+        ' Raised on the timeout timer's thread: the picture is changed on the control's thread.
+        If m_Control.InvokeRequired Then
+            m_Control.Invoke(New delTimeOut(AddressOf m_oBusinessObject_OnTimeOutProgress))
+            Exit Sub
+        End If
         ' The current image is shown before the index moves, and the index stops at 8. imgTimeOut
         ' needs at least nine images, and once the index reaches 8 the last one repeats on every
         ' further tick.

@@ -29,8 +29,9 @@ Module modDebug
             m_Name = NextString(m_Name, ",", "", False)
             m_DebugClass = New clsDebug()
 
-            ' The tracer object is created only while a window with this title is open.
-            If FindWindow(0, "SELBERO Debug Tracer") <> 0 Then
+            ' The tracer object is created only while a window with this title is open (looked up
+            ' managed, without user32).
+            If Array.Exists(Process.GetProcesses(), Function(p) p.MainWindowTitle = "SELBERO Debug Tracer") Then
                 Try
                     m_TracObj = CreateObject("FSDebugTrace.clsDebugTrace")
                 Catch ex As Exception
