@@ -201,6 +201,12 @@ Public Class clsPWDO
                                 End Try
 
                                 id = sectionname
+                                ' An FDT DTM describes its device type itself (IDtmInformation); that
+                                ' XML is then the entry's device type id, as catalogue and add-ins read it.
+                                Try
+                                    id = CObj(dtm).GetInformation()
+                                Catch
+                                End Try
 
                                 DataDescriptor = ""
                                 DataCaption = ""

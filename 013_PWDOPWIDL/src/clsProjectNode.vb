@@ -683,6 +683,9 @@ Public Class clsProjectNode
            AddObjectCallbackObserver = False
            Try
                TraceIn()
+               ' The DTM keeps the observer and calls it back itself (e.g. a communication DTM's
+               ' scan events); a DTM without observers answers the escape with nothing.
+               AddObjectCallbackObserver = CBool(m_Dtm.Escape(m_Dtm, "PACTWARE_ADD_CALLBACK_OBSERVER", sink))
 
                TraceOut()
 
@@ -697,6 +700,7 @@ Public Class clsProjectNode
            RemoveObjectCallbackObserver = False
            Try
                TraceIn()
+               RemoveObjectCallbackObserver = CBool(m_Dtm.Escape(m_Dtm, "PACTWARE_REMOVE_CALLBACK_OBSERVER", sink))
 
                TraceOut()
 
