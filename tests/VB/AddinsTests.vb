@@ -47,17 +47,17 @@ Public Class Fake
 End Class
 
 ''' <summary>
-''' Stands in for the frame and the kernel: the UI kernel builds the control an add-in names and
-''' hands it a window (modal windows are not run modally); the kernel keeps errors and the clipboard.
+''' The program's start with the real frame (settings file, add-ins loaded from the registry) and a
+''' kernel double that keeps errors, the project and the clipboard.
 ''' </summary>
 Public Class AddinHost
-    Public ReadOnly Ui As Fake
+    Public ReadOnly Frame As PWPO.clsUIKernel
     Public ReadOnly Kernel As Fake
-    Public ReadOnly Shown As New List(Of Control)
-    Public ReadOnly Windows As New Dictionary(Of String, Object)
-    Public ReadOnly Errors As New List(Of IPACTwareErrorDescriptor)
+    Public ReadOnly Items As New List(Of IPACTwareErrorDescriptor)
+    Public Shared ModalAct As Action(Of Form)
+    <ThreadStatic> Private Shared t_Closer As System.Windows.Forms.Timer
+    <ThreadStatic> Private Shared t_Handled As HashSet(Of Form)
     Public ReadOnly ErrorSinks As New List(Of IPACTwareErrorhandlerEvents)
-    Public ParamSink As IPACTwareProgramParameterEvents
     Public Role As PACTwareEnumUserRole = PACTwareEnumUserRole.ID_USER_PLANNINGENGINEER
     Public SelectedProject As IPACTwareProjectNode
     Public SelectedClip As IPACTwareProjectNode
@@ -66,18 +66,29 @@ Public Class AddinHost
     Public ReadOnly Pasted As New List(Of String)
     Public ReadOnly ProjectNodes As New Dictionary(Of String, IPACTwareProjectNode)
 
-    Public Sub New()
-        Ui = New Fake(GetType(IPACTwareUIKernel), GetType(IPACTwareProgramParameter), GetType(IPACTwareWindowCollection))
-        Kernel = New Fake(GetType(IPACTwareKernel), GetType(IPACTwareErrorHandler), GetType(IPACTwareLog))
-        Ui.Val("PACTwareKernel", Kernel.Obj).Val("get_Language", 1031) _
-          .On("ShowWindow", Function(a) Show(a(0), CType(a(1), PACTwareEnumUserinterfaceType), CStr(a(2)))) _
-          .On("ShowModalWindow", Function(a) Show(a(0), CType(a(1), PACTwareEnumUserinterfaceType), CStr(a(2)))) _
-          .On("IPACTwareProgramParameter.AddEventSink", Function(a) SetParamSink(a(0))) _
-          .On("IPACTwareWindowCollection.Item", Function(a) Windows(CStr(a(0))))
-        Kernel.On("IPACTwareErrorHandler.AddEventSink", Function(a) AddTo(ErrorSinks, a(0))) _
+    Private Shared ReadOnly s_Hosts As New List(Of AddinHost)
+
+    ''' <summary>Ends every program started (closing its windows) and leaves the windows closed for the next start.</summary>
+    Public Shared Sub ExitAll()
+        If t_Closer IsNot Nothing Then t_Closer.Dispose()
+        t_Closer = Nothing
+        For Each h In s_Hosts
+            h.Frame.ExitProgram()
+            h.Frame.MainWindow.Dispose()
+        Next
+        s_Hosts.Clear()
+        For Each wnd In {"frmErrorMonitor", "frmClipboard"}
+            PWUtil3.clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings", wnd, "0")
+        Next
+    End Sub
+
+    Public Sub New(Optional dialogs As Boolean = False)
+        Kernel = New Fake(GetType(IPACTwareKernelInt), GetType(IPACTwareKernel), GetType(IPACTwareErrorHandler), GetType(IPACTwareLog), GetType(IPACTwareAction))
+        Kernel.Val("Initialise", True).Val("NewProject", True) _
+          .On("IPACTwareErrorHandler.AddEventSink", Function(a) AddTo(ErrorSinks, a(0))) _
           .On("IPACTwareErrorHandler.RemoveEventSink", Function(a) ErrorSinks.Remove(CType(a(0), IPACTwareErrorhandlerEvents))) _
-          .On("get_ErrorCount", Function(a) Errors.Count) _
-          .On("get_ErrorItem", Function(a) If(TypeOf a(0) Is String, Errors.FirstOrDefault(Function(e) e.Id = CStr(a(0))), Errors(CInt(a(0)) - 1))) _
+          .On("get_ErrorCount", Function(a) Items.Count) _
+          .On("get_ErrorItem", Function(a) If(TypeOf a(0) Is String, Items.FirstOrDefault(Function(e) e.Id = CStr(a(0))), Items(CInt(a(0)) - 1))) _
           .On("IPACTwareErrorHandler.Add", Function(a) AddError(a(0), CStr(a(1)))) _
           .On("Acknowledge", Function(a) Notify(Sub(s) s.OnAcknowledge())) _
           .On("IPACTwareErrorHandler.Clear", Function(a) ClearErrors()) _
@@ -88,7 +99,61 @@ Public Class AddinHost
           .Val("Clipboard", NewClipboard().Obj) _
           .Val("Project", New Fake(GetType(IPACTwareProject)).On("GetProjectNode", Function(a) ProjectNodes(CStr(a(0)))) _
                               .On("AddProjectNode", Function(a) AddTo(Pasted, a(0) & "<" & a(1))).Obj)
+        ' Loaded here first, so the add-ins the frame loads from the registry are these very classes.
+        Dim mine As Type() = {GetType(PWErrorMsg.clsAddin), GetType(PWErrorMonitor.clsAddin), GetType(PWClipboard.clsAddin)}
+        Dim program As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until IO.File.Exists(IO.Path.Combine(program, "program", PWPO.modMain.CSETTINGSFILE))
+            program = IO.Path.GetDirectoryName(program.TrimEnd(IO.Path.DirectorySeparatorChar))
+        Loop
+        program = IO.Path.Combine(program, "program")
+        PWPO.modMain.ApplySettings(IO.Path.Combine(program, PWPO.modMain.CSETTINGSFILE), program)
+        ModalAct = Nothing
+        If t_Closer Is Nothing Then
+            t_Closer = New System.Windows.Forms.Timer With {.Interval = 50}
+            t_Handled = New HashSet(Of Form)
+            AddHandler t_Closer.Tick, AddressOf CloseModal
+            t_Closer.Start()
+        End If
+        Frame = New PWPO.clsUIKernel(New PWPO.frmMain)
+        s_Hosts.Add(Me)
+        Assert.True(Frame.Start(CType(Kernel.Obj, IPACTwareKernelInt)))
+        Frame.MainWindow.Show()
+        If Not dialogs Then Parameter(0)
+        ' Registered parts that are not here were reported at the start; the tests count their own errors.
+        Items.Clear()
     End Sub
+
+    Public ReadOnly Property Errors As IPACTwareErrorHandler
+        Get
+            Return CType(Kernel.Obj, IPACTwareErrorHandler)
+        End Get
+    End Property
+
+    ''' <summary>A modal window of this thread (error dialog, details, message box) gets ModalAct, then is closed, so no test blocks.</summary>
+    Private Shared Sub CloseModal(sender As Object, e As EventArgs)
+        Dim frm = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso Not f.InvokeRequired AndAlso Not t_Handled.Contains(f))
+        If frm Is Nothing Then Return
+        t_Handled.Add(frm)
+        ' Run outside the tick, so a dialog the act opens is handled too.
+        frm.BeginInvoke(Sub()
+                            If ModalAct IsNot Nothing Then ModalAct(frm)
+                            If Not frm.IsDisposed AndAlso frm.Visible Then frm.Close()
+                        End Sub)
+    End Sub
+
+    ''' <summary>The program parameter ShowDialogOnDeviceError.</summary>
+    Public Sub Parameter(show As Integer)
+        Frame.SetParameter("<PACTware xmlns=""x-schema:PWPOParameterSchema.xml""><Parameters><ShowDialogOnDeviceError showDialogOnDeviceError=""" & show & """/></Parameters></PACTware>")
+    End Sub
+
+    Public Function Addin(Of T)() As T
+        Return Frame.Addins.OfType(Of T).Single()
+    End Function
+
+    ''' <summary>Clicks the add-in's View menu item as the frame does; gives the window's form.</summary>
+    Public Function ViewClick(addin As IPACTwareAddinKernel) As Form
+        Return TryCast(Frame.Item(Frame.MenuClick(addin, ViewItem(addin))), Form)
+    End Function
 
     Private Function NewClipboard() As Fake
         Dim clipcol = New Fake(GetType(IPACTwareProjectNodeCollection)).On("get_Count", Function(a) ClipNodes.Count) _
@@ -113,10 +178,6 @@ Public Class AddinHost
         list.Add(CType(item, T))
         Return True
     End Function
-    Private Function SetParamSink(sink As Object) As Boolean
-        ParamSink = CType(sink, IPACTwareProgramParameterEvents)
-        Return True
-    End Function
     Private Function SetClip(n As Object) As Object
         SelectedClip = CType(n, IPACTwareProjectNode)
         Return Nothing
@@ -126,47 +187,19 @@ Public Class AddinHost
         Return Nothing
     End Function
     Private Function AddError(src As Object, desc As String) As Object
-        Dim id = "E" & (Errors.Count + 1)
-        Errors.Add(CType(New Fake(GetType(IPACTwareErrorDescriptor)).Val("get_Id", id).Val("get_Source", src) _
+        Dim id = "E" & (Items.Count + 1)
+        Items.Add(CType(New Fake(GetType(IPACTwareErrorDescriptor)).Val("get_Id", id).Val("get_Source", src) _
                    .Val("get_Description", desc).Val("get_TimeStamp", Date.Now).Obj, IPACTwareErrorDescriptor))
         Return Notify(Sub(s) s.OnAdd(id))
     End Function
     Private Function ClearErrors() As Object
-        Errors.Clear()
+        Items.Clear()
         Return Notify(Sub(s) s.OnClear())
     End Function
 
-    ''' <summary>What the frame does for ShowWindow / ShowModalWindow.</summary>
-    Public Function Show(src As Object, typ As PACTwareEnumUserinterfaceType, typinfo As String) As String
-        Dim progid = CType(src, IPACTwareControlInformation).GetUserInterfaceProgId(typ, typinfo)
-        If progid = "" Then Return ""
-        Dim ctrl = CType(Activator.CreateInstance(src.GetType().Assembly.GetType(src.GetType().Namespace & "." & progid)), Control)
-        Dim frm As New Form
-        frm.Controls.Add(ctrl)
-        frm.Show()
-        Dim id = "W" & (Shown.Count + 1)
-        Dim wnd = New Fake(GetType(IPACTwareWindow), GetType(IPACTwareControlEvents)).Val("get_id", id) _
-            .On("Unload", Function(a) CloseWindow(id, ctrl, frm))
-        Windows(id) = wnd.Obj
-        Shown.Add(ctrl)
-        ctrl.Tag = CType(ctrl, IPACTwareControl).Initialise(CType(wnd.Obj, IPACTwareControlEvents), CType(src, IPACTwareDescriptor), typ, typinfo)
-        Return id
-    End Function
-    Private Function CloseWindow(id As String, ctrl As Control, frm As Form) As Boolean
-        Windows.Remove(id)
-        CType(ctrl, IPACTwareControl).Unload()
-        frm.Dispose()
-        Return True
-    End Function
-
-    ''' <summary>What the frame does when a menu item of an add-in is clicked.</summary>
-    Public Sub Click(addin As IPACTwareAddinKernel, item As IPACTwareMenuItem)
-        If Show(addin, item.UiTyp, item.UiTypInfo) = "" Then addin.StartApplication(item.UiTyp, item.UiTypInfo)
-    End Sub
     Public Shared Function ViewItem(addin As IPACTwareAddinKernel) As IPACTwareMenuItem
         Return addin.GetMenu(PACTwareEnumMenuTyp.ID_MENU_VIEW, Nothing).Item(1)
     End Function
-
     Public Shared Function Source(id As String, name As String) As Object
         Return New Fake(GetType(IPACTwareDescriptor), GetType(IPACTwareInfomation)).Val("get_id", id).Val("get_Name", name).Obj
     End Function
@@ -178,66 +211,57 @@ Public Class AddinHost
     End Sub
 End Class
 
-<Collection("Addins")> Public Class ErrorMsgTests
-    Private Shared Function Start(h As AddinHost) As PWErrorMsg.clsAddin
-        Dim addin As New PWErrorMsg.clsAddin
-        Assert.True(addin.Initialise(CType(h.Ui.Obj, IPACTwareUIKernel)))
-        Return addin
-    End Function
+''' <summary>Each test starts with the windows closed at the last exit and ends the programs it started.</summary>
+Public MustInherit Class AddinTestBase
+    Implements IDisposable
+    Public Sub New()
+        AddinHost.ExitAll()
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AddinHost.ExitAll()
+    End Sub
+End Class
 
-    <Fact> Public Sub ErrorOpensDialogWithTextAndSource()
-        Dim h As New AddinHost
-        Start(h)
-        CType(h.Kernel.Obj, IPACTwareErrorHandler).Add(CType(AddinHost.Source("D1", "Pump"), IPACTwareDescriptor), "Overflow")
-        Dim dlg = Assert.Single(h.Shown)
-        Assert.True(CBool(dlg.Tag))
-        Assert.Equal("Overflow", AddinHost.Find(Of Control)(dlg, "txtMsg").Text)
-        Assert.Equal("Pump", AddinHost.Find(Of Label)(dlg, "lblSource").Text)
+<Collection("Addins")> Public Class ErrorMsgTests
+    Inherits AddinTestBase
+    <Fact> Public Sub ErrorOpensModalDialogWithTextAndSource()
+        Dim h As New AddinHost(True)
+        Dim seen As New List(Of String)
+        AddinHost.ModalAct = Sub(f) seen.AddRange({AddinHost.Find(Of Control)(f, "txtMsg").Text, AddinHost.Find(Of Control)(f, "lblSource").Text})
+        h.Errors.Add(CType(AddinHost.Source("D1", "Pump"), IPACTwareDescriptor), "Overflow")
+        Assert.Equal({"Overflow", "Pump"}, seen)
     End Sub
 
     <Fact> Public Sub IgnoredSourceNoSourceAndParameterSwitch()
-        Dim h As New AddinHost
-        Start(h)
-        Dim eh = CType(h.Kernel.Obj, IPACTwareErrorHandler)
+        Dim h As New AddinHost(True)
+        Dim seen As New List(Of String)
+        AddinHost.ModalAct = Sub(f)
+                         seen.Add(AddinHost.Find(Of Control)(f, "txtMsg").Text)
+                         AddinHost.Find(Of CheckBox)(f, "chkError").Checked = True
+                         AddinHost.Find(Of Button)(f, "btOK").PerformClick()
+                     End Sub
         Dim src = CType(AddinHost.Source("D1", "Pump"), IPACTwareDescriptor)
-        eh.Add(src, "first")
-        AddinHost.Find(Of CheckBox)(h.Shown(0), "chkError").Checked = True
-        AddinHost.Find(Of Button)(h.Shown(0), "btOK").PerformClick()
-        Assert.Empty(h.Windows)
-        eh.Add(src, "ignored")
-        Assert.Single(h.Shown)
-        ' An error without a source still opens a working dialog.
-        eh.Add(Nothing, "no source")
-        Assert.True(CBool(h.Shown(1).Tag))
-        Assert.Equal("no source", AddinHost.Find(Of Control)(h.Shown(1), "txtMsg").Text)
-        Const xml = "<PACTware xmlns=""urn:pw""><Parameters><ShowDialogOnDeviceError showDialogOnDeviceError=""{0}""/></Parameters></PACTware>"
-        h.ParamSink.OnSetParameter(String.Format(xml, 0))
-        eh.Add(Nothing, "off")
-        Assert.Equal(2, h.Shown.Count)
-        h.ParamSink.OnSetParameter(String.Format(xml, 1))
-        eh.Add(Nothing, "on")
-        Assert.Equal(3, h.Shown.Count)
+        h.Errors.Add(src, "first")
+        h.Errors.Add(src, "ignored")
+        h.Errors.Add(Nothing, "no source")
+        h.Parameter(0)
+        h.Errors.Add(Nothing, "off")
+        h.Parameter(1)
+        h.Errors.Add(Nothing, "on")
+        Assert.Equal({"first", "no source", "on"}, seen)
     End Sub
 End Class
 
 <Collection("Addins")> Public Class ErrorMonitorTests
-    Private Shared Function Start(h As AddinHost) As PWErrorMonitor.clsAddin
-        Dim addin As New PWErrorMonitor.clsAddin
-        Assert.True(addin.Initialise(CType(h.Ui.Obj, IPACTwareUIKernel)))
-        addin.OnInitialisedFinished()
-        Return addin
-    End Function
+    Inherits AddinTestBase
 
     <Fact> Public Sub ViewToggleListFlagAndOpenStateRestored()
-        PWUtil3.clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings", "frmErrorMonitor", "0")
         Dim h As New AddinHost
-        Dim addin = Start(h)
-        Assert.Empty(h.Shown)
-        h.Click(addin, AddinHost.ViewItem(addin))
-        Dim mon = Assert.Single(h.Shown)
+        Dim addin = h.Addin(Of PWErrorMonitor.clsAddin)()
+        Assert.False(AddinHost.ViewItem(addin).Checked)
+        Dim mon = h.ViewClick(addin)
         Assert.True(AddinHost.ViewItem(addin).Checked)
-        Dim eh = CType(h.Kernel.Obj, IPACTwareErrorHandler)
-        eh.Add(Nothing, "one") : eh.Add(Nothing, "two")
+        h.Errors.Add(Nothing, "one") : h.Errors.Add(Nothing, "two")
         AddinHost.Pump()
         Dim ack = AddinHost.Find(Of Button)(mon, "btAcknowledge")
         Assert.True(ack.Enabled)
@@ -247,22 +271,17 @@ End Class
         Dim lsv = AddinHost.Find(Of ListView)(mon, "lsvData")
         Assert.Equal({"0002 two", "0001 one"}, lsv.Items.Cast(Of ListViewItem).Select(Function(i) i.Text & " " & i.SubItems(3).Text))
         Assert.False(ack.Enabled)
-        ' Closing the program with the monitor open reopens it at the next start.
-        addin.Unload()
-        Dim h2 As New AddinHost
-        Start(h2)
-        Assert.Single(h2.Shown)
+        ' Ending the program with the monitor open opens it at the next start.
+        Assert.True(h.Frame.ExitProgram())
+        Assert.True(AddinHost.ViewItem(New AddinHost().Addin(Of PWErrorMonitor.clsAddin)()).Checked)
     End Sub
 
     <Fact> Public Sub AcknowledgeClearCountsAndDetailsPrevNext()
-        PWUtil3.clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings", "frmErrorMonitor", "0")
         Dim h As New AddinHost
-        Dim addin = Start(h)
-        Dim eh = CType(h.Kernel.Obj, IPACTwareErrorHandler)
-        eh.Add(Nothing, "one")
-        h.Click(addin, AddinHost.ViewItem(addin))
-        Dim mon = h.Shown.Last
-        eh.Add(Nothing, "two") : eh.Add(Nothing, "three")
+        Dim addin = h.Addin(Of PWErrorMonitor.clsAddin)()
+        h.Errors.Add(Nothing, "one")
+        Dim mon = h.ViewClick(addin)
+        h.Errors.Add(Nothing, "two") : h.Errors.Add(Nothing, "three")
         AddinHost.Pump()
         Assert.Equal("3 Gerätefehler", AddinHost.Find(Of Label)(mon, "lblError").Text)
         Dim lsv = AddinHost.Find(Of ListView)(mon, "lsvData")
@@ -270,33 +289,28 @@ End Class
         AddinHost.Pump()
         Assert.Equal(3, lsv.Items.Count)
         Assert.Equal("", AddinHost.Find(Of Label)(mon, "lblError").Text)
-        ' The details dialog shows the selected row; Next moves on, Prev at the first row stays.
+        ' The details dialog shows the selected row; Prev at the first row stays, Next moves on.
         lsv.Items(0).Selected = True
         Dim seen As New List(Of String)
-        Dim t As New System.Windows.Forms.Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               Dim frm = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Name = "frmErrorProperties")
-                               If frm Is Nothing Then Return
-                               t.Stop()
-                               Dim num = AddinHost.Find(Of Control)(frm, "txtNumber")
-                               seen.Add(num.Text)
-                               AddinHost.Find(Of Button)(frm, "btPrev").PerformClick() : seen.Add(num.Text)
-                               AddinHost.Find(Of Button)(frm, "btNext").PerformClick() : seen.Add(num.Text)
-                               frm.Close()
-                           End Sub
-        t.Start()
+        AddinHost.ModalAct = Sub(f)
+                         Dim num = AddinHost.Find(Of Control)(f, "txtNumber")
+                         seen.Add(num.Text)
+                         AddinHost.Find(Of Button)(f, "btPrev").PerformClick() : seen.Add(num.Text)
+                         AddinHost.Find(Of Button)(f, "btNext").PerformClick() : seen.Add(num.Text)
+                     End Sub
         GetType(ListView).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(lsv, {EventArgs.Empty})
         Assert.Equal({"0003", "0003", "0002"}, seen)
         AddinHost.Find(Of Button)(mon, "btClear").PerformClick()
         AddinHost.Pump()
         Assert.Equal(0, lsv.Items.Count)
-        addin.StartApplication(AddinHost.ViewItem(addin).UiTyp, AddinHost.ViewItem(addin).UiTypInfo)
-        Assert.Empty(h.Windows)
+        h.Frame.MenuClick(addin, AddinHost.ViewItem(addin))
+        Assert.True(mon.IsDisposed)
         Assert.False(AddinHost.ViewItem(addin).Checked)
     End Sub
 End Class
 
 <Collection("Addins")> Public Class ClipboardTests
+    Inherits AddinTestBase
     Private ReadOnly m_Kids As New Dictionary(Of String, List(Of IPACTwareProjectNode))
 
     Private Function Node(h As AddinHost, id As String, caption As String, Optional parent As IPACTwareProjectNode = Nothing) As IPACTwareProjectNode
@@ -315,53 +329,39 @@ End Class
         Return n
     End Function
 
-    Private Function Open(h As AddinHost, ByRef addin As PWClipboard.clsAddin) As Control
-        addin = New PWClipboard.clsAddin
-        Assert.True(addin.Initialise(CType(h.Ui.Obj, IPACTwareUIKernel)))
-        addin.OnInitialisedFinished()
-        If h.Shown.Count = 0 Then h.Click(addin, AddinHost.ViewItem(addin))
-        Return h.Shown.Last
-    End Function
-
-    Private Sub Drop(clip As Control, id As String)
+    ''' <summary>A project node dragged onto the clipboard's tree.</summary>
+    Private Shared Function Drop(clip As Form, id As String) As TreeView
         Dim tree = AddinHost.Find(Of TreeView)(clip, "treeProject")
         Dim e As New DragEventArgs(New DataObject(DataFormats.Text, id), 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move)
         GetType(TreeView).GetMethod("OnDragDrop", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(tree, {e})
         AddinHost.Pump()
-    End Sub
+        Return tree
+    End Function
 
     <Fact> Public Sub CopyNodeSeeTreePasteAndOpenStateRestored()
-        PWUtil3.clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings", "frmClipboard", "0")
         Dim h As New AddinHost
-        Dim addin As PWClipboard.clsAddin = Nothing
-        Dim clip = Open(h, addin)
+        Dim addin = h.Addin(Of PWClipboard.clsAddin)()
+        Dim clip = h.ViewClick(addin)
         Assert.True(AddinHost.ViewItem(addin).Checked)
         Dim gw = Node(h, "P1", "Gateway")
         Node(h, "P2", "B-Device", gw) : Node(h, "P3", "A-Device", gw)
-        Drop(clip, "P1")
-        Dim tree = AddinHost.Find(Of TreeView)(clip, "treeProject")
-        Dim root = Assert.Single(tree.Nodes.Cast(Of TreeNode))
+        Dim root = Assert.Single(Drop(clip, "P1").Nodes.Cast(Of TreeNode))
         Assert.Equal({"A-Device", "B-Device"}, root.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
         Assert.Equal("P1", h.SelectedClip.id)
         h.SelectedProject = Node(h, "T", "Target")
         AddinHost.Find(Of Button)(clip, "btPaste").PerformClick()
         Assert.Equal({"T<P1"}, h.Pasted)
-        addin.Unload()
-        Dim h2 As New AddinHost
-        Open(h2, addin)
-        Assert.Single(h2.Shown)
+        Assert.True(h.Frame.ExitProgram())
+        Assert.True(AddinHost.ViewItem(New AddinHost().Addin(Of PWClipboard.clsAddin)()).Checked)
     End Sub
 
     <Fact> Public Sub PasteTargetRules()
-        PWUtil3.clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.5\", "Settings", "frmClipboard", "0")
         Dim h As New AddinHost
-        Dim clip = Open(h, Nothing)
+        Dim clip = h.ViewClick(h.Addin(Of PWClipboard.clsAddin)())
         Node(h, "P1", "Device")
-        Drop(clip, "P1")
-        Dim tree = AddinHost.Find(Of TreeView)(clip, "treeProject")
-        Dim ctrlV = GetType(TreeView).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-        ' No project node selected: pasted at the top level.
-        ctrlV.Invoke(tree, {New KeyEventArgs(Keys.Control Or Keys.V)})
+        Dim tree = Drop(clip, "P1")
+        ' No project node selected: Ctrl+V pastes at the top level.
+        GetType(TreeView).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(tree, {New KeyEventArgs(Keys.Control Or Keys.V)})
         ' A role below maintenance pastes nothing.
         h.Role = PACTwareEnumUserRole.ID_USER_OPERATOR
         AddinHost.Find(Of Button)(clip, "btPaste").PerformClick()
