@@ -32,12 +32,11 @@ Public Module modMain
     ''' ("[]" the root, "[HKEY_LOCAL_MACHINE\...]" a key outside it), "name=value" sets a value at
     ''' every start ("=value" the key's default value), "name?=value" only where the value is missing
     ''' (so what the program changes stays). $(ProgramPath) is the program folder; lines starting
-    ''' with ";" are comments. Keys are spelled as the parts read them, since Mono keeps one copy of a
-    ''' key per spelling of its path.
+    ''' with ";" are comments. The root keeps its trailing "\" as the parts spell it (Mono keeps one
+    ''' copy of a key per spelling of its path).
     ''' </summary>
     Public Sub ApplySettings(ByVal filename As String, ByVal programpath As String)
-        Dim root As String = clsUIKernel.CREGPATH
-        Dim section As String = ""
+        Dim key As RegistryKey = Nothing
         Dim line, name, value As String
         Dim p As Integer
 
@@ -46,23 +45,26 @@ Public Module modMain
             line = line.Trim()
             If line = "" OrElse line.StartsWith(";") Then Continue For
             If line.StartsWith("[") AndAlso line.EndsWith("]") Then
-                section = line.Substring(1, line.Length - 2)
-                root = clsUIKernel.CREGPATH
-                If section.StartsWith(CHKLM, StringComparison.OrdinalIgnoreCase) Then
-                    root = section.Substring(CHKLM.Length)
-                    section = ""
+                If key IsNot Nothing Then key.Close()
+                name = line.Substring(1, line.Length - 2)
+                If name.StartsWith(CHKLM, StringComparison.OrdinalIgnoreCase) Then
+                    name = name.Substring(CHKLM.Length)
+                Else
+                    name = clsUIKernel.CREGPATH & name
                 End If
+                key = Registry.LocalMachine.CreateSubKey(name)
             Else
                 p = line.IndexOf("="c)
                 name = line.Substring(0, p).Trim()
                 value = line.Substring(p + 1).Trim().Replace("$(ProgramPath)", programpath)
                 If name.EndsWith("?") Then
                     name = name.TrimEnd("?"c).Trim()
-                    If PWUtil3.clsRegistry.GetRegValue(Registry.LocalMachine, root, section, name, Nothing) IsNot Nothing Then Continue For
+                    If key.GetValue(name) IsNot Nothing Then Continue For
                 End If
-                PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, root, section, name, value)
+                key.SetValue(name, value)
             End If
         Next
+        If key IsNot Nothing Then key.Close()
     End Sub
 
 End Module

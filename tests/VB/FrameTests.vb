@@ -171,7 +171,7 @@ End Class
 
     ''' <summary>
     ''' Starts the frame with the real kernel and the parts of the repository's program/ as the
-    ''' settings file registers them, plus this file's add-in; the administrator (empty password) logs in
+    ''' settings file registers them, with this file's add-in as the only add-in; the administrator (empty password) logs in
     ''' without the login window.
     ''' </summary>
     Private Function StartWithKernel() As FrameTestSource
@@ -181,6 +181,8 @@ End Class
         Loop
         program = IO.Path.Combine(program, "program")
         modMain.ApplySettings(IO.Path.Combine(program, modMain.CSETTINGSFILE), program)
+        ' only this file's add-in: the parts' add-ins have their own tests (the next start registers them again)
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "\PWADDIN", False)
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "PATH", GetType(FrameTestSource).Assembly.Location)
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "OBJECT", "FrameTestSource")
         ' keys spelled as the parts read them (Mono keeps one copy of a key per spelling of its path)
@@ -285,17 +287,17 @@ End Class
 
     <Fact> Public Sub SettingsSetPlainValuesAtEveryStartAndDefaultsOnlyWhereMissing()
         Dim file As String = IO.Path.GetTempFileName()
-        Dim hklm As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
+        Dim key As String = "HKEY_LOCAL_MACHINE\" & clsUIKernel.CREGPATH & "FrameTest"
         IO.File.WriteAllLines(file, New String() {"; comment", "[FrameTest]", "PATH=$(ProgramPath)x.dll", "User?=1"})
         Try
             modMain.ApplySettings(file, "/p")
-            PWUtil3.clsRegistry.SetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "PATH", "old")
-            PWUtil3.clsRegistry.SetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "User", "2")
+            Microsoft.Win32.Registry.SetValue(key, "PATH", "old")
+            Microsoft.Win32.Registry.SetValue(key, "User", "2")
             modMain.ApplySettings(file, "/p")
-            Assert.Equal("/p/x.dll", PWUtil3.clsRegistry.GetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "PATH", ""))
-            Assert.Equal("2", PWUtil3.clsRegistry.GetRegValue(hklm, clsUIKernel.CREGPATH, "FrameTest", "User", ""))
+            Assert.Equal("/p/x.dll", Microsoft.Win32.Registry.GetValue(key, "PATH", ""))
+            Assert.Equal("2", Microsoft.Win32.Registry.GetValue(key, "User", ""))
         Finally
-            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "\FrameTest")
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "FrameTest")
             IO.File.Delete(file)
         End Try
     End Sub
