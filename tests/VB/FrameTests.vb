@@ -182,7 +182,7 @@ End Class
         program = IO.Path.Combine(program, "program")
         modMain.ApplySettings(IO.Path.Combine(program, modMain.CSETTINGSFILE), program)
         ' only this file's add-in: the parts' add-ins have their own tests (the next start registers them again)
-        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "\PWADDIN", False)
+        RegistryCleanup.DeleteKeyTree(clsUIKernel.CREGPATH & "\PWADDIN")
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "PATH", GetType(FrameTestSource).Assembly.Location)
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "OBJECT", "FrameTestSource")
         ' keys spelled as the parts read them (Mono keeps one copy of a key per spelling of its path)

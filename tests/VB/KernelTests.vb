@@ -380,7 +380,7 @@ End Class
         SetReg("PWDB", "OBJECT", "clsPWDB")
         SetReg("PWUA", "PATH", IO.Path.Combine(m_Bin, "PWUA.dll"))
         SetReg("PWUA", "OBJECT", "clsPWUA")
-        Registry.LocalMachine.DeleteSubKeyTree(CREG & "PWDO", False)
+        RegistryCleanup.DeleteKeyTree(CREG & "PWDO")
         SetReg("Users", "UserAvail", "1111")
         For i As Integer = 0 To 3
             SetReg("Users", "Password" & i, Encrypt("pw" & i))

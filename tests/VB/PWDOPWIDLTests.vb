@@ -16,7 +16,7 @@ Imports Microsoft.Win32
     Public Sub New()
         Dim tests As New KernelTests
         IO.Directory.CreateDirectory(m_Dir)
-        Registry.LocalMachine.DeleteSubKeyTree("Software\PACTware Edition 2\Components", False)
+        RegistryCleanup.DeleteKeyTree("Software\PACTware Edition 2\Components")
         ' Applied the way the frame applies its settings file at start.
         PWPO.modMain.ApplySettings(IO.Path.Combine(m_Bin, "..", "..", "..", "stubs", "StandInDTM", "settings.fragment"), m_Bin)
         ' A catalogue entry whose DTM is not installed.
@@ -40,7 +40,7 @@ Imports Microsoft.Win32
     ''' <summary>The device object and its catalogue are left registered for no other test.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Registry.LocalMachine.DeleteSubKeyTree(KernelTests.CREG & "PWDO\PWDO_PWIDL", False)
-        Registry.LocalMachine.DeleteSubKeyTree("Software\PACTware Edition 2\Components", False)
+        RegistryCleanup.DeleteKeyTree("Software\PACTware Edition 2\Components")
     End Sub
 
     Private Function Catalogue(ByVal name As String) As IPACTwareCatalogueNode
