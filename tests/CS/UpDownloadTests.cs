@@ -63,6 +63,8 @@ public class UpDownloadTests
         var addin = Start(h);
         const string key = @"Software\PACTware\PACTware 3.5\PWADDIN\{A42BF6D6-B81F-4afc-AA1E-E57B848CBC79}";
         bool had = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(key) != null;
+        // registered, as the program's settings register the add-in: the dialog saves below this key
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey(key).Close();
         RunDialog(addin, com, f =>
         {
             var g = Tree(f);
