@@ -95,6 +95,8 @@ Public Class frmWindow
         If m_Unloaded Then Return True
         If Not UnloadValid() Then Return False
         Close()
+        ' Mono leaves a modal window open that is closed while another one above it runs.
+        If Modal AndAlso Visible Then Hide()
         Return True
     End Function
 
