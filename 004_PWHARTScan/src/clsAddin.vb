@@ -167,7 +167,7 @@ Public Class clsAddin
         Try
             TraceIn()
             PWBO = kernel.PACTwareKernel
-            If PWBO.UserRole = PACTwareEnumUserRole.ID_USER_MAINTENANCE Or PWBO.UserRole = PACTwareEnumUserRole.ID_USER_ADMINISTRATOR Then
+            If PWBO.UserRole = PACTwareEnumUserRole.ID_USER_MAINTENANCE Or PWBO.UserRole = PACTwareEnumUserRole.ID_USER_PLANNINGENGINEER Then
                 PACTware = New clsPACTware
                 MainLanguage = New clsLanguage(PACTware, "PWLNG", "PWGER.HLP", "GER", "Deutsch", 1031)
                 m_oBO = New clsBO

@@ -255,6 +255,10 @@ Public Class clsBO
                 oResXResourceWriter.AddResource(CAutoMinimizeWindow, Config_MinimizeWindow)
                 oResXResourceWriter.AddResource(CAdditionalScan, Config_AdditionalScan)
                 oResXResourceWriter.AddResource(CAdditionalScanXml, m_oAdditionalScanXml.OuterXml)
+            Else
+                ' Mono's writer writes no document without an entry; metadata, which the reader
+                ' skips, gives it one.
+                oResXResourceWriter.AddMetadata(CAutoStartScan, False)
             End If
 
             oResXResourceWriter.Close()
@@ -1578,7 +1582,7 @@ Public Class clsBO
             Dim sDESCId As String
             Dim oProjectNode As PWID.IPACTwareProjectNode
             sRefId = clsGuid.GetGuid()
-            sDESCId = oDevice.MostCorrectDTM.CatalogObject.id
+            sDESCId = CType(oDevice.MostCorrectDTM.CatalogObject, IPACTwareDescriptor).id
             ' The ref is registered before the host add, so OnNodeAdded can map the new node back
             ' to this device whenever it arrives. It is removed again on failure, so m_colRefId
             ' holds only pending adds.

@@ -124,7 +124,7 @@ Partial Public Class ctrlMainHartScan
                 picIcon.Image = ApplyMatchingState(m_CurrentDevice.MostCorrectDTM.Icon.ToBitmap, m_CurrentDevice)
             End If
 
-            oNode = CType(m_CurrentDevice.Node(), TreeNode)
+            oNode = CType(m_CurrentDevice.Node, TreeNode)
             If Not (oNode Is Nothing) Then
                 oNode.Text = oDtm.FullName
                 If Not (oDtm.Icon Is Nothing) Then

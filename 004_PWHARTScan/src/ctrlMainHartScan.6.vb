@@ -592,7 +592,7 @@ Partial Public Class ctrlMainHartScan
     ''' <summary>
     ''' Queues the business object call of the current step. Its state, on completion, selects the
     ''' following step; the call's finish event (OnComDtmsConnectionFinished, OnFdtScanFinished ...)
-    ''' then invokes it. A cancel ends the sequence back at Start.
+    ''' then invokes it. A cancel ends the sequence.
     ''' </summary>
     Private Sub RunScanStep()
         Dim oStep As delScanStep = Nothing
@@ -643,7 +643,8 @@ Partial Public Class ctrlMainHartScan
                 oStep = Function() True
                 eState = enumAsyncUIExecutionStates.CloseWindow
             Case ScanSteps.ScanCancel
-                m_enumScanState = ScanSteps.Start
+                ' Steps still queued when the cancel came end here too; Start or Apply sets the
+                ' state again.
         End Select
         If Not oStep Is Nothing Then
             ctrlScanAsync.StartAsyncMethod(oStep, Nothing, eState, "ctrlMainHartScan::" & m_enumScanState.ToString())

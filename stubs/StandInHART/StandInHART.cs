@@ -22,6 +22,8 @@ namespace StandInHART
         public int ShortAddress; public string Tag; public int ManufacturerId; public int DeviceType;
         public int CommandRevision = 5; public int DeviceRevision; public int SoftwareRevision = 1; public int HardwareRevision = 2;
         public int DeviceId;
+        /// <summary>A mute device answers the scan but not a connect.</summary>
+        public bool Mute;
 
         public HartDevice(int address, string tag, int manufacturer, int type, int revision, int id)
         {
@@ -206,7 +208,7 @@ namespace StandInHART
             if (!Connected) return false;
             m_Callback = callBack;
             string address = Attribute(fieldbusFrame, "shortAddress");
-            HartDevice device = Devices.Find(d => d.ShortAddress.ToString() == address);
+            HartDevice device = Devices.Find(d => d.ShortAddress.ToString() == address && !d.Mute);
             string reference = device == null ? "" : Guid.NewGuid().ToString("B");
             if (device != null) m_Connections[reference] = device;
             Network.Later(() => callBack.OnConnectResponse(invokeId, CHEAD + "<ConnectResponse communicationReference=\"" + reference + "\"/></FDT>"));

@@ -125,6 +125,10 @@ Public Class PWUtil3LanguageTests
     End Class
 
     <Fact> Public Sub TextsFromFileFallBackToDefaults()
+        ' The program's folder, as its start writes it, where no earlier start has.
+        If clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, "Software\PACTware\PACTware 3.5\", "", "PATH", "") = "" Then
+            clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, "Software\PACTware\PACTware 3.5\", "", "PATH", AppDomain.CurrentDomain.BaseDirectory)
+        End If
         Dim pw As New clsPACTware
         Dim file As String = IO.Path.Combine(pw.Path.Replace("\"c, IO.Path.DirectorySeparatorChar), "PWU3TST.ENG")
         Try
