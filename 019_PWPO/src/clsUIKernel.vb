@@ -423,6 +423,13 @@ Public Class clsUIKernel
     Public Function RemoveEventSink4(ByVal sink As IPACTwareUIKernelEvents4) As Boolean Implements IPACTwareUIKernel4.RemoveEventSink4
         Return m_Sinks4.Remove(sink)
     End Function
+
+    ''' <summary>The command line of a later start, handed over to this running program, goes to the sinks.</summary>
+    Public Sub OnSingleInstanceReloaded(ByVal cmdline As String)
+        For Each sink As IPACTwareUIKernelEvents4 In m_Sinks4.ToArray()
+            sink.OnSingleInstanceReloaded(cmdline)
+        Next
+    End Sub
 #End Region
 
 #Region "IPACTwareWindowCollection"

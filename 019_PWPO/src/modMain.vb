@@ -10,11 +10,16 @@ Public Module modMain
     Public Const CSETTINGSFILE As String = "PWPO.settings"
     Private Const CHKLM As String = "HKEY_LOCAL_MACHINE\"
 
+    ''' <summary>Folder where the running program takes the command lines of later starts.</summary>
+    Private ReadOnly CINSTANCEPATH As String = IO.Path.Combine(IO.Path.GetTempPath(), "PWPO")
+
     <STAThread()> _
     Public Sub Main()
         Dim main As frmMain
         Dim ui As clsUIKernel
 
+        ' One program runs: a later start hands its command line over and ends.
+        If HandOver(Environment.CommandLine) Then Exit Sub
         Application.EnableVisualStyles()
         ApplySettings(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, CSETTINGSFILE), AppDomain.CurrentDomain.BaseDirectory)
         main = New frmMain
@@ -24,7 +29,43 @@ Public Module modMain
             MessageBox.Show("The kernel could not be initialised; the program ends.", "PWPO", MessageBoxButtons.OK, MessageBoxIcon.Stop)
             Exit Sub
         End If
+        TakeOverStarts(ui)
         Application.Run(main)
+    End Sub
+
+    ''' <summary>
+    ''' Leaves the command line for the running program (whose process id its "instance" file
+    ''' holds); False when no program runs.
+    ''' </summary>
+    Public Function HandOver(ByVal cmdline As String) As Boolean
+        Try
+            Process.GetProcessById(CInt(IO.File.ReadAllText(IO.Path.Combine(CINSTANCEPATH, "instance")))).Dispose()
+        Catch
+            Return False
+        End Try
+        IO.File.WriteAllText(IO.Path.Combine(CINSTANCEPATH, Guid.NewGuid().ToString("N") & ".cmd"), cmdline)
+        Return True
+    End Function
+
+    ''' <summary>Makes this the running program: the command lines later starts leave go to the UI kernel.</summary>
+    Public Sub TakeOverStarts(ByVal ui As clsUIKernel)
+        Dim timer As New Timer With {.Interval = 500}
+
+        IO.Directory.CreateDirectory(CINSTANCEPATH)
+        IO.File.WriteAllText(IO.Path.Combine(CINSTANCEPATH, "instance"), CStr(Process.GetCurrentProcess().Id))
+        AddHandler timer.Tick, Sub()
+                                   ' Once the program has ended (the kernel is let go) it takes none.
+                                   If ui.PACTwareKernel() Is Nothing Then
+                                       timer.Dispose()
+                                       Return
+                                   End If
+                                   For Each file As String In IO.Directory.GetFiles(CINSTANCEPATH, "*.cmd")
+                                       Dim cmdline As String = IO.File.ReadAllText(file)
+                                       IO.File.Delete(file)
+                                       ui.OnSingleInstanceReloaded(cmdline)
+                                   Next
+                               End Sub
+        timer.Start()
     End Sub
 
     ''' <summary>
