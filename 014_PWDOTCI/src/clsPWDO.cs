@@ -515,6 +515,7 @@ namespace PWDO_TCI
 			set 
 			{
 				m_Language = value;
+				m_MainLanguage.SetLanguageLcid(value, false);
 			}
 		}
 
@@ -775,6 +776,8 @@ namespace PWDO_TCI
 				this.m_PWPOUiKernel		= kernel.UserInterface(); 
 				this.m_PWPOWindowCol	= this.m_PWPOUiKernel as IPACTwareWindowCollection;
 				this.m_PWPOUiKernel3	= this.m_PWPOUiKernel as IPACTwareUIKernel3;
+				// the program's language, as the add-in takes it
+				((IPACTwareDevice) this).Language = this.m_PWPOUiKernel.Language;
 
 				this.m_CatUpdateObserver = new clsCatogueUpdateObserver(m_PWBO);
 				

@@ -49,6 +49,7 @@ public class TCITests : IDisposable, IPACTwareUIKernelEvents, IFdtCommunicationE
         m_Password4 = Users("HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ");
         m_UI.AddEventSink(this);
         Assert.True(m_UI.Start(new PWBO.clsPWBO()));
+        modMain.TakeOverStarts(m_UI);
         m_Addin = m_UI.Addins.Single(a => ((IPACTwareDescriptor)a).id == CADDIN);
         // the catalogue file may be older than the TCI device object's registration
         Assert.True(((IPACTwareAction)Kernel).ScanDeviceCatalogue());
@@ -82,7 +83,8 @@ public class TCITests : IDisposable, IPACTwareUIKernelEvents, IFdtCommunicationE
     {
         string file = Path.GetTempFileName();
         File.Copy(Path.Combine(Root, "tests", "data", "TCI", tpf), file, true);
-        ((IPACTwareUIKernelEvents4)m_Addin).OnSingleInstanceReloaded("PWPO.exe /TCI=" + file);
+        Assert.True(modMain.HandOver("PWPO.exe /TCI=" + file));
+        for (int i = 0; i < 400 && File.Exists(file); i++) Pump();
         Pump();
         return file;
     }
@@ -246,6 +248,20 @@ public class TCITests : IDisposable, IPACTwareUIKernelEvents, IFdtCommunicationE
         Assert.False(com.ConnectRequest(this, "n2", CDP, Frame("<ConnectRequest busAddress=\"5\"/>")));
         Assert.Equal("", com.GetSupportedProtocols());
         Assert.Empty(m_Responses);
+    }
+
+    [Fact]
+    public void ConnectWithAServerThatCannotBeCreatedIsReported()
+    {
+        string file = Path.GetTempFileName();
+        File.WriteAllLines(file, new[] { "[TPF]", "PLCName=PLC3", "CommServerProgId=StandInTCI.Missing" });
+        Assert.True(modMain.HandOver("PWPO.exe /TCI=" + file));
+        for (int i = 0; i < 400 && File.Exists(file); i++) Pump();
+        IPACTwareProjectNode tci = AddTci();
+        var errors = (IPACTwareErrorHandler)Kernel;
+        int count = errors.ErrorCount;
+        Assert.False(((IPACTwareProjectNodeInt)tci).Connect());
+        Assert.StartsWith("Der Kommunikationsserver <StandInTCI.Missing> kann nicht erzeugt werden: ", errors[count + 1].Description);
     }
 
     [Fact]
