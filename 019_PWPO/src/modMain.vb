@@ -38,8 +38,12 @@ Public Module modMain
     ''' holds); False when no program runs.
     ''' </summary>
     Public Function HandOver(ByVal cmdline As String) As Boolean
+        Dim instance As String = IO.Path.Combine(CINSTANCEPATH, "instance")
         Try
-            Process.GetProcessById(CInt(IO.File.ReadAllText(IO.Path.Combine(CINSTANCEPATH, "instance")))).Dispose()
+            ' A process started after the file was written only took over a gone program's id.
+            Using running As Process = Process.GetProcessById(CInt(IO.File.ReadAllText(instance)))
+                If running.StartTime > IO.File.GetLastWriteTime(instance) Then Return False
+            End Using
         Catch
             Return False
         End Try
