@@ -101,12 +101,7 @@ Public Class AddinHost
                               .On("AddProjectNode", Function(a) AddTo(Pasted, a(0) & "<" & a(1))).Obj)
         ' Loaded here first, so the add-ins the frame loads from the registry are these very classes.
         Dim mine As Type() = {GetType(PWErrorMsg.clsAddin), GetType(PWErrorMonitor.clsAddin), GetType(PWClipboard.clsAddin)}
-        Dim program As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until IO.File.Exists(IO.Path.Combine(program, "program", PWPO.modMain.CSETTINGSFILE))
-            program = IO.Path.GetDirectoryName(program.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        program = IO.Path.Combine(program, "program")
-        PWPO.modMain.ApplySettings(IO.Path.Combine(program, PWPO.modMain.CSETTINGSFILE), program)
+        ApplyProgramSettings()
         ModalAct = Nothing
         If t_Closer Is Nothing Then
             t_Closer = New System.Windows.Forms.Timer With {.Interval = 50}

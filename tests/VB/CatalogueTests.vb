@@ -45,7 +45,6 @@ End Class
 <Collection("Kernel")> Public Class CatalogueTests
     Implements IDisposable
 
-    Private Const CEMPTYPASSWORD As String = "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ"
     Private m_Main As frmMain
     Private m_UI As clsUIKernel
     Private m_User As New CatalogueTestUser
@@ -54,12 +53,7 @@ End Class
     Private m_Cat As Byte()
 
     Public Sub New()
-        m_Program = AppDomain.CurrentDomain.BaseDirectory
-        Do Until IO.File.Exists(IO.Path.Combine(m_Program, "program", modMain.CSETTINGSFILE))
-            m_Program = IO.Path.GetDirectoryName(m_Program.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        m_Program = IO.Path.Combine(m_Program, "program")
-        modMain.ApplySettings(IO.Path.Combine(m_Program, modMain.CSETTINGSFILE), m_Program)
+        m_Program = ApplyProgramSettings()
         m_Passwords = {Password(2), Password(4)}
         ' The start scans the catalogue afresh when the file is missing.
         If IO.File.Exists(IO.Path.Combine(m_Program, "PACTWARE.CAT")) Then
@@ -100,12 +94,6 @@ End Class
         ' the catalogue scan goes on through the message loop
         Application.DoEvents()
         Return m_UI.PACTwareKernel()
-    End Function
-
-    ''' <summary>Written as the user administration reads it (Mono keeps one cache per spelling of a key path).</summary>
-    Private Shared Function Password(ByVal user As Integer, Optional ByVal value As String = Nothing) As String
-        If value IsNot Nothing Then PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password" & user, value)
-        Return CStr(PWUtil3.clsRegistry.GetRegValue(Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password" & user, ""))
     End Function
 
     Private Shared Function Find(ByVal c As Control, ByVal name As String) As Object
@@ -157,12 +145,6 @@ End Class
         Return CType(c.GetType().GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(c), MenuItem)
     End Function
 
-    Private Shared Function Entry(ByVal kernel As IPACTwareKernel, ByVal name As String) As IPACTwareCatalogueNode
-        For i As Integer = 1 To kernel.Catalogue.Count
-            If kernel.Catalogue.Item(i).Name = name Then Return kernel.Catalogue.Item(i)
-        Next
-        Return Nothing
-    End Function
 
     ''' <summary>Runs action, closing every message box it shows; gives their number.</summary>
     Private Shared Function MessageBoxes(ByVal action As Action) As Integer
@@ -186,7 +168,7 @@ End Class
         SelectTree(c, 0, "Stand-in Devices")
         Assert.Equal(New String() {"standinbusmaster", "standindevice"}, Rows(c).OrderBy(Function(n) n).ToArray())
         SelectRow(c, "standindevice")
-        Assert.Same(Entry(kernel, "standindevice"), kernel.SelectedCatalogueNode)
+        Assert.Same(CatalogueEntry(kernel, "standindevice"), kernel.SelectedCatalogueNode)
     End Sub
 
     <Fact> Public Sub AddFromTheMenuAndByDoubleClickUnderTheSelectedProjectNode()
@@ -219,7 +201,7 @@ End Class
     <Fact> Public Sub AddDevicePickerOffersWhatFitsTheSelectedNodeAndAddsTheChosenEntry()
         Dim kernel As IPACTwareKernel = Start()
         Dim offered As List(Of String) = Nothing
-        Assert.True(kernel.Project.AddProjectNode("", "", CType(Entry(kernel, "standinbusmaster"), IPACTwareDescriptor).id, "master"))
+        Assert.True(kernel.Project.AddProjectNode("", "", CType(CatalogueEntry(kernel, "standinbusmaster"), IPACTwareDescriptor).id, "master"))
         Dim master As IPACTwareProjectNode = kernel.Project.Collection.Item(1)
         kernel.SelectedProjectNode = master
         m_User.Actions.Enqueue(Sub(a)
@@ -229,7 +211,7 @@ End Class
                                End Sub)
         Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Add device...")
         Assert.Equal(New String() {"standindevice"}, offered.ToArray())
-        Assert.Same(Entry(kernel, "standindevice"), kernel.SelectedCatalogueNode)
+        Assert.Same(CatalogueEntry(kernel, "standindevice"), kernel.SelectedCatalogueNode)
         Assert.Equal("standindevice", master.Childs.Item(1).CatalogueObject.Name)
     End Sub
 
@@ -241,22 +223,22 @@ End Class
                                    KernelTestWindow.Click(a, "btOk_Click")
                                End Sub)
         Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Catalogue administration...")
-        Assert.False(Entry(kernel, "standindevice").Visible)
+        Assert.False(CatalogueEntry(kernel, "standindevice").Visible)
         m_UI.ExitProgram()
         kernel = Start()
-        Assert.False(Entry(kernel, "standindevice").Visible)
-        Assert.True(Entry(kernel, "standinbusmaster").Visible)
+        Assert.False(CatalogueEntry(kernel, "standindevice").Visible)
+        Assert.True(CatalogueEntry(kernel, "standinbusmaster").Visible)
     End Sub
 
     <Fact> Public Sub UpdateFromTheMenuRescansWithProgressAndTheViewFollows()
         Dim kernel As IPACTwareKernel = Start()
         Dim c As Control = View()
-        Dim before As IPACTwareCatalogueNode = Entry(kernel, "standindevice")
+        Dim before As IPACTwareCatalogueNode = CatalogueEntry(kernel, "standindevice")
         Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Update device catalogue")
         Application.DoEvents()
         Assert.Contains("progress", m_User.Shown)
-        Assert.NotSame(before, Entry(kernel, "standindevice"))
-        Assert.Same(Entry(kernel, "standindevice"), CType(Find(c, "flxModule").Rows(Rows(c).IndexOf("standindevice") + 1).UserData, IPACTwareCatalogueNode))
+        Assert.NotSame(before, CatalogueEntry(kernel, "standindevice"))
+        Assert.Same(CatalogueEntry(kernel, "standindevice"), CType(Find(c, "flxModule").Rows(Rows(c).IndexOf("standindevice") + 1).UserData, IPACTwareCatalogueNode))
     End Sub
 
     <Fact> Public Sub ProtocolsMustFitOrTheAddIsRefusedWithAMessage()
@@ -283,7 +265,7 @@ End Class
 
     <Fact> Public Sub HiddenEntriesAreListedOnlyWithShowHidden()
         Dim kernel As IPACTwareKernel = Start()
-        Entry(kernel, "standindevice").Visible = False
+        CatalogueEntry(kernel, "standindevice").Visible = False
         Dim c As Control = View()
         Dim show As CheckBox = CType(Find(c, "chkShowHidden"), CheckBox)
         show.Checked = False

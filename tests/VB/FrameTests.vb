@@ -161,7 +161,7 @@ End Class
     Private m_Main As New frmMain
     Private m_UI As New clsUIKernel(m_Main)
     Private m_Src As New FrameTestSource
-    Private m_Password4 As Object
+    Private m_Password4 As String
 
     Public Sub New()
         ctrlFrameTest.Log.Clear()
@@ -175,26 +175,21 @@ End Class
     ''' without the login window.
     ''' </summary>
     Private Function StartWithKernel() As FrameTestSource
-        Dim program As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until IO.File.Exists(IO.Path.Combine(program, "program", modMain.CSETTINGSFILE))
-            program = IO.Path.GetDirectoryName(program.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        program = IO.Path.Combine(program, "program")
-        modMain.ApplySettings(IO.Path.Combine(program, modMain.CSETTINGSFILE), program)
+        ApplyProgramSettings()
         ' only this file's add-in: the parts' add-ins have their own tests (the next start registers them again)
         RegistryCleanup.DeleteKeyTree(clsUIKernel.CREGPATH & "\PWADDIN")
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "PATH", GetType(FrameTestSource).Assembly.Location)
         PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, CTESTADDIN, "OBJECT", "FrameTestSource")
         ' keys spelled as the parts read them (Mono keeps one copy of a key per spelling of its path)
-        m_Password4 = PWUtil3.clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", "")
-        PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ")
+        m_Password4 = Password(4)
+        Password(4, CEMPTYPASSWORD)
         Assert.True(m_UI.Start(New PWBO.clsPWBO))
         Return m_UI.Addins.OfType(Of FrameTestSource)().Single()
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If m_Password4 Is Nothing Then Exit Sub
-        PWUtil3.clsRegistry.SetRegValue(Microsoft.Win32.Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password4", m_Password4)
+        Password(4, m_Password4)
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(clsUIKernel.CREGPATH & "\" & CTESTADDIN, False)
         m_UI.ExitProgram()
     End Sub

@@ -17,21 +17,19 @@ Imports PWPO
     Private m_OnModal As Action(Of Form)
     ''' <summary>What happens once the next progress window is shown.</summary>
     Private m_OnProgress As Action
-    Private ReadOnly m_Passwords As Object()
+    Private ReadOnly m_Passwords As String()
 
     Public Sub New()
-        Dim program As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until IO.Directory.Exists(IO.Path.Combine(program, "program"))
-            program = IO.Path.GetDirectoryName(program.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        program = IO.Path.Combine(program, "program")
+        Dim program As String = ApplyProgramSettings()
         Dim main As New frmMain
         m_UI = New clsUIKernel(main)
         main.UIKernel = m_UI
-        modMain.ApplySettings(IO.Path.Combine(program, modMain.CSETTINGSFILE), program)
         ' The add-in reads its texts beside its assembly, which xunit runs from a copy.
         IO.File.Copy(IO.Path.Combine(program, "Localization.xml"), IO.Path.Combine(IO.Path.GetDirectoryName(GetType(PWHARTScan.clsAddin).Assembly.Location), "Localization.xml"), True)
-        m_Passwords = Users("", "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ")
+        ' The login window asks (no administrator); the planning engineer's password is empty.
+        m_Passwords = {Password(4), Password(3)}
+        Password(4, "")
+        Password(3, CEMPTYPASSWORD)
         ' The login window: planning engineer, empty password.
         m_OnModal = Sub(f)
                         Dim login As PWUA.ctrlUserLogin = f.Controls.Find("cmbUser", True)(0).Parent
@@ -51,18 +49,9 @@ Imports PWPO
     Public Sub Dispose() Implements IDisposable.Dispose
         CType(Kernel, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO)
         m_UI.ExitProgram()
-        Users(m_Passwords)
+        Password(4, m_Passwords(0))
+        Password(3, m_Passwords(1))
     End Sub
-
-    ''' <summary>Sets the passwords of the administrator and the planning engineer as the parts read them; gives the old ones.</summary>
-    Private Shared Function Users(ByVal ParamArray passwords As Object()) As Object()
-        Dim old As Object() = {Nothing, Nothing}
-        For i As Integer = 0 To 1
-            old(i) = PWUtil3.clsRegistry.GetRegValue(Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password" & (4 - i), "")
-            PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, clsUIKernel.CREGPATH, "Users", "Password" & (4 - i), passwords(i))
-        Next
-        Return old
-    End Function
 
     Private ReadOnly Property Kernel As IPACTwareKernel
         Get
@@ -79,16 +68,9 @@ Imports PWPO
         Loop
     End Sub
 
-    Private Function Catalogue(ByVal name As String) As IPACTwareCatalogueNode
-        For i As Integer = 1 To Kernel.Catalogue.Count
-            If Kernel.Catalogue.Item(i).Name = name Then Return Kernel.Catalogue.Item(i)
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary>Adds the stand-in HART communication DTM at the project's root.</summary>
     Private Sub AddCommDtm()
-        Assert.True(Kernel.Project.AddProjectNode("", "", CType(Catalogue("standinhartcomm"), IPACTwareDescriptor).id, Guid.NewGuid().ToString()))
+        Assert.True(Kernel.Project.AddProjectNode("", "", CType(CatalogueEntry(Kernel, "standinhartcomm"), IPACTwareDescriptor).id, Guid.NewGuid().ToString()))
     End Sub
 
     ''' <summary>Opens the window from the Extras menu as the frame does; gives the window.</summary>

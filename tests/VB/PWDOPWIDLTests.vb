@@ -44,10 +44,7 @@ Imports Microsoft.Win32
     End Sub
 
     Private Function Catalogue(ByVal name As String) As IPACTwareCatalogueNode
-        For i As Integer = 1 To m_Kernel.Catalogue.Count
-            If m_Kernel.Catalogue.Item(i).Name = name Then Return m_Kernel.Catalogue.Item(i)
-        Next
-        Return Nothing
+        Return CatalogueEntry(m_Kernel, name)
     End Function
 
     ''' <summary>Adds a node of the catalogue entry under parent (Nothing: at the root); gives the new node.</summary>

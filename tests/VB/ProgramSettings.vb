@@ -1,0 +1,32 @@
+Imports Microsoft.Win32
+
+''' <summary>The program's registry as its start writes it, for the tests that start the program.</summary>
+Module ProgramSettings
+    ''' <summary>The encrypted empty password.</summary>
+    Public Const CEMPTYPASSWORD As String = "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ"
+
+    ''' <summary>Applies the settings file of program/ (found above the test folder) as the start does; gives that folder.</summary>
+    Function ApplyProgramSettings() As String
+        Dim program As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until IO.File.Exists(IO.Path.Combine(program, "program", PWPO.modMain.CSETTINGSFILE))
+            program = IO.Path.GetDirectoryName(program.TrimEnd(IO.Path.DirectorySeparatorChar))
+        Loop
+        program = IO.Path.Combine(program, "program")
+        PWPO.modMain.ApplySettings(IO.Path.Combine(program, PWPO.modMain.CSETTINGSFILE), program)
+        Return program
+    End Function
+
+    ''' <summary>The kernel's catalogue entry of that name, or Nothing.</summary>
+    Function CatalogueEntry(ByVal kernel As PWID.IPACTwareKernel, ByVal name As String) As PWID.IPACTwareCatalogueNode
+        For i As Integer = 1 To kernel.Catalogue.Count
+            If kernel.Catalogue.Item(i).Name = name Then Return kernel.Catalogue.Item(i)
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Written as the user administration reads it (Mono keeps one cache per spelling of a key path).</summary>
+    Function Password(ByVal user As Integer, Optional ByVal value As String = Nothing) As String
+        If value IsNot Nothing Then PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, PWPO.clsUIKernel.CREGPATH, "Users", "Password" & user, value)
+        Return CStr(PWUtil3.clsRegistry.GetRegValue(Registry.LocalMachine, PWPO.clsUIKernel.CREGPATH, "Users", "Password" & user, ""))
+    End Function
+End Module
