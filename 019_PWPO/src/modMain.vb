@@ -12,6 +12,8 @@ Public Module modMain
 
     ''' <summary>Folder where the running program takes the command lines of later starts.</summary>
     Private ReadOnly CINSTANCEPATH As String = IO.Path.Combine(IO.Path.GetTempPath(), "PWPO")
+    ''' <summary>The running program's process id.</summary>
+    Private ReadOnly CINSTANCEFILE As String = IO.Path.Combine(CINSTANCEPATH, "instance")
 
     <STAThread()> _
     Public Sub Main()
@@ -38,11 +40,10 @@ Public Module modMain
     ''' holds); False when no program runs.
     ''' </summary>
     Public Function HandOver(ByVal cmdline As String) As Boolean
-        Dim instance As String = IO.Path.Combine(CINSTANCEPATH, "instance")
         Try
             ' A process started after the file was written only took over a gone program's id.
-            Using running As Process = Process.GetProcessById(CInt(IO.File.ReadAllText(instance)))
-                If running.StartTime > IO.File.GetLastWriteTime(instance) Then Return False
+            Using running As Process = Process.GetProcessById(CInt(IO.File.ReadAllText(CINSTANCEFILE)))
+                If running.StartTime > IO.File.GetLastWriteTime(CINSTANCEFILE) Then Return False
             End Using
         Catch
             Return False
@@ -56,7 +57,7 @@ Public Module modMain
         Dim timer As New Timer With {.Interval = 500}
 
         IO.Directory.CreateDirectory(CINSTANCEPATH)
-        IO.File.WriteAllText(IO.Path.Combine(CINSTANCEPATH, "instance"), CStr(Process.GetCurrentProcess().Id))
+        IO.File.WriteAllText(CINSTANCEFILE, CStr(Process.GetCurrentProcess().Id))
         AddHandler timer.Tick, Sub()
                                    ' Once the program has ended (the kernel is let go) it takes none.
                                    If ui.PACTwareKernel() Is Nothing Then
