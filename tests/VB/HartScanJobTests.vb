@@ -1,6 +1,7 @@
 Imports Microsoft.Win32
 Imports PWID
 Imports PWPO
+Imports PWTests.ProgramRun
 
 ''' <summary>
 ''' The HART scan add-in (004) in the program as its start joins them: settings file of program/,
@@ -8,91 +9,39 @@ Imports PWPO
 ''' The project holds the stand-in HART communication DTM (stubs/StandInHART) and its network.
 ''' </summary>
 <Collection("Kernel")> Public Class HartScanJobTests
-    Implements IDisposable, IPACTwareUIKernelEvents
+    Implements IDisposable
 
     Private Const CADDIN As String = "{1595CDAE-B828-438b-96C3-731627ED702D}"
-    Private ReadOnly m_UI As clsUIKernel
+    Private ReadOnly m_Run As New ProgramRun
+    Private ReadOnly m_UI As clsUIKernel = m_Run.UI
     Private ReadOnly m_Addin As IPACTwareAddinKernel
-    ''' <summary>What a modal window does once shown (then it is closed).</summary>
-    Private m_OnModal As Action(Of Form)
-    ''' <summary>What happens once the next progress window is shown.</summary>
-    Private m_OnProgress As Action
-    Private ReadOnly m_Passwords As String()
 
     Public Sub New()
-        Dim program As String = ApplyProgramSettings()
-        Dim main As New frmMain
-        m_UI = New clsUIKernel(main)
-        main.UIKernel = m_UI
-        ' The add-in reads its texts beside its assembly, which xunit runs from a copy.
-        IO.File.Copy(IO.Path.Combine(program, "Localization.xml"), IO.Path.Combine(IO.Path.GetDirectoryName(GetType(PWHARTScan.clsAddin).Assembly.Location), "Localization.xml"), True)
-        ' The login window asks (no administrator); the planning engineer's password is empty.
-        m_Passwords = {Password(4), Password(3)}
-        Password(4, "")
-        Password(3, CEMPTYPASSWORD)
-        ' The login window: planning engineer, empty password.
-        m_OnModal = Sub(f)
-                        Dim login As PWUA.ctrlUserLogin = f.Controls.Find("cmbUser", True)(0).Parent
-                        login.cmbUser.SelectedIndex = 3
-                        CType(f.Controls.Find("btOk", True)(0), Button).PerformClick()
-                    End Sub
         ' The scan's options are the user's (a test may have left automatic scanning on).
         PWUtil3.clsRegistry.SaveSettingExt("Software\PACTware\PACTware 3.0\", "HartScanSettings", "Config_AutoStartScan", "False")
-        m_UI.AddEventSink(Me)
-        Assert.True(m_UI.Start(New PWBO.clsPWBO))
-        main.Show()
-        m_Addin = m_UI.Addins.Single(Function(a) CType(a, IPACTwareDescriptor).id = CADDIN)
-        Assert.True(CType(Kernel, IPACTwareAction).ScanDeviceCatalogue())
-        Pump()
+        m_Addin = m_Run.Addin(CADDIN)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        CType(Kernel, IPACTwareAction).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO)
-        m_UI.ExitProgram()
-        Password(4, m_Passwords(0))
-        Password(3, m_Passwords(1))
+        m_Run.Dispose()
     End Sub
 
     Private ReadOnly Property Kernel As IPACTwareKernel
         Get
-            Return m_UI.PACTwareKernel()
+            Return m_Run.Kernel
         End Get
     End Property
 
-    ''' <summary>Runs the message loop until done (at most 20 s); without done, a short while.</summary>
-    Private Shared Sub Pump(Optional ByVal done As Func(Of Boolean) = Nothing)
-        Dim stopAt As Date = Date.Now.AddSeconds(If(done Is Nothing, 0.2, 20))
-        Do Until (done IsNot Nothing AndAlso done()) OrElse Date.Now > stopAt
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        Loop
-    End Sub
-
     ''' <summary>Adds the stand-in HART communication DTM at the project's root.</summary>
     Private Sub AddCommDtm()
-        Assert.True(Kernel.Project.AddProjectNode("", "", CType(CatalogueEntry(Kernel, "standinhartcomm"), IPACTwareDescriptor).id, Guid.NewGuid().ToString()))
+        m_Run.AddNode("standinhartcomm")
     End Sub
 
-    ''' <summary>Opens the window from the Extras menu as the frame does; gives the window.</summary>
+    ''' <summary>Opens the window from the Extras menu; gives the window.</summary>
     Private Function OpenScan() As Form
-        ' As in the program, answers come back through the window thread's message loop (xunit's
-        ' context would run them on other threads).
-        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        Dim item As IPACTwareMenuItem = m_Addin.GetMenu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, Nothing).Item(1)
-        Assert.Equal("&Hart Advanced Scan", item.Caption)
-        Dim wnd As Form = CType(m_UI.Item(m_UI.MenuClick(m_Addin, item)), Form)
-        Pump()
-        Return wnd
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Hart Advanced Scan")
+        Return CType(m_UI.Item(m_UI.Count), Form)
     End Function
-
-    Private Shared Function Find(Of T As Control)(ByVal wnd As Form, ByVal name As String) As T
-        Return CType(wnd.Controls.Find(name, True)(0), T)
-    End Function
-
-    ''' <summary>Clicks the button or check box as a user does (whether or not its panel is shown).</summary>
-    Private Shared Sub Click(ByVal wnd As Form, ByVal name As String)
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Find(Of Control)(wnd, name), {EventArgs.Empty})
-    End Sub
 
     ''' <summary>Sets the window's options (check boxes by name) as a user clicks them.</summary>
     Private Shared Sub Options(ByVal wnd As Form, ByVal ParamArray checked As String())
@@ -167,22 +116,6 @@ Imports PWPO
             .Select(Function(n) If(n.Parents.Count = 0, "", n.Parents.Item(1).CatalogueObject.Name & " > ") & n.CatalogueObject.Name & " " & n.OnlineState.ToString()).ToArray()
     End Function
 
-    ''' <summary>Answers the next message box with the button captioned text.</summary>
-    Private Shared Sub Answer(ByVal text As String)
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms
-                                   Dim b As Button = f.Controls.OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = text)
-                                   If b IsNot Nothing Then
-                                       t.Dispose()
-                                       b.PerformClick()
-                                       Exit For
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
-    End Sub
-
     <Fact> Public Sub AnotherDtmIsChosenMatchedAgainAndApplyAddsTheDevices()
         AddCommDtm()
         Dim wnd As Form = OpenScan()
@@ -219,10 +152,10 @@ Imports PWPO
         Dim wnd As Form = OpenScan()
         Options(wnd, "chkConnectBefore")
         ' Stopped while the communication DTM connects.
-        m_OnProgress = Sub()
-                           Click(wnd, "btnStop")
-                           Click(wnd, "btnCancel")
-                       End Sub
+        m_Run.OnProgress = Sub(p)
+                               Click(wnd, "btnStop")
+                               Click(wnd, "btnCancel")
+                           End Sub
         Scan(wnd)
         Assert.Equal({"standinhartcomm HART", " [0] COM1", " [1] COM2"}, Tree(wnd))
         Dim mute As StandInHART.HartDevice = StandInHART.Network.Channels("COM2")(1)
@@ -253,29 +186,4 @@ Imports PWPO
         IO.File.Delete(file)
     End Sub
 
-    ' The frame's events: a modal window gets m_OnModal once shown, then it is closed; others run as they are.
-    Public Sub OnShowModalWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowModalWindow
-        Dim f As Form = CType(wnd, Form)
-        Dim act As Action(Of Form) = m_OnModal
-        If act Is Nothing Then Return
-        m_OnModal = Nothing
-        AddHandler f.Shown, Sub()
-                                Try
-                                    act(f)
-                                Finally
-                                    If Not f.IsDisposed AndAlso f.Visible Then f.Close()
-                                End Try
-                            End Sub
-    End Sub
-    Public Sub OnShowWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowWindow
-    End Sub
-    Public Sub OnShowProgressWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowProgressWindow
-        Dim act As Action = m_OnProgress
-        m_OnProgress = Nothing
-        If act IsNot Nothing Then AddHandler CType(wnd, Form).Shown, Sub() act()
-    End Sub
-    Public Sub OnInitialisedFinished() Implements IPACTwareUIKernelEvents.OnInitialisedFinished
-    End Sub
-    Public Sub OnShowDeviceMenu(ByVal seqid As String, ByVal item As IPACTwareMenuItem) Implements IPACTwareUIKernelEvents.OnShowDeviceMenu
-    End Sub
 End Class
