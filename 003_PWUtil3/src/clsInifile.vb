@@ -66,43 +66,6 @@ Public Module clsInifile
 		Return Len(value)
 	End Function
 
-	''' <summary>
-	''' Replaces the key's line, or adds the key at the end of its section, or adds the section at
-	''' the end of the file.
-	''' </summary>
-	Private Function WritePrivateProfileString(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-		Dim lines As System.Collections.Generic.List(Of String) = ReadIniLines(lpFileName)
-		Dim sec As Integer = FindIniSection(lines, lpApplicationName)
-		Dim key As Integer
-		If sec < 0 Then
-			lines.Add("[" & lpApplicationName & "]")
-			lines.Add(lpKeyName & "=" & lpString)
-		Else
-			key = FindIniKey(lines, sec, lpKeyName)
-			If key >= 0 Then
-				lines(key) = lpKeyName & "=" & lpString
-			Else
-				key = sec + 1
-				Do While key < lines.Count AndAlso Left(Trim(lines(key)), 1) <> "["
-					key = key + 1
-				Loop
-				lines.Insert(key, lpKeyName & "=" & lpString)
-			End If
-		End If
-		System.IO.File.WriteAllLines(lpFileName.Replace("\"c, System.IO.Path.DirectorySeparatorChar), lines.ToArray, System.Text.Encoding.GetEncoding(1252))
-		Return 1
-	End Function
-
-  Public Function SaveSettingIni(ByRef INIFILE As String, ByRef section As String, ByRef key As String, ByRef setting As String) As Boolean
-    Try
-      WritePrivateProfileString(section, key, setting, INIFILE)
-      ' Reflects only whether the call raised an exception, not the API's return value.
-      SaveSettingIni = True
-    Catch ex As Exception
-      SaveSettingIni = False
-    End Try
-  End Function
-
   Public Sub GetIniString(ByRef INIFILE As String, ByRef section As String, ByRef setting As String, ByRef defval As String, ByRef entry As String)
     Dim dummy As String
     Dim i As Integer

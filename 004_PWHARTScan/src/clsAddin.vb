@@ -5,7 +5,7 @@ Imports PWID
 
 ''' <summary>
 ''' Entry point of the add-in. It registers itself for UI-kernel, action and project events, and for
-''' project persistence. It only becomes active for maintenance or administrator user roles.
+''' project persistence. It only becomes active for the maintenance or planning engineer user roles.
 ''' </summary>
 Public Class clsAddin
     Inherits PWUtil3.clsPWBase

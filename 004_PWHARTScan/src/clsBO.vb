@@ -1,6 +1,7 @@
 Option Strict Off
 Option Explicit On
 
+Imports PWDotNetMagic
 Imports PWID
 Imports Jigfdt.fdt100
 Imports AsynchronizerLibrary

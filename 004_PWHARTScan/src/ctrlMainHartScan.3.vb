@@ -2,6 +2,7 @@ Imports Jigfdt
 Imports System.Windows.Forms
 Imports System.Drawing.Imaging
 Imports PWID
+Imports PWDotNetMagic
 Imports AsynchronizerLibrary
 
 Partial Public Class ctrlMainHartScan

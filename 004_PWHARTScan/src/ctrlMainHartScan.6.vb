@@ -1,4 +1,6 @@
+Imports PWID.PWIDModule
 Imports AsynchronizerLibrary
+Imports Namespace_IHART_Scan
 Imports System.Threading
 
 Partial Public Class ctrlMainHartScan

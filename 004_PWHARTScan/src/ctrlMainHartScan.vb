@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.Threading
 Imports PWID
+Imports PWDotNetMagic
 
 #Region "Main Control"
 

@@ -312,7 +312,7 @@ Public Class clsPWUA
             m_UserAvailable(i) = False
         Next
 
-        ' Login returns pwurNone unless the login window or the administrator shortcut sets
+        ' Login returns ID_USER_NOTHING unless the login window or the administrator shortcut sets
         ' another role.
         m_UserRole = PWID.PACTwareEnumUserRole.ID_USER_NOTHING
 

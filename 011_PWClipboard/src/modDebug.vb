@@ -29,7 +29,7 @@ Friend Module modDebug
         m_Initialized = True
 
         ' prüfen ob das Logwindow vorhanden ist
-        ' sonst kein Tracing einschalten (managed lookup of the window title instead of user32 FindWindow)
+        ' sonst kein Tracing einschalten
         If Not Array.Exists(Process.GetProcesses(), Function(p) p.MainWindowTitle = "SELBERO Debug Tracer") Then
             Exit Sub
         End If

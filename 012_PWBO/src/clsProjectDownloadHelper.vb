@@ -233,6 +233,16 @@ Friend Class clsProjectDownloadHelper
                 cCurrentNode.RemoveEventSink(Me)
                 m_CurrentNode = Nothing
             End If
+            ' Runs once the queue is empty and the run was not cancelled, whether or not the last
+            ' download succeeded. Project downloads end in reverse order of their start, so the
+            ' node started last ends first.
+            If (m_Cancel = False) And (m_Col.Count = 0) Then
+                Dim i As Integer
+                For i = m_ColEndDownload.Count To 1 Step -1
+                    cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
+                    cCurrentNode.EndProjectDownload()
+                Next
+            End If
             If success = True Then
                 success = False
                 If (m_Cancel = False) And (m_Col.Count > 0) Then
@@ -284,13 +294,6 @@ Friend Class clsProjectDownloadHelper
                 If m_Col.Count > 0 Then
                     m_Cancel = True
                 End If
-                ' The run is over, also after a failed or cancelled node: project downloads end in
-                ' reverse order of their start, so the node started last ends first.
-                Dim i As Integer
-                For i = m_ColEndDownload.Count To 1 Step -1
-                    cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
-                    cCurrentNode.EndProjectDownload()
-                Next
                 m_Progress.UnloadWindow()
                 Dispose()
             End If

@@ -1295,8 +1295,9 @@ Public Class clsProjectNode
        ''' <summary>
        ''' Returns True at once if the DTM is already connected. Otherwise open
        ''' parameter forms are saved, the DTM connects, and on success the forms are refilled
-       ''' and sinks get Online. COM sinks get OnConnect in every case (SendIntCompleted). Each clsProjectNode child that already
-       ''' reports connected is also announced Online. This method does not connect children.
+       ''' and sinks get Online. COM sinks get OnConnect in every case (SendIntCompleted). Each
+       ''' clsProjectNode child that already reports connected is also announced Online. This
+       ''' method does not connect children.
        ''' </summary>
        Function Connect() As Boolean Implements PWID.IPACTwareProjectNodeInt.Connect
 

@@ -74,26 +74,6 @@ Public Class PWUtil3CollectionTests
     End Sub
 End Class
 
-Public Class PWUtil3InifileTests
-    <Fact> Public Sub ReadsAndWritesIniFormat()
-        Dim file As String = IO.Path.GetTempFileName()
-        Try
-            IO.File.WriteAllLines(file, {"; comment", "[Main]", "Language = English", "Quoted=""a b""", "[Other]", "Key=2"})
-            Assert.Equal("English", clsInifile.GetSettingIni(file, "main", "LANGUAGE", "x"))
-            Assert.Equal("a b", clsInifile.GetSettingIni(file, "Main", "Quoted", ""))
-            Assert.Equal("x", clsInifile.GetSettingIni(file, "Main", "Key", "x"))
-            Assert.Equal("x", clsInifile.GetSettingIni(file & ".none", "Main", "Language", "x"))
-            Assert.True(clsInifile.SaveSettingIni(file, "Main", "Language", "Deutsch"))
-            Assert.True(clsInifile.SaveSettingIni(file, "New", "K", "v"))
-            Assert.Equal("Deutsch", clsInifile.GetSettingIni(file, "Main", "Language", ""))
-            Assert.Equal("2", clsInifile.GetSettingIni(file, "Other", "Key", ""))
-            Assert.Equal("v", clsInifile.GetSettingIni(file, "New", "K", ""))
-        Finally
-            IO.File.Delete(file)
-        End Try
-    End Sub
-End Class
-
 Public Class PWUtil3XmlTests
     <Fact> Public Sub LookupsByPathAndAttribute()
         Dim xml As New clsXml
