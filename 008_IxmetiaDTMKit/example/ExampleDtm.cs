@@ -76,7 +76,11 @@ namespace Ixmetia.DTMKit.Example
             return new UserInformation(new AccessRights());
         }
 
-        protected override string GetLocalizationPath() { return ""; }
+        /// <summary>The kit's texts, in DTMKit beside the kit's assembly.</summary>
+        protected override string GetLocalizationPath()
+        {
+            return System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(Kernel).Assembly.Location), "DTMKit");
+        }
         protected override string GetFilepathManufacturerIcon() { return ""; }
         protected override ParameterSettings GetParameterSettings() { return new ParameterSettings(); }
     }

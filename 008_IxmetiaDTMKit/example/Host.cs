@@ -80,8 +80,9 @@ namespace Ixmetia.DTMKit.Example
         }
 
         /// <summary>
-        /// Opens the window of the function, lets the user's edit happen, presses OK and releases
-        /// the window as the frame does when the DTM asks to close it.
+        /// Opens the window of the function, lets the edit happen and presses OK, then releases the
+        /// window as the frame does when the DTM asks to close it. Without an edit the person at the
+        /// screen works in the window until OK or Cancel asks to close it or the window is closed.
         /// </summary>
         public void RunParameterWindow(IDtm dtm, int functionId, Action<Control> edit)
         {
@@ -91,17 +92,20 @@ namespace Ixmetia.DTMKit.Example
             string invokeId = Guid.NewGuid().ToString();
             Form form = new Form();
             form.Text = progId;
-            form.Width = 640;
-            form.Height = 420;
+            form.Width = 760;
+            form.Height = 460;
             control.Dock = DockStyle.Fill;
             form.Controls.Add(control);
             ((IDtmActiveXControl)control).Init(invokeId, fcall, dtm);
             form.Show();
             Application.DoEvents();
-            edit(control);
-            Button ok = (Button)control.Controls.Find("b1", true)[0];
-            ok.PerformClick();
-            for (int i = 0; i < 100 && CloseRequestedInvokeId == null; i++)
+            if (edit != null)
+            {
+                edit(control);
+                Button ok = (Button)control.Controls.Find("b1", true)[0];
+                ok.PerformClick();
+            }
+            for (int i = 0; (edit == null || i < 100) && CloseRequestedInvokeId == null && form.Visible; i++)
             {
                 Application.DoEvents();
                 Thread.Sleep(20);
@@ -180,8 +184,8 @@ namespace Ixmetia.DTMKit.Example
             Console.WriteLine("GetInformation: " + ((IDtmInformation)dtm).GetInformation());
             Console.WriteLine("GetFunctions: " + dtm.GetFunctions(""));
 
-            Console.WriteLine("Parameter window: OFFSET := 5, OK");
-            host.RunParameterWindow(dtm, ExampleKernel.ParameterFunctionId, w => TypeValue(w, "OFFSET", "5"));
+            Console.WriteLine("Parameter window: change values, then OK or Cancel");
+            host.RunParameterWindow(dtm, ExampleKernel.ParameterFunctionId, null);
 
             IDtmParameter parameters = (IDtmParameter)dtm;
             Console.WriteLine("GetParameters: " + parameters.GetParameters(""));
