@@ -76,10 +76,10 @@ namespace Ixmetia.DTMKit.Example
             return new UserInformation(new AccessRights());
         }
 
-        /// <summary>The kit's texts, in DTMKit beside the kit's assembly.</summary>
+        /// <summary>The kit's texts, in DTMKit beside the program.</summary>
         protected override string GetLocalizationPath()
         {
-            return System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(Kernel).Assembly.Location), "DTMKit");
+            return System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DTMKit");
         }
         protected override string GetFilepathManufacturerIcon() { return ""; }
         protected override ParameterSettings GetParameterSettings() { return new ParameterSettings(); }

@@ -1,4 +1,6 @@
 using System;
+using System.Drawing;
+using System.Windows.Forms;
 using Ixmetia.DTMKit.DeviceDescription;
 using Ixmetia.DTMKit.Example;
 using Jigfdt.COMInterop;
@@ -24,7 +26,19 @@ public class DTMKitTests
     {
         FrameHost host = new FrameHost();
         IDtm dtm = Program.StartDtm(host, "T2");
-        host.RunParameterWindow(dtm, ExampleKernel.ParameterFunctionId, w => Program.TypeValue(w, "OFFSET", "-7"));
+        string ok = null;
+        bool inside = false;
+        host.RunParameterWindow(dtm, ExampleKernel.ParameterFunctionId, w =>
+        {
+            // The kit's texts and layout: OK reads "OK" and lies in the window below the value boxes.
+            Control b1 = w.Controls.Find("b1", true)[0], box = w.Controls.Find("txtValue", true)[0];
+            Rectangle window = w.RectangleToScreen(w.ClientRectangle), button = b1.RectangleToScreen(b1.ClientRectangle);
+            ok = b1.Text;
+            inside = window.Contains(button) && button.Top > box.RectangleToScreen(box.ClientRectangle).Bottom;
+            Program.TypeValue(w, "OFFSET", "-7");
+        });
+        Assert.Equal("OK", ok);
+        Assert.True(inside);
         Assert.Contains("name=\"OFFSET\" value=\"-7\"", Params(dtm));
         Assert.Contains("OnParameterChanged(T2, <FDT/>)", host.Events);
         Assert.True(host.Events.IndexOf("OnParameterChanged(T2, <FDT/>)") < host.Events.IndexOf("CloseActiveXControlRequest"));
