@@ -48,7 +48,7 @@ namespace Ixmetia.DTMKit.Example
             Parameter tag = new Parameter("TAG", "Tag", 0x10, ParameterDataType.String, new Label("Tag"));
             tag.ByteLength = 8;
             ParameterNumber offset = new ParameterNumber("OFFSET", "Offset", 0x11, ParameterDataType.Int16, new Label("Temperature offset"));
-            Parameter unit = new Parameter("UNIT", "Unit", 0x12, ParameterDataType.Enum8, new Label("Unit"));
+            ParameterNumber unit = new ParameterNumber("UNIT", "Unit", 0x12, ParameterDataType.Enum8, new Label("Unit"));
             unit.Enum = new ParameterEnum();
             unit.Enum.Add(32, new Label("degC"));
             unit.Enum.Add(33, new Label("degF"));
