@@ -95,8 +95,9 @@ Public Class frmWindow
         If m_Unloaded Then Return True
         If Not UnloadValid() Then Return False
         Close()
-        ' Mono leaves a modal window open that is closed while another one above it runs.
-        If Modal AndAlso Visible Then Hide()
+        ' Mono leaves a modal window open that is closed while another one above it runs: it is
+        ' hidden, and the windows its ShowDialog disabled are enabled as a close does.
+        If Modal AndAlso Visible Then Hide() : OnFormClosed(New FormClosedEventArgs(CloseReason.None))
         Return True
     End Function
 
