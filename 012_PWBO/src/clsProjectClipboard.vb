@@ -835,6 +835,7 @@ Class clsProjectConnectHelper
     ''' </summary>
     Private Sub ConnectNextNode(ByVal success As Boolean)
         Dim iprojnodeint As PWID.IPACTwareProjectNodeInt
+        Dim connected As String = ""
 
         ' Once disposed, late connect events are ignored.
         If Not IsDisposed() Then
@@ -865,6 +866,10 @@ Class clsProjectConnectHelper
                             ' are never tried.
                             success = iprojnodeint.Connect
                             Exit While
+                        ElseIf m_Col.Count = 0 Then
+                            ' The last node, connected already with a parent, is reported once the
+                            ' chain has ended.
+                            connected = DirectCast(m_CurrentNode, PWID.IPACTwareDescriptor).id
                         End If
                     End While
                 End If
@@ -882,6 +887,7 @@ Class clsProjectConnectHelper
                 m_Progress.UnloadWindow()
 
                 Dispose()
+                If connected <> "" Then CType(PWBO.Project, clsProject).DoOnConnectNode(connected, True)
             End If
         End If
 

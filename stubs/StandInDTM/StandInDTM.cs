@@ -29,7 +29,7 @@ namespace StandInDTM
         public PACTwareConfigDTMs ChildDTMs { get { return m_Childs; } set { m_Childs = value; } }
         public PACTwareConfigDTM DTM { get; set; }
         public PACTwareEvent DTMEvent { get; set; }
-        public bool Connected { get; private set; }
+        public virtual bool Connected { get; private set; }
         public string Caption { get { return typename + " " + Value("TAGNAME"); } }
         public string Name { get { return Nicname; } }
         public string Vendor { get { return "Stand-in Devices"; } }
