@@ -153,16 +153,19 @@ namespace StandInHART
     [ProgId("StandInHART.Channel")]
     public class Channel : StandInDTM.BusMaster, PACTwareConfigDTM, IFdtChannel, IFdtCommunication, IFdtChannelSubTopology
     {
-        private readonly string m_Name;
         private readonly Dictionary<string, HartDevice> m_Connections = new Dictionary<string, HartDevice>();
         private IFdtCommunicationEvents m_Callback;
 
         public Channel() : this("COM1") { }
-        public Channel(string name) { m_Name = name; typename = "standinhartchannel"; }
+        public Channel(string name) { Parameter.Item("CHANNEL").value = name; typename = "standinhartchannel"; }
+
+        /// <summary>The channel's name is a parameter, so a project keeps it.</summary>
+        protected override void AddDefaults(PACTwareParameters pars) { base.AddDefaults(pars); pars.Add("CHANNEL", "COM1", true); }
+        private string m_Name { get { return (string)Parameter.Item("CHANNEL").value; } }
 
         protected override string Nicname { get { return "standinhartchannel"; } }
         public new string Caption { get { return m_Name; } }
-        public new bool Connected { get { return ParentDTM != null && ParentDTM.Connected; } }
+        public override bool Connected { get { return ParentDTM != null && ParentDTM.Connected; } }
         public override void Analyse() { throw new NotSupportedException(); }
 
         private List<HartDevice> Devices { get { return Network.Channels[m_Name]; } }
