@@ -145,6 +145,79 @@ Imports PWTests.ProgramRun
         Assert.Equal({"standinhartchannel > standinhartpressure ID_OSTATE_CONNECTEDONLINE", "standinhartchannel > standinharttemp2 ID_OSTATE_CONNECTEDONLINE"}, ProjectNodes().Skip(3))
         Assert.True(IO.File.Exists(file))
         IO.File.Delete(file)
+        ' The frame takes input again once the connect progress windows are gone.
+        Assert.True(m_Run.Main.Enabled)
+    End Sub
+
+    <Fact> Public Sub ASecondHartScanFromTheExtrasMenuShowsTheOpenWindowAndItsScanWorks()
+        AddCommDtm()
+        Dim wnd As Form = OpenScan()
+        Dim count As Integer = m_UI.Count
+        Assert.Same(wnd, OpenScan())
+        Assert.Equal(count, m_UI.Count)
+        Options(wnd, "chkConnectBefore")
+        Scan(wnd)
+        Assert.Equal({"standinhartcomm HART", " [0] COM1", "  <0> standinhartpressure", "  <1> standinharttemp2", " [1] COM2", "  <2> LT-300", "  <3> FT-400"}, Tree(wnd))
+    End Sub
+
+    <Fact> Public Sub DownloadOfAChannelInTheUpDownloadManagerConnectsAndEndsWithAResult()
+        AddCommDtm()
+        ' The second channel (its tag BUS1) with a device; the communication DTM stays offline.
+        Dim channel As IPACTwareProjectNode = Kernel.Project.Collection.Item(3)
+        m_Run.AddNode("standinhartpressure", channel)
+        Kernel.SelectedProjectNode = channel
+        Dim states As String() = Nothing
+        ' The manager is the add-in's own dialog: the timer works in it once it is open.
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim f As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Text = "Up-/Download-Manager")
+                               If f Is Nothing Then Return
+                               t.Dispose()
+                               Dim g As Object = Find(Of Control)(f, "fgTree")
+                               Dim rows As IEnumerable(Of Integer) = Enumerable.Range(1, CInt(g.Rows.Count) - 1)
+                               Try
+                                   ' The first row is the channel the menu was opened for.
+                                   g.Item(1, 1) = True
+                                   Click(f, "bDownload")
+                                   Pump(Function() CStr(g.Item(1, 5)) <> "Active")
+                                   states = rows.Select(Function(r) CStr(g.Item(r, "NAME")) & " " & CStr(g.Item(r, 5))).ToArray()
+                               Finally
+                                   Click(f, "bClose")
+                               End Try
+                           End Sub
+        t.Start()
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager")
+        Assert.Equal({"BUS1 Success", "TAG1 "}, states)
+    End Sub
+
+    ''' <summary>Types the file's name into the next file window and clicks its Open or Save.</summary>
+    Private Shared Sub FileName(ByVal file As String)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault()
+                               Dim names As ComboBox() = f.Controls.OfType(Of ComboBox).Where(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).ToArray()
+                               If names.Length = 0 Then Return
+                               t.Dispose()
+                               names(0).Text = file
+                               f.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open" OrElse b.Text.Replace("&", "") = "Save").PerformClick()
+                           End Sub
+        t.Start()
+    End Sub
+
+    <Fact> Public Sub AReopenedProjectShowsBothChannelsOfTheCommunicationDtm()
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "hart" & Guid.NewGuid().ToString("N") & ".PW3")
+        AddCommDtm()
+        FileName(file)
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "Save as...")
+        FileName(file)
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "Open...")
+        IO.File.Delete(file)
+        Dim nodes As IPACTwareProjectNodeCollection = Kernel.Project.Collection
+        Assert.Equal({"standinhartcomm HART", "COM1", "COM2"}, Enumerable.Range(1, nodes.Count).Select(Function(i) nodes.Item(i).Caption))
+        Dim wnd As Form = OpenScan()
+        Options(wnd, "chkConnectBefore")
+        Scan(wnd)
+        Assert.Equal({"standinhartcomm HART", " [0] COM1", "  <0> standinhartpressure", "  <1> standinharttemp2", " [1] COM2", "  <2> LT-300", "  <3> FT-400"}, Tree(wnd))
     End Sub
 
     <Fact> Public Sub StopAndCancelEndTheScanAndAMuteDeviceIsCountedInTheLog()
