@@ -157,8 +157,9 @@ Public Class clsAction
 
         CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentnode, prjnode, True)
 
-        'Remove all DTM in DTM tree if they are not linked to a node
-        If actiondata.ParentNode Is Nothing = False Then
+        'Remove all DTM in DTM tree if they are not linked to a node (a parent of another device
+        ' object has no DTM tree)
+        If TypeOf actiondata.ParentNode Is clsProjectNode Then
             RemoveUnusedDtms(actiondata.ParentNode)
         End If
         PWBO.SelectedProjectNode = prjnode
@@ -383,8 +384,9 @@ ErrorHandler:
             LoadNewChildDtms(prjnode)
         End If
 
-        'Remove all DTM in DTM tree if they are not linked to a node
-        If actiondata.ParentNode Is Nothing = False Then
+        'Remove all DTM in DTM tree if they are not linked to a node (a parent of another device
+        ' object has no DTM tree)
+        If TypeOf actiondata.ParentNode Is clsProjectNode Then
             RemoveUnusedDtms(actiondata.ParentNode)
         End If
 

@@ -1019,6 +1019,13 @@ namespace PWDO_TCI
                 if (!this.IsDisposed)
                 {                 
                     m_ChildrenCol.Add(node);
+                    // A child's FDT DTM talks to its device through this node (see
+                    // GetCommunicationParent).
+                    IDtm dtm = node.ObjectPointer as IDtm;
+                    if (dtm != null)
+                    {
+                        dtm.SetCommunication(this);
+                    }
                 }
                 modDebug.TraceOut();
             }
