@@ -2,7 +2,8 @@
 // hosts it, as stubs/StandInDTM's) whose device is reached through its parent's FDT communication.
 // "StandInTCI.Device" takes the TCI node as its communication (IDtm.SetCommunication, from the
 // node's OnAddChild) and its bus address through IDtmParameter ("TCI select device" writes the
-// MasterSlaveBus busAddress). Connect sends a ConnectRequest for that address, upload a
+// MasterSlaveBus busAddress). Connect sends a ConnectRequest for that address (SYSTEMTAG takes the
+// answer's fdt:systemTag, which the TCI node sets to the TPF file's device there), upload a
 // ReadRequest and download a WriteRequest per value (VALUE1, VALUE2: slot 1, index 1 and 2, two
 // bytes as hex), disconnect a DisconnectRequest; the answers come back through
 // IFdtCommunicationEvents. A request the communication refuses fails the call with an exception,
@@ -31,6 +32,7 @@ namespace StandInTCI
         {
             pars.Add("TAGNAME", "DP1", true);
             pars.Add("ADDRESS", 0, true);
+            pars.Add("SYSTEMTAG", "", true);
             pars.Add("VALUE1", "", true);
             pars.Add("VALUE2", "", true);
         }
@@ -56,7 +58,9 @@ namespace StandInTCI
 
         public new bool Connect(PACTwareConfigDTM ctrl)
         {
-            m_Reference = Send(f => m_Communication.ConnectRequest(this, "connect", CDPV1, f), "<ConnectRequest busAddress=\"" + Item("ADDRESS").value + "\"/>", "ConnectResponse").GetAttribute("communicationReference");
+            XmlElement answer = Send(f => m_Communication.ConnectRequest(this, "connect", CDPV1, f), "<ConnectRequest busAddress=\"" + Item("ADDRESS").value + "\"/>", "ConnectResponse");
+            m_Reference = answer.GetAttribute("communicationReference");
+            Item("SYSTEMTAG").value = answer.GetAttribute("systemTag", "x-schema:FDTDataTypesSchema.xml");
             return true;
         }
 
