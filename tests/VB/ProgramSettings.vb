@@ -29,4 +29,29 @@ Module ProgramSettings
         If value IsNot Nothing Then PWUtil3.clsRegistry.SetRegValue(Registry.LocalMachine, PWPO.clsUIKernel.CREGPATH, "Users", "Password" & user, value)
         Return CStr(PWUtil3.clsRegistry.GetRegValue(Registry.LocalMachine, PWPO.clsUIKernel.CREGPATH, "Users", "Password" & user, ""))
     End Function
+
+    ''' <summary>
+    ''' Runs action; the first dialog it shows outside the frame's windows (message boxes, the parts'
+    ''' own dialogs) gets act; each one is closed if still open. Gives their number.
+    ''' </summary>
+    Function Dialogs(ByVal action As Action, Optional ByVal act As Action(Of Form) = Nothing) As Integer
+        Dim seen As New HashSet(Of Form)
+        Using t As New Timer With {.Interval = 50}
+            AddHandler t.Tick, Sub()
+                                   Dim f As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Modal AndAlso x.Visible AndAlso Not TypeOf x Is PWPO.frmWindow AndAlso Not seen.Contains(x))
+                                   If f Is Nothing Then Return
+                                   seen.Add(f)
+                                   Dim first As Boolean = seen.Count = 1
+                                   ' Run outside the tick, so a dialog the act opens is handled too.
+                                   f.BeginInvoke(Sub()
+                                                     If act IsNot Nothing AndAlso first Then act(f)
+                                                     If Not f.IsDisposed AndAlso f.Visible Then f.Close()
+                                                 End Sub)
+                               End Sub
+            t.Start()
+            action()
+            ProgramRun.Pump()
+        End Using
+        Return seen.Count
+    End Function
 End Module
