@@ -50,4 +50,33 @@ Imports PWTests.ProgramRun
         Assert.Equal(75.0, Dtm(device).Parameter.Item("SETPOINT").value)
         Assert.Equal(PACTwareEnumNodeChangeState.ID_PSTATE_PERSISTENTMODIFIED, device.ChangeState)
     End Sub
+
+    <Fact> Public Sub ADeviceGoesOnlyUnderItsBusMasterGoesWithItAndAnEntryWithoutItsDtmIsNotAdded()
+        Dim master As IPACTwareProjectNode = m_Run.AddNode("standinbusmaster")
+        Dim device As IPACTwareProjectNode = m_Run.AddNode("standindevice", master)
+        Dim add As Func(Of IPACTwareProjectNode, String, Boolean) = Function(parent, name) m_Run.Kernel.Project.AddProjectNode(If(parent Is Nothing, "", CType(parent, IPACTwareDescriptor).id), "", CType(CatalogueEntry(m_Run.Kernel, name), IPACTwareDescriptor).id, Guid.NewGuid().ToString("B"))
+        Dim added As Boolean = True
+        Assert.Equal(1, Dialogs(Sub() added = add(device, "standinbusmaster")))
+        Assert.False(added)
+        Assert.True(m_Run.Kernel.Project.RemoveProjectNode(CType(master, IPACTwareDescriptor).id, Guid.NewGuid().ToString()))
+        Assert.Equal(0, m_Run.Kernel.Project.Collection.Count)
+        ' A catalogue entry whose DTM is not installed is listed after the next scan.
+        Const CMISSING As String = "Software\PACTware Edition 2\Components\standinmissing"
+        Try
+            Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(CMISSING)
+                k.SetValue("", "StandInDTM.Missing")
+            End Using
+            m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Update device catalogue")
+            Assert.NotNull(CatalogueEntry(m_Run.Kernel, "standinmissing"))
+            ' The failure reaches the error dialog.
+            Dim told As String = ""
+            m_Run.Modal.Enqueue(Sub(f) told = Find(Of Control)(f, "txtMsg").Text)
+            Assert.False(add(Nothing, "standinmissing"))
+            Pump()
+            Assert.NotEqual("", told)
+            Assert.Equal(0, m_Run.Kernel.Project.Collection.Count)
+        Finally
+            RegistryCleanup.DeleteKeyTree(CMISSING)
+        End Try
+    End Sub
 End Class
