@@ -28,6 +28,7 @@ End Class
     End Sub
 
     <Fact> Public Sub LoginRefusesAWrongPasswordAndEndsTheStartWithoutTheRightOne()
+        ' A program run, ended, plays the login window of the next starts.
         Dim run As New ProgramRun
         run.Dispose()
         Dim saved As String = Password(2)
