@@ -1,8 +1,9 @@
 ''' <summary>
 ''' One StartAsyncAction: the source of its progress window. Once the window is up the providers
 ''' start one after another, each after the previous one's OnEndAction; after the last the window
-''' unloads. A provider whose StartAction gives False without OnEndAction counts as failed. The
-''' close box cancels the running provider and waits for its end.
+''' unloads. A provider whose StartAction gives False without OnEndAction counts as failed, as does
+''' one that throws, whose error goes to the kernel's error handler. The close box cancels the
+''' running provider and waits for its end.
 ''' </summary>
 Public Class clsAsyncAction
     Implements IPACTwareDescriptor, IPACTwareWindowEvents, IPACTwareAsyncActionEvents
@@ -40,7 +41,12 @@ Public Class clsAsyncAction
         m_Ended = False
         m_Current = m_Col.Item(m_Pos)
         m_Wnd.OnProgress(CSng((m_Pos - 1) / m_Col.Count * 100), m_Current.Caption)
-        If Not m_Current.StartAction(m_Refid, Me) AndAlso Not m_Ended Then OnEndAction(m_Refid, False)
+        Try
+            If Not m_Current.StartAction(m_Refid, Me) AndAlso Not m_Ended Then OnEndAction(m_Refid, False)
+        Catch ex As Exception
+            m_UI.ReportError(Me, m_Current.Caption & ": " & ex.Message)
+            If Not m_Ended Then OnEndAction(m_Refid, False)
+        End Try
     End Sub
 
     Public Sub OnEndAction(ByVal refid As String, ByVal success As Boolean) Implements IPACTwareAsyncActionEvents.OnEndAction

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The main window: an MDI container whose menus File, View, Device, Extras and Help are built each
 ''' time they open, from the frame's own items (those only the frame can start), the selected
-''' project node's menus (Device) and every add-in's GetMenu.
+''' project node's menus (Device), the add-ins' About windows (Help) and every add-in's GetMenu.
 ''' </summary>
 Public Class frmMain
     Inherits Form
@@ -92,6 +92,12 @@ Public Class frmMain
                 items.Add("&Catalogue administration...", Nothing, Sub() ShowCatalogue(CUICATALOGUEADMIN)).Enabled = CatalogueAddin() IsNot Nothing
                 items.Add("U&ser administration...", Nothing, Sub() m_UI.ShowModalWindow(CType(Kernel.UserAuthentication(), IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_OPTIONS, ""))
                 AddMenuItems(items, node, typ, Nothing)
+            Case PACTwareEnumMenuTyp.ID_MENU_HELP
+                ' each add-in's About, named by the add-in, opened as the catalogue opens an entry's Info
+                For Each addin As IPACTwareAddinKernel In m_UI.Addins
+                    items.Add(CType(addin, IPACTwareInfomation).Name, Nothing, Sub() m_UI.ShowModalWindow(CType(addin, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_ABOUT, ""))
+                Next
+                AddMenuItems(items, node, typ, Nothing)
             Case Else
                 AddMenuItems(items, node, typ, Nothing)
         End Select
@@ -116,6 +122,7 @@ Public Class frmMain
             items.Add("&Disconnect", Nothing, Sub() Kernel.Project.DisconnectNode(id))
             items.Add("Do&wnload", Nothing, Sub() Kernel.Project.DownloadNode(id, True))
             items.Add("&Upload", Nothing, Sub() Kernel.Project.UploadNode(id, True))
+            items.Add("&Properties", Nothing, Sub() m_UI.ShowWindow(CType(node, IPACTwareDescriptor), PACTwareEnumUserinterfaceType.PW_FRM_PROPERTIES, "")).Enabled = node IsNot Nothing
             items.Add(New ToolStripSeparator)
             items.Add("&Add device...", Nothing, Sub() ShowCatalogue(CUIADDDEVICE)).Enabled = CatalogueAddin() IsNot Nothing
         End If
