@@ -2,8 +2,8 @@
 ''' One StartAsyncAction: the source of its progress window. Once the window is up the providers
 ''' start one after another, each after the previous one's OnEndAction; after the last the window
 ''' unloads. A provider whose StartAction gives False without OnEndAction counts as failed, as does
-''' one that throws, whose error goes to the kernel's error handler. The close box cancels the
-''' running provider and waits for its end.
+''' one that throws, whose error goes to the kernel's error handler (from the provider where it is a
+''' descriptor). The close box cancels the running provider and waits for its end.
 ''' </summary>
 Public Class clsAsyncAction
     Implements IPACTwareDescriptor, IPACTwareWindowEvents, IPACTwareAsyncActionEvents
@@ -44,7 +44,7 @@ Public Class clsAsyncAction
         Try
             If Not m_Current.StartAction(m_Refid, Me) AndAlso Not m_Ended Then OnEndAction(m_Refid, False)
         Catch ex As Exception
-            m_UI.ReportError(Me, m_Current.Caption & ": " & ex.Message)
+            m_UI.ReportError(If(TryCast(m_Current, IPACTwareDescriptor), Me), m_Current.Caption & ": " & ex.Message)
             If Not m_Ended Then OnEndAction(m_Refid, False)
         End Try
     End Sub
