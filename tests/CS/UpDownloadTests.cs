@@ -1,129 +1,86 @@
 using System;
-using System.Collections;
 using System.Linq;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using PWID;
-using PWUpDownload;
-using PWUpDownload.BusinessObjects;
+using PWTests;
 using Xunit;
-using Node = PWUpDownload.BusinessObjects.Node;
 
-[Collection("Views")]
-public class UpDownloadTests
+/// <summary>
+/// The up/download manager (018) in the program as its start joins it, opened from the Device menu
+/// of a stand-in bus master (stubs/StandInDTM) with its devices; the planning engineer logs in.
+/// </summary>
+[Collection("Program")]
+public class UpDownloadTests : IDisposable
 {
-    TNode com, d1, d2, d3;
+    readonly ProgramRun m_Run = new ProgramRun();
+    public void Dispose() { m_Run.Dispose(); }
 
-    ViewHost Host()
+    /// <summary>Selects the node, clicks Device > Up-/Download-Manager; act works on the dialog, then Close is clicked.</summary>
+    void Manager(IPACTwareProjectNode node, Action<Form, C1FlexGrid> act)
     {
-        var h = new ViewHost();
-        h.Kernel.On("IPACTwareErrorHandler.Add", a => { h.Log.Add("Error " + a[1]); return null; });
-        com = h.Add(new TNode("N1", "COM", null, ViewHost.Catalogue("CC", null, new[] { "HART", "PB" })));
-        d1 = h.Add(new TNode("N2", "B-dev", com, ViewHost.Catalogue("C1", new[] { "HART" })));
-        d2 = h.Add(new TNode("N3", "A-dev", com, ViewHost.Catalogue("C2", new[] { "PB" })));
-        d3 = h.Add(new TNode("N4", "C-dev", com, ViewHost.Catalogue("C3", new[] { "X", "HART" })));
-        return h;
-    }
-    static AddinBase Start(ViewHost h)
-    {
-        var addin = new AddinBase();
-        Assert.True(addin.Initialise((IPACTwareUIKernel)h.Ui.Obj));
-        return addin;
-    }
-    static void Behaviour(ErrorBehaviourEnum b)
-    {
-        typeof(AddinBase).Assembly.GetType("PWUpDownload.GlobalVariables").GetField("ErrorBehaviour").SetValue(null, b);
-    }
-
-    /// <summary>Runs the manager's dialog from the node's menu entry; act works on the open dialog.</summary>
-    static void RunDialog(AddinBase addin, TNode node, Action<Form> act)
-    {
-        var item = addin.GetMenu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, node).Item(1);
-        Assert.True(item.Enabled);
+        m_Run.Kernel.SelectedProjectNode = node;
         Exception failed = null;
         var t = new Timer { Interval = 50 };
         t.Tick += delegate
         {
-            t.Stop();
-            var f = Application.OpenForms.Cast<Form>().Last();
-            try { act(f); } catch (Exception e) { failed = e; }
-            ((Button)f.Controls.Find("bClose", true)[0]).PerformClick();
+            var f = Application.OpenForms.Cast<Form>().LastOrDefault(x => x.Name == "MainForm");
+            if (f == null) return;
+            t.Dispose();
+            try { act(f, ProgramRun.Find<C1FlexGrid>(f, "fgTree")); } catch (Exception e) { failed = e; }
+            ProgramRun.Click(f, "bClose");
         };
         t.Start();
-        addin.StartApplication(item.UiTyp, item.UiTypInfo);
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager");
         if (failed != null) throw new Exception("in the dialog", failed);
     }
-    static C1FlexGrid Tree(Form f) { return (C1FlexGrid)f.Controls.Find("fgTree", true)[0]; }
-    static int Row(C1FlexGrid g, string name) { return ViewHost.RowOf(g, "NAME", name); }
+    static int Row(C1FlexGrid g, string name) { return Enumerable.Range(1, g.Rows.Count - 1).Single(r => name.Equals(g[r, "NAME"])); }
+
+    /// <summary>Clicks the action's button and waits until the run has ended (the buttons are enabled again).</summary>
+    static void Run(Form f, string button)
+    {
+        ProgramRun.Click(f, button);
+        ProgramRun.Pump(() => ProgramRun.Find<Button>(f, "bConnect").Enabled);
+    }
+    static string[] Results(C1FlexGrid g) { return Enumerable.Range(1, g.Rows.Count - 1).Select(r => g[r, 5] + " " + g[r, "ONLINESTATE"]).ToArray(); }
 
     [Fact]
-    public void ManagerFromTheNodeMenuRunsShowsResultsAndKeepsTheSelection()
+    public void DeviceMenuOpensTheManagerWhichDownloadsTheCheckedDevices()
     {
-        var h = Host();
-        var addin = Start(h);
-        const string key = @"Software\PACTware\PACTware 3.5\PWADDIN\{A42BF6D6-B81F-4afc-AA1E-E57B848CBC79}";
-        bool had = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(key) != null;
-        // registered, as the program's settings register the add-in: the dialog saves below this key
-        Microsoft.Win32.Registry.LocalMachine.CreateSubKey(key).Close();
-        RunDialog(addin, com, f =>
+        var bus = m_Run.AddNode("standinbusmaster");
+        m_Run.AddNode("standindevice", bus);
+        m_Run.AddNode("standindevice", bus);
+        Manager(bus, (f, g) =>
         {
-            var g = Tree(f);
-            Assert.Equal(new[] { "COM", "A-dev", "B-dev", "C-dev" }, Enumerable.Range(1, g.Rows.Count - 1).Select(r => g[r, "NAME"]).ToArray());
-            g[Row(g, "B-dev"), 1] = true;
-            ((Button)f.Controls.Find("bConnect", true)[0]).PerformClick();
-            Assert.Equal(new[] { "Connect N2" }, h.Log.ToArray());
-            Assert.Equal("Success", g[Row(g, "B-dev"), 5]);
-            Assert.Equal("Connected - Online", g[Row(g, "B-dev"), "ONLINESTATE"]);
-            ((RadioButton)f.Controls.Find("rbErrStop", true)[0]).PerformClick();
-        });
-        Assert.Contains("<Node id=\"N2\"/>", com.Data.Values.Single());
-        // the error behaviour is remembered for the next start
-        Behaviour(ErrorBehaviourEnum.CONTINUE);
-        Start(h);
-        Assert.Equal(ErrorBehaviourEnum.ABORT, typeof(AddinBase).Assembly.GetType("PWUpDownload.GlobalVariables").GetField("ErrorBehaviour").GetValue(null));
-        if (!had) Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(key, false);
-        // opened again: the selection comes back and online changes still reach the rows
-        RunDialog(addin, com, f =>
-        {
-            var g = Tree(f);
-            Assert.Equal(CheckEnum.Checked, g.GetCellCheck(Row(g, "B-dev"), 1));
-            d1.SetOnline(PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION);
-            Assert.Equal("No Connection", g[Row(g, "B-dev"), "ONLINESTATE"]);
+            g[2, 1] = true;
+            Run(f, "bDownload");
+            Assert.Equal(new[] { " Connected - Online", "Success No Connection", " No Connection" }, Results(g));
         });
     }
 
     [Fact]
-    public void DownloadWorksNodeByNodeAndContinuesOrAbortsOnAFailingNode()
+    public void AFailingDeviceStopsTheRunOrIsPassedOverAndTheCheckedDevicesAreKept()
     {
-        var h = Host();
-        Start(h);
-        foreach (var abort in new[] { false, true })
+        var bus = m_Run.AddNode("standinbusmaster");
+        var mute = m_Run.AddNode("standindevice", bus);
+        m_Run.AddNode("standindevice", bus);
+        // no device answers at address 3 of the stand-in bus
+        ((dynamic)mute.ObjectPointer).Parameter.Item("ADDRESS").value = 3;
+        Manager(bus, (f, g) =>
         {
-            h.Log.Clear();
-            Behaviour(abort ? ErrorBehaviourEnum.ABORT : ErrorBehaviourEnum.CONTINUE);
-            var m = new Manager((IPACTwareProject)h.Project.Obj, com);
-            foreach (Node n in m.RootNode.Childs) n.Selected = true;
-            h.Failing.Add("N3");
-            m.NodeFunctions.DownloadNF.Run(m.RootNode);
-            var expect = abort ? new[] { "Connect N3", "Error Download Nodefunction failed on DTM: A-dev" }
-                : new[] { "Connect N3", "Error Download Nodefunction failed on DTM: A-dev", "Connect N2", "Download N2", "Disconnect N2", "Connect N4", "Download N4", "Disconnect N4" };
-            Assert.Equal(expect, h.Log.ToArray());
-            Assert.Equal(NodeState.ERROR, m.RootNode.Childs.Cast<Node>().First().NodeState);
-            m.Dispose();
-        }
-    }
-
-    [Fact]
-    public void ProtocolSelectsTheNodesThatUseIt()
-    {
-        var h = Host();
-        Start(h);
-        var m = new Manager((IPACTwareProject)h.Project.Obj, null);
-        var hart = m.CollectedProtocols.Cast<IPACTwareProtocol>().Single(p => p.Id == "HART");
-        Assert.Equal(new[] { "HART", "PB" }, m.CollectedProtocols.Cast<IPACTwareProtocol>().Select(p => p.Id).OrderBy(x => x).ToArray());
-        m.SelectByProtocol(new ArrayList { hart }, m.RootNode);
-        var com2 = (Node)m.RootNode.Childs.Single();
-        Assert.Equal(new[] { false, true, true }, com2.Childs.Cast<Node>().Select(n => n.Selected).ToArray());   // A-dev (PB), B-dev, C-dev
-        m.Dispose();
+            // the bus master's protocol checks the devices that use it
+            ProgramRun.Find<C1FlexGrid>(f, "fgProtocols")[1, 1] = true;
+            ProgramRun.Click(f, "rbErrStop");
+            // the kernel tells of the failed connect
+            ProgramRun.Answer("OK");
+            Run(f, "bDownload");
+            Assert.Equal(new[] { " Connected - Online", "Error No Connection", " No Connection" }, Results(g));
+            ProgramRun.Answer("OK");
+            ProgramRun.Click(f, "rbErrContinue");
+            ProgramRun.Answer("OK");
+            Run(f, "bDownload");
+            Assert.Equal(new[] { " Connected - Online", "Error No Connection", "Success No Connection" }, Results(g));
+        });
+        Manager(bus, (f, g) => Assert.Equal(new[] { "Unchecked", "Checked", "Checked" }, Enumerable.Range(1, g.Rows.Count - 1).Select(r => g.GetCellCheck(r, 1).ToString())));
     }
 }
