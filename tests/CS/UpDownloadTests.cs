@@ -21,17 +21,20 @@ public class UpDownloadTests : IDisposable
     {
         m_Run.Kernel.SelectedProjectNode = node;
         Exception failed = null;
+        bool shown = false;
         var t = new Timer { Interval = 50 };
         t.Tick += delegate
         {
             var f = Application.OpenForms.Cast<Form>().LastOrDefault(x => x.Name == "MainForm");
             if (f == null) return;
             t.Dispose();
+            shown = true;
             try { act(f, ProgramRun.Find<C1FlexGrid>(f, "fgTree")); } catch (Exception e) { failed = e; }
             ProgramRun.Click(f, "bClose");
         };
         t.Start();
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager");
+        Assert.True(shown);
         if (failed != null) throw new Exception("in the dialog", failed);
     }
     static int Row(C1FlexGrid g, string name) { return Enumerable.Range(1, g.Rows.Count - 1).Single(r => name.Equals(g[r, "NAME"])); }

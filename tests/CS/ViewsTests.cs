@@ -37,7 +37,7 @@ static class UserGrid
     public static void Type(C1FlexGrid g, int row, string col, string text)
     {
         Click(g, row, col);
-        Assert.True(g.StartEditing(row, g.Cols[col].Index));
+        Key(g, Keys.F2);
         g.Editor.Text = text;
         g.FinishEditing(false);
         ProgramRun.Pump();
@@ -64,13 +64,14 @@ public class ProjectViewTests : IDisposable
     public void Dispose() { m_Run.Dispose(); }
     IPACTwareKernel Kernel { get { return m_Run.Kernel; } }
 
-    /// <summary>The view left open opens with the program; View > Project closes it and opens it again.</summary>
+    /// <summary>Opens the view from View > Project (closing it first if left open from the last start).</summary>
     C1FlexGrid Open()
     {
+        var view = m_Run.Main.get_TopMenu(PACTwareEnumMenuTyp.ID_MENU_VIEW);
+        m_Run.Main.BuildMenu(view);
+        if (view.DropDownItems.OfType<ToolStripMenuItem>().Single(i => i.Text == "&Project").Checked) m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Project");
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Project");
-        Assert.DoesNotContain(m_Run.Main.MdiChildren, f => f.Controls.Find("gridData", true).Length > 0);
-        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Project");
-        return UserGrid.Of(m_Run.Main.MdiChildren.Last());
+        return UserGrid.Of((Control)m_Run.UI.Item(m_Run.UI.Count));
     }
 
     [Fact]
@@ -87,5 +88,67 @@ public class ProjectViewTests : IDisposable
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Connect");
         Assert.Equal(PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, dev.OnlineState);
         Assert.Equal(3, g[r, "CONNECTEDSORT"]);
+    }
+
+    [Fact]
+    public void KeysCopyPasteAndDeleteTheSelectedNode()
+    {
+        var g = Open();
+        m_Run.AddNode("standindevice", m_Run.AddNode("standinbusmaster"));
+        int r = UserGrid.Row(g, "TAG", "TAG1");
+        UserGrid.Click(g, r, "TAG");
+        UserGrid.Key(g, Keys.Control | Keys.C);
+        UserGrid.Click(g, UserGrid.Row(g, "TAG", "BUS1"), "TAG");
+        UserGrid.Key(g, Keys.Control | Keys.V);
+        Assert.Equal(new[] { "HOST PC", "BUS1", "TAG1", "TAG1" }, UserGrid.Column(g, "TAG"));
+        // a connected node is not deleted; deleting asks first
+        UserGrid.Click(g, r, "TAG");
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Connect");
+        ProgramRun.Answer("Yes");
+        ProgramRun.Answer("OK");
+        UserGrid.Key(g, Keys.Delete);
+        Assert.Equal(3, Kernel.Project().Collection.Count);
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Disconnect");
+        ProgramRun.Answer("Yes");
+        UserGrid.Key(g, Keys.Delete);
+        Assert.Equal(new[] { "HOST PC", "BUS1", "TAG1" }, UserGrid.Column(g, "TAG"));
+    }
+
+    [Fact]
+    public void ACatalogueEntryDropsOnlyBelowANodeOfItsProtocol()
+    {
+        var g = Open();
+        m_Run.AddNode("standinbusmaster");
+        var cat = Kernel.Catalogue();
+        var device = ((IPACTwareDescriptor)Enumerable.Range(1, cat.Count).Select(i => cat.Item(i)).Single(c => c.Name == "standindevice")).id;
+        Assert.Equal(DragDropEffects.None, UserGrid.Drop(g, device, 1, "TAG", DragDropEffects.Copy));
+        Assert.Equal(DragDropEffects.Copy, UserGrid.Drop(g, device, 2, "TAG", DragDropEffects.Copy));
+        Assert.Equal(new[] { "HOST PC", "BUS1", "TAG1" }, UserGrid.Column(g, "TAG"));
+    }
+}
+
+/// <summary>The plant view (016) in the program as its start joins it; the planning engineer logs in.</summary>
+[Collection("Program")]
+public class PlantViewTests : IDisposable
+{
+    readonly ProgramRun m_Run = new ProgramRun();
+    public void Dispose() { m_Run.Dispose(); }
+
+    [Fact]
+    public void ViewMenuOpensThePlantViewWhereTypedEntriesAndDroppedDevicesGoToThePlant()
+    {
+        var bus = m_Run.AddNode("standinbusmaster");
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Plant view");
+        var wnd = (Form)m_Run.UI.Item(m_Run.UI.Count);
+        var g = UserGrid.Of(wnd);
+        UserGrid.Type(g, 1, "TAG", "Tank");
+        var plant = ((IPACTwareKernel3)m_Run.Kernel).Plant;
+        Assert.Equal("Tank", plant.Collection.Item(1).Caption);
+        // the project view drags a node with Move or Copy
+        Assert.Equal(DragDropEffects.Copy, UserGrid.Drop(g, ((IPACTwareDescriptor)bus).id, 1, "DEVICETAG", DragDropEffects.Move | DragDropEffects.Copy));
+        Assert.Same(bus, plant.Collection.Item(1).ProjectNode);
+        Assert.Equal("BUS1", g[1, "DEVICETAG"]);
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Plant view");
+        Assert.True(wnd.IsDisposed);
     }
 }
