@@ -81,13 +81,15 @@ public class ProjectViewTests : IDisposable
         var bus = m_Run.AddNode("standinbusmaster");
         var dev = m_Run.AddNode("standindevice", bus);
         Assert.Equal(new[] { "HOST PC", "BUS1", "TAG1" }, UserGrid.Column(g, "TAG"));
-        int r = UserGrid.Row(g, "TAG", "TAG1");
-        Assert.Equal(2, g.Rows[r].Node.Level - g.Rows[1].Node.Level);
-        UserGrid.Click(g, r, "TAG");
+        Assert.Equal(2, g.Rows[3].Node.Level - g.Rows[1].Node.Level);
+        UserGrid.Click(g, 2, "TAG");
+        Assert.Same(bus, Kernel.SelectedProjectNode);
+        UserGrid.Click(g, 3, "TAG");
         Assert.Same(dev, Kernel.SelectedProjectNode);
+        // connecting the device connects its bus master first
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Connect");
         Assert.Equal(PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, dev.OnlineState);
-        Assert.Equal(3, g[r, "CONNECTEDSORT"]);
+        Assert.Equal(new[] { "", "3", "3" }, UserGrid.Column(g, "CONNECTEDSORT"));
     }
 
     [Fact]
@@ -98,7 +100,8 @@ public class ProjectViewTests : IDisposable
         int r = UserGrid.Row(g, "TAG", "TAG1");
         UserGrid.Click(g, r, "TAG");
         UserGrid.Key(g, Keys.Control | Keys.C);
-        UserGrid.Click(g, UserGrid.Row(g, "TAG", "BUS1"), "TAG");
+        UserGrid.Click(g, 2, "TAG");
+        Assert.Equal("BUS1", Kernel.SelectedProjectNode.Tagname);
         UserGrid.Key(g, Keys.Control | Keys.V);
         Assert.Equal(new[] { "HOST PC", "BUS1", "TAG1", "TAG1" }, UserGrid.Column(g, "TAG"));
         // a connected node is not deleted; deleting asks first
