@@ -118,6 +118,24 @@ public class ProjectViewTests : IDisposable
     }
 
     [Fact]
+    public void AnOpenedProjectIsShownAndItsNodesFollowed()
+    {
+        var g = Open();
+        m_Run.AddNode("standindevice", m_Run.AddNode("standinbusmaster"));
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "view" + Guid.NewGuid().ToString("N") + ".PW3");
+        Assert.True(((IPACTwareAction)Kernel).SaveProject(file));
+        Assert.True(((IPACTwareAction)Kernel).NewProject("", PACTwareEnumSaveMode.ID_SAVE_NO));
+        ProgramRun.Pump();
+        Assert.Equal(new[] { "HOST PC" }, UserGrid.Column(g, "TAG"));
+        Assert.True(((IPACTwareAction)Kernel).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO));
+        ProgramRun.Pump();
+        System.IO.File.Delete(file);
+        Assert.Equal(new[] { "HOST PC", "BUS1", "TAG1" }, UserGrid.Column(g, "TAG"));
+        Assert.True(Kernel.Project().ConnectNode(Kernel.Project().Collection.Item(1).id, false));
+        Assert.Equal(new[] { "", "3", "1" }, UserGrid.Column(g, "CONNECTEDSORT"));
+    }
+
+    [Fact]
     public void ACatalogueEntryDropsOnlyBelowANodeOfItsProtocol()
     {
         var g = Open();
