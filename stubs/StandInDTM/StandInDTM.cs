@@ -165,7 +165,7 @@ namespace StandInDTM
     [ProgId("StandInDTM.BusMaster")]
     public class BusMaster : DtmBase
     {
-        /// <summary>Addresses the simulated bus answers on when scanned.</summary>
+        /// <summary>Addresses the simulated bus answers on, when scanned and when a device connects.</summary>
         public static int[] BusAddresses = { 1, 2 };
 
         protected override string Nicname { get { return "standinbusmaster"; } }
