@@ -37,7 +37,6 @@ public class UpDownloadTests : IDisposable
         Assert.True(shown);
         if (failed != null) throw new Exception("in the dialog", failed);
     }
-    static int Row(C1FlexGrid g, string name) { return Enumerable.Range(1, g.Rows.Count - 1).Single(r => name.Equals(g[r, "NAME"])); }
 
     /// <summary>Clicks the action's button and waits until the run has ended (the buttons are enabled again).</summary>
     static void Run(Form f, string button)
