@@ -182,29 +182,3 @@ public class TCITests : IDisposable
 /// <summary>The whole program in the test process: after the other classes, one test at a time.</summary>
 [CollectionDefinition("Program", DisableParallelization = true)]
 public class ProgramCollection { }
-
-/// <summary>Test double: a call is answered by the handler "Interface.Member" or "Member" (get_X / set_X), else a default.</summary>
-public class Fake : System.Runtime.Remoting.Proxies.RealProxy, System.Runtime.Remoting.IRemotingTypeInfo
-{
-    readonly Type[] m_Types;
-    readonly Dictionary<string, Func<object[], object>> m_H = new Dictionary<string, Func<object[], object>>();
-    public readonly List<string> Calls = new List<string>();
-    public Fake(params Type[] types) : base(types[0]) { m_Types = types; }
-    public Fake On(string name, Func<object[], object> h) { m_H[name] = h; return this; }
-    public Fake Val(string name, object v) { return On(name, a => v); }
-    public object Obj { get { return GetTransparentProxy(); } }
-    public override System.Runtime.Remoting.Messaging.IMessage Invoke(System.Runtime.Remoting.Messaging.IMessage msg)
-    {
-        var m = (System.Runtime.Remoting.Messaging.IMethodCallMessage)msg;
-        Func<object[], object> h;
-        object ret = null;
-        Calls.Add(m.MethodName);
-        var args = m.Args;
-        if (m_H.TryGetValue(m.MethodBase.DeclaringType.Name + "." + m.MethodName, out h) || m_H.TryGetValue(m.MethodName, out h)) ret = h(args);
-        var rt = ((System.Reflection.MethodInfo)m.MethodBase).ReturnType;
-        if (ret == null && rt.IsValueType && rt != typeof(void)) ret = Activator.CreateInstance(rt);
-        return new System.Runtime.Remoting.Messaging.ReturnMessage(ret, args, args.Length, m.LogicalCallContext, m);
-    }
-    public string TypeName { get; set; }
-    public bool CanCastTo(Type t, object o) { return m_Types.Any(x => t.IsAssignableFrom(x)); }
-}
