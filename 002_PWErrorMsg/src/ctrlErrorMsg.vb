@@ -171,9 +171,6 @@ Public Class ctrlErrorMsg
       ' still runs.
       Me.ParentForm.AcceptButton = btOK
       Me.ParentForm.CancelButton = btOK
-      ' CancelButton gives the button DialogResult Cancel, which (under Mono at once) closes and
-      ' unloads the window before btOK_Click runs; btOK_Click closes it itself through Unload.
-      btOK.DialogResult = DialogResult.None
 
       TraceOut()
     Catch exp As Exception

@@ -63,9 +63,20 @@ Public Class frmWindow
         Next
     End Sub
 
-    ''' <summary>When the main window closes, its exit sequence unloads the windows.</summary>
+    ''' <summary>
+    ''' When the main window closes, its exit sequence unloads the windows. A DialogResult (a
+    ''' button's, which Mono sets before the button's Click handlers run) closes a modal window after
+    ''' the current message, as on .NET: it unloads then, unless a handler unloaded it already.
+    ''' </summary>
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
-        If Not m_Unloaded AndAlso e.CloseReason <> CloseReason.MdiFormClosing Then e.Cancel = Not UnloadValid()
+        If Not m_Unloaded AndAlso e.CloseReason <> CloseReason.MdiFormClosing Then
+            If Modal AndAlso DialogResult <> DialogResult.None Then
+                e.Cancel = True
+                BeginInvoke(New MethodInvoker(Sub() Unload()))
+            Else
+                e.Cancel = Not UnloadValid()
+            End If
+        End If
         MyBase.OnFormClosing(e)
     End Sub
 
