@@ -4,9 +4,9 @@ Imports PWPO
 ''' <summary>
 ''' The program as its start (019 modMain.Main) joins it, for the job tests: the settings file of
 ''' program/, the frame, the kernel and every registered part; the user of the given role logs in
-''' through the login window with an empty password. Modal windows take the actions queued in
-''' Modal, one each, once shown (a window still open after its action is closed); a progress
-''' window takes OnProgress once. The captions of the modal windows shown are in Shown.
+''' through the login window with an empty password (or logon, the test's own, logs in). Modal
+''' windows take the actions queued in Modal, one each, once shown (a window still open after its
+''' action is closed); a progress window takes OnProgress once. The captions of the modal windows shown are in Shown.
 ''' </summary>
 Public Class ProgramRun
     Implements IDisposable, IPACTwareUIKernelEvents
@@ -21,7 +21,7 @@ Public Class ProgramRun
     Public OnProgress As Action(Of Form)
     Private ReadOnly m_Passwords As String()
 
-    Public Sub New(Optional ByVal role As Integer = CPLANNINGENGINEER)
+    Public Sub New(Optional ByVal role As Integer = CPLANNINGENGINEER, Optional ByVal logon As Action(Of Form) = Nothing)
         Folder = ApplyProgramSettings()
         UI = New clsUIKernel(Main)
         Main.UIKernel = UI
@@ -30,14 +30,13 @@ Public Class ProgramRun
         ' As in the program, answers come back through the window thread's message loop.
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         m_Passwords = Enumerable.Range(0, 5).Select(Function(r) Password(r)).ToArray()
-        ' No administrator unless the test logs in as one.
-        Password(CADMINISTRATOR, "")
-        Password(role, CEMPTYPASSWORD)
-        Modal.Enqueue(Sub(f)
-                          Dim users As ComboBox = Find(Of ComboBox)(f, "cmbUser")
-                          users.SelectedItem = users.Items.Cast(Of Object)().Single(Function(i) CInt(CallByName(i, "Id", CallType.Get)) = role)
-                          Click(f, "btOk")
-                      End Sub)
+        ' No administrator unless the test logs in as one; a test's own login keeps the passwords.
+        If logon Is Nothing Then
+            Password(CADMINISTRATOR, "")
+            Password(role, CEMPTYPASSWORD)
+            logon = Sub(f) LogIn(f, role, "")
+        End If
+        Modal.Enqueue(logon)
         UI.AddEventSink(Me)
         Assert.True(UI.Start(New PWBO.clsPWBO))
         Assert.Empty(Modal)
@@ -82,6 +81,14 @@ Public Class ProgramRun
             Application.DoEvents()
             Threading.Thread.Sleep(5)
         Loop
+    End Sub
+
+    ''' <summary>Chooses the role in the login window, types the password and clicks OK.</summary>
+    Public Shared Sub LogIn(ByVal wnd As Form, ByVal role As Integer, ByVal password As String)
+        Dim users As ComboBox = Find(Of ComboBox)(wnd, "cmbUser")
+        users.SelectedItem = users.Items.Cast(Of Object)().Single(Function(i) CInt(CallByName(i, "Id", CallType.Get)) = role)
+        Find(Of TextBox)(wnd, "txtPassword").Text = password
+        Click(wnd, "btOk")
     End Sub
 
     ''' <summary>Clicks the menu item of the main window's top menu as a user does (its captions without "&amp;"; a path goes down the submenus).</summary>

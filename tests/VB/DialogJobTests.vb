@@ -1,0 +1,190 @@
+Imports PWID
+Imports PWPO
+Imports PWTests.ProgramRun
+
+''' <summary>
+''' Dialog buttons that carry a DialogResult, in the program as its start joins it: their Click
+''' handlers run before the frame's window closes (user administration, save question, catalogue
+''' administration, add device, info, error message), and only that window closes.
+''' </summary>
+<Collection("Kernel")> Public Class DialogJobTests
+    Implements IDisposable
+
+    Private ReadOnly m_Passwords As String() = {Password(CPLANNINGENGINEER), Password(CADMINISTRATOR)}
+    Private m_Run As New ProgramRun
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Run.Dispose()
+        Password(CPLANNINGENGINEER, m_Passwords(0))
+        Password(CADMINISTRATOR, m_Passwords(1))
+    End Sub
+
+    Private ReadOnly Property Kernel As IPACTwareKernel
+        Get
+            Return m_Run.Kernel
+        End Get
+    End Property
+
+    ''' <summary>Queues the action for the next modal window; closed tells whether the window was closed right after it.</summary>
+    Private Function OnModal(ByVal act As Action(Of Form)) As Func(Of Boolean)
+        Dim closed As Boolean = False
+        m_Run.Modal.Enqueue(Sub(f)
+                                act(f)
+                                closed = f.IsDisposed OrElse Not f.Visible
+                            End Sub)
+        Return Function() closed
+    End Function
+
+    ''' <summary>Clicks the role's password button and types the password twice into the window it opens, then OK.</summary>
+    Private Shared Sub NewPassword(ByVal wnd As Form, ByVal button As String, ByVal text As String)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim f As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.GetType().Name = "frmUserChangePassword")
+                               If f Is Nothing Then Return
+                               t.Dispose()
+                               Find(Of TextBox)(f, "txtPassword0").Text = text
+                               Find(Of TextBox)(f, "txtPassword1").Text = text
+                               Click(f, "btOk")
+                           End Sub
+        t.Start()
+        Click(wnd, button)
+    End Sub
+
+    ''' <summary>The catalogue names the grid of the catalogue control lists.</summary>
+    Private Shared Function Rows(ByVal c As Control) As List(Of String)
+        Dim grid As Object = Find(Of Control)(c, "flxModule")
+        Dim names As New List(Of String)
+        For i As Integer = 1 To grid.Rows.Count - 1
+            names.Add(CType(grid.Rows(i).UserData, IPACTwareCatalogueNode).Name)
+        Next
+        Return names
+    End Function
+
+    ''' <summary>Opens the docked catalogue view from the View menu; gives its control.</summary>
+    Private Function CatalogueView() As Control
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Device catalogue")
+        Return CType(m_Run.UI.Item(m_Run.UI.Count), Form).Controls(0)
+    End Function
+
+    <Fact> Public Sub UserAdministrationSetsPasswordsTheNextLoginAsksFor()
+        Dim closed As Func(Of Boolean) = OnModal(Sub(f)
+                                                     NewPassword(f, "btPassword3", "planer1")
+                                                     NewPassword(f, "btPassword4", "admin1")
+                                                     Click(f, "btOK")
+                                                 End Sub)
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "User administration...")
+        Assert.True(closed())
+        Dim saved As String() = {Password(CPLANNINGENGINEER), Password(CADMINISTRATOR)}
+        Assert.NotEqual(CEMPTYPASSWORD, saved(0))
+        Assert.NotEqual("", saved(1))
+        m_Run.Dispose()
+
+        ' The next start offers the administrator; wrong passwords are refused, the right one taken.
+        Password(CPLANNINGENGINEER, saved(0))
+        Password(CADMINISTRATOR, saved(1))
+        Dim refused As New List(Of Boolean)
+        m_Run = New ProgramRun(CADMINISTRATOR, Sub(f)
+                                                   Answer("OK")
+                                                   LogIn(f, CPLANNINGENGINEER, "")
+                                                   refused.Add(f.Visible)
+                                                   Answer("OK")
+                                                   LogIn(f, CADMINISTRATOR, "planer1")
+                                                   refused.Add(f.Visible)
+                                                   LogIn(f, CADMINISTRATOR, "admin1")
+                                               End Sub)
+        Assert.Equal({True, True}, refused)
+        Assert.Equal(PACTwareEnumUserRole.ID_USER_ADMINISTRATOR, Kernel.UserRole)
+
+        ' As administrator the catalogue offers its hidden entries.
+        Dim entry As IPACTwareCatalogueNode = CatalogueEntry(Kernel, "standindevice")
+        entry.Visible = False
+        Try
+            Dim c As Control = CatalogueView()
+            Assert.DoesNotContain("standindevice", Rows(c))
+            Click(c, "chkShowHidden")
+            Assert.Contains("standindevice", Rows(c))
+            Click(c, "chkShowHidden")
+        Finally
+            entry.Visible = True
+        End Try
+    End Sub
+
+    <Fact> Public Sub SaveQuestionCancelKeepsTheProjectNoDropsTheChangesYesSavesThem()
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".PW3")
+        Dim nodes As Integer = Kernel.Project.Collection.Count
+        Assert.True(CType(Kernel, IPACTwareAction).SaveProject(file))
+        Try
+            m_Run.AddNode("standinbusmaster")
+            Dim closed As Func(Of Boolean) = OnModal(Sub(f) Click(f, "btCancel"))
+            m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "New")
+            Assert.True(closed())
+            Assert.Equal(file, Kernel.Project.Name)
+            Assert.Equal(nodes + 1, Kernel.Project.Collection.Count)
+            Assert.True(Kernel.Project.Changed)
+
+            ' No asks whether the changes are really dropped.
+            closed = OnModal(Sub(f)
+                                 Answer("Yes")
+                                 Click(f, "btNo")
+                             End Sub)
+            m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "New")
+            Assert.True(closed())
+            Assert.Equal("", Kernel.Project.Name)
+            Assert.Equal(nodes, Kernel.Project.Collection.Count)
+
+            Assert.True(CType(Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+            m_Run.AddNode("standinbusmaster")
+            closed = OnModal(Sub(f) Click(f, "btYes"))
+            m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "New")
+            Assert.True(closed())
+            Assert.Equal(nodes, Kernel.Project.Collection.Count)
+            Assert.True(CType(Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+            Assert.Equal(nodes + 1, Kernel.Project.Collection.Count)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact> Public Sub CancelInCatalogueAdministrationAndAddDeviceAndInfoOkCloseOnlyTheirWindow()
+        Dim nodes As Integer = Kernel.Project.Collection.Count
+        Dim windows As Integer = m_Run.UI.Count
+        ' Cancel drops what was changed: no entry is hidden.
+        Dim closed As Func(Of Boolean) = OnModal(Sub(f)
+                                                     Click(f, "btUncheckAll")
+                                                     Click(f, "btCancel")
+                                                 End Sub)
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Catalogue administration...")
+        Assert.True(closed())
+        Assert.True(CatalogueEntry(Kernel, "standinbusmaster").Visible)
+
+        closed = OnModal(Sub(f) Click(f, "btCancel"))
+        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Add device...")
+        Assert.True(closed())
+        Assert.Equal(nodes, Kernel.Project.Collection.Count)
+        Assert.Equal(windows, m_Run.UI.Count)
+
+        Dim c As Control = CatalogueView()
+        CObj(Find(Of Control)(c, "flxModule")).Select(Rows(c).IndexOf("standindevice") + 1, 1)
+        closed = OnModal(Sub(f) Click(f, "btOk"))
+        CType(c.GetType().GetProperty("mnModuleInfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(c), MenuItem).PerformClick()
+        Assert.True(closed())
+        Assert.Equal(windows + 1, m_Run.UI.Count)
+        Assert.True(m_Run.Main.Visible)
+    End Sub
+
+    <Fact> Public Sub ErrorMessageOkWithTheBoxTickedIgnoresTheSource()
+        Dim node As IPACTwareDescriptor = CType(m_Run.AddNode("standinbusmaster"), IPACTwareDescriptor)
+        Dim shown As Integer = m_Run.Shown.Count
+        Dim closed As Func(Of Boolean) = OnModal(Sub(f)
+                                                     Click(f, "chkError")
+                                                     Click(f, "btOK")
+                                                 End Sub)
+        CType(Kernel, IPACTwareErrorHandler).Add(node, "first")
+        m_Run.Pump()
+        Assert.True(closed())
+        CType(Kernel, IPACTwareErrorHandler).Add(node, "again")
+        m_Run.Pump()
+        Assert.Equal(shown + 1, m_Run.Shown.Count)
+    End Sub
+
+End Class
