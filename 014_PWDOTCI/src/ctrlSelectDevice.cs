@@ -69,6 +69,7 @@ namespace PWDO_TCI
             this.btOK.BackColor = System.Drawing.SystemColors.Control;
             this.btOK.CausesValidation = false;
             this.btOK.Cursor = System.Windows.Forms.Cursors.Default;
+            this.btOK.DialogResult = System.Windows.Forms.DialogResult.OK;
             this.btOK.FlatStyle = System.Windows.Forms.FlatStyle.System;
             this.btOK.ForeColor = System.Drawing.SystemColors.ControlText;
             this.btOK.Location = new System.Drawing.Point(264, 366);
@@ -379,9 +380,6 @@ namespace PWDO_TCI
                     objNode.SetPersistentData(m_Source, strRef);
 
                 }
-                // Closes the dialog only now: a DialogResult on the button closes it, and unloads
-                // this control, before the click is handled.
-                ParentForm.DialogResult = System.Windows.Forms.DialogResult.OK;
 
 
                 PWCommon.modDebug.TraceOut();
