@@ -100,6 +100,8 @@ Imports PWTests.ProgramRun
         entry.Visible = False
         Try
             Dim c As Control = CatalogueView()
+            Assert.True(Find(Of Control)(c, "pnlShowHidden").Visible)
+            If Find(Of CheckBox)(c, "chkShowHidden").Checked Then Click(c, "chkShowHidden")
             Assert.DoesNotContain("standindevice", Rows(c))
             Click(c, "chkShowHidden")
             Assert.Contains("standindevice", Rows(c))
