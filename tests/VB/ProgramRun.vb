@@ -6,7 +6,8 @@ Imports PWPO
 ''' program/, the frame, the kernel and every registered part; the user of the given role logs in
 ''' through the login window with an empty password (or logon, the test's own, logs in). Modal
 ''' windows take the actions queued in Modal, one each, once shown (a window still open after its
-''' action is closed); a progress window takes OnProgress once. The captions of the modal windows shown are in Shown.
+''' action is closed); a progress window takes OnProgress once. The captions of the modal windows
+''' shown are in Shown.
 ''' </summary>
 Public Class ProgramRun
     Implements IDisposable, IPACTwareUIKernelEvents
