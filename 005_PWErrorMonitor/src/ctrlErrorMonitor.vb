@@ -99,7 +99,9 @@ Public Class ctrlErrorMonitor
         End Try
         item4.SubItems.Add(txt2)
 
-        item4.SubItems.Add(ErrDesc.Description)
+        ' The list draws no line breaks, so the row shows the text on one line; the Tag keeps
+        ' it whole for the properties window and the saved file.
+        item4.SubItems.Add(Replace(Replace(ErrDesc.Description, vbCrLf, " "), vbLf, " ")).Tag = ErrDesc.Description
     End Sub
 
 #Region "IPACTwareControl"
@@ -272,7 +274,7 @@ Public Class ctrlErrorMonitor
             LItem = lsvData.Items(i)
             ' First line holds number, time stamp and source, separated by single spaces.
             PrintLine(hfile, LItem.Text & " " & LItem.SubItems(1).Text & " " & LItem.SubItems(2).Text)
-            tStr = LItem.SubItems(3).Text
+            tStr = LItem.SubItems(3).Tag
             ' Every line of a multi-line description is indented by four spaces.
             PrintLine(hfile, "    " & Replace(tStr, vbCrLf, vbCrLf & "    "))
         Next i

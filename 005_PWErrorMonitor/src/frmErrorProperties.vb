@@ -23,7 +23,7 @@ Friend Class frmErrorProperties
             txtNumber.Text = .Text
             txtDate.Text = .SubItems(1).Text
             txtSource.Text = .SubItems(2).Text
-            txtDescription.Text = .SubItems(3).Text
+            txtDescription.Text = .SubItems(3).Tag
 
         End With
 
