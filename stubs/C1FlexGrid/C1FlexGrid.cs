@@ -360,6 +360,13 @@ namespace C1.Win.C1FlexGrid
 
         internal void LayoutChanged() { m_LayoutDirty = true; Invalidate(); }
 
+        /// <summary>Keeps the cursor on its row when rows from index on move by the count.</summary>
+        internal void RowsShifted(int index, int by)
+        {
+            if (m_Row >= index) m_Row += by;
+            if (m_RowSel >= index) m_RowSel += by;
+        }
+
         internal void StructureChanged()
         {
             if (m_Row >= m_Rows.Count) m_Row = m_RowSel = -1;

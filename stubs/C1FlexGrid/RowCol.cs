@@ -348,6 +348,7 @@ namespace C1.Win.C1FlexGrid
             RowCol item = Create();
             m_Items.Insert(Math.Max(0, Math.Min(index, m_Items.Count)), item);
             Renumber();
+            if (this is RowCollection) m_Grid.RowsShifted(index, 1);
             m_Grid.StructureChanged();
             return item;
         }
@@ -356,6 +357,7 @@ namespace C1.Win.C1FlexGrid
         {
             m_Items.RemoveAt(index);
             Renumber();
+            if (this is RowCollection) m_Grid.RowsShifted(index + 1, -1);
             m_Grid.StructureChanged();
         }
 
