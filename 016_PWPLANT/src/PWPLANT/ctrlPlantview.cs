@@ -2155,7 +2155,15 @@ namespace PWPLANT
 							destnode = m_Source.PWBO3.Plant.GetPlantNode((string)gridData[hit.Row,CCOL_NODEID]);
 							if(destnode != null)
 							{
-								m_Source.PWBO3.Plant.MovePlantNode(destnode, null, sourcenode, ref reqid);
+								// The node goes after the target's last other child, where
+								// DoOnMovePlantNode shows it.
+								int level = gridData.Rows[hit.Row].Node.Level;
+								for(int i=hit.Row+1;i<gridData.Rows.Count && gridData.Rows[i].Node.Level > level;i++)
+								{
+									if(gridData.Rows[i].Node.Level == level+1 && (string)gridData[i,CCOL_NODEID] != sourcenode.id)
+										prevnode = m_Source.PWBO3.Plant.GetPlantNode((string)gridData[i,CCOL_NODEID]);
+								}
+								m_Source.PWBO3.Plant.MovePlantNode(destnode, prevnode, sourcenode, ref reqid);
 							}
 						}
 					}
