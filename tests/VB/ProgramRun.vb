@@ -25,8 +25,9 @@ Public Class ProgramRun
         Folder = ApplyProgramSettings()
         UI = New clsUIKernel(Main)
         Main.UIKernel = UI
-        ' The HART scan add-in reads its texts beside its assembly, which xunit runs from a copy.
-        IO.File.Copy(IO.Path.Combine(Folder, "Localization.xml"), IO.Path.Combine(IO.Path.GetDirectoryName(GetType(PWHARTScan.clsAddin).Assembly.Location), "Localization.xml"), True)
+        ' The HART scan add-in reads its texts beside its assembly, which xunit may run from a copy.
+        Dim texts As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(PWHARTScan.clsAddin).Assembly.Location), "Localization.xml")
+        If IO.Path.GetFullPath(texts) <> IO.Path.GetFullPath(IO.Path.Combine(Folder, "Localization.xml")) Then IO.File.Copy(IO.Path.Combine(Folder, "Localization.xml"), texts, True)
         ' As in the program, answers come back through the window thread's message loop.
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         m_Passwords = Enumerable.Range(0, 5).Select(Function(r) Password(r)).ToArray()
