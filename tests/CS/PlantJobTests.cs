@@ -27,7 +27,13 @@ public class PlantJobTests : IDisposable
         m_Grid = ProgramRun.Find<C1FlexGrid>(View(), "gridData");
     }
 
-    public void Dispose() { m_Run.Dispose(); }
+    public void Dispose()
+    {
+        // Closed again, so the next start does not reopen it.
+        if (View() != null)
+            m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Plant view");
+        m_Run.Dispose();
+    }
 
     private Form View()
     {

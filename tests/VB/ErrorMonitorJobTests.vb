@@ -10,6 +10,8 @@ Imports PWTests.ProgramRun
     Private ReadOnly m_Run As New ProgramRun
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' Closed again, so the next start does not reopen it.
+        If Monitor() IsNot Nothing Then m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Fehler-Monitor")
         m_Run.Dispose()
     End Sub
 
