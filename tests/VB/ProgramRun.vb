@@ -40,10 +40,21 @@ Public Class ProgramRun
         End If
         Modal.Enqueue(logon)
         UI.AddEventSink(Me)
+        ' Without a catalogue file the start scans the device catalogue itself and writes the file
+        ' at the scan's end; else it is scanned again (the file may be older than the parts).
+        Dim catalogue As New IO.FileInfo(IO.Path.Combine(Folder, "PACTWARE.CAT"))
+        Dim scanned As Boolean = Not catalogue.Exists
         Assert.True(UI.Start(New PWBO.clsPWBO))
         Assert.Empty(Modal)
         Main.Show()
-        Assert.True(CType(Kernel, IPACTwareAction).ScanDeviceCatalogue())
+        If scanned Then
+            Pump(Function()
+                     catalogue.Refresh()
+                     Return catalogue.Exists AndAlso catalogue.Length > 0
+                 End Function)
+        Else
+            Assert.True(CType(Kernel, IPACTwareAction).ScanDeviceCatalogue())
+        End If
         Pump()
     End Sub
 
