@@ -219,11 +219,13 @@ Public Class clsUIKernel
         Dim wnd As frmWindow
         Dim id As String
 
-        ' A window open for the same source, type and info is brought to the front, not opened twice.
-        wnd = m_Windows.Find(Function(w) w.WindowTyp = wtyp AndAlso w.Source Is src AndAlso w.UiTyp = uityp AndAlso w.UiTypInfo = typinfo)
-        If wtyp = PACTwareEnumWindowTyp.ID_WINDOW_MDI AndAlso wnd IsNot Nothing Then
-            wnd.Activate()
-            Return wnd.id
+        ' An MDI window open for the same source, type and info is brought to the front, not opened twice.
+        If wtyp = PACTwareEnumWindowTyp.ID_WINDOW_MDI Then
+            wnd = m_Windows.Find(Function(w) w.WindowTyp = wtyp AndAlso w.Source Is src AndAlso w.UiTyp = uityp AndAlso w.UiTypInfo = typinfo)
+            If wnd IsNot Nothing Then
+                wnd.Activate()
+                Return wnd.id
+            End If
         End If
         If wtyp <> PACTwareEnumWindowTyp.ID_WINDOW_PROGRESS Then
             If TypeOf src Is IPACTwareControlInformation Then

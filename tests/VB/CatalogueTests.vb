@@ -14,12 +14,6 @@ Imports PWTests.ProgramRun
         m_Run.Dispose()
     End Sub
 
-    Private ReadOnly Property Kernel As IPACTwareKernel
-        Get
-            Return m_Run.Kernel
-        End Get
-    End Property
-
     ''' <summary>Opens the docked catalogue view from the View menu; gives its window.</summary>
     Private Function View() As Form
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Device catalogue")
@@ -63,12 +57,12 @@ Imports PWTests.ProgramRun
         SelectTree(c, 0, "Stand-in Devices")
         Assert.Equal({"standinbusmaster", "standindevice"}, Rows(c).OrderBy(Function(n) n).ToArray())
         SelectRow(c, "standinbusmaster")
-        Assert.Same(CatalogueEntry(Kernel, "standinbusmaster"), Kernel.SelectedCatalogueNode)
+        Assert.Same(CatalogueEntry(m_Run.Kernel, "standinbusmaster"), m_Run.Kernel.SelectedCatalogueNode)
         Item(c, "mnModuleAdd").PerformClick()
         Pump()
-        Dim master As IPACTwareProjectNode = Kernel.Project.Collection.Item(1)
+        Dim master As IPACTwareProjectNode = m_Run.Kernel.Project.Collection.Item(1)
         Assert.Equal("standinbusmaster", master.CatalogueObject.Name)
-        Kernel.SelectedProjectNode = master
+        m_Run.Kernel.SelectedProjectNode = master
         SelectRow(c, "standindevice")
         Item(c, "mnModuleAdd").PerformClick()
         Pump()
@@ -78,7 +72,7 @@ Imports PWTests.ProgramRun
     <Fact> Public Sub AddDevicePickerOffersWhatFitsTheSelectedNodeAndAddsTheChosenEntry()
         Dim offered As List(Of String) = Nothing
         Dim master As IPACTwareProjectNode = m_Run.AddNode("standinbusmaster")
-        Kernel.SelectedProjectNode = master
+        m_Run.Kernel.SelectedProjectNode = master
         m_Run.Modal.Enqueue(Sub(f)
                                 offered = Rows(f)
                                 SelectRow(f, "standindevice")
@@ -91,15 +85,15 @@ Imports PWTests.ProgramRun
 
     <Fact> Public Sub UpdateFromTheMenuRescansWithProgressAndTheViewFollows()
         Dim c As Form = View()
-        Dim before As IPACTwareCatalogueNode = CatalogueEntry(Kernel, "standindevice")
+        Dim before As IPACTwareCatalogueNode = CatalogueEntry(m_Run.Kernel, "standindevice")
         Dim progress As Boolean
         m_Run.OnProgress = Sub(p) progress = True
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Update device catalogue")
         Assert.True(progress)
-        Assert.NotSame(before, CatalogueEntry(Kernel, "standindevice"))
+        Assert.NotSame(before, CatalogueEntry(m_Run.Kernel, "standindevice"))
         Assert.Contains("standindevice", Rows(c))
         SelectRow(c, "standindevice")
-        Assert.Same(CatalogueEntry(Kernel, "standindevice"), Kernel.SelectedCatalogueNode)
+        Assert.Same(CatalogueEntry(m_Run.Kernel, "standindevice"), m_Run.Kernel.SelectedCatalogueNode)
     End Sub
 
     <Fact> Public Sub EachTabFiltersByItsOwnKey()
@@ -121,8 +115,8 @@ Imports PWTests.ProgramRun
         SelectRow(c, "standindevice")
         Assert.False(Item(c, "mnModuleAdd").Enabled)
         ' As a drop of the entry onto the project adds it.
-        Assert.Equal(1, Dialogs(Sub() Assert.False(Kernel.Project.AddProjectNode("", "", CType(Kernel.SelectedCatalogueNode, IPACTwareDescriptor).id, Guid.NewGuid().ToString("B")))))
-        Assert.Equal(0, Kernel.Project.Collection.Count)
+        Assert.Equal(1, Dialogs(Sub() Assert.False(m_Run.Kernel.Project.AddProjectNode("", "", CType(m_Run.Kernel.SelectedCatalogueNode, IPACTwareDescriptor).id, Guid.NewGuid().ToString("B")))))
+        Assert.Equal(0, m_Run.Kernel.Project.Collection.Count)
         SelectRow(c, "standinbusmaster")
         Assert.True(Item(c, "mnModuleAdd").Enabled)
     End Sub
@@ -130,12 +124,12 @@ Imports PWTests.ProgramRun
     <Fact> Public Sub MaintenanceRoleMayNotAddNorSeeHiddenEntries()
         m_Run.Dispose()
         m_Run = New ProgramRun(2)
-        Assert.Equal(PACTwareEnumUserRole.ID_USER_MAINTENANCE, Kernel.UserRole)
+        Assert.Equal(PACTwareEnumUserRole.ID_USER_MAINTENANCE, m_Run.Kernel.UserRole)
         Dim c As Form = View()
         SelectRow(c, "standinbusmaster")
         Item(c, "mnModuleAdd").PerformClick()
         Pump()
-        Assert.Equal(0, Kernel.Project.Collection.Count)
+        Assert.Equal(0, m_Run.Kernel.Project.Collection.Count)
         Assert.False(Find(Of Control)(c, "pnlShowHidden").Visible)
     End Sub
 End Class

@@ -19,12 +19,6 @@ Imports PWTests.ProgramRun
         Password(CADMINISTRATOR, m_Passwords(1))
     End Sub
 
-    Private ReadOnly Property Kernel As IPACTwareKernel
-        Get
-            Return m_Run.Kernel
-        End Get
-    End Property
-
     ''' <summary>Queues the action for the next modal window; closed tells whether the window was closed right after it.</summary>
     Private Function OnModal(ByVal act As Action(Of Form)) As Func(Of Boolean)
         Dim closed As Boolean = False
@@ -93,10 +87,10 @@ Imports PWTests.ProgramRun
                                                    LogIn(f, CADMINISTRATOR, "admin1")
                                                End Sub)
         Assert.Equal({True, True}, refused)
-        Assert.Equal(PACTwareEnumUserRole.ID_USER_ADMINISTRATOR, Kernel.UserRole)
+        Assert.Equal(PACTwareEnumUserRole.ID_USER_ADMINISTRATOR, m_Run.Kernel.UserRole)
 
         ' As administrator the catalogue offers its hidden entries.
-        Dim entry As IPACTwareCatalogueNode = CatalogueEntry(Kernel, "standindevice")
+        Dim entry As IPACTwareCatalogueNode = CatalogueEntry(m_Run.Kernel, "standindevice")
         entry.Visible = False
         Try
             Dim c As Control = CatalogueView()
@@ -113,16 +107,16 @@ Imports PWTests.ProgramRun
 
     <Fact> Public Sub SaveQuestionCancelKeepsTheProjectNoDropsTheChangesYesSavesThem()
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".PW3")
-        Dim nodes As Integer = Kernel.Project.Collection.Count
-        Assert.True(CType(Kernel, IPACTwareAction).SaveProject(file))
+        Dim nodes As Integer = m_Run.Kernel.Project.Collection.Count
+        Assert.True(CType(m_Run.Kernel, IPACTwareAction).SaveProject(file))
         Try
             m_Run.AddNode("standinbusmaster")
             Dim closed As Func(Of Boolean) = OnModal(Sub(f) Click(f, "btCancel"))
             m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "New")
             Assert.True(closed())
-            Assert.Equal(file, Kernel.Project.Name)
-            Assert.Equal(nodes + 1, Kernel.Project.Collection.Count)
-            Assert.True(Kernel.Project.Changed)
+            Assert.Equal(file, m_Run.Kernel.Project.Name)
+            Assert.Equal(nodes + 1, m_Run.Kernel.Project.Collection.Count)
+            Assert.True(m_Run.Kernel.Project.Changed)
 
             ' No asks whether the changes are really dropped.
             closed = OnModal(Sub(f)
@@ -131,24 +125,24 @@ Imports PWTests.ProgramRun
                              End Sub)
             m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "New")
             Assert.True(closed())
-            Assert.Equal("", Kernel.Project.Name)
-            Assert.Equal(nodes, Kernel.Project.Collection.Count)
+            Assert.Equal("", m_Run.Kernel.Project.Name)
+            Assert.Equal(nodes, m_Run.Kernel.Project.Collection.Count)
 
-            Assert.True(CType(Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+            Assert.True(CType(m_Run.Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
             m_Run.AddNode("standinbusmaster")
             closed = OnModal(Sub(f) Click(f, "btYes"))
             m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "New")
             Assert.True(closed())
-            Assert.Equal(nodes, Kernel.Project.Collection.Count)
-            Assert.True(CType(Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
-            Assert.Equal(nodes + 1, Kernel.Project.Collection.Count)
+            Assert.Equal(nodes, m_Run.Kernel.Project.Collection.Count)
+            Assert.True(CType(m_Run.Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+            Assert.Equal(nodes + 1, m_Run.Kernel.Project.Collection.Count)
         Finally
             IO.File.Delete(file)
         End Try
     End Sub
 
     <Fact> Public Sub CancelInCatalogueAdministrationAndAddDeviceAndInfoOkCloseOnlyTheirWindow()
-        Dim nodes As Integer = Kernel.Project.Collection.Count
+        Dim nodes As Integer = m_Run.Kernel.Project.Collection.Count
         Dim windows As Integer = m_Run.UI.Count
         ' Cancel drops what was changed: no entry is hidden.
         Dim closed As Func(Of Boolean) = OnModal(Sub(f)
@@ -157,12 +151,12 @@ Imports PWTests.ProgramRun
                                                  End Sub)
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "Catalogue administration...")
         Assert.True(closed())
-        Assert.True(CatalogueEntry(Kernel, "standinbusmaster").Visible)
+        Assert.True(CatalogueEntry(m_Run.Kernel, "standinbusmaster").Visible)
 
         closed = OnModal(Sub(f) Click(f, "btCancel"))
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Add device...")
         Assert.True(closed())
-        Assert.Equal(nodes, Kernel.Project.Collection.Count)
+        Assert.Equal(nodes, m_Run.Kernel.Project.Collection.Count)
         Assert.Equal(windows, m_Run.UI.Count)
 
         Dim c As Control = CatalogueView()
@@ -181,10 +175,10 @@ Imports PWTests.ProgramRun
                                                      Click(f, "chkError")
                                                      Click(f, "btOK")
                                                  End Sub)
-        CType(Kernel, IPACTwareErrorHandler).Add(node, "first")
+        CType(m_Run.Kernel, IPACTwareErrorHandler).Add(node, "first")
         m_Run.Pump()
         Assert.True(closed())
-        CType(Kernel, IPACTwareErrorHandler).Add(node, "again")
+        CType(m_Run.Kernel, IPACTwareErrorHandler).Add(node, "again")
         m_Run.Pump()
         Assert.Equal(shown + 1, m_Run.Shown.Count)
     End Sub

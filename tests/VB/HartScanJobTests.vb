@@ -12,6 +12,8 @@ Imports PWTests.ProgramRun
     Implements IDisposable
 
     Private Const CADDIN As String = "{1595CDAE-B828-438b-96C3-731627ED702D}"
+    ''' <summary>The tree after a full scan of the stand-in network, each device with its best DTM.</summary>
+    Private Shared ReadOnly CFULLTREE As String() = {"standinhartcomm HART", " [0] COM1", "  <0> standinhartpressure", "  <1> standinharttemp2", " [1] COM2", "  <2> LT-300", "  <3> FT-400"}
     Private ReadOnly m_Run As New ProgramRun
     Private ReadOnly m_UI As clsUIKernel = m_Run.UI
     Private ReadOnly m_Addin As IPACTwareAddinKernel
@@ -25,12 +27,6 @@ Imports PWTests.ProgramRun
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Run.Dispose()
     End Sub
-
-    Private ReadOnly Property Kernel As IPACTwareKernel
-        Get
-            Return m_Run.Kernel
-        End Get
-    End Property
 
     ''' <summary>Adds the stand-in HART communication DTM at the project's root.</summary>
     Private Sub AddCommDtm()
@@ -102,7 +98,7 @@ Imports PWTests.ProgramRun
         Assert.Contains("HART Scan", Find(Of TextBox)(wnd, "txtAboutText").Text)
         Options(wnd, "chkConnectBefore")
         Scan(wnd)
-        Assert.Equal({"standinhartcomm HART", " [0] COM1", "  <0> standinhartpressure", "  <1> standinharttemp2", " [1] COM2", "  <2> LT-300", "  <3> FT-400"}, Tree(wnd))
+        Assert.Equal(CFULLTREE, Tree(wnd))
         Assert.Equal(PWHARTScan.enumMatchingQuality.Best, Quality(wnd, "PT-100"))
         Assert.Equal(PWHARTScan.enumMatchingQuality.BestByDevRevLev, Quality(wnd, "TT-200"))
         Assert.Equal(PWHARTScan.enumMatchingQuality.Poor, Quality(wnd, "LT-300"))
@@ -111,7 +107,7 @@ Imports PWTests.ProgramRun
 
     ''' <summary>The project's nodes as "parent's catalogue name > catalogue name online state" lines.</summary>
     Private Function ProjectNodes() As String()
-        Dim nodes As IPACTwareProjectNodeCollection = Kernel.Project.Collection
+        Dim nodes As IPACTwareProjectNodeCollection = m_Run.Kernel.Project.Collection
         Return Enumerable.Range(1, nodes.Count).Select(Function(i) nodes.Item(i)) _
             .Select(Function(n) If(n.Parents.Count = 0, "", n.Parents.Item(1).CatalogueObject.Name & " > ") & n.CatalogueObject.Name & " " & n.OnlineState.ToString()).ToArray()
     End Function
@@ -157,15 +153,15 @@ Imports PWTests.ProgramRun
         Assert.Equal(count, m_UI.Count)
         Options(wnd, "chkConnectBefore")
         Scan(wnd)
-        Assert.Equal({"standinhartcomm HART", " [0] COM1", "  <0> standinhartpressure", "  <1> standinharttemp2", " [1] COM2", "  <2> LT-300", "  <3> FT-400"}, Tree(wnd))
+        Assert.Equal(CFULLTREE, Tree(wnd))
     End Sub
 
     <Fact> Public Sub DownloadOfAChannelInTheUpDownloadManagerConnectsAndEndsWithAResult()
         AddCommDtm()
         ' The second channel (its tag BUS1) with a device; the communication DTM stays offline.
-        Dim channel As IPACTwareProjectNode = Kernel.Project.Collection.Item(3)
+        Dim channel As IPACTwareProjectNode = m_Run.Kernel.Project.Collection.Item(3)
         m_Run.AddNode("standinhartpressure", channel)
-        Kernel.SelectedProjectNode = channel
+        m_Run.Kernel.SelectedProjectNode = channel
         Dim states As String() = Nothing
         ' The manager is the add-in's own dialog: the timer works in it once it is open.
         Dim t As New Timer With {.Interval = 50}
@@ -190,20 +186,6 @@ Imports PWTests.ProgramRun
         Assert.Equal({"BUS1 Success", "TAG1 "}, states)
     End Sub
 
-    ''' <summary>Types the file's name into the next file window and clicks its Open or Save.</summary>
-    Private Shared Sub FileName(ByVal file As String)
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault()
-                               Dim names As ComboBox() = f.Controls.OfType(Of ComboBox).Where(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).ToArray()
-                               If names.Length = 0 Then Return
-                               t.Dispose()
-                               names(0).Text = file
-                               f.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open" OrElse b.Text.Replace("&", "") = "Save").PerformClick()
-                           End Sub
-        t.Start()
-    End Sub
-
     <Fact> Public Sub AReopenedProjectShowsBothChannelsOfTheCommunicationDtm()
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "hart" & Guid.NewGuid().ToString("N") & ".PW3")
         AddCommDtm()
@@ -212,12 +194,12 @@ Imports PWTests.ProgramRun
         FileName(file)
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "Open...")
         IO.File.Delete(file)
-        Dim nodes As IPACTwareProjectNodeCollection = Kernel.Project.Collection
+        Dim nodes As IPACTwareProjectNodeCollection = m_Run.Kernel.Project.Collection
         Assert.Equal({"standinhartcomm HART", "COM1", "COM2"}, Enumerable.Range(1, nodes.Count).Select(Function(i) nodes.Item(i).Caption))
         Dim wnd As Form = OpenScan()
         Options(wnd, "chkConnectBefore")
         Scan(wnd)
-        Assert.Equal({"standinhartcomm HART", " [0] COM1", "  <0> standinhartpressure", "  <1> standinharttemp2", " [1] COM2", "  <2> LT-300", "  <3> FT-400"}, Tree(wnd))
+        Assert.Equal(CFULLTREE, Tree(wnd))
     End Sub
 
     <Fact> Public Sub StopAndCancelEndTheScanAndAMuteDeviceIsCountedInTheLog()
@@ -251,9 +233,9 @@ Imports PWTests.ProgramRun
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "hart" & Guid.NewGuid().ToString("N") & ".PW3")
         Dim wnd As Form = OpenScan()
         Options(wnd, "chkConnectBefore", "chkAddFound", "chkConnectAfter", "chkUpload")
-        Assert.True(CType(Kernel, IPACTwareAction).SaveProject(file))
+        Assert.True(CType(m_Run.Kernel, IPACTwareAction).SaveProject(file))
         Options(wnd, "chkConnectBefore")
-        Assert.True(CType(Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+        Assert.True(CType(m_Run.Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
         Pump()
         Assert.Equal({True, True, True, False}, {"chkAddFound", "chkConnectAfter", "chkUpload", "chkAutoScan"}.Select(Function(n) Find(Of CheckBox)(wnd, n).Checked))
         IO.File.Delete(file)

@@ -49,23 +49,6 @@ Imports PWTests.ProgramRun
         Assert.Equal(4, plain)
     End Sub
 
-    ''' <summary>Picks the file in the next file dialog, as a user types its name and clicks Open.</summary>
-    Private Shared Sub PickFile(ByVal file As String)
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms
-                                   Dim name As ComboBox = f.Controls.OfType(Of ComboBox)().FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                                   If name IsNot Nothing Then
-                                       t.Dispose()
-                                       name.Text = file
-                                       Answer("Open")
-                                       Exit For
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
-    End Sub
-
     <Fact> Public Sub OpeningAnOldProjectFileReportsTheFailureAndTheProgramGoesOn()
         Dim node As IPACTwareProjectNode = m_Run.AddNode("standinbusmaster")
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "MenuJobTests.PW")
@@ -78,7 +61,7 @@ Imports PWTests.ProgramRun
                                 Click(f, "btNo")
                             End Sub)
         m_Run.Modal.Enqueue(Sub(f) report = Find(Of Control)(f, "txtMsg").Text)
-        PickFile(file)
+        FileName(file)
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "Open...")
         Pump(Function() m_Run.UI.Count = windows)
         Assert.Contains("MenuJobTests.PW", report)

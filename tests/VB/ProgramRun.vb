@@ -142,6 +142,20 @@ Public Class ProgramRun
         t.Start()
     End Sub
 
+    ''' <summary>Types the file's name into the next file window and clicks its Open or Save.</summary>
+    Public Shared Sub FileName(ByVal file As String)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault()
+                               Dim names As ComboBox() = f.Controls.OfType(Of ComboBox).Where(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).ToArray()
+                               If names.Length = 0 Then Return
+                               t.Dispose()
+                               names(0).Text = file
+                               f.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open" OrElse b.Text.Replace("&", "") = "Save").PerformClick()
+                           End Sub
+        t.Start()
+    End Sub
+
     ' The frame's events.
     Public Sub OnShowModalWindow(ByVal seqid As String, ByVal wnd As IPACTwareWindow) Implements IPACTwareUIKernelEvents.OnShowModalWindow
         Dim f As Form = CType(wnd, Form)
