@@ -188,6 +188,7 @@ Partial Public Class ctrlOptions
 			' only for setting password
 			m_Passwords(ind) = bufPwd
 		End If
+		fChangePwd.Dispose()
 
 	End Sub
 

@@ -64,6 +64,7 @@ Imports PWTests.ProgramRun
         FileName(file)
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_FILE, "Open...")
         Pump(Function() m_Run.UI.Count = windows)
+        GC.Collect() : GC.WaitForPendingFinalizers()
         Assert.Contains("MenuJobTests.PW", report)
         Assert.Equal(windows, m_Run.UI.Count)
         Assert.Same(node, m_Run.Kernel.Project.Collection.Item(1))
