@@ -2,7 +2,11 @@ Option Strict Off
 Option Explicit On 
 Public Module clsInifile
 	''' <summary>
-	''' Managed stand-ins for the kernel32 profile calls, reading and writing the same INI format:
+	''' ANSI variants, so non-ANSI characters do not survive.
+	''' </summary>
+	Public Declare Function WritePrivateProfileString Lib "kernel32"  Alias "WritePrivateProfileStringA"(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+	''' <summary>
+	''' Managed stand-ins for the kernel32 profile read, reading the same INI format:
 	''' [section] lines, key=value lines, ';' comments, section and key names without regard to
 	''' case, one pair of enclosing quotes stripped from a value. Files are read as ANSI (code page
 	''' 1252). Backslashes in the path are taken as the platform's separator. Unlike the kernel32
@@ -65,6 +69,16 @@ Public Module clsInifile
 		lpReturnedString = value & Chr(0) & Mid(lpReturnedString, Len(value) + 2)
 		Return Len(value)
 	End Function
+
+  Public Function SaveSettingIni(ByRef INIFILE As String, ByRef section As String, ByRef key As String, ByRef setting As String) As Boolean
+    Try
+      WritePrivateProfileString(section, key, setting, INIFILE)
+      ' Reflects only whether the call raised an exception, not the API's return value.
+      SaveSettingIni = True
+    Catch ex As Exception
+      SaveSettingIni = False
+    End Try
+  End Function
 
   Public Sub GetIniString(ByRef INIFILE As String, ByRef section As String, ByRef setting As String, ByRef defval As String, ByRef entry As String)
     Dim dummy As String

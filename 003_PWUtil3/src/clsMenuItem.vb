@@ -16,6 +16,9 @@ Partial Public Class clsMenuItem
             m_delCallback = Value
         End Set
     End Property
+    Public Sub SetCaption(ByVal sCaption As String)
+        m_Caption = sCaption
+    End Sub
     Public Sub SetChecked(ByVal bChecked As Boolean)
         m_Checked = bChecked
     End Sub

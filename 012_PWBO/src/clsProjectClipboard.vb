@@ -831,7 +831,8 @@ Class clsProjectConnectHelper
     ''' <summary>
     ''' Advances the connect chain by one node. Nodes are popped from the front of m_Col, and those
     ''' not DISCONNECTED or UNKNOWN are skipped. A failed connect, a cancel or an empty list ends
-    ''' the chain: the progress window closes and the helper disposes itself.
+    ''' the chain: the progress window closes and the helper disposes itself. A last node that was
+    ''' connected already with a parent is then reported as connected.
     ''' </summary>
     Private Sub ConnectNextNode(ByVal success As Boolean)
         Dim iprojnodeint As PWID.IPACTwareProjectNodeInt

@@ -157,8 +157,8 @@ Public Class clsAction
 
         CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentnode, prjnode, True)
 
-        'Remove all DTM in DTM tree if they are not linked to a node (a parent of another device
-        ' object has no DTM tree)
+        'Remove all DTM in DTM tree if they are not linked to a node
+        'A parent of another device object has no DTM tree.
         If TypeOf actiondata.ParentNode Is clsProjectNode Then
             RemoveUnusedDtms(actiondata.ParentNode)
         End If
@@ -384,8 +384,8 @@ ErrorHandler:
             LoadNewChildDtms(prjnode)
         End If
 
-        'Remove all DTM in DTM tree if they are not linked to a node (a parent of another device
-        ' object has no DTM tree)
+        'Remove all DTM in DTM tree if they are not linked to a node
+        'A parent of another device object has no DTM tree.
         If TypeOf actiondata.ParentNode Is clsProjectNode Then
             RemoveUnusedDtms(actiondata.ParentNode)
         End If

@@ -108,7 +108,10 @@ Public Class frmWindow
         Close()
         ' Mono leaves a modal window open that is closed while another one above it runs: it is
         ' hidden, and the windows its ShowDialog disabled are enabled as a close does.
-        If Modal AndAlso Visible Then Hide() : OnFormClosed(New FormClosedEventArgs(CloseReason.None))
+        If Modal AndAlso Visible Then
+            Hide()
+            OnFormClosed(New FormClosedEventArgs(CloseReason.None))
+        End If
         Return True
     End Function
 

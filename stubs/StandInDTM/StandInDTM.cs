@@ -3,7 +3,7 @@
 // device DTM, "StandInDTM.BusMaster" a bus master (communication DTM) that adds device children,
 // "StandInDTM.DeviceView" their parameter view control. Parameters are kept in memory; each DTM
 // simulates its device: the device's values change only through a download, an upload reads
-// them back. Catalogue entries: settings.fragment beside this file; protocols: PWIDL.INI.
+// them back. Catalogue entries: 019_PWPO/src/PWPO.settings; protocols: PWIDL.INI.
 using System;
 using System.Collections;
 using System.Runtime.InteropServices;

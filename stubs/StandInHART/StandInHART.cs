@@ -5,7 +5,7 @@
 // and describes its device type (IDtmInformation). A channel answers the FDT topology scan, connect,
 // HART command-0 transaction and disconnect from Network, each answer posted to the UI thread as a
 // DTM would send it later. "StandInHART.Device" is a HART device DTM; its catalogue entry's name
-// selects the device type it describes (Catalogue). Registry entries: settings.fragment beside this file.
+// selects the device type it describes (Catalogue). Registry entries: 019_PWPO/src/PWPO.settings.
 using System;
 using System.Collections;
 using System.Collections.Generic;

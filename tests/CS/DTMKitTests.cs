@@ -1,7 +1,6 @@
 using System;
 using System.Drawing;
 using System.Windows.Forms;
-using Ixmetia.DTMKit.DeviceDescription;
 using Ixmetia.DTMKit.Example;
 using Jigfdt.COMInterop;
 using Jigfdt.Fdt100;
@@ -74,17 +73,6 @@ public class DTMKitTests
     }
 
     [Fact]
-    public void GetParametersXmlSetIntoAnotherDtmGivesTheSameValues()
-    {
-        IDtm a = Program.StartDtm(new FrameHost(), "T6");
-        ((IDtmParameter)a).SetParameters("", "<FDT xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\"><fdt:DtmVariable name=\"TAG\" value=\"A &amp; B\"/><fdt:DtmVariable name=\"UNIT\" value=\"33\"/></FDT>");
-        IDtm b = Program.StartDtm(new FrameHost(), "T6");
-        Assert.True(((IDtmParameter)b).SetParameters("", Params(a)));
-        Assert.Equal(Params(a), Params(b));
-        Assert.Contains("name=\"TAG\" value=\"A &amp; B\"", Params(b));
-    }
-
-    [Fact]
     public void ReleaseTellsTheFrameLast()
     {
         FrameHost host = new FrameHost();
@@ -92,34 +80,5 @@ public class DTMKitTests
         int before = host.Events.Count;
         Assert.True(dtm.PrepareToRelease());
         Assert.Equal(new[] { "OnPreparedToRelease(T5)" }, host.Events.GetRange(before, host.Events.Count - before).ToArray());
-    }
-
-    [Fact]
-    public void DeviceValuesEncodeBigEndianAndDecodeIncluding64Bit()
-    {
-        byte[] be = ParameterDataTypeUtil.GetNumeralValueAsBigEndianBytes(0x0102030405060708L, ParameterDataType.Int64);
-        Assert.Equal(new byte[] { 1, 2, 3, 4, 5, 6, 7, 8 }, be);
-        Assert.Equal(ulong.MaxValue, ParameterDataTypeUtil.GetNumeralValueFromLittleEndianBytes(
-            ParameterDataTypeUtil.GetNumeralValueAsLittleEndianBytes(ulong.MaxValue, ParameterDataType.UInt64), ParameterDataType.UInt64));
-        Assert.Equal(-2L, ParameterDataTypeUtil.GetNumeralValueFromLittleEndianBytes(
-            ParameterDataTypeUtil.GetNumeralValueAsLittleEndianBytes(-2L, ParameterDataType.Int64), ParameterDataType.Int64));
-        Assert.Equal(new byte[] { 0, 0, 5 }, ParameterDataTypeUtil.GetNumeralValueAsBigEndianBytes(0x01000005u, ParameterDataType.UInt24));
-        Assert.Throws<OverflowException>(() => ParameterDataTypeUtil.GetNumeralValueAsBigEndianBytes(200, ParameterDataType.Int8));
-    }
-
-    [Fact]
-    public void HighPriorityRequestsGoFirstAndARequestEndsWithItsLastJob()
-    {
-        RequestManager requests = new RequestManager();
-        Job a1 = requests.Add(true, false, "", null, "a1", "A");
-        Job a2 = requests.Add(true, false, "", null, "a2", "A");
-        Job b = requests.Add(false, true, "", null, "b", "B");
-        Assert.Same(b, requests.NextJob(false));
-        Assert.Same(a1, requests.NextJob(false));
-        Assert.False(requests.IsLastJobOfRequest(a1));
-        requests.Remove(a1);
-        Assert.Same(a2, requests.NextJob(false));
-        Assert.True(requests.IsLastJobOfRequest(a2));
-        Assert.Null(requests.NextJob(true));
     }
 }

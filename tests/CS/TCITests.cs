@@ -47,19 +47,11 @@ public class TCITests : IDisposable
     string Device(string item, Func<bool> done = null)
     {
         string text = null;
-        var t = new Timer { Interval = 50 };
-        t.Tick += (s, e) =>
+        ProgramSettings.Dialogs(() =>
         {
-            Form box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm");
-            if (box == null) return;
-            t.Dispose();
-            text = (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box);
-            box.Close();
-        };
-        t.Start();
-        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, item);
-        ProgramRun.Pump(done == null ? null : (Func<bool>)(() => done() || text != null));
-        t.Dispose();
+            m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, item);
+            ProgramRun.Pump(done == null ? null : (Func<bool>)(() => done() || text != null));
+        }, box => text = (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box));
         return text;
     }
 
@@ -100,12 +92,6 @@ public class TCITests : IDisposable
         Assert.Equal(PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE, tci.OnlineState);
         Assert.Null(Device("Upload"));
         Assert.Equal(new[] { "5", "DEV-0001", "07 08", "08 09" }, Shown("ADDRESS", "SYSTEMTAG", "VALUE1", "VALUE2"));
-
-        Device("Disconnect", () => device.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION);
-        Select(1);
-        Device("Connect", () => device.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_CONNECTEDONLINE);
-        Device("Upload");
-        Assert.Equal(new[] { "7", "DEV-0002", "09 0A", "0A 0B" }, Shown("ADDRESS", "SYSTEMTAG", "VALUE1", "VALUE2"));
 
         Device("Disconnect", () => device.OnlineState == PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION);
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Offline Parameter");

@@ -22,18 +22,12 @@ public class UpDownloadTests : IDisposable
         m_Run.Kernel.SelectedProjectNode = node;
         Exception failed = null;
         bool shown = false;
-        var t = new Timer { Interval = 50 };
-        t.Tick += delegate
+        ProgramSettings.Dialogs(() => m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager"), f =>
         {
-            var f = Application.OpenForms.Cast<Form>().LastOrDefault(x => x.Name == "MainForm");
-            if (f == null) return;
-            t.Dispose();
             shown = true;
             try { act(f, ProgramRun.Find<C1FlexGrid>(f, "fgTree")); } catch (Exception e) { failed = e; }
             ProgramRun.Click(f, "bClose");
-        };
-        t.Start();
-        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager");
+        });
         Assert.True(shown);
         if (failed != null) throw new Exception("in the dialog", failed);
     }
@@ -73,13 +67,10 @@ public class UpDownloadTests : IDisposable
             // the bus master's protocol checks the devices that use it
             ProgramRun.Find<C1FlexGrid>(f, "fgProtocols")[1, 1] = true;
             ProgramRun.Click(f, "rbErrStop");
-            // the kernel tells of the failed connect
-            ProgramRun.Answer("OK");
+            // the kernel tells of the failed connect, in a message box that is closed
             Run(f, "bDownload");
             Assert.Equal(new[] { " Connected - Online", "Error No Connection", " No Connection" }, Results(g));
-            ProgramRun.Answer("OK");
             ProgramRun.Click(f, "rbErrContinue");
-            ProgramRun.Answer("OK");
             Run(f, "bDownload");
             Assert.Equal(new[] { " Connected - Online", "Error No Connection", "Success No Connection" }, Results(g));
         });

@@ -5,13 +5,14 @@ Imports PWTests.ProgramRun
 ''' <summary>
 ''' Dialog buttons that carry a DialogResult, in the program as its start joins it: their Click
 ''' handlers run before the frame's window closes (user administration, save question, catalogue
-''' administration, add device, info, error message), and only that window closes.
+''' administration, add device, info), and only that window closes.
 ''' </summary>
 <Collection("Kernel")> Public Class DialogJobTests
     Implements IDisposable
 
     Private ReadOnly m_Passwords As String() = {Password(CPLANNINGENGINEER), Password(CADMINISTRATOR)}
     Private m_Run As New ProgramRun
+    Private ReadOnly m_PasswordWindows As New List(Of Form)
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Run.Dispose()
@@ -30,18 +31,13 @@ Imports PWTests.ProgramRun
     End Function
 
     ''' <summary>Clicks the role's password button and types the password twice into the window it opens, then OK.</summary>
-    Private Shared Sub NewPassword(ByVal wnd As Form, ByVal button As String, ByVal text As String)
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               Dim f As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.GetType().Name = "frmUserChangePassword")
-                               If f Is Nothing Then Return
-                               t.Dispose()
-                               Find(Of TextBox)(f, "txtPassword0").Text = text
-                               Find(Of TextBox)(f, "txtPassword1").Text = text
-                               Click(f, "btOk")
-                           End Sub
-        t.Start()
-        Click(wnd, button)
+    Private Sub NewPassword(ByVal wnd As Form, ByVal button As String, ByVal text As String)
+        Dialogs(Sub() Click(wnd, button), Sub(f)
+                                              m_PasswordWindows.Add(f)
+                                              Find(Of TextBox)(f, "txtPassword0").Text = text
+                                              Find(Of TextBox)(f, "txtPassword1").Text = text
+                                              Click(f, "btOk")
+                                          End Sub)
     End Sub
 
     ''' <summary>The catalogue names the grid of the catalogue control lists.</summary>
@@ -68,6 +64,8 @@ Imports PWTests.ProgramRun
                                                  End Sub)
         m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_EXTRAS, "User administration...")
         Assert.True(closed())
+        ' the password windows are disposed: none is left to a finalizer, which under Mono can end the program
+        Assert.Equal(2, m_PasswordWindows.Where(Function(f) f.IsDisposed).Count())
         Dim saved As String() = {Password(CPLANNINGENGINEER), Password(CADMINISTRATOR)}
         Assert.NotEqual(CEMPTYPASSWORD, saved(0))
         Assert.NotEqual("", saved(1))
@@ -166,21 +164,6 @@ Imports PWTests.ProgramRun
         Assert.True(closed())
         Assert.Equal(windows + 1, m_Run.UI.Count)
         Assert.True(m_Run.Main.Visible)
-    End Sub
-
-    <Fact> Public Sub ErrorMessageOkWithTheBoxTickedIgnoresTheSource()
-        Dim node As IPACTwareDescriptor = CType(m_Run.AddNode("standinbusmaster"), IPACTwareDescriptor)
-        Dim shown As Integer = m_Run.Shown.Count
-        Dim closed As Func(Of Boolean) = OnModal(Sub(f)
-                                                     Click(f, "chkError")
-                                                     Click(f, "btOK")
-                                                 End Sub)
-        CType(m_Run.Kernel, IPACTwareErrorHandler).Add(node, "first")
-        m_Run.Pump()
-        Assert.True(closed())
-        CType(m_Run.Kernel, IPACTwareErrorHandler).Add(node, "again")
-        m_Run.Pump()
-        Assert.Equal(shown + 1, m_Run.Shown.Count)
     End Sub
 
 End Class

@@ -1,4 +1,3 @@
-Imports Microsoft.Win32
 Imports PWID
 Imports PWPO
 Imports PWTests.ProgramRun
@@ -163,26 +162,17 @@ Imports PWTests.ProgramRun
         m_Run.AddNode("standinhartpressure", channel)
         m_Run.Kernel.SelectedProjectNode = channel
         Dim states As String() = Nothing
-        ' The manager is the add-in's own dialog: the timer works in it once it is open.
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               Dim f As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Text = "Up-/Download-Manager")
-                               If f Is Nothing Then Return
-                               t.Dispose()
-                               Dim g As Object = Find(Of Control)(f, "fgTree")
-                               Dim rows As IEnumerable(Of Integer) = Enumerable.Range(1, CInt(g.Rows.Count) - 1)
-                               Try
-                                   ' The first row is the channel the menu was opened for.
-                                   g.Item(1, 1) = True
-                                   Click(f, "bDownload")
-                                   Pump(Function() CStr(g.Item(1, 5)) <> "Active")
-                                   states = rows.Select(Function(r) CStr(g.Item(r, "NAME")) & " " & CStr(g.Item(r, 5))).ToArray()
-                               Finally
-                                   Click(f, "bClose")
-                               End Try
-                           End Sub
-        t.Start()
-        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager")
+        ' The manager is the add-in's own dialog.
+        Dialogs(Sub() m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Up-/Download-Manager"),
+                Sub(f)
+                    Dim g As Object = Find(Of Control)(f, "fgTree")
+                    ' The first row is the channel the menu was opened for.
+                    g.Item(1, 1) = True
+                    Click(f, "bDownload")
+                    Pump(Function() CStr(g.Item(1, 5)) <> "Active")
+                    states = Enumerable.Range(1, CInt(g.Rows.Count) - 1).Select(Function(r) CStr(g.Item(r, "NAME")) & " " & CStr(g.Item(r, 5))).ToArray()
+                    Click(f, "bClose")
+                End Sub)
         Assert.Equal({"BUS1 Success", "TAG1 "}, states)
     End Sub
 

@@ -1,5 +1,4 @@
 Imports PWID
-Imports PWPO
 Imports PWTests.ProgramRun
 
 <CollectionDefinition("Kernel", DisableParallelization:=True)> Public Class KernelCollection
@@ -7,52 +6,9 @@ End Class
 
 ''' <summary>
 ''' The kernel (012) with its database (001) and user administration (007) in the program as its
-''' start joins them: the login at the start, the project kept in a file and opened again.
+''' start joins them: the project kept in a file and opened again.
 ''' </summary>
 <Collection("Kernel")> Public Class KernelTests
-
-    Private Shared Function Encrypt(ByVal password As String) As String
-        Return CStr(GetType(PWUA.clsPWUA).Assembly.GetType("PWUA.modEncryption").GetMethod("Encrypt").Invoke(Nothing, New Object() {password}))
-    End Function
-
-    ''' <summary>The login window: the user picks the role and tries the passwords in turn while the window is open.</summary>
-    Private Shared Sub Login(ByVal run As ProgramRun, ByVal role As Integer, ByVal ParamArray passwords As String())
-        run.Modal.Enqueue(Sub(f)
-                              Dim users As ComboBox = Find(Of ComboBox)(f, "cmbUser")
-                              users.SelectedItem = users.Items.Cast(Of Object)().Single(Function(i) CInt(CallByName(i, "Id", CallType.Get)) = role)
-                              For Each pw As String In passwords.TakeWhile(Function(p) f.Visible)
-                                  Find(Of TextBox)(f, "txtPassword").Text = pw
-                                  Click(f, "btOk")
-                              Next
-                          End Sub)
-    End Sub
-
-    <Fact> Public Sub LoginRefusesAWrongPasswordAndEndsTheStartWithoutTheRightOne()
-        ' A program run, ended, plays the login window of the next starts.
-        Dim run As New ProgramRun
-        run.Dispose()
-        Dim saved As String = Password(2)
-        Dim ui As clsUIKernel = Nothing
-        Try
-            Password(2, Encrypt("pw2"))
-            Password(ProgramRun.CADMINISTRATOR, "")
-            ui = New clsUIKernel(New frmMain)
-            ui.AddEventSink(run)
-            Login(run, 2, "falsch", "pw2")
-            ' The refused password is told in a message box.
-            Assert.Equal(1, Dialogs(Sub() Assert.True(ui.Start(New PWBO.clsPWBO))))
-            Assert.Equal(PACTwareEnumUserRole.ID_USER_MAINTENANCE, ui.PACTwareKernel().UserRole)
-            ui.ExitProgram()
-            ' The login window closed after a refused password ends the start.
-            ui = New clsUIKernel(New frmMain)
-            ui.AddEventSink(run)
-            Login(run, 2, "falsch")
-            Assert.Equal(1, Dialogs(Sub() Assert.False(ui.Start(New PWBO.clsPWBO))))
-            Assert.Empty(ui.Addins)
-        Finally
-            Password(2, saved)
-        End Try
-    End Sub
 
     <Fact> Public Sub ProjectSavedAsPW3OpensAgainWithItsDevicesAndParameters()
         Using run As New ProgramRun

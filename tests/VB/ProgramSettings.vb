@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 
 ''' <summary>The program's registry as its start writes it, for the tests that start the program.</summary>
-Module ProgramSettings
+Public Module ProgramSettings
     ''' <summary>The encrypted empty password.</summary>
     Public Const CEMPTYPASSWORD As String = "HDJIKPEPJLGAJQMGKLIJJKJHGPLHIFNJ"
 
