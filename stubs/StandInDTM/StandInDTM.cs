@@ -16,6 +16,8 @@ namespace StandInDTM
     {
         /// <summary>The simulated device's own values, by parameter name.</summary>
         protected readonly Hashtable m_Device = new Hashtable();
+        /// <summary>Where upload and download find the device's values; the DTM's own device here.</summary>
+        protected virtual Hashtable Memory { get { return m_Device; } }
         private PACTwareConfigDTMs m_Childs = new ConfigDTMs();
 
         protected abstract string Nicname { get; }
@@ -122,14 +124,14 @@ namespace StandInDTM
         public void DownloadParameter(PACTwareConfigDTM ctrl, PACTwareParameters pars)
         {
             if (!Connected) throw new InvalidOperationException("not connected");
-            foreach (PACTwareParameter p in Parameter) m_Device[p.name] = p.value;
+            foreach (PACTwareParameter p in Parameter) Memory[p.name] = p.value;
         }
 
         /// <summary>Reads the device's values back into the parameters.</summary>
         public void UploadParameter(PACTwareConfigDTM ctrl, PACTwareParameters pars)
         {
             if (!Connected) throw new InvalidOperationException("not connected");
-            foreach (PACTwareParameter p in Parameter) if (m_Device.ContainsKey(p.name)) p.value = m_Device[p.name];
+            foreach (PACTwareParameter p in Parameter) if (Memory.ContainsKey(p.name)) p.value = Memory[p.name];
             if (DTMEvent != null) DTMEvent.Change(this);
         }
 

@@ -19,11 +19,14 @@ namespace StandInHART
     /// <summary>One simulated HART field device.</summary>
     public class HartDevice
     {
-        public int ShortAddress; public string Tag; public int ManufacturerId; public int DeviceType;
+        public int ShortAddress; public int ManufacturerId; public int DeviceType;
         public int CommandRevision = 5; public int DeviceRevision; public int SoftwareRevision = 1; public int HardwareRevision = 2;
         public int DeviceId;
         /// <summary>A mute device answers the scan but not a connect.</summary>
         public bool Mute;
+        /// <summary>The device's values by DTM parameter name: its tag, and what a download wrote.</summary>
+        public readonly Hashtable Values = new Hashtable();
+        public string Tag { get { return (string)Values["TAGNAME"]; } set { Values["TAGNAME"] = value; } }
 
         public HartDevice(int address, string tag, int manufacturer, int type, int revision, int id)
         {
@@ -168,7 +171,7 @@ namespace StandInHART
         public override bool Connected { get { return ParentDTM != null && ParentDTM.Connected; } }
         public override void Analyse() { throw new NotSupportedException(); }
 
-        private List<HartDevice> Devices { get { return Network.Channels[m_Name]; } }
+        internal List<HartDevice> Devices { get { return Network.Channels[m_Name]; } }
 
         public string GetChannelPath() { return "HART/" + m_Name; }
 
@@ -244,7 +247,8 @@ namespace StandInHART
         public bool SequenceEnd(string fieldbusFrame) { return false; }
     }
 
-    /// <summary>A HART device DTM; its catalogue entry's name (typename) picks its device type.</summary>
+    /// <summary>A HART device DTM; its catalogue entry's name (typename) picks its device type. Its
+    /// device is its channel's network device at its address.</summary>
     [ProgId("StandInHART.Device")]
     public class Device : StandInDTM.Device, PACTwareConfigDTM, IDtmInformation, IDtmParameter
     {
@@ -261,6 +265,11 @@ namespace StandInHART
         {
             get { foreach (PACTwareParameter p in Parameter) if (p.name == "ADDRESS") return p.value; return null; }
             set { foreach (PACTwareParameter p in Parameter) if (p.name == "ADDRESS") p.value = value; }
+        }
+
+        protected override Hashtable Memory
+        {
+            get { return ((Channel)ParentDTM).Devices.Find(d => d.ShortAddress == Convert.ToInt32(Address)).Values; }
         }
 
         public string GetParameters(string parameterPath)

@@ -140,9 +140,16 @@ Imports PWTests.ProgramRun
         Scan(wnd)
         Assert.Equal({"standinhartchannel > standinhartpressure ID_OSTATE_CONNECTEDONLINE", "standinhartchannel > standinharttemp2 ID_OSTATE_CONNECTEDONLINE"}, ProjectNodes().Skip(3))
         Assert.True(IO.File.Exists(file))
-        IO.File.Delete(file)
+        ' The upload gives each device its own tag and keeps the address the scan wrote, also in the saved project.
+        Dim devices As Func(Of String()) = Function() Enumerable.Range(4, 2).Select(Function(i) CType(m_Run.Kernel.Project.Collection.Item(i).ObjectPointer, PACTwareDTM.PACTwareConfigDTM).Parameter) _
+            .Select(Function(p) $"{p.Item("TAGNAME").value} {p.Item("ADDRESS").value}").ToArray()
+        Assert.Equal({"PT-100 0", "TT-200 1"}, devices())
         ' The frame takes input again once the connect progress windows are gone.
         Assert.True(m_Run.Main.Enabled)
+        Assert.True(CType(m_Run.Kernel, IPACTwareAction).OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO))
+        Pump()
+        IO.File.Delete(file)
+        Assert.Equal({"PT-100 0", "TT-200 1"}, devices())
     End Sub
 
     <Fact> Public Sub ASecondHartScanFromTheExtrasMenuShowsTheOpenWindowAndItsScanWorks()
