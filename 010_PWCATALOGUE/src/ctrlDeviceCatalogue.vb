@@ -331,6 +331,7 @@ Public Class ctrlDeviceCatalogue
             'Drives / Device / Getway
             treeTyp.Sorted = True
             treeTyp.SuspendLayout()
+            treeTyp.SelectedNode = Nothing
             treeTyp.Nodes.Clear()
             nodRoot = treeTyp.Nodes.Add(m_AllDevicesStr)
             With nodRoot
@@ -397,6 +398,7 @@ Public Class ctrlDeviceCatalogue
             ' Drives / Device / Getway
             treeCompany.Sorted = True
             treeCompany.SuspendLayout()
+            treeCompany.SelectedNode = Nothing
             treeCompany.Nodes.Clear()
             ColVendor = New PWUtil3.clsCollection
             nodRoot = treeCompany.Nodes.Add(m_AllDevicesStr)
@@ -516,6 +518,7 @@ Public Class ctrlDeviceCatalogue
             ' Drives / Device / Getway
             treeProtocoll.Sorted = True
             treeProtocoll.SuspendLayout()
+            treeProtocoll.SelectedNode = Nothing
             treeProtocoll.Nodes.Clear()
             ColProt = New PWUtil3.clsCollection
             nodRoot = treeProtocoll.Nodes.Add(m_AllDevicesStr)
@@ -634,6 +637,7 @@ Public Class ctrlDeviceCatalogue
             ' Drives / Device / Getway
             treeGroup.Sorted = True
             treeGroup.SuspendLayout()
+            treeGroup.SelectedNode = Nothing
             treeGroup.Nodes.Clear()
             ColGroup = New PWUtil3.clsCollection
             nodRoot = treeGroup.Nodes.Add(m_AllDevicesStr)

@@ -221,6 +221,8 @@ Public Class clsPWBO
             result = True
         End If
 
+        ' The plant's nodes go with the project, and the selected one with them.
+        If result Then SelectedPlantNode = Nothing
         PrepareUnloadProject = result
     End Function
 

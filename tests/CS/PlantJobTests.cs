@@ -103,6 +103,7 @@ public class PlantJobTests : IDisposable
         Drop("B", Row("A"));
         Drop("C", Row("A"));
         Assert.Equal(new[] { "A", " B", " C" }, Rows());
+        Click(Row("A"));
         string file = Path.Combine(Path.GetTempPath(), "plant" + Guid.NewGuid().ToString("N") + ".PW3");
         try
         {
@@ -110,6 +111,11 @@ public class PlantJobTests : IDisposable
             Assert.True(Action.OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO));
             ProgramRun.Pump();
             Assert.Equal(new[] { "A", " B", " C" }, Rows());
+            // A selected node does not outlive the open: Delete after adding a node acts on nothing.
+            Add("D");
+            Assert.Null(((IPACTwareKernel3)m_Run.Kernel).SelectedPlantNode);
+            Key(Keys.Delete);
+            Assert.Equal(new[] { "A", " B", " C", "D" }, Rows());
         }
         finally
         {

@@ -85,6 +85,8 @@ Imports PWTests.ProgramRun
 
     <Fact> Public Sub UpdateFromTheMenuRescansWithProgressAndTheViewFollows()
         Dim c As Form = View()
+        SelectTree(c, 1, "Stand-in")
+        SelectTree(c, 0, "Stand-in Devices")
         Dim before As IPACTwareCatalogueNode = CatalogueEntry(m_Run.Kernel, "standindevice")
         Dim progress As Boolean
         m_Run.OnProgress = Sub(p) progress = True
@@ -94,6 +96,12 @@ Imports PWTests.ProgramRun
         Assert.Contains("standindevice", Rows(c))
         SelectRow(c, "standindevice")
         Assert.Same(CatalogueEntry(m_Run.Kernel, "standindevice"), m_Run.Kernel.SelectedCatalogueNode)
+        ' The other tab's tree was rebuilt without its selection: it opens at its root.
+        Dim tree As TreeView = Find(Of TreeView)(c, "treeGroup")
+        Assert.Null(tree.SelectedNode)
+        Find(Of TabControl)(c, "tabSort").SelectedIndex = 1
+        Click(c, "tabSort")
+        Assert.Same(tree.Nodes(0), tree.SelectedNode)
     End Sub
 
     <Fact> Public Sub EachTabFiltersByItsOwnKey()
