@@ -1,8 +1,6 @@
 using System;
-using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using PWID;
@@ -24,7 +22,7 @@ public class PlantJobTests : IDisposable
         // The frame reopens the view when it was open at the last end.
         if (View() == null)
             m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Plant view");
-        m_Grid = ProgramRun.Find<C1FlexGrid>(View(), "gridData");
+        m_Grid = UserGrid.Of(View());
     }
 
     public void Dispose()
@@ -42,50 +40,15 @@ public class PlantJobTests : IDisposable
 
     private IPACTwareAction Action { get { return (IPACTwareAction)m_Run.Kernel; } }
 
-    private static void Raise(Control c, string name, EventArgs e)
-    {
-        typeof(Control).GetMethod(name, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(c, new object[] { e });
-        ProgramRun.Pump();
-    }
-
-    private int Row(string tag) { return Enumerable.Range(1, m_Grid.Rows.Count - 1).Single(r => (string)m_Grid[r, "TAG"] == tag); }
-
-    /// <summary>A point of the row's tag cell.</summary>
-    private Point At(int row) { return Enumerable.Range(0, m_Grid.Height).Select(y => new Point(40, y)).First(p => m_Grid.HitTest(p).Row == row); }
-
-    private void Click(int row)
-    {
-        var e = new MouseEventArgs(MouseButtons.Left, 1, At(row).X, At(row).Y, 0);
-        Raise(m_Grid, "OnMouseDown", e);
-        Raise(m_Grid, "OnMouseUp", e);
-    }
-
-    private void Key(Keys key) { Raise(m_Grid, "OnKeyDown", new KeyEventArgs(key)); }
-
-    /// <summary>F2 on the selected row, the text typed, Enter.</summary>
-    private void Rename(string text)
-    {
-        Key(Keys.F2);
-        m_Grid.Editor.Text = text;
-        Raise(m_Grid.Editor, "OnKeyDown", new KeyEventArgs(Keys.Enter));
-    }
+    private int Row(string tag) { return UserGrid.Row(m_Grid, "TAG", tag); }
 
     /// <summary>A new top-level node typed over the empty root entry, the last row.</summary>
-    private void Add(string tag)
-    {
-        if (m_Grid.RowSel != m_Grid.Rows.Count - 1)
-            Click(m_Grid.Rows.Count - 1);
-        Rename(tag);
-    }
+    private void Add(string tag) { UserGrid.Type(m_Grid, m_Grid.Rows.Count - 1, "TAG", tag); }
 
     /// <summary>The node dragged onto the row.</summary>
     private void Drop(string tag, int row)
     {
-        Point p = m_Grid.PointToScreen(At(row));
-        var e = new DragEventArgs(new DataObject(DataFormats.Text, (string)m_Grid[Row(tag), "NODEID"]), 0, p.X, p.Y, DragDropEffects.Copy, DragDropEffects.None);
-        Raise(m_Grid, "OnDragOver", e);
-        Assert.Equal(DragDropEffects.Copy, e.Effect);
-        Raise(m_Grid, "OnDragDrop", e);
+        Assert.Equal(DragDropEffects.Copy, UserGrid.Drop(m_Grid, (string)m_Grid[Row(tag), "NODEID"], row, "TAG", DragDropEffects.Copy));
     }
 
     /// <summary>The plant rows, each indented by its level.</summary>
@@ -103,7 +66,7 @@ public class PlantJobTests : IDisposable
         Drop("B", Row("A"));
         Drop("C", Row("A"));
         Assert.Equal(new[] { "A", " B", " C" }, Rows());
-        Click(Row("A"));
+        UserGrid.Click(m_Grid, Row("A"), "TAG");
         string file = Path.Combine(Path.GetTempPath(), "plant" + Guid.NewGuid().ToString("N") + ".PW3");
         try
         {
@@ -114,7 +77,7 @@ public class PlantJobTests : IDisposable
             // A selected node does not outlive the open: Delete after adding a node acts on nothing.
             Add("D");
             Assert.Null(((IPACTwareKernel3)m_Run.Kernel).SelectedPlantNode);
-            Key(Keys.Delete);
+            UserGrid.Key(m_Grid, Keys.Delete);
             Assert.Equal(new[] { "A", " B", " C", "D" }, Rows());
         }
         finally
@@ -127,11 +90,10 @@ public class PlantJobTests : IDisposable
     public void F2AndDeleteActOnANodeJustAdded()
     {
         Add("A");
-        Click(Row("A"));
-        Rename("A2");
+        UserGrid.Type(m_Grid, Row("A"), "TAG", "A2");
         Assert.Equal("A2", ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection.Item(1).Caption);
         ProgramRun.Answer("Yes");
-        Key(Keys.Delete);
+        UserGrid.Key(m_Grid, Keys.Delete);
         Assert.Equal(0, ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection.Count);
     }
 }

@@ -15,19 +15,19 @@ Imports PWTests.ProgramRun
     End Sub
 
     ''' <summary>Opens the docked catalogue view from the View menu; gives its window.</summary>
-    Private Function View() As Form
-        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Device catalogue")
-        Return CType(m_Run.UI.Item(m_Run.UI.Count), Form)
+    Friend Shared Function View(ByVal run As ProgramRun) As Form
+        run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Device catalogue")
+        Return CType(run.UI.Item(run.UI.Count), Form)
     End Function
 
     ''' <summary>The catalogue names the grid lists.</summary>
-    Private Shared Function Rows(ByVal c As Control) As List(Of String)
+    Friend Shared Function Rows(ByVal c As Control) As List(Of String)
         Dim grid As C1.Win.C1FlexGrid.C1FlexGrid = Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(c, "flxModule")
         Return Enumerable.Range(1, grid.Rows.Count - 1).Select(Function(i) CType(grid.Rows(i).UserData, IPACTwareCatalogueNode).Name).ToList()
     End Function
 
     ''' <summary>Selects the grid row of the entry, as a click on it does.</summary>
-    Private Shared Sub SelectRow(ByVal c As Control, ByVal name As String)
+    Friend Shared Sub SelectRow(ByVal c As Control, ByVal name As String)
         Find(Of C1.Win.C1FlexGrid.C1FlexGrid)(c, "flxModule").Select(Rows(c).IndexOf(name) + 1, 1)
     End Sub
 
@@ -44,7 +44,7 @@ Imports PWTests.ProgramRun
     End Sub
 
     ''' <summary>A context menu item of the grid.</summary>
-    Private Shared Function Item(ByVal wnd As Form, ByVal name As String) As MenuItem
+    Friend Shared Function Item(ByVal wnd As Form, ByVal name As String) As MenuItem
         Dim c As Control = Find(Of Control)(wnd, "flxModule").Parent
         Do Until TypeOf c Is PWCATALOGUE.ctrlDeviceCatalogue
             c = c.Parent
@@ -53,7 +53,7 @@ Imports PWTests.ProgramRun
     End Function
 
     <Fact> Public Sub ViewBrowsesByVendorAndAddsTheSelectedEntryUnderTheSelectedNode()
-        Dim c As Form = View()
+        Dim c As Form = View(m_Run)
         SelectTree(c, 0, "Stand-in Devices")
         Assert.Equal({"standinbusmaster", "standindevice"}, Rows(c).OrderBy(Function(n) n).ToArray())
         SelectRow(c, "standinbusmaster")
@@ -84,7 +84,7 @@ Imports PWTests.ProgramRun
     End Sub
 
     <Fact> Public Sub UpdateFromTheMenuRescansWithProgressAndTheViewFollows()
-        Dim c As Form = View()
+        Dim c As Form = View(m_Run)
         SelectTree(c, 1, "Stand-in")
         SelectTree(c, 0, "Stand-in Devices")
         Dim before As IPACTwareCatalogueNode = CatalogueEntry(m_Run.Kernel, "standindevice")
@@ -105,7 +105,7 @@ Imports PWTests.ProgramRun
     End Sub
 
     <Fact> Public Sub EachTabFiltersByItsOwnKey()
-        Dim c As Form = View()
+        Dim c As Form = View(m_Run)
         SelectTree(c, 1, "Stand-in")
         Assert.Equal({"standinbusmaster", "standindevice"}, Rows(c).OrderBy(Function(n) n).ToArray())
         SelectTree(c, 2, "Gerät")
@@ -119,7 +119,7 @@ Imports PWTests.ProgramRun
     End Sub
 
     <Fact> Public Sub AnEntryWhoseProtocolIsNotOfferedCannotBeAddedAndTheKernelRefusesItWithAMessage()
-        Dim c As Form = View()
+        Dim c As Form = View(m_Run)
         SelectRow(c, "standindevice")
         Assert.False(Item(c, "mnModuleAdd").Enabled)
         ' As a drop of the entry onto the project adds it.
@@ -133,7 +133,7 @@ Imports PWTests.ProgramRun
         m_Run.Dispose()
         m_Run = New ProgramRun(2)
         Assert.Equal(PACTwareEnumUserRole.ID_USER_MAINTENANCE, m_Run.Kernel.UserRole)
-        Dim c As Form = View()
+        Dim c As Form = View(m_Run)
         SelectRow(c, "standinbusmaster")
         Item(c, "mnModuleAdd").PerformClick()
         Pump()

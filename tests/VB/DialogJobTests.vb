@@ -40,22 +40,6 @@ Imports PWTests.ProgramRun
                                           End Sub)
     End Sub
 
-    ''' <summary>The catalogue names the grid of the catalogue control lists.</summary>
-    Private Shared Function Rows(ByVal c As Control) As List(Of String)
-        Dim grid As Object = Find(Of Control)(c, "flxModule")
-        Dim names As New List(Of String)
-        For i As Integer = 1 To grid.Rows.Count - 1
-            names.Add(CType(grid.Rows(i).UserData, IPACTwareCatalogueNode).Name)
-        Next
-        Return names
-    End Function
-
-    ''' <summary>Opens the docked catalogue view from the View menu; gives its control.</summary>
-    Private Function CatalogueView() As Control
-        m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_VIEW, "Device catalogue")
-        Return CType(m_Run.UI.Item(m_Run.UI.Count), Form).Controls(0)
-    End Function
-
     <Fact> Public Sub UserAdministrationSetsPasswordsTheNextLoginAsksFor()
         Dim closed As Func(Of Boolean) = OnModal(Sub(f)
                                                      NewPassword(f, "btPassword3", "planer1")
@@ -91,12 +75,12 @@ Imports PWTests.ProgramRun
         Dim entry As IPACTwareCatalogueNode = CatalogueEntry(m_Run.Kernel, "standindevice")
         entry.Visible = False
         Try
-            Dim c As Control = CatalogueView()
+            Dim c As Form = CatalogueTests.View(m_Run)
             Assert.True(Find(Of Control)(c, "pnlShowHidden").Visible)
             If Find(Of CheckBox)(c, "chkShowHidden").Checked Then Click(c, "chkShowHidden")
-            Assert.DoesNotContain("standindevice", Rows(c))
+            Assert.DoesNotContain("standindevice", CatalogueTests.Rows(c))
             Click(c, "chkShowHidden")
-            Assert.Contains("standindevice", Rows(c))
+            Assert.Contains("standindevice", CatalogueTests.Rows(c))
             Click(c, "chkShowHidden")
         Finally
             entry.Visible = True
@@ -157,10 +141,10 @@ Imports PWTests.ProgramRun
         Assert.Equal(nodes, m_Run.Kernel.Project.Collection.Count)
         Assert.Equal(windows, m_Run.UI.Count)
 
-        Dim c As Control = CatalogueView()
-        CObj(Find(Of Control)(c, "flxModule")).Select(Rows(c).IndexOf("standindevice") + 1, 1)
+        Dim c As Form = CatalogueTests.View(m_Run)
+        CatalogueTests.SelectRow(c, "standindevice")
         closed = OnModal(Sub(f) Click(f, "btOk"))
-        CType(c.GetType().GetProperty("mnModuleInfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(c), MenuItem).PerformClick()
+        CatalogueTests.Item(c, "mnModuleInfo").PerformClick()
         Assert.True(closed())
         Assert.Equal(windows + 1, m_Run.UI.Count)
         Assert.True(m_Run.Main.Visible)
