@@ -124,14 +124,16 @@ namespace StandInDTM
         public void DownloadParameter(PACTwareConfigDTM ctrl, PACTwareParameters pars)
         {
             if (!Connected) throw new InvalidOperationException("not connected");
-            foreach (PACTwareParameter p in Parameter) Memory[p.name] = p.value;
+            Hashtable memory = Memory;
+            foreach (PACTwareParameter p in Parameter) memory[p.name] = p.value;
         }
 
         /// <summary>Reads the device's values back into the parameters.</summary>
         public void UploadParameter(PACTwareConfigDTM ctrl, PACTwareParameters pars)
         {
             if (!Connected) throw new InvalidOperationException("not connected");
-            foreach (PACTwareParameter p in Parameter) if (Memory.ContainsKey(p.name)) p.value = Memory[p.name];
+            Hashtable memory = Memory;
+            foreach (PACTwareParameter p in Parameter) if (memory.ContainsKey(p.name)) p.value = memory[p.name];
             if (DTMEvent != null) DTMEvent.Change(this);
         }
 
