@@ -101,7 +101,8 @@ Partial Friend Class clsLoadProjectPW2
         OnProgress(prg, typ)
 
 
-        ' The connection string builder fails where OLE DB is missing, before a connection is made whose finalizer would fail too
+        ' The connection string builder fails where OLE DB is missing, before a connection is made
+        ' whose finalizer would fail too.
         conn = New System.Data.OleDb.OleDbConnection(New OleDb.OleDbConnectionStringBuilder("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & filename & ";").ConnectionString)
         npar = New oleDb.OleDbDataAdapter("SELECT * FROM PARAMETER ORDER BY TREELEVEL ASC", conn)
         ndat = New oleDb.OleDbDataAdapter("SELECT * FROM DATA ORDER BY P_ID ASC", conn)

@@ -75,12 +75,13 @@ namespace StandInDTM
         }
 
         /// <summary>A device under a bus master is reached only while the master is connected, and
-        /// (on the stand-in bus master's bus) only at an address the bus answers on.</summary>
+        /// only at an address a device answers on: on the stand-in bus master's bus, one of its
+        /// addresses; elsewhere, one where the device's memory is found.</summary>
         public bool Connect(PACTwareConfigDTM ctrl)
         {
             if (ParentDTM != null && !ParentDTM.Connected)
                 throw new InvalidOperationException("bus master " + ParentDTM.Caption + " is not connected");
-            if (ParentDTM != null && ParentDTM.GetType() == typeof(BusMaster) && Array.IndexOf(BusMaster.BusAddresses, Convert.ToInt32(Value("ADDRESS"))) < 0)
+            if (ParentDTM != null && (ParentDTM.GetType() == typeof(BusMaster) && Array.IndexOf(BusMaster.BusAddresses, Convert.ToInt32(Value("ADDRESS"))) < 0 || Memory == null))
                 throw new InvalidOperationException("no device answers at address " + Value("ADDRESS"));
             Connected = true;
             return true;

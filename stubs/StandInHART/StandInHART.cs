@@ -248,7 +248,7 @@ namespace StandInHART
     }
 
     /// <summary>A HART device DTM; its catalogue entry's name (typename) picks its device type. Its
-    /// device is its channel's network device at its address.</summary>
+    /// device is its channel's network device at its address (none: it does not connect).</summary>
     [ProgId("StandInHART.Device")]
     public class Device : StandInDTM.Device, PACTwareConfigDTM, IDtmInformation, IDtmParameter
     {
@@ -269,7 +269,11 @@ namespace StandInHART
 
         protected override Hashtable Memory
         {
-            get { return ((Channel)ParentDTM).Devices.Find(d => d.ShortAddress == Convert.ToInt32(Address)).Values; }
+            get
+            {
+                HartDevice device = ((Channel)ParentDTM).Devices.Find(d => d.ShortAddress == Convert.ToInt32(Address));
+                return device == null ? null : device.Values;
+            }
         }
 
         public string GetParameters(string parameterPath)

@@ -1,5 +1,4 @@
 Imports PWID
-Imports PWPO
 Imports PWTests.ProgramRun
 
 ''' <summary>

@@ -166,7 +166,7 @@ Imports PWTests.ProgramRun
         AddCommDtm()
         ' The second channel (its tag BUS1) with a device; the communication DTM stays offline.
         Dim channel As IPACTwareProjectNode = m_Run.Kernel.Project.Collection.Item(3)
-        m_Run.AddNode("standinhartpressure", channel)
+        Dim device As IPACTwareProjectNode = m_Run.AddNode("standinhartpressure", channel)
         m_Run.Kernel.SelectedProjectNode = channel
         Dim states As String() = Nothing
         ' The manager is the add-in's own dialog.
@@ -181,6 +181,13 @@ Imports PWTests.ProgramRun
                     Click(f, "bClose")
                 End Sub)
         Assert.Equal({"BUS1 Success", "TAG1 "}, states)
+        ' No network device answers at the device's address (1) on COM2: its connect is refused and told.
+        m_Run.Kernel.SelectedProjectNode = device
+        Dim told As String = Nothing
+        Dialogs(Sub() m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Connect"),
+                Sub(box) told = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
+        Assert.Contains("no device answers at address 1", told)
+        Assert.Equal(PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION, device.OnlineState)
     End Sub
 
     <Fact> Public Sub AReopenedProjectShowsBothChannelsOfTheCommunicationDtm()

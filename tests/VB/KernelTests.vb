@@ -6,9 +6,22 @@ End Class
 
 ''' <summary>
 ''' The kernel (012) with its database (001) and user administration (007) in the program as its
-''' start joins them: the project kept in a file and opened again.
+''' start joins them: Abbruch in the login window ending the start, the project kept in a file and
+''' opened again.
 ''' </summary>
 <Collection("Kernel")> Public Class KernelTests
+
+    <Fact> Public Sub AbbruchInTheLoginWindowEndsTheStart()
+        Dim closed As Boolean
+        Using run As New ProgramRun(logon:=Sub(f)
+                                               Click(f, "btCancel")
+                                               closed = Not f.Visible
+                                           End Sub)
+            Assert.True(closed)
+            Assert.Null(run.Kernel)
+            Assert.Empty(run.UI.Addins)
+        End Using
+    End Sub
 
     <Fact> Public Sub ProjectSavedAsPW3OpensAgainWithItsDevicesAndParameters()
         Using run As New ProgramRun

@@ -44,7 +44,8 @@ Public Class ProgramRun
         ' at the scan's end; else it is scanned again (the file may be older than the parts).
         Dim catalogue As New IO.FileInfo(IO.Path.Combine(Folder, "PACTWARE.CAT"))
         Dim scanned As Boolean = Not catalogue.Exists
-        Assert.True(UI.Start(New PWBO.clsPWBO))
+        ' A logon that leaves the login window without a login ends the start: no kernel, no frame.
+        If Not UI.Start(New PWBO.clsPWBO) Then Return
         Assert.Empty(Modal)
         Main.Show()
         If scanned Then
