@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Windows.Forms;
 using PWID;
 using PWPO;
@@ -51,7 +50,7 @@ public class TCITests : IDisposable
         {
             m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, item);
             ProgramRun.Pump(done == null ? null : (Func<bool>)(() => done() || text != null));
-        }, box => text = (string)box.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(box));
+        }, box => text = ProgramRun.MessageText(box));
         return text;
     }
 

@@ -184,8 +184,7 @@ Imports PWTests.ProgramRun
         ' No network device answers at the device's address (1) on COM2: its connect is refused and told.
         m_Run.Kernel.SelectedProjectNode = device
         Dim told As String = Nothing
-        Dialogs(Sub() m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Connect"),
-                Sub(box) told = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
+        Dialogs(Sub() m_Run.Menu(PACTwareEnumMenuTyp.ID_MENU_DEVICE, "Connect"), Sub(box) told = MessageText(box))
         Assert.Contains("no device answers at address 1", told)
         Assert.Equal(PACTwareEnumNodeOnlineState.ID_OSTATE_NOCONNECTION, device.OnlineState)
     End Sub

@@ -127,6 +127,11 @@ Public Class ProgramRun
         GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Find(Of Control)(wnd, name), {EventArgs.Empty})
     End Sub
 
+    ''' <summary>The text of a message box (Mono's message box form keeps it in a private field).</summary>
+    Public Shared Function MessageText(ByVal box As Form) As String
+        Return CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+    End Function
+
     ''' <summary>Answers the next message box with the button captioned text.</summary>
     Public Shared Sub Answer(ByVal text As String)
         Dim t As New Timer With {.Interval = 50}
