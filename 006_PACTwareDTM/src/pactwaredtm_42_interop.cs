@@ -148,7 +148,7 @@ namespace PACTwareDTM
             lock(this)
             {
                 // Count is read once; it also serves the last-helper test below.
-                int len = m_aEventSinkHelpers.Count;
+                int len = (null == m_aEventSinkHelpers) ? 0 : m_aEventSinkHelpers.Count;
                 for (int i = 0; i < len; i++)
                 {
                     __PACTwareConfigDTM_SinkHelper helper = (__PACTwareConfigDTM_SinkHelper)m_aEventSinkHelpers[i];
@@ -212,7 +212,7 @@ namespace PACTwareDTM
             {
                 // Same search and last-helper release as remove_ConnectRequest, matching on
                 // m_ProtocollDelegate.
-                int len = m_aEventSinkHelpers.Count;
+                int len = (null == m_aEventSinkHelpers) ? 0 : m_aEventSinkHelpers.Count;
                 for (int i = 0; i < len; i++)
                 {
                     __PACTwareConfigDTM_SinkHelper helper = (__PACTwareConfigDTM_SinkHelper)m_aEventSinkHelpers[i];
@@ -259,7 +259,7 @@ namespace PACTwareDTM
             {
                 // Same search and last-helper release as remove_ConnectRequest, matching on
                 // m_BusyDelegate.
-                int len = m_aEventSinkHelpers.Count;
+                int len = (null == m_aEventSinkHelpers) ? 0 : m_aEventSinkHelpers.Count;
                 for (int i = 0; i < len; i++)
                 {
                     __PACTwareConfigDTM_SinkHelper helper = (__PACTwareConfigDTM_SinkHelper)m_aEventSinkHelpers[i];
@@ -306,7 +306,7 @@ namespace PACTwareDTM
             {
                 // Same search and last-helper release as remove_ConnectRequest, matching on
                 // m_ChangeDelegate.
-                int len = m_aEventSinkHelpers.Count;
+                int len = (null == m_aEventSinkHelpers) ? 0 : m_aEventSinkHelpers.Count;
                 for (int i = 0; i < len; i++)
                 {
                     __PACTwareConfigDTM_SinkHelper helper = (__PACTwareConfigDTM_SinkHelper)m_aEventSinkHelpers[i];
