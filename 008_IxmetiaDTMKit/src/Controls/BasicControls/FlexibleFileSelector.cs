@@ -84,7 +84,15 @@ namespace Ixmetia.DTMKit.Controls.BasicControls
 					return txtFileName.Text;
 				}
 				
-				FileInfo file = new FileInfo(txtFileName.Text);
+				FileInfo file;
+				try
+				{
+					file = new FileInfo(txtFileName.Text);
+				}
+				catch (Exception)
+				{
+					return txtFileName.Text;
+				}
 
 				if (file.Exists)
 				{
@@ -257,9 +265,9 @@ namespace Ixmetia.DTMKit.Controls.BasicControls
 				// permission. The permission is then granted because the path came from the
 				// dialog.
 				this.txtFileName.TextChanged -= this.txtFileName_TextChanged;
+				this.OverwriteExistingFilesPermission = true;
 				this.FileName = mFileDialog.FileName;
 				this.txtFileName.TextChanged += this.txtFileName_TextChanged;
-				this.OverwriteExistingFilesPermission = true;
 			}
 			catch (Exception)
 			{
