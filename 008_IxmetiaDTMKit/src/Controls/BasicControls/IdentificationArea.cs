@@ -22,6 +22,7 @@ namespace Ixmetia.DTMKit.Controls.BasicControls
 		private System.Windows.Forms.Label labelDeviceSpecificInfo;
 		private Ixmetia.Common.Localization.ResourceManagerSetter resourceManagerSetter1;
 		private System.Windows.Forms.Label labelDeviceDescription;
+		private ParameterValue deviceTagValue;
 
 		public string LabelDeviceName
 		{
@@ -67,6 +68,24 @@ namespace Ixmetia.DTMKit.Controls.BasicControls
 			InitializeComponent();
 		}
 
+		protected override void Dispose(bool disposing)
+		{
+			if (disposing)
+			{
+				UnsubscribeDeviceTag();
+			}
+			base.Dispose(disposing);
+		}
+
+		private void UnsubscribeDeviceTag()
+		{
+			if (deviceTagValue != null)
+			{
+				deviceTagValue.ParameterChangedEvent -= OnParameterDeviceTagChanged;
+				deviceTagValue = null;
+			}
+		}
+
 		private void LogAndAssertDeviceTagParameterError(string errorDetail)
 		{
 			// The detail text is appended straight after this sentence, with no separator. The
@@ -102,6 +121,7 @@ namespace Ixmetia.DTMKit.Controls.BasicControls
 		public void ConfigureIdentificationArea(DTMBO bo, ParameterDataSet dataSet, uint deviceTag)
 		{
 			string tag = "";
+			UnsubscribeDeviceTag();
 			Parameter param = ((Parameters)bo.Kernel.Parameters).Manager.GetParameter(deviceTag);
 
 			if(param != null)
@@ -112,6 +132,7 @@ namespace Ixmetia.DTMKit.Controls.BasicControls
 				{
 					tag = value.DisplayValue;
 					value.ParameterChangedEvent += OnParameterDeviceTagChanged;
+					deviceTagValue = value;
 				}
 				else
 				{
