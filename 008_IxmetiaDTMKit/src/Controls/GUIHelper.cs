@@ -65,7 +65,7 @@ namespace Ixmetia.DTMKit.Controls
             {
                 this.mOnlineManager = parameters.OnlineManager;
                 // Both handlers listen to the same event; each compares e.Uuid with its stored
-                // ids, so the upload handler also clears a matching download id.
+                // ids, and a matching download id is left to the download handler.
                 this.mOnlineManager.UpDownloadFinishedEvent += this.OnUploadFinishedEventHandler;
                 this.mOnlineManager.UpDownloadFinishedEvent += this.OnDownloadFinishedEventHandler;
             }
@@ -343,7 +343,10 @@ namespace Ixmetia.DTMKit.Controls
         {
             using (mProtector.Protect)
             {
-                ClearUuid(e.Uuid);
+                if (!mDownloadGuid.Equals(e.Uuid))
+                {
+                    ClearUuid(e.Uuid);
+                }
             }
         }
 
