@@ -220,8 +220,11 @@ namespace Ixmetia.DTMKit.Controls.Navigation
             }
             mAllGUIGroups.Clear();
 
-            // Expects a root node from LoadParameters; a null root throws here.
-            DisposeTreeViewNode(mTreeViewNode);
+            // A null root (top group not visible or never loaded) has no nodes to release.
+            if (mTreeViewNode != null)
+            {
+                DisposeTreeViewNode(mTreeViewNode);
+            }
 
             // Releases the same data set that Save writes to: the edit set's parent when embedded,
             // otherwise the instance set.
@@ -491,11 +494,14 @@ namespace Ixmetia.DTMKit.Controls.Navigation
         void tabControl_SelectedIndexChanged(object sender, EventArgs e)
         {
             // Tag holds the node last selected on this tab. On the first visit it is null, so the
-            // first node is selected, which throws if the tree is empty.
+            // first node is selected, if the tree has one.
             Node n = tabControl.SelectedTab.Tag as Node;
             if (n == null)
             {
-                ((TreeView)tabControl.SelectedTab.Controls[0]).SelectedNode = ((TreeView)tabControl.SelectedTab.Controls[0]).Nodes[0];
+                if (((TreeView)tabControl.SelectedTab.Controls[0]).Nodes.Count > 0)
+                {
+                    ((TreeView)tabControl.SelectedTab.Controls[0]).SelectedNode = ((TreeView)tabControl.SelectedTab.Controls[0]).Nodes[0];
+                }
             }
             else
             {
