@@ -118,7 +118,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter.DerivedParameterControls
                     availableKeys))
                 {
                     this.cbValue.Items.Clear();
-                    this.mEnumKeysAvailable = this.Parameter.Enum.GetAvailableKeys(this.EditDataSet);
+                    this.mEnumKeysAvailable = System.Array.FindAll(availableKeys, key => this.Parameter.Enum[key] != null);
 
                     cbValue.BeginUpdate();
 
@@ -324,7 +324,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter.DerivedParameterControls
 
         protected virtual bool IsEqualToInstanceValue(ComboBox comboBox)
         {
-            return this.EqualToInstanceValue(comboBox.SelectedItem.ToString());
+            return comboBox.SelectedItem != null && this.EqualToInstanceValue(comboBox.SelectedItem.ToString());
         }
 
         /// <summary>
