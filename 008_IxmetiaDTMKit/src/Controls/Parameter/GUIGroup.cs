@@ -132,7 +132,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter
 			// through their parents and are set more than once; the result is the same.
 			foreach (GUIGroup guiGroup in mGUIGroups)
 			{
-				guiGroup.EnableChilds();
+				guiGroup.AdjustVisibility();
 			}
 
 			foreach (ParameterControl parameterControl in this.mParameterControls)
