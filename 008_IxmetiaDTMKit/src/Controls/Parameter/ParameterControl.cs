@@ -325,6 +325,7 @@ namespace Ixmetia.DTMKit.Controls.Parameter
 		{
 			if (disposing && (components != null))
 			{
+				components.Remove(imgListParameterStatus);
 				components.Dispose();
 			}
 			base.Dispose(disposing);
@@ -497,10 +498,13 @@ namespace Ixmetia.DTMKit.Controls.Parameter
 
 		private void RestoreOldParameterValue()
 		{
-			// Requires mEditDataSet.Parent; the restored value is the one held in the parent data
-			// set.
+			// Without a parent data set holding the parameter nothing is restored; otherwise the
+			// restored value is the one held in the parent data set.
+			ParameterValue oldValue = mEditDataSet.Parent != null ? mEditDataSet.Parent.Read(mParameter) : null;
+			if (oldValue == null)
+				return;
 			this.mParameterValue.Modified = false;
-			this.mParameterValue.SetValue(mEditDataSet.Parent.Read(mParameter).Value);
+			this.mParameterValue.SetValue(oldValue.Value);
 		}
 
 		#region Cyclical Upload - LED
