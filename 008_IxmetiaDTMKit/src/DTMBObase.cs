@@ -150,6 +150,12 @@ namespace Ixmetia.DTMKit
         //The host application calls Config after instantiating the IDtm interface and before any other method is called on this object.
         bool IDtm.Config(string user)
         {
+            if (mFdtLogger == null)
+            {
+                MessageBox.Show(this.mDtmboErrorMessage);
+                return false;
+            }
+
             if (user != null)
                 mFdtLogger.Info(string.Format("IDtm.Config({0}", user));
             else
@@ -198,6 +204,12 @@ namespace Ixmetia.DTMKit
         //If the function fails, this object can not perform any action.
         bool IDtm.InitNew(string doc)
         {
+            if (mFdtLogger == null)
+            {
+                MessageBox.Show(this.mDtmboErrorMessage);
+                return false;
+            }
+
             if (doc != null)
                 mFdtLogger.Info(string.Format("IDtm.InitNew({0})", doc));
             else
