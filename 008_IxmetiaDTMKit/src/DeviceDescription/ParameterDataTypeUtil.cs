@@ -23,16 +23,17 @@ namespace Ixmetia.DTMKit.DeviceDescription
         /// <returns></returns>
         public static byte GetParameterDataTypeByteSize(ParameterDataType dataType)
         {
-            // Returns 0 for types with no fixed size; Boolean, Enum and Float64 are not listed
-            // here and throw.
+            // Returns 0 for types with no fixed size.
             switch (dataType)
             {
                 case ParameterDataType.Int8:
                 case ParameterDataType.UInt8:
                 case ParameterDataType.Enum8:
+                case ParameterDataType.Boolean:
                     return 1;
                 case ParameterDataType.Int16:
                 case ParameterDataType.UInt16:
+                case ParameterDataType.Enum:
                     return 2;
                 case ParameterDataType.Int32:
                 case ParameterDataType.UInt32:
@@ -40,6 +41,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
                     return 4;
                 case ParameterDataType.UInt64:
                 case ParameterDataType.Int64:
+                case ParameterDataType.Float64:
                     return 8;
                 case ParameterDataType.UInt24:
                     return 3;
@@ -48,8 +50,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
                 case ParameterDataType.String:
                     return 0;
                 default:
-                    // Also reached by Boolean, Enum and Float64, even though other methods here
-                    // accept them.
+                    // Reached by any data type not listed above.
                     throw new ArgumentOutOfRangeException("dataType", "Unknown datatype.");
             }
         }
@@ -353,7 +354,9 @@ namespace Ixmetia.DTMKit.DeviceDescription
                     }
 
                     // parse to bytes
-                    byte[] bytes = (byte[])BitConverter.GetBytes(Int32.Parse(hexValue, System.Globalization.NumberStyles.HexNumber)).Clone();
+                    byte[] bytes = GetParameterDataTypeByteSize(parameterDataType) == 8
+                        ? BitConverter.GetBytes(UInt64.Parse(hexValue, System.Globalization.NumberStyles.HexNumber))
+                        : (byte[])BitConverter.GetBytes(Int32.Parse(hexValue, System.Globalization.NumberStyles.HexNumber)).Clone();
                     
                     // Little endian byte sequence for operating system and csharp only!
                     if (BitConverter.IsLittleEndian == false)
@@ -493,8 +496,9 @@ namespace Ixmetia.DTMKit.DeviceDescription
                 return uint24Bytes;
 
             byte[] uint32Bytes = new byte[GetParameterDataTypeByteSize(ParameterDataType.UInt32)];
-            // The input goes to the end of a zeroed four-byte array, for example { 0xAB, 0xCD,
-            // 0xEF } becomes { 0x00, 0xAB, 0xCD, 0xEF }.
+            // On little-endian systems the input goes to the start of a zeroed four-byte array,
+            // for example { 0xEF, 0xCD, 0xAB } becomes { 0xEF, 0xCD, 0xAB, 0x00 }; otherwise
+            // it goes to the end.
             int idx = uint24Bytes.Length;
             if (uint24Bytes.Length == 1)
                 idx = uint32Bytes.Length - 1;
@@ -502,7 +506,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
                 idx = uint32Bytes.Length - 2;
             if (uint24Bytes.Length == 3)
                 idx = uint32Bytes.Length - 3;
-            uint24Bytes.CopyTo(uint32Bytes, idx);
+            uint24Bytes.CopyTo(uint32Bytes, BitConverter.IsLittleEndian ? 0 : idx);
             return uint32Bytes;
         }
 
