@@ -134,11 +134,20 @@ namespace Ixmetia.DTMKit.DeviceDescription
         {
             // Resets queued and pending jobs and both counters together, so the counts match the
             // now empty collections.
-            mJobs.Clear();
-            mHighJobs.Clear();
-            mPendingJobs.Clear();
-            mNJobsProgessBar = 0;
-            mNPendingJobsProgressBar = 0;
+            var o = this.mLock;
+            System.Threading.Monitor.Enter(o);
+            try
+            {
+                mJobs.Clear();
+                mHighJobs.Clear();
+                mPendingJobs.Clear();
+                mNJobsProgessBar = 0;
+                mNPendingJobsProgressBar = 0;
+            }
+            finally
+            {
+                System.Threading.Monitor.Exit(o);
+            }
         }
 
         public string NewInvokeId
