@@ -201,7 +201,11 @@ namespace Ixmetia.DTMKit.Engine
         {
             // The container may already be released by the time this runs, and then IDtmEvents can
             // be null.
-            IDtmEvents.OnApplicationClosed(invokeID as string);
+            IDtmEvents events = IDtmEvents;
+            if (events != null)
+            {
+                events.OnApplicationClosed(invokeID as string);
+            }
         }
 
         public void CloseRequestActiveX(string invokeId)
