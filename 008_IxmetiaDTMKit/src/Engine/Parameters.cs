@@ -101,7 +101,16 @@ namespace Ixmetia.DTMKit.Engine
             {
                 return false;
             }
-            bool result = OnSetParametersLocked(path, xmldoc);
+            bool result;
+            try
+            {
+                result = OnSetParametersLocked(path, xmldoc);
+            }
+            catch
+            {
+                this.UnlockDataSet();
+                throw;
+            }
             // An unlock that returns false reports failure even when OnSetParametersLocked
             // succeeded. Its result is discarded in that case.
             if (!this.UnlockDataSet())
