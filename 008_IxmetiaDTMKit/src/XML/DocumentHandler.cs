@@ -155,8 +155,8 @@ namespace Ixmetia.DTMKit.XML
                 foreach (XmlAttribute attribute in att)
                 {
                     string xmlns = "xmlns";
-                    // Substring throws for attribute names shorter than five characters.
-                    if (attribute.Name.Substring(0, xmlns.Length) == xmlns)
+                    // Only attribute names starting with "xmlns" are treated as namespace declarations.
+                    if (attribute.Name.StartsWith(xmlns, StringComparison.Ordinal))
                     {
                         if (attribute.Name == "xmlns")
                         {
