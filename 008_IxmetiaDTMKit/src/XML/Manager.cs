@@ -28,8 +28,7 @@ namespace Ixmetia.DTMKit.XML
         /// </summary>
         public Manager()
         {
-            // The schema cache is filled while FDTSchemaPath is still null, so the default schema
-            // is looked up relative to the current directory.
+            // FDTSchemaPath is still null here; the default schema is loaded once the path is set.
             mSchemaCache = new XmlSchemaCollection();
 
             // Default-Schema is hardcoded!
@@ -47,6 +46,11 @@ namespace Ixmetia.DTMKit.XML
             if ( mSchemaCache.Contains(schemafile) )
             {
                 return true;
+            }
+
+            if ( FDTSchemaPath == null )
+            {
+                return false;
             }
 
             string sSchemaFile = FDTSchemaPath + "\\" + schemafile + ".xml";
@@ -87,7 +91,11 @@ namespace Ixmetia.DTMKit.XML
         public string FDTSchemaPath
         {
             get { return mFDTSchemaPath; }
-            set { mFDTSchemaPath = value; }
+            set
+            {
+                mFDTSchemaPath = value;
+                AddSchema("FDTDataTypesSchema");
+            }
         }
 
         /// <summary>
