@@ -79,6 +79,9 @@ public class PlantJobTests : IDisposable
             Assert.Null(((IPACTwareKernel3)m_Run.Kernel).SelectedPlantNode);
             UserGrid.Key(m_Grid, Keys.Delete);
             Assert.Equal(new[] { "A", " B", " C", "D" }, Rows());
+            // D, typed below the nested C, follows the last top-level node, A.
+            IPACTwarePlantNodeCollection3 plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
+            Assert.Equal("A", Enumerable.Range(1, plant.Count).Select(i => plant.Item(i)).Single(n => n.Caption == "D").Previous.Caption);
         }
         finally
         {

@@ -1595,19 +1595,9 @@ namespace PWPLANT
 			r.Style = gridData.Styles[CSTYLE_NORMAL];
 			if(updatecallbacks)
 			{
-				IPACTwareProjectNode projnode = node.ProjectNode;
-				// The plant node sink is added for every row. The project node sink is added here
-				// as well as in UpdateRowProjectNode, so with updatecallbacks set a newly linked
-				// project node receives AddEventSink from both paths.
+				// The plant node sink is added for every row. The project node sink is added only
+				// in UpdateRowProjectNode, once per project node.
 				node.AddEventSink(this);
-				if(projnode != null)
-				{
-					projnode.AddEventSink(this);
-					if(projnode is IPACTwareProjectNode3)
-					{
-						((IPACTwareProjectNode3)projnode).AddEventSink3(this);
-					}
-				}
 			}
 			gridData[row,CCOL_TYPE] = NODETYPE.PLANTNODE;
 			// Workaround Zellenedit für jede Zelle setzen
@@ -2297,7 +2287,12 @@ namespace PWPLANT
 							IPACTwarePlantNode3 previousnode = null;
 							if(arg.Row > 1)
 							{
-								previousnode = m_Source.PWBO3.Plant.GetPlantNode((string)gridData[arg.Row-1,CCOL_NODEID]);
+								for(int i=arg.Row-1;i>0 && previousnode == null;i--)
+								{
+									IPACTwarePlantNode3 candidate = m_Source.PWBO3.Plant.GetPlantNode((string)gridData[i,CCOL_NODEID]);
+									if(candidate != null && candidate.Parent == null)
+										previousnode = candidate;
+								}
 							}
 							m_Source.PWBO3.Plant.AddPlantNode(null, previousnode, gridData.Editor.Text, null, null, ref reqid);
 							gridData.Editor.Text = m_PlantRootName;
