@@ -25,6 +25,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
                     if (!mPWProject.ConnectNode(node.ID, false))
                     {
                         ProcessNextNode(node, true);
+                        return;
                     }
                 }
                 base.Execute(node);
