@@ -226,7 +226,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 		//<metadata descriptoridtoken="TOKEN0902292237179235938537" versiontoken="1">
 		protected virtual void Execute(Node node)
         {
-			// Once aborted, no further node is started and Finish is not called from here.
+			// Once aborted, no further node is started and Finish is called from here instead.
 			if (!mAbort)
 			{
 				// Nodes that do not support the use case are skipped and counted as successful, so
@@ -263,6 +263,10 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 				{
 					ProcessNextNode(node, true);
 				}
+			}
+			else
+			{
+				Finish();
 			}
         }
         //</metadata>
@@ -402,8 +406,7 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 			}
 			else
 			{
-				// Finish also runs when processing ended because of an abort via ErrorOccured, in
-				// which case listeners may be notified twice.
+				// Finish runs once all queued nodes have been processed.
 				Finish();
 			}
         }
@@ -453,9 +456,8 @@ namespace PWUpDownload.BusinessObjects.NodeFunctions
 				switch (GlobalVariables.ErrorBehaviour)
 				{
 					case ErrorBehaviourEnum.ABORT:
-							// With ABORT, the run stops and listeners are notified here.
+							// With ABORT, the run stops; ProcessNextNode notifies the listeners.
 							mAbort = true;
-							Finish();                            
 							return false;
 					case ErrorBehaviourEnum.CONTINUE:
 						return true;
