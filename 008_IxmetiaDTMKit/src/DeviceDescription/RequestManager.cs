@@ -134,19 +134,13 @@ namespace Ixmetia.DTMKit.DeviceDescription
         {
             // Resets queued and pending jobs and both counters together, so the counts match the
             // now empty collections.
-            var o = this.mLock;
-            System.Threading.Monitor.Enter(o);
-            try
+            lock (this.mLock)
             {
                 mJobs.Clear();
                 mHighJobs.Clear();
                 mPendingJobs.Clear();
                 mNJobsProgessBar = 0;
                 mNPendingJobsProgressBar = 0;
-            }
-            finally
-            {
-                System.Threading.Monitor.Exit(o);
             }
         }
 
@@ -216,15 +210,9 @@ namespace Ixmetia.DTMKit.DeviceDescription
         {
             // All access to the queues, the pending list and the counters goes through mLock,
             // because Queue and ArrayList are not synchronized on their own.
-            var o = this.mLock;
-            System.Threading.Monitor.Enter(o);
-            try
+            lock (this.mLock)
             {
                 Enqueue(_job);
-            }
-            finally
-            {
-                System.Threading.Monitor.Exit(o);
             }
         }
 
@@ -235,9 +223,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
         /// <returns>Erfolgreiche Suche -> gefundener Auftrag.</returns>
         public Job Get(string invokeId)
         {
-            var o = this.mLock;
-            System.Threading.Monitor.Enter(o);
-            try
+            lock (this.mLock)
             {
                 // Searches only jobs already handed out by NextJob; a job that is still queued is
                 // not found and null is returned.
@@ -249,10 +235,6 @@ namespace Ixmetia.DTMKit.DeviceDescription
                     }
                 }
             }
-            finally
-            {
-                System.Threading.Monitor.Exit(o);
-            }
             return null;
         }
 
@@ -262,9 +244,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
         /// <param name="job">zu entfernender Auftrag.</param>
         public void Remove(Job job)
         {
-            var o = this.mLock;
-            System.Threading.Monitor.Enter(o);
-            try
+            lock (this.mLock)
             {
                 // Removing a job that is not in the list does nothing to the list, yet the
                 // progress-bar counter is still decremented for it.
@@ -273,10 +253,6 @@ namespace Ixmetia.DTMKit.DeviceDescription
                 {
                     mNPendingJobsProgressBar--;
                 }
-            }
-            finally
-            {
-                System.Threading.Monitor.Exit(o);
             }
         }
 
@@ -288,9 +264,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
         /// (Queue leer).</returns>
         public Job NextJob(bool onlyhighpriority)
         {
-            var o = this.mLock;
-            System.Threading.Monitor.Enter(o);
-            try
+            lock (this.mLock)
             {
                 Job nextJob = null;
                 // A high priority job is taken even when onlyhighpriority is false, so normal jobs
@@ -319,10 +293,6 @@ namespace Ixmetia.DTMKit.DeviceDescription
                 }
                 return nextJob;
             }
-            finally
-            {
-                System.Threading.Monitor.Exit(o);
-            }
         }
 
         /// <summary>
@@ -333,9 +303,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
         /// <returns></returns>
         public bool IsLastJobOfRequest(Job job)
         {
-            var o = this.mLock;
-            System.Threading.Monitor.Enter(o);
-            try
+            lock (this.mLock)
             {
                 // look for jobs with the same id in the queue
                 foreach (Job queueJob in mHighJobs)
@@ -368,10 +336,6 @@ namespace Ixmetia.DTMKit.DeviceDescription
                 }
 
                 return true;
-            }
-            finally
-            {
-                System.Threading.Monitor.Exit(o);
             }
         }
 
