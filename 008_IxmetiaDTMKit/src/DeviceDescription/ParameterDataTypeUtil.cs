@@ -356,7 +356,7 @@ namespace Ixmetia.DTMKit.DeviceDescription
                     // parse to bytes
                     byte[] bytes = GetParameterDataTypeByteSize(parameterDataType) == 8
                         ? BitConverter.GetBytes(UInt64.Parse(hexValue, System.Globalization.NumberStyles.HexNumber))
-                        : (byte[])BitConverter.GetBytes(Int32.Parse(hexValue, System.Globalization.NumberStyles.HexNumber)).Clone();
+                        : BitConverter.GetBytes(Int32.Parse(hexValue, System.Globalization.NumberStyles.HexNumber));
                     
                     // Little endian byte sequence for operating system and csharp only!
                     if (BitConverter.IsLittleEndian == false)
