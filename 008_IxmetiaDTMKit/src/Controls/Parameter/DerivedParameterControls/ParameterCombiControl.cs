@@ -112,23 +112,20 @@ namespace Ixmetia.DTMKit.Controls.Parameter.DerivedParameterControls
                 // finally block always reattaches it, even when filling throws.
                 this.cbValue.SelectedValueChanged -= this.OnEnumValueChanged;
 
-                long[] availableKeys = this.Parameter.Enum.GetAvailableKeys(this.EditDataSet);
+                // Keys without a label get no entry, so they are left out of the keys the entries stand for.
+                long[] availableKeys = System.Array.FindAll(this.Parameter.Enum.GetAvailableKeys(this.EditDataSet), key => this.Parameter.Enum[key] != null);
 
                 if (!Ixmetia.DTMKit.Util.Array.IsArrayContentEqual(this.mEnumKeysAvailable,
                     availableKeys))
                 {
                     this.cbValue.Items.Clear();
-                    this.mEnumKeysAvailable = System.Array.FindAll(availableKeys, key => this.Parameter.Enum[key] != null);
+                    this.mEnumKeysAvailable = availableKeys;
 
                     cbValue.BeginUpdate();
 
                     foreach (long entryKey in mEnumKeysAvailable)
                     {
-                        Ixmetia.Common.Localization.Label entryLabel = this.Parameter.Enum[entryKey];
-                        if (entryLabel != null)
-                        {
-                            cbValue.Items.Add(entryLabel.Text.Value);
-                        }
+                        cbValue.Items.Add(this.Parameter.Enum[entryKey].Text.Value);
                     }
                     cbValue.EndUpdate();
 
