@@ -107,6 +107,7 @@ Partial Friend Class clsLoadProjectPW2
         npar = New oleDb.OleDbDataAdapter("SELECT * FROM PARAMETER ORDER BY TREELEVEL ASC", conn)
         ndat = New oleDb.OleDbDataAdapter("SELECT * FROM DATA ORDER BY P_ID ASC", conn)
         conn.Open()
+        Try
         prg = prg + 1
         OnProgress(prg, typ)
         datset = New DataSet
@@ -400,7 +401,9 @@ Partial Friend Class clsLoadProjectPW2
             End If
         Next parRow
 
-        conn.Close()
+        Finally
+            conn.Close()
+        End Try
         ' After the database is closed, each registered callback receives OnLoadData("") once, and
         ' each call advances progress by one step.
         For i = 1 To PWDB.CallbackCol.Count
