@@ -328,7 +328,7 @@ Public Class clsPWDB
 
 			' .PW files are never written. The dialog proposes the same name with .PW3, so
 			' "plant.PW" becomes "plant.PW3".
-			If (name = "") Or (clsFile.GetExtension(name) = "PW") Then
+			If (name = "") Or (String.Compare(clsFile.GetExtension(name), "PW", True) = 0) Then
 				dialog = New Windows.Forms.SaveFileDialog
 				With dialog
 					.Filter = "PACTware 3.x Dateien (*.PW3)|*.PW3"
