@@ -103,6 +103,8 @@ Public Class clsBO
     Private m_bSelectedProcessed As Boolean
     Private m_tmrTimeOut As System.Threading.Timer
     Private m_tmrTimeOutForConnect As System.Threading.Timer
+    Private m_oTimeOutLock As New Object
+    Private m_oTimeOutState As Object
     Private m_iTimeOutTicks As Integer
     Private m_bTimeOut As Boolean
     Private m_bHardReset As Boolean
@@ -214,7 +216,7 @@ Public Class clsBO
             ' Load errors are reported to the host error list and the previous XML is kept.
             If value <> "" Then
                 Try
-                    m_oAdditionalScanXml.Load(value)
+                    m_oAdditionalScanXml.LoadXml(value)
                 Catch ex As Exception
                     Dim sError As String
                     sError = clsLanguageMessages.GetErrorMessage(clsLanguageMessages.enumErrorMessages.ErrorLoadXml)
@@ -1559,15 +1561,27 @@ Public Class clsBO
         m_bTimeOut = False
         ' Due time 10000 ms, then a period of 2500 ms. Any earlier timer is disposed first, so
         ' only one timeout timer runs at a time.
-        m_tmrTimeOut = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf OnCallTimeOut), Nothing, 10000, 2500)
+        SyncLock m_oTimeOutLock
+            m_oTimeOutState = New Object
+            m_tmrTimeOut = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf OnCallTimeOut), m_oTimeOutState, 10000, 2500)
+        End SyncLock
     End Sub
 
+    Private Function DisposeTimeOutTimer(ByVal oState As Object) As Boolean
+        SyncLock m_oTimeOutLock
+            If oState IsNot Nothing AndAlso oState IsNot m_oTimeOutState Then Return False
+            If Not m_tmrTimeOut Is Nothing Then
+                m_tmrTimeOut.Dispose()
+                m_bTimeOut = False
+                m_tmrTimeOut = Nothing
+            End If
+            m_oTimeOutState = Nothing
+        End SyncLock
+        Return True
+    End Function
+
     Private Sub StopTimeOutTimer(ByVal bRaiseEvent As Boolean)
-        If Not m_tmrTimeOut Is Nothing Then
-            m_tmrTimeOut.Dispose()
-            m_bTimeOut = False
-            m_tmrTimeOut = Nothing
-        End If
+        DisposeTimeOutTimer(Nothing)
         If bRaiseEvent Then
             RaiseEvent OnTimeOutFinished()
         End If
@@ -1745,11 +1759,15 @@ Public Class clsBO
     ''' and sets m_bHardReset.
     ''' </summary>
     Private Sub OnCallTimeOut(ByVal state As Object)
+        If state IsNot m_oTimeOutState Then Exit Sub
 
         If m_bTimeOut Then
             If m_iTimeOutTicks > 7 Then
-                StopTimeOutTimer(True)
-                m_bHardReset = True
+                If DisposeTimeOutTimer(state) Then
+                    RaiseEvent OnTimeOutFinished()
+                    RaiseEvent OnTimeOutHide()
+                    m_bHardReset = True
+                End If
             Else
                 RaiseEvent OnTimeOutProgress()
                 m_iTimeOutTicks += 1
@@ -1920,12 +1938,16 @@ Public Class clsBO
 
         ' Uses the walk's current device and comm DTM for the log text. Example: "  COM1: Address
         ' <2>: " followed by the error text.
-        oDevice = CType(m_eDevices.Current, clsDevice)
+        Dim sAddress As String = ""
+        If m_eDevices IsNot Nothing Then
+            oDevice = CType(m_eDevices.Current, clsDevice)
+            If oDevice IsNot Nothing Then sAddress = "Address <" + oDevice.FdtScan_ShortAddress + ">: "
+        End If
         oCommDtm = CType(m_eCommDtms.Current, clsCommDtm)
         If oCommDtm Is Nothing = False Then
-            sMessage = "  " + oCommDtm.Name + ": Address <" + oDevice.FdtScan_ShortAddress + ">: " + clsLanguageMessages.GetErrorMessage(enumError)
+            sMessage = "  " + oCommDtm.Name + ": " + sAddress + clsLanguageMessages.GetErrorMessage(enumError)
         Else
-            sMessage = "Address <" + oDevice.FdtScan_ShortAddress + ">: " + clsLanguageMessages.GetErrorMessage(enumError)
+            sMessage = sAddress + clsLanguageMessages.GetErrorMessage(enumError)
         End If
         PWBOLog.Add(PWAddin, PACTwareEnumLogTyp.ID_LOG_ERROR, sMessage)
         RaiseEvent OnError(sMessage)
