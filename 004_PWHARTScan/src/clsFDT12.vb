@@ -189,6 +189,7 @@ Public Class clsFDT12
             Exit Sub
         End If
         If m_enumOnlineState = enumOnlineStates.ErrorFinished Then
+            m_bOnlineStarted = False
             RaiseEvent OnOnlineGetData(False, Nothing)
         ElseIf m_enumOnlineState = enumOnlineStates.Finished Or m_enumOnlineState = enumOnlineStates.Canceled Then
             m_bOnlineStarted = False
@@ -655,6 +656,8 @@ Public Class clsFDT12
                 oDtmInfo.SubDeviceType = oXml.GetInformationByElement(oNode, "subDeviceType")
                 oDtmInfo.ManufacturerId = oXml.GetInformationByElement(oNode, "manufacturerId")
             End If
+
+            GetDtmInformation = True
 
         Catch ex As Exception
 
