@@ -255,7 +255,7 @@ Public Class clsFdtCommunicationLayer
             oDevice.OnlineScan_DeviceId = "0x" & sDeviceId
 
         End If
-        If oDevice.OnlineScan_ManufacturerId <> "" And oDevice.OnlineScan_DeviceType <> "" Then
+        If Not (oDevice Is Nothing) AndAlso (oDevice.OnlineScan_ManufacturerId <> "" And oDevice.OnlineScan_DeviceType <> "") Then
             bRet = True
         End If
         ExtractCommandZeroData = bRet
