@@ -11,6 +11,7 @@ Public Class clsMenues
         Dim tmc As MenuCommand
         pm = TranslateMenu(oMenu)
         tmc = pm.TrackPopup(System.Windows.Forms.Cursor.Position)
+        ShowPopupMenu = tmc
     End Function
 
     Private Shared Function TranslateMenu(ByVal oMenu As clsMenu) As PopupMenu
