@@ -174,7 +174,7 @@ Partial Public Class ctrlMainHartScan
 				
 				' Convert the pixel to gray
 				i = Convert.ToInt16(255 * luminance)
-				clr = System.Drawing.Color.FromArgb(i, i, i)
+				clr = System.Drawing.Color.FromArgb(clr.A, i, i, i)
 				
 				' Set the gray pixel
 				bmp.SetPixel(x, y, clr)
@@ -223,11 +223,19 @@ Partial Public Class ctrlMainHartScan
 		End If
 		
 		' add new image
-		imgTree.Images.Item(oNode.ImageIndex) = IconGray
+		If oNode.ImageIndex = 0 Then
+			imgTree.Images.Add(IconGray)
+			oNode.ImageIndex = imgTree.Images.Count - 1
+			oNode.SelectedImageIndex = imgTree.Images.Count - 1
+		Else
+			imgTree.Images.Item(oNode.ImageIndex) = IconGray
+		End If
 		
 		' clear
+		gr.Dispose()
 		gr = Nothing
 		
+		Icon.Dispose()
 		Icon = Nothing
 		IconGray = Nothing
 	End Sub
@@ -276,6 +284,7 @@ Partial Public Class ctrlMainHartScan
 		imgTree.Images.Item(oNode.ImageIndex) = IconGray
 		
 		' clear
+		gr.Dispose()
 		gr = Nothing
 		
 		Icon = Nothing
@@ -289,6 +298,7 @@ Partial Public Class ctrlMainHartScan
 		Dim nChannel As TreeNode
 		Dim nCommDtm As TreeNode
 		nCommDtm = oCommDtm.Node
+		If nCommDtm IsNot Nothing Then
 		If oCommDtm.Name IsNot Nothing Then
 			nCommDtm.Text = oCommDtm.Name
 		Else
@@ -316,6 +326,7 @@ Partial Public Class ctrlMainHartScan
 					nChannel.Tag = oChannel
 				End If
 			Next
+		End If
 		End If
 		
 		If Not m_oBusinessObject.IsScanStarted Then
@@ -578,6 +589,7 @@ Partial Public Class ctrlMainHartScan
 		
 		
 		' clear
+		gr.Dispose()
 		gr = Nothing
 		Icon = Nothing
 		
