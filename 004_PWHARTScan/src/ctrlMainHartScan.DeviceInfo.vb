@@ -88,6 +88,7 @@ Partial Public Class ctrlMainHartScan
 
         imgTree.Images(iPos) = bmp
 
+        thumb.Dispose()
         thumb = Nothing
         bmp = Nothing
     End Sub
@@ -112,7 +113,7 @@ Partial Public Class ctrlMainHartScan
                 If Not (m_bIgnoreSelectedDtmChanges) Then
                     m_CurrentDevice.MatchingQuality = enumMatchingQuality.Best
                 End If
-                picIcon.Image = ApplyMatchingState(m_CurrentDevice.MostCorrectDTM.Icon.ToBitmap, m_CurrentDevice)
+                picIcon.Image = ApplyMatchingState(If(oDtm.Icon Is Nothing, Nothing, oDtm.Icon.ToBitmap), m_CurrentDevice)
             Else
                 iIndex = iIndex - m_CurrentDevice.RelatedDTMs.Count
                 oDtm = CType(m_CurrentDevice.BadRelatedDTMs.Item(iIndex), clsDtm)
@@ -122,7 +123,7 @@ Partial Public Class ctrlMainHartScan
                 If Not (m_bIgnoreSelectedDtmChanges) Then
                     m_CurrentDevice.MatchingQuality = enumMatchingQuality.Poor
                 End If
-                picIcon.Image = ApplyMatchingState(m_CurrentDevice.MostCorrectDTM.Icon.ToBitmap, m_CurrentDevice)
+                picIcon.Image = ApplyMatchingState(If(oDtm.Icon Is Nothing, Nothing, oDtm.Icon.ToBitmap), m_CurrentDevice)
             End If
 
             oNode = CType(m_CurrentDevice.Node, TreeNode)
