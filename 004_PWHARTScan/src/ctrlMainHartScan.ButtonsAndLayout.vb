@@ -661,7 +661,7 @@ Partial Public Class ctrlMainHartScan
     rtfLog.Height = grpLog.Height - rtfLog.Top - 4 * CONTROL_MARGIN
 
     ' set buttons
-    btnClearLog.Left = rtfXml.Left + rtfLog.Width + 2 * CONTROL_MARGIN
+    btnClearLog.Left = rtfLog.Left + rtfLog.Width + 2 * CONTROL_MARGIN
     btnClearLog.Top = rtfLog.Top
 
   End Sub
