@@ -156,7 +156,7 @@ Module modFDT12Utils
                 container = xslt.SelectSingleNode("/xsl:stylesheet/xsl:template[@match='FDT/DTMStyleForCompleteDocument']")
                 ' styles is only set when fdtstyle is True, matching the condition here.
                 For Each element In styles
-                    If element.Name <> "xsl:stylesheet" Then container.AppendChild(element)
+                    If element.Name <> "xsl:stylesheet" Then container.AppendChild(container.OwnerDocument.ImportNode(element, True))
                 Next element
             End If
 
@@ -331,7 +331,7 @@ Module modFDT12Utils
         ' scan, so a gap hides all later categories.
         Do
             'tmp contains the name at the moment
-            tmp = CurDir() & "PWFDT.INI"
+            tmp = AddDirSep(CurDir()) & "PWFDT.INI"
             sec = "FDTCATEGORIES" : ky = "CAT" & Trim(Str(i)) : def = ""
             s = GetSettingIni(tmp, sec, ky, def)
             If s <> "" Then
