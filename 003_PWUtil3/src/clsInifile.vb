@@ -72,9 +72,8 @@ Public Module clsInifile
 
   Public Function SaveSettingIni(ByRef INIFILE As String, ByRef section As String, ByRef key As String, ByRef setting As String) As Boolean
     Try
-      WritePrivateProfileString(section, key, setting, INIFILE)
-      ' Reflects only whether the call raised an exception, not the API's return value.
-      SaveSettingIni = True
+      ' Reflects the API's return value; zero means the write failed.
+      SaveSettingIni = (WritePrivateProfileString(section, key, setting, INIFILE) <> 0)
     Catch ex As Exception
       SaveSettingIni = False
     End Try
