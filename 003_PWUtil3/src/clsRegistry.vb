@@ -26,6 +26,7 @@ Public Module clsRegistry
       For i = 0 To UBound(sections)
         cnt.Add(sections(i))
       Next i
+      mainsection.Close()
     Catch ex As Exception
     End Try
     EnumerateSections = cnt
@@ -51,6 +52,7 @@ Public Module clsRegistry
       mainreg = hKey.OpenSubKey(mainsection, False)
       If Not (mainreg Is Nothing) Then
         GetRegValue = mainreg.GetValue(Key, defval)
+        mainreg.Close()
       Else
         GetRegValue = defval
       End If
@@ -69,6 +71,7 @@ Public Module clsRegistry
       ' Creates the key path when it is absent. Any exception makes the result False.
       If mainreg Is Nothing Then mainreg = hKey.CreateSubKey(mainsection)
       mainreg.SetValue(Key, value)
+      mainreg.Close()
       SetRegValue = True
     Catch ex As Exception
       SetRegValue = False
@@ -80,7 +83,8 @@ Public Module clsRegistry
 
     reg = hKey.OpenSubKey(key, False)
     If Not IsNothing(reg) Then
-      Return reg.GetSubKeyNames
+      GetRegSubKeyNames = reg.GetSubKeyNames
+      reg.Close()
     Else
       ' The message box is the only sign of failure here; the function then returns Nothing.
       MsgBox("Registry-Eintrag nicht gefunden")
@@ -96,6 +100,7 @@ Public Module clsRegistry
       ' still gives True.
       reg = hKey.OpenSubKey(lpszSubKey, (action = REG_WRITE_ALLOWED))
       RegActionAllowed = True
+      If Not reg Is Nothing Then reg.Close()
     Catch ex As Exception
     End Try
   End Function
