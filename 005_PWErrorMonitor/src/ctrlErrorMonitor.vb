@@ -283,8 +283,10 @@ Public Class ctrlErrorMonitor
         Exit Sub
 
 ERROR_RUN: 'CLOSE FILE
+        Dim saveEx As Exception = Err.GetException()
         On Error Resume Next
         FileClose(hfile)
+        ShowExeption(saveEx)
     End Sub
   
 
