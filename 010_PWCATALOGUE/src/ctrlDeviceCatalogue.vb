@@ -422,7 +422,9 @@ Public Class ctrlDeviceCatalogue
                             strIconName = PWUtil3.clsInifile.GetSettingIni(m_Source.PACTware.Path & "ICONS\ICONS.INI", "VENDORICONS", Catnode.Vendor, "")
                             If strIconName <> "" Then
                                 Try
-                                    img = Image.FromFile(m_Source.PACTware.Path & "ICONS\" & strIconName)
+                                    Using imgFile As Image = Image.FromFile(m_Source.PACTware.Path & "ICONS\" & strIconName)
+                                        img = New Bitmap(imgFile)
+                                    End Using
                                     imgTree.Images.Add(img)
                                     lGroupImage = imgTree.Images.Count - 1
                                 Catch exImg As Exception
