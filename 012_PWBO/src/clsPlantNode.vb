@@ -622,6 +622,8 @@ Public Class clsPlantNode
             Dim resxml As ResXResourceReader = New ResXResourceReader(ms)
             'Transform XMLdata
             m_DataVersion = CType(GetEntry(resxml, CNODE_VERSION, ""), String)
+            m_CreationDate = CType(GetEntry(resxml, CNODE_CREATIONDATE, m_CreationDate), Date)
+            m_ChangeDate = CType(GetEntry(resxml, CNODE_CHANGEDATE, m_ChangeDate), Date)
             m_Caption = CType(GetEntry(resxml, CNODE_CAPTION, ""), String)
             m_ParentId = CType(GetEntry(resxml, CNODE_PARENT, ""), String)
             m_PreviousId = CType(GetEntry(resxml, CNODE_PREVIOUS, ""), String)

@@ -67,6 +67,9 @@ public class PlantJobTests : IDisposable
         Drop("C", Row("A"));
         Assert.Equal(new[] { "A", " B", " C" }, Rows());
         UserGrid.Click(m_Grid, Row("A"), "TAG");
+        IPACTwarePlantNodeCollection3 plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
+        Func<string, IPACTwarePlantNode3> node = tag => Enumerable.Range(1, plant.Count).Select(i => plant.Item(i)).Single(n => n.Caption == tag);
+        DateTime created = node("B").CreationDate;
         string file = Path.Combine(Path.GetTempPath(), "plant" + Guid.NewGuid().ToString("N") + ".PW3");
         try
         {
@@ -74,14 +77,16 @@ public class PlantJobTests : IDisposable
             Assert.True(Action.OpenProject(file, PACTwareEnumSaveMode.ID_SAVE_NO));
             ProgramRun.Pump();
             Assert.Equal(new[] { "A", " B", " C" }, Rows());
+            // The file keeps a node's creation date to the second.
+            plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
+            Assert.Equal(created.AddTicks(-(created.Ticks % TimeSpan.TicksPerSecond)), node("B").CreationDate);
             // A selected node does not outlive the open: Delete after adding a node acts on nothing.
             Add("D");
             Assert.Null(((IPACTwareKernel3)m_Run.Kernel).SelectedPlantNode);
             UserGrid.Key(m_Grid, Keys.Delete);
             Assert.Equal(new[] { "A", " B", " C", "D" }, Rows());
             // D, typed below the nested C, follows the last top-level node, A.
-            IPACTwarePlantNodeCollection3 plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
-            Assert.Equal("A", Enumerable.Range(1, plant.Count).Select(i => plant.Item(i)).Single(n => n.Caption == "D").Previous.Caption);
+            Assert.Equal("A", node("D").Previous.Caption);
         }
         finally
         {
