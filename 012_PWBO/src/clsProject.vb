@@ -116,6 +116,11 @@ Public Class clsProject
 
 
         rc = clsProjectRemoveNodeHelper.Start(col, id, False)
+        If Not rc Then
+            For i = 1 To col.Count
+                m_DelRefIdCol.Remove(CType(col.Item(i), PWID.IPACTwareProjectNode).Id)
+            Next i
+        End If
         Return rc
     End Function
 
@@ -134,6 +139,7 @@ Public Class clsProject
 
         col.Add(prjnode)
         rc = clsProjectRemoveNodeHelper.Start(col, refid, deletepermanent)
+        If Not rc Then m_DelRefIdCol.Remove(prjnode.Id)
 
 
         Return rc
@@ -534,6 +540,7 @@ Public Class clsProject
         Dim childcnt As Int32
 
         Dim catalogueidcopy As String
+        Dim createparentid As String
 
         rc = True
         cursor = Windows.Forms.Cursor.Current
@@ -612,6 +619,7 @@ Public Class clsProject
                         rc = False
                     End Try
 
+                    If rc Then
                     catalognod = ClipNode.CatalogueObject
 
                     ' Pasting does no walk up the tree. A root paste needs no required protocols,
@@ -641,6 +649,7 @@ Public Class clsProject
                             End If
                         Next intnr1
                     End If
+                    End If
                 End If
             End If
             ' Listeners can veto the add. The first False stops the checks, and
@@ -665,7 +674,7 @@ Public Class clsProject
                 End If
             End If
             If rc Then
-                If Not clipboardid = "" Then
+                If catalogueid = "" AndAlso Not clipboardid = "" Then
                     'Paste
                     ClipBoardParentCol = New PWUtil3.clsCollection
                     ClipBoardCol = New PWUtil3.clsCollection
@@ -734,11 +743,15 @@ Public Class clsProject
                         Next i
                     End If
                 Else
-                    ' The key is built from the caller's parentid, not from the parent chosen by
-                    ' the walk above. It is stored before CreateNode because OnCreateNode can run
-                    ' during that call and must find it. Example: parent "P1", catalogue "C7",
+                    ' The key is built from the parent chosen by the walk above, which is the
+                    ' parent OnCreateNode receives. It is stored before CreateNode because
+                    ' OnCreateNode can run during that call and must find it. Example: parent "P1", catalogue "C7",
                     ' refid "R3" gives "P1|C7|R3", and a root node gives "|C7|R3".
-                    refidstr = parentid & "|" & catalogueidcopy & "|" & refid
+                    createparentid = ""
+                    If Not parentnod Is Nothing Then
+                        createparentid = parentnod.id
+                    End If
+                    refidstr = createparentid & "|" & catalogueidcopy & "|" & refid
                     m_AddRefIdCol.Add(refidstr)
                     rc = catalognod.DeviceObject.CreateNode(parentnod, ClipNode, catalognod)
                     If Not rc Then
@@ -749,7 +762,7 @@ Public Class clsProject
                         ' the next field: parent, then catalogue, then refid.
                         For i = m_AddRefIdCol.Count To 1 Step -1
                             refidstr = CStr(m_AddRefIdCol.Item(i))
-                            If parentid = PWUtil3.clsStringUtil.NextString(refidstr, "|", "", False) Then
+                            If createparentid = PWUtil3.clsStringUtil.NextString(refidstr, "|", "", False) Then
                                 If catalogueidcopy = PWUtil3.clsStringUtil.NextString(refidstr, "|", "", False) Then
                                     m_AddRefIdCol.Remove(i)
                                     Me.DoOnAddProjectNodeCallback(PWUtil3.clsStringUtil.NextString(refidstr, "|", "", False), "", False)
@@ -809,7 +822,7 @@ Public Class clsProject
 
     Public Function DisconnectNode(ByVal id As String, ByVal verbose As Boolean) As Boolean Implements PWID.IPACTwareProject4.DisconnectNode
         Dim rc As Boolean
-        rc = True
+        rc = False
         Try
             modDebug.TraceIn()
             rc = clsProjectDisconnectHelper.Start(id, verbose)
