@@ -866,6 +866,10 @@ Class clsProjectConnectHelper
                             ' for OnConnect. Nodes still queued, including children of this node,
                             ' are never tried.
                             success = iprojnodeint.Connect
+                            If success = False Then
+                                iprojnodeint.RemoveEventSink(Me)
+                                m_CurrentNode = Nothing
+                            End If
                             Exit While
                         ElseIf m_Col.Count = 0 Then
                             ' The last node, connected already with a parent, is reported once the
