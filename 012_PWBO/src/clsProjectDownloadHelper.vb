@@ -242,6 +242,7 @@ Friend Class clsProjectDownloadHelper
                     cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
                     cCurrentNode.EndProjectDownload()
                 Next
+                m_ColEndDownload = New Collection
             End If
             If success = True Then
                 success = False
@@ -285,11 +286,18 @@ Friend Class clsProjectDownloadHelper
                             ' A node that cannot start its download sends no event; the run ends here.
                             success = cCurrentNode.Download()
                         End If
+                        If Not success Then cCurrentNode.RemoveEventSink(Me)
                     End If
                 End If
             End If
             ' Nodes still queued at this point mark the run as cancelled.
             If success = False Then
+                ' Project downloads still open are ended in reverse order of their start.
+                Dim k As Integer
+                For k = m_ColEndDownload.Count To 1 Step -1
+                    DirectCast(m_ColEndDownload(k), PWID.IPACTwareProjectNodeInt).EndProjectDownload()
+                Next
+                m_ColEndDownload = New Collection
                 m_Active = False
                 If m_Col.Count > 0 Then
                     m_Cancel = True
