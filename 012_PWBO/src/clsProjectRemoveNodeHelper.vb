@@ -94,6 +94,9 @@ Friend Class clsProjectRemoveNodeHelper
                 If cont = True And success = True And m_Cancel = False Then
                     RemoveNextNode()
                 Else
+                    If success = False Or (m_Cancel = True And cont = True) Then
+                        m_Success = False
+                    End If
                     m_CurrentNode = Nothing
                     m_Active = False
                     m_Progress.UnloadWindow()
