@@ -65,6 +65,7 @@ Public Class ctrlLEDIndicator
         r = New Rectangle(0, 0, CInt(m_Diameter), CInt(m_Diameter))
         r.Offset(CInt(x), CInt(y))
         graphic.FillEllipse(b, r)
+        b.Dispose()
 
         If backgroundflag Then
             b = New SolidBrush(BackColor)
@@ -76,6 +77,7 @@ Public Class ctrlLEDIndicator
         r = New Rectangle(0, 0, CInt(m_Diameter - 2), CInt(m_Diameter - 2))
         r.Offset(CInt(x + 1), CInt(y + 1))
         graphic.FillEllipse(b, r)
+        b.Dispose()
     End Sub
 
 End Class
