@@ -36,7 +36,7 @@ Public Class ctrlProgress
         ' inside this call.
         System.Windows.Forms.Application.DoEvents()
 
-        Return True
+        Return Not m_Cancel
     End Function
 
 #Region "Overrides"
