@@ -377,7 +377,7 @@ ErrorHandler:
             parentTopo.OnAddChild(prjnode)
         End If
 
-        CType(PWDO, clsPWDO).DoOnCreateNodeCallback(parentTopo, prjnode, True)
+        CType(PWDO, clsPWDO).DoOnCreateNodeCallback(actiondata.ParentNode, prjnode, True)
         ' Only a node created without an id has the child DTMs its DTM made by itself turned into
         ' nodes.
         If idstr = "" Then
@@ -688,6 +688,7 @@ InErrorHandler:
 
                 If Not cataloguenode Is Nothing Then
                     newprjnode = New clsProjectNode(dtm, cataloguenode, projnode, "", Now, Now, "")
+                    dtm.DTMEvent = PWIDLEvent
 
                     'Node zum Baum zufügen. Baumaufbau kann hierbei einen gcdoid liefern
                     topo.OnAddChild(newprjnode)
