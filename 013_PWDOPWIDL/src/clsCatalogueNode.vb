@@ -483,9 +483,9 @@ Implements PWID.IPACTwarePersistentData.SetData
         Try
             modDebug.TraceIn()
             modDebug.TraceOut(Nothing)
-            ' Any data or metadata element with a mimetype other than the byte-array one rejects
-            ' the whole block. The throw lands in the Catch below before any field is touched, so
-            ' the node keeps its previous values.
+            ' Any data or metadata element with a mimetype other than the byte-array one, or with
+            ' a type that IsPlainValueType refuses, rejects the whole block. The throw lands in the
+            ' Catch below before any field is touched, so the node keeps its previous values.
             If HasSerializedObjectEntries(data) Then
                 Throw New System.ArgumentException("Unsupported resource data format.", "data")
             End If
@@ -571,6 +571,9 @@ Implements PWID.IPACTwarePersistentData.SetData
                 If reader.NodeType = System.Xml.XmlNodeType.Element AndAlso _
                    (reader.LocalName = "data" OrElse reader.LocalName = "metadata") Then
                     Dim mimetype As String = reader.GetAttribute("mimetype")
+                    If mimetype Is Nothing AndAlso Not IsPlainValueType(reader.GetAttribute("type")) Then
+                        Return True
+                    End If
                     If mimetype IsNot Nothing AndAlso _
                        Not String.Equals(mimetype, System.Resources.ResXResourceWriter.ByteArraySerializedObjectMimeType, StringComparison.Ordinal) Then
                         Return True
@@ -579,6 +582,20 @@ Implements PWID.IPACTwarePersistentData.SetData
             End While
         End Using
         Return False
+    End Function
+
+    ''' <summary>
+    ''' True when an entry without mimetype names no type, one of the simple value types that
+    ''' GetData writes as plain text, or the null reference it writes for a node without icon.
+    ''' </summary>
+    Private Shared Function IsPlainValueType(ByVal typeName As String) As Boolean
+        If typeName Is Nothing Then
+            Return True
+        End If
+        Dim baseName As String = typeName.Split(","c)(0).Trim()
+        Return baseName = "System.String" OrElse baseName = "System.Boolean" OrElse _
+               baseName = "System.Int16" OrElse baseName = "System.Int32" OrElse baseName = "System.Int64" OrElse _
+               baseName = "System.Resources.ResXNullRef"
     End Function
 
     '##ModelId=3D9144B602E4
@@ -605,6 +622,7 @@ Implements PWID.IPACTwarePersistentData.ParentNode
     '##ModelId=3D9144B602F2
     Public Function UnlockData() As Boolean _
 Implements PWID.IPACTwarePersistentData.UnlockData
+        UnlockData = True
         Try
             modDebug.TraceIn()
             modDebug.TraceOut(Nothing)
