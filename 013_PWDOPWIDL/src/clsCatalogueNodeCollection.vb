@@ -57,6 +57,7 @@ Public Class clsCatalogueNodeCollection
         ' The file name is appended directly, so PACTware.Path must end with a path separator.
         ' With no encoding given, the writer uses UTF-8.
         xmlW = New System.Xml.XmlTextWriter(PACTware.Path & "PACTWARE.CAT", Nothing)
+        Try
         xmlW.Formatting = Xml.Formatting.Indented
         xmlW.Indentation = 2
 
@@ -111,7 +112,9 @@ Public Class clsCatalogueNodeCollection
 
         'Create xml-tree
         XMLDoc.Save(xmlW)
-        xmlW.Close()
+        Finally
+            xmlW.Close()
+        End Try
     End Sub
 
     ''' <exclude/>
