@@ -53,14 +53,20 @@ Public Class ctrlFDTConnectorParameter
         Dim ParentComm As PWID.IPACTwareProjectNode
         Dim bCtlOk As Boolean = False
 
-        ParentComm = m_Source.Parents.Item(1)
-        If TypeOf m_Source Is clsProjectNode Then
-            ' For a project node, the class lookup goes to the parent driver of the node's own
-            ' driver rather than to the communication parent.
-            ctldtm = CType(CType(m_Source, clsProjectNode).Dtm, PACTwareConfigDTM).ParentDTM
-        Else
-            ctldtm = CType(ParentComm, IPWFDTConnector).GetCommunicationParent(CType(m_Source, PWID.IPACTwareProjectNode))
-        End If
+        Try
+            ParentComm = m_Source.Parents.Item(1)
+            If TypeOf m_Source Is clsProjectNode Then
+                ' For a project node, the class lookup goes to the parent driver of the node's own
+                ' driver rather than to the communication parent.
+                ctldtm = CType(CType(m_Source, clsProjectNode).Dtm, PACTwareConfigDTM).ParentDTM
+            Else
+                ctldtm = CType(ParentComm, IPWFDTConnector).GetCommunicationParent(CType(m_Source, PWID.IPACTwareProjectNode))
+            End If
+        Catch e
+            ' Error
+            PWBOError.Add(m_Source, "Error loading control!" + vbNewLine + "Error: " + e.ToString())
+            ctldtm = Nothing
+        End Try
         bCtlOk = (Not (ctldtm Is Nothing))
 
         If bCtlOk Then
