@@ -17,14 +17,15 @@ Public Class ctrlParameter
 	Private m_Language As PWUtil3.clsControlLanguageHelper
 	Friend Sub FillForm()
 		' Change tracking is blocked while parameters load, so loading does not count as an edit.
-		' The empty Catch makes sure the block is always lifted again.
+		' The Catch reports a failure and makes sure the block is always lifted again.
 		CType(m_Source, clsProjectNode).ChangeBlocked = True
 		
 		Try
 			Dim newDtm As PACTwareDTM.PACTwareConfigDTM
 			newDtm = m_ctlMain.DynControl
 			newDtm.LoadParameter()
-		Catch
+		Catch ex As Exception
+			ShowExeption(ex)
 		End Try
 		
 		CType(m_Source, clsProjectNode).ChangeBlocked = False
@@ -35,7 +36,8 @@ Public Class ctrlParameter
 			Dim newDtm As PACTwareDTM.PACTwareConfigDTM
 			newDtm = m_ctlMain.DynControl
 			Call newDtm.SaveParameter()
-		Catch
+		Catch ex As Exception
+			ShowExeption(ex)
 		End Try
 	End Sub
 	
