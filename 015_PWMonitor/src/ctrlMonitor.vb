@@ -182,7 +182,7 @@ Public Class ctrlMonitor
         flxComm.ResumeLayout(False)
         m_StackDepth = 0
         m_LogLen = 0
-        m_nFiltered = 0
+        Interlocked.Exchange(m_nFiltered, 0)
         m_nDeleted = 0
     End Sub
 
@@ -256,7 +256,7 @@ Public Class ctrlMonitor
             msg = Space(CInt(m_StackDepth)) & msg
         End If
         flxComm.SetData(Row.SafeIndex, CCOLMSGTEXT, msg)
-        If Mid(msg, 1, 1) = "+" Then
+        If Mid(MsgText, 1, 1) = "+" Then
             m_StackDepth += 1
         End If
 
@@ -481,7 +481,7 @@ Public Class ctrlMonitor
         Next
         flxComm.ResumeLayout(False)
         m_StackDepth = 0
-        m_nFiltered = 0
+        Interlocked.Exchange(m_nFiltered, 0)
     End Sub
 
     ''' <summary>
@@ -501,7 +501,7 @@ Public Class ctrlMonitor
         Next
         flxComm.ResumeLayout(False)
         m_StackDepth = 0
-        m_nFiltered = 0
+        Interlocked.Exchange(m_nFiltered, 0)
     End Sub
 
     Private Sub ClearGridEntry(ByVal index As Integer)
@@ -763,7 +763,7 @@ Public Class ctrlMonitor
                 If Not IsFilteredLog(desc, strSource, SourceType, strDestination, DestinationType, MsgClass, datTimeStamp) Then
                     AddLog(desc, strSource, SourceType, strDestination, DestinationType, MsgClass, datTimeStamp)
                 Else
-                    m_nFiltered += 1
+                    Interlocked.Increment(m_nFiltered)
                 End If
             Next
         End If
@@ -843,7 +843,7 @@ Public Class ctrlMonitor
                                 DestinationType, MsgClass, datTimeStamp)
             End If
         Else
-            m_nFiltered += 1
+            Interlocked.Increment(m_nFiltered)
         End If
     End Sub
 
@@ -959,9 +959,11 @@ Public Class ctrlMonitor
             FileClose(fnr)
             Exit Sub
 SkipCapture:
+            Dim exSave As Exception = Err.GetException()
             On Error Resume Next
             FileClose(fnr)
             On Error GoTo 0
+            ShowExeption(exSave)
         End If
         Return
     End Sub
@@ -1065,9 +1067,12 @@ SkipCapture:
             ApplyFilter()
             Exit Sub
 SkipFile:
+            Dim exOpen As Exception = Err.GetException()
             On Error Resume Next
             FileClose(fnr)
             On Error GoTo 0
+            ApplyFilter()
+            ShowExeption(exOpen)
         End If
     End Sub
 

@@ -84,6 +84,11 @@ Imports PWTests.ProgramRun
         Assert.Equal(rows + 1, g.Rows.Count)
         Assert.Equal({m_Pump.Caption, "", "Fehler", "broken"}, {"Source", "Destination", "MsgClass", "MsgText"}.Select(Function(c) CStr(g(rows, c))))
         Assert.IsType(Of Date)(g(rows, "TimeStamp"))
+        ' Each "+" entry indents the entries up to its "-" entry by one more space, also when nested.
+        For Each t As String In {"+open", "+inner", "step", "-inner", "-open"}
+            Log(m_Pump, t)
+        Next
+        Assert.Equal({"+open", " +inner", "  step", " -inner", "-open"}, Texts(g).Skip(rows))
         ' Ending the program with the monitor open opens it at the next start; the View item closes it.
         m_Run.Dispose()
         m_Run = New ProgramRun
