@@ -143,17 +143,19 @@ Friend Class frmMsgProperties
     ''' Handles both buttons; eventSender decides the direction.
     ''' </summary>
     Private Sub btPrev_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btPrev.Click, btNext.Click
-        On Error Resume Next
-
-        Dim Msgtext As String = ""
-        If m_Expanded Then
-            Msgtext = CtrlRegExEditor1.Text
-        End If
-        If eventSender Is btNext Then
-            m_Monitor.GotoNextGridEntry(Msgtext)
-        Else
-            m_Monitor.GotoPreviousGridEntry(Msgtext)
-        End If
+        Try
+            Dim Msgtext As String = ""
+            If m_Expanded Then
+                Msgtext = CtrlRegExEditor1.Text
+            End If
+            If eventSender Is btNext Then
+                m_Monitor.GotoNextGridEntry(Msgtext)
+            Else
+                m_Monitor.GotoPreviousGridEntry(Msgtext)
+            End If
+        Catch ex As Exception
+            ShowExeption(ex)
+        End Try
     End Sub
 
     Private Sub btExtend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btExpand.Click
