@@ -639,7 +639,7 @@ Partial Public Class ctrlMainHartScan
 				cbxDTMs.SelectedItem = oDevice.MostCorrectDTM
 				m_bIgnoreSelectedDtmChanges = False
 				
-				picIcon.Image = ApplyMatchingState(oDevice.MostCorrectDTM.Icon.ToBitmap(), oDevice)
+				picIcon.Image = ApplyMatchingState(If(oDevice.MostCorrectDTM.Icon Is Nothing, Nothing, oDevice.MostCorrectDTM.Icon.ToBitmap()), oDevice)
 				
 			Else
 				picIcon.Image = ApplyMatchingState(Nothing, oDevice)
