@@ -220,6 +220,7 @@ Friend Class clsProjectUploadHelper
                             ' A node that cannot start its upload sends no event; the run ends here.
                             success = prjnode_int.Upload()
                         End If
+                        If Not success Then prjnode_int.RemoveEventSink(Me)
                     End If
 
                 End If
