@@ -60,10 +60,10 @@ Public Class clsPlantNode
         Return defval
     End Function
     ''' <summary>
-    ''' Returns True when any element carries a mimetype other than the byte-array one. Plain
-    ''' string entries have no mimetype and byte arrays pass. DTDs are ignored and no resolver
-    ''' is set, so only the given text is read. Malformed XML throws from Read, and SetData's
-    ''' catch reports it.
+    ''' Returns True when any element carries a mimetype other than the byte-array one, or a data
+    ''' entry without mimetype names a type that IsPlainValueType refuses. Plain string entries
+    ''' have no mimetype and byte arrays pass. DTDs are ignored and no resolver is set, so only
+    ''' the given text is read. Malformed XML throws from Read, and SetData's catch reports it.
     ''' </summary>
     Private Shared Function ContainsSerializedObjects(ByVal data As String) As Boolean
         Dim settings As New System.Xml.XmlReaderSettings()
@@ -76,10 +76,22 @@ Public Class clsPlantNode
                     If Not String.IsNullOrEmpty(mimeType) AndAlso mimeType <> ResXResourceWriter.ByteArraySerializedObjectMimeType Then
                         Return True
                     End If
+                    If (reader.LocalName = "data" OrElse reader.LocalName = "metadata") AndAlso String.IsNullOrEmpty(mimeType) AndAlso Not IsPlainValueType(reader.GetAttribute("type")) Then
+                        Return True
+                    End If
                 End If
             Loop
         End Using
         Return False
+    End Function
+    ''' <summary>
+    ''' True for no type, or one that GetData writes as plain text: text, the dates, and the null
+    ''' reference of a node without icon.
+    ''' </summary>
+    Private Shared Function IsPlainValueType(ByVal typeName As String) As Boolean
+        If typeName Is Nothing Then Return True
+        Dim baseName As String = typeName.Split(","c)(0).Trim()
+        Return baseName = "System.String" OrElse baseName = "System.DateTime" OrElse baseName = "System.Resources.ResXNullRef"
     End Function
     ''' <summary>
     ''' Does nothing when flag equals m_Changed, so ChangeDate and the callbacks fire only on a
