@@ -30,7 +30,8 @@ Public Class ctrlFDTConnectorParameter
         Try
             ctlMain = m_ctlMain.DynControl
             ctlMain.SaveParameter()
-        Catch
+        Catch ex As Exception
+            ShowExeption(ex)
         End Try
     End Sub
 
@@ -234,7 +235,7 @@ Public Class ctrlFDTConnectorParameter
         Try
             TraceIn()
             ' Parameters are saved before the window sink is told of the unload; save errors are
-            ' swallowed inside SaveForm.
+            ' reported inside SaveForm.
             SaveForm()
             m_PWEvent.OnUnload()
             ' The first parent is told to refresh its children only when a parent exists.
