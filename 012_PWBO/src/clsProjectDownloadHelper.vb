@@ -233,17 +233,6 @@ Friend Class clsProjectDownloadHelper
                 cCurrentNode.RemoveEventSink(Me)
                 m_CurrentNode = Nothing
             End If
-            ' Runs once the queue is empty and the run was not cancelled, whether or not the last
-            ' download succeeded. Project downloads end in reverse order of their start, so the
-            ' node started last ends first.
-            If (m_Cancel = False) And (m_Col.Count = 0) Then
-                Dim i As Integer
-                For i = m_ColEndDownload.Count To 1 Step -1
-                    cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
-                    cCurrentNode.EndProjectDownload()
-                Next
-                m_ColEndDownload = New Collection
-            End If
             If success = True Then
                 success = False
                 If (m_Cancel = False) And (m_Col.Count > 0) Then
@@ -292,10 +281,13 @@ Friend Class clsProjectDownloadHelper
             End If
             ' Nodes still queued at this point mark the run as cancelled.
             If success = False Then
-                ' Project downloads still open are ended in reverse order of their start.
-                Dim k As Integer
-                For k = m_ColEndDownload.Count To 1 Step -1
-                    DirectCast(m_ColEndDownload(k), PWID.IPACTwareProjectNodeInt).EndProjectDownload()
+                ' The run ends here, also once the queue is empty, whether or not the last
+                ' download succeeded. Project downloads still open end in reverse order of their
+                ' start, so the node started last ends first.
+                Dim i As Integer
+                For i = m_ColEndDownload.Count To 1 Step -1
+                    cCurrentNode = DirectCast(m_ColEndDownload(i), PWID.IPACTwareProjectNodeInt)
+                    cCurrentNode.EndProjectDownload()
                 Next
                 m_ColEndDownload = New Collection
                 m_Active = False
