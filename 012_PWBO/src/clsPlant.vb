@@ -378,7 +378,8 @@ Public Class clsPlant
                 End If
             Next i
 
-            CType(node, IDisposable).Dispose()
+            ' A vetoed node stays in the plant, so it is disposed only once it is removed.
+            If (success) Then CType(node, IDisposable).Dispose()
             TraceOut()
 
         Catch exc As Exception

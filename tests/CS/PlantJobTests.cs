@@ -94,6 +94,42 @@ public class PlantJobTests : IDisposable
         }
     }
 
+    /// <summary>A listener that refuses every removal, as an add-in may.</summary>
+    private class Refuser : IPACTwarePlantEvents3, IPACTwareDescriptor
+    {
+        public string id { get { return "{5B0E3C55-7A1D-4F0B-9A5E-2C1D3E4F5A6B}"; } }
+        public string version { get { return "1"; } }
+        public PACTwareEnumObjectTyp typ { get { return PACTwareEnumObjectTyp.ID_PWADDIN; } }
+        public bool AddPlantNodeValid(string refid, IPACTwarePlantNode3 parent, IPACTwarePlantNode3 previous, string caption, System.Drawing.Icon icon, IPACTwareProjectNode projnode) { return true; }
+        public bool RemovePlantNodeValid(string refid, IPACTwarePlantNode3 node) { return false; }
+        public void OnAddPlantNode(string refid, IPACTwarePlantNode3 node, bool success) { }
+        public void OnMovePlantNode(string refid, IPACTwarePlantNode3 node, bool success) { }
+        public void OnChanged(bool changed) { }
+        public void OnRemovePlantNode(string refid, IPACTwarePlantNode3 node, bool success) { }
+    }
+
+    [Fact]
+    public void ANodeWhoseRemovalIsRefusedKeepsItsPlace()
+    {
+        Add("A");
+        Add("B");
+        Drop("B", Row("A"));
+        IPACTwarePlant3 plant = ((IPACTwareKernel3)m_Run.Kernel).Plant;
+        var refuser = new Refuser();
+        Assert.True(plant.AddEventSink(refuser));
+        try
+        {
+            UserGrid.Click(m_Grid, Row("B"), "TAG");
+            ProgramSettings.Dialogs(() => UserGrid.Key(m_Grid, Keys.Delete), box => box.Controls.OfType<Button>().First(b => b.Text.Replace("&", "") == "Yes").PerformClick());
+            Assert.Equal(new[] { "A", " B" }, Rows());
+            Assert.Equal("A", Enumerable.Range(1, plant.Collection.Count).Select(i => plant.Collection.Item(i)).Single(n => n.Caption == "B").Parent.Caption);
+        }
+        finally
+        {
+            plant.RemoveEventSink(refuser);
+        }
+    }
+
     [Fact]
     public void F2AndDeleteActOnANodeJustAdded()
     {
