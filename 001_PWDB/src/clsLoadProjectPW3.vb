@@ -203,10 +203,17 @@ Friend Class clsLoadProjectPW3
                                 pn3 = PWBO3.Plant.GetPlantNode(bnid)
                                 isloaded = Not pn3 Is Nothing
                             End If
-                            blob = xml.GetInformation(CPROJ_DATAELEMENT & "/" & CPROJ_DATAATTRIBUTE, element)
-                            DirectCast(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(blob)
-                            ' Recorded so that a child's recursion does not create this node twice.
-                            loadcol.Add(True, nid)
+                            ' As for device nodes, a node whose parent was not created is not created
+                            ' either, and a node that fails makes its children fail.
+                            If isloaded Then
+                                blob = xml.GetInformation(CPROJ_DATAELEMENT & "/" & CPROJ_DATAATTRIBUTE, element)
+                                If DirectCast(PWBO3.Plant, IPACTwarePlantInt3).CreatePlantNodeFromBlob(blob) Then
+                                    ' Recorded so that a child's recursion does not create this node twice.
+                                    loadcol.Add(True, nid)
+                                Else
+                                    failcol.Add(True, nid)
+                                End If
+                            End If
                             GoTo quick_exit2
 
                         Case PACTwareEnumObjectTyp.ID_PWPROJECTNODE
