@@ -792,19 +792,15 @@ Public Class clsPWDO
             PWIDLEvent = Nothing
 
 
-            ' Release is repeated on each stored pointer until the returned count is zero or
-            ' Release throws.
+            ' Each stored pointer is released once, for the reference AddObjGarbagePtr took;
+            ' references other holders took stay theirs.
             Dim ptr As IntPtr
-            Dim prtcount As Integer
             For ii As Integer = 1 To m_ObjPtrCol.Count()
                 ptr = m_ObjPtrCol.Item(ii, Nothing)
-                Do
-                    Try
-                        prtcount = System.Runtime.InteropServices.Marshal.Release(ptr)
-                    Catch
-                        Exit Do
-                    End Try
-                Loop While prtcount > 0
+                Try
+                    System.Runtime.InteropServices.Marshal.Release(ptr)
+                Catch
+                End Try
             Next
             m_ObjPtrCol = Nothing
 
