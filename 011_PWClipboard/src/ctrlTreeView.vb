@@ -36,8 +36,8 @@ Public Class ctrlTreeView
     End Structure
 
     Private Structure NMHDR
-        Dim hwndFrom As Integer
-        Dim idFrom As Integer
+        Dim hwndFrom As IntPtr
+        Dim idFrom As IntPtr
         Dim code As Integer
     End Structure
 
