@@ -260,8 +260,7 @@ namespace PWDO_TCI
         #region "Overloaded IPACTwareControl methods" 
         public override string IPACTwareDescriptor_id
         {
-            // Same id as the select dialog and CCLASSID_CTRL_ABOUT, not CCLASSID_CTRL_DEVICEINFO.
-            get { return "{0E912FBA-DA4D-4641-A762-8A8AFDC0B426}"; }
+            get { return clsConsts.CCLASSID_CTRL_DEVICEINFO; }
         }
 
         /// <summary>
