@@ -17,11 +17,8 @@ namespace PWDO_TCI
 
         internal const string CCLASSID_ADDIN = "{41A8E35D-F73D-4A69-B8E7-BC335E60FD0D}";
 
-        internal const string CCLASSID_CTRL_ABOUT = "{0E912FBA-DA4D-4641-A762-8A8AFDC0B426}";
+        internal const string CCLASSID_CTRL_ABOUT = "{6ED1255D-DFA9-447F-94CD-CC2CC4015B0E}";
 
-        /// <summary>
-        /// Equal to CCLASSID_CTRL_ABOUT; both dialogs return this id as their descriptor.
-        /// </summary>
         internal const string CCLASSID_CTRL_SELECTDEVICE = "{0E912FBA-DA4D-4641-A762-8A8AFDC0B426}";
 
         internal const string CCLASSID_CTRL_DEVICEINFO = "{0A065644-9EAE-44F0-9C86-A1AB20EA3253}";
