@@ -93,8 +93,8 @@ namespace Ixmetia.DTMKit.XML
 		}
 
 		/// <summary>
-        /// Loads the given xml string. The schemas of the document are added
-        /// to the schema cache on the first call.
+        /// Loads the given xml string, validated against the schema cache. The
+        /// schemas of the document are added to the cache on the first call.
 		/// </summary>
 		public bool Load(string xml)
 		{
@@ -119,6 +119,7 @@ namespace Ixmetia.DTMKit.XML
 
 		    try
 			{
+				mReader.Schemas.Add(mXMLManager.SchemaCache);
 				mDocument.Load(mReader);
 				OnLoaded();
 			}
