@@ -51,6 +51,13 @@ public class PlantJobTests : IDisposable
         Assert.Equal(DragDropEffects.Copy, UserGrid.Drop(m_Grid, (string)m_Grid[Row(tag), "NODEID"], row, "TAG", DragDropEffects.Copy));
     }
 
+    /// <summary>The kernel's plant node of that caption.</summary>
+    private IPACTwarePlantNode3 Node(string tag)
+    {
+        IPACTwarePlantNodeCollection3 plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
+        return Enumerable.Range(1, plant.Count).Select(i => plant.Item(i)).Single(n => n.Caption == tag);
+    }
+
     /// <summary>The plant rows, each indented by its level.</summary>
     private string[] Rows()
     {
@@ -67,9 +74,7 @@ public class PlantJobTests : IDisposable
         Drop("C", Row("A"));
         Assert.Equal(new[] { "A", " B", " C" }, Rows());
         UserGrid.Click(m_Grid, Row("A"), "TAG");
-        IPACTwarePlantNodeCollection3 plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
-        Func<string, IPACTwarePlantNode3> node = tag => Enumerable.Range(1, plant.Count).Select(i => plant.Item(i)).Single(n => n.Caption == tag);
-        DateTime created = node("B").CreationDate;
+        DateTime created = Node("B").CreationDate;
         string file = Path.Combine(Path.GetTempPath(), "plant" + Guid.NewGuid().ToString("N") + ".PW3");
         try
         {
@@ -78,15 +83,14 @@ public class PlantJobTests : IDisposable
             ProgramRun.Pump();
             Assert.Equal(new[] { "A", " B", " C" }, Rows());
             // The file keeps a node's creation date to the second.
-            plant = ((IPACTwareKernel3)m_Run.Kernel).Plant.Collection;
-            Assert.Equal(created.AddTicks(-(created.Ticks % TimeSpan.TicksPerSecond)), node("B").CreationDate);
+            Assert.Equal(created.AddTicks(-(created.Ticks % TimeSpan.TicksPerSecond)), Node("B").CreationDate);
             // A selected node does not outlive the open: Delete after adding a node acts on nothing.
             Add("D");
             Assert.Null(((IPACTwareKernel3)m_Run.Kernel).SelectedPlantNode);
             UserGrid.Key(m_Grid, Keys.Delete);
             Assert.Equal(new[] { "A", " B", " C", "D" }, Rows());
             // D, typed below the nested C, follows the last top-level node, A.
-            Assert.Equal("A", node("D").Previous.Caption);
+            Assert.Equal("A", Node("D").Previous.Caption);
         }
         finally
         {
@@ -122,7 +126,7 @@ public class PlantJobTests : IDisposable
             UserGrid.Click(m_Grid, Row("B"), "TAG");
             ProgramSettings.Dialogs(() => UserGrid.Key(m_Grid, Keys.Delete), box => box.Controls.OfType<Button>().First(b => b.Text.Replace("&", "") == "Yes").PerformClick());
             Assert.Equal(new[] { "A", " B" }, Rows());
-            Assert.Equal("A", Enumerable.Range(1, plant.Collection.Count).Select(i => plant.Collection.Item(i)).Single(n => n.Caption == "B").Parent.Caption);
+            Assert.Equal("A", Node("B").Parent.Caption);
         }
         finally
         {
